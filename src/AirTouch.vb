@@ -913,8 +913,8 @@ Public Class AirTouch
                     NumberType(nextItem.Ref, .Topic <> "", nextItem, CDbl(minRangeControlNames), CDbl(maxRangeControlValues))
                     Dim cString As String = ""
                     Dim iDec As Integer
-                    If InStr(sTopic, "temperature", 1) > 0 OrElse
-                    InStr(sTopic, "set_point", 1) > 0 Then
+                    If InStr(sTopic, "temperature", CompareMethod.Text) > 0 OrElse
+                    InStr(sTopic, "set_point", CompareMethod.Text) > 0 Then
                         If gGlobalTempScaleF Then
                             cString = Chr(176) & "F"
                             iDec = 0
@@ -948,15 +948,15 @@ Public Class AirTouch
 
                 ' InStr with compare mode 1 matches case-insensitively and the first match wins,
                 ' so "setpoint" must be tested before the shorter keywords.
-                If InStr(sTopic, "setpoint", 1) > 0 Then
+                If InStr(sTopic, "setpoint", CompareMethod.Text) > 0 Then
                     subType = HomeSeer.PluginSdk.Devices.Identification.EThermostatControlFeatureSubType.Setpoint_Set
-                ElseIf InStr(sTopic, "fan", 1) > 0 Then
+                ElseIf InStr(sTopic, "fan", CompareMethod.Text) > 0 Then
                     subType = HomeSeer.PluginSdk.Devices.Identification.EThermostatControlFeatureSubType.Fan_Mode
-                ElseIf InStr(sTopic, "power", 1) > 0 OrElse InStr(sTopic, "operating", 1) > 0 Then
+                ElseIf InStr(sTopic, "power", CompareMethod.Text) > 0 OrElse InStr(sTopic, "operating", CompareMethod.Text) > 0 Then
                     subTypeS = HomeSeer.PluginSdk.Devices.Identification.EThermostatStatusFeatureSubType.HVAC_Operating_State
-                ElseIf InStr(sTopic, "mode", 1) > 0 Then
+                ElseIf InStr(sTopic, "mode", CompareMethod.Text) > 0 Then
                     subType = HomeSeer.PluginSdk.Devices.Identification.EThermostatControlFeatureSubType.HVAC_Mode
-                ElseIf InStr(sTopic, "temperature", 1) > 0 Then
+                ElseIf InStr(sTopic, "temperature", CompareMethod.Text) > 0 Then
                     subTypeS = HomeSeer.PluginSdk.Devices.Identification.EThermostatStatusFeatureSubType.Air_Temperature
                 End If
                 TypeInfo.SubType = subTypeS

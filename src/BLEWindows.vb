@@ -13,11 +13,11 @@ Imports Windows.Storage.Streams
 ''' </summary>
 Class BLEWindows
 
-    Dim oWorker As BluetoothBeacon.BLEBeacon
+    Dim oWorker As BLEWindows.BLEBeacon
 
     Sub New()
         Console.WriteLine("Starting Windows BLEScan")
-        oWorker = New BluetoothBeacon.BLEBeacon(Me)
+        oWorker = New BLEWindows.BLEBeacon(Me)
 
     End Sub
     ''' <summary>

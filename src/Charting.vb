@@ -344,12 +344,12 @@ Class Charting
         Dim NullMaxValue As Double = Double.MaxValue
         Dim sTitle As String = ""
 
-        Dim sSeriesColors() As Color = New Color() {Color.WhiteSmoke,
-                                                    Color.Coral, Color.DarkSeaGreen, Color.Lime, Color.Red, Color.LightSlateGray, Color.LightPink, Color.Olive,
-                                                    Color.YellowGreen, Color.AliceBlue, Color.Aqua, Color.Azure, Color.Beige, Color.BlueViolet,
-                                                    Color.Brown, Color.BurlyWood, Color.Chartreuse, Color.Cornsilk, Color.Crimson, Color.DarkGoldenrod,
-                                                    Color.DarkKhaki, Color.DarkOliveGreen, Color.DarkOrange, Color.DarkOrchid, Color.DarkSeaGreen,
-                                                    Color.DeepSkyBlue, Color.DarkViolet, Color.Yellow}
+        Dim sSeriesColors() As Color = New Color() {Drawing.Color.WhiteSmoke,
+                                                    Drawing.Color.Coral, Drawing.Color.DarkSeaGreen, Drawing.Color.Lime, Drawing.Color.Red, Drawing.Color.LightSlateGray, Drawing.Color.LightPink, Drawing.Color.Olive,
+                                                    Drawing.Color.YellowGreen, Drawing.Color.AliceBlue, Drawing.Color.Aqua, Drawing.Color.Azure, Drawing.Color.Beige, Drawing.Color.BlueViolet,
+                                                    Drawing.Color.Brown, Drawing.Color.BurlyWood, Drawing.Color.Chartreuse, Drawing.Color.Cornsilk, Drawing.Color.Crimson, Drawing.Color.DarkGoldenrod,
+                                                    Drawing.Color.DarkKhaki, Drawing.Color.DarkOliveGreen, Drawing.Color.DarkOrange, Drawing.Color.DarkOrchid, Drawing.Color.DarkSeaGreen,
+                                                    Drawing.Color.DeepSkyBlue, Drawing.Color.DarkViolet, Drawing.Color.Yellow}
         Try
             Chart1.Legends.Clear()
             Dim MyStyle As SeriesChartType
@@ -440,7 +440,7 @@ Class Charting
                 Y1Series.BackSecondaryColor = sSeriesColors(j)
                 Y1Series.BackGradientStyle = GradientStyle.None
                 Y1Series.Color = sSeriesColors(j)
-                Y1Series.BorderColor = Color.Black
+                Y1Series.BorderColor = Drawing.Color.Black
                 Y1Series.BorderWidth = 1
                 Y1Series.BorderDashStyle = ChartDashStyle.Solid
                 Y1Series.EmptyPointStyle.BorderWidth = 0
@@ -508,7 +508,7 @@ Class Charting
                         Y2Series.BackSecondaryColor = sSeriesColors(sSeriesColors.Length - i - 1)
                         Y2Series.BackGradientStyle = GradientStyle.None
                         Y2Series.Color = sSeriesColors(sSeriesColors.Length - i - 1)
-                        Y2Series.BorderColor = Color.Black
+                        Y2Series.BorderColor = Drawing.Color.Black
                         Y2Series.BorderWidth = 1
                         Y2Series.BorderDashStyle = ChartDashStyle.Dash
                         Y2Series.EmptyPointStyle.BorderWidth = 0
@@ -526,10 +526,10 @@ Class Charting
 
             'chart area
             Dim MyArea As ChartArea = Chart1.ChartAreas.Add("Default")
-            MyArea.BackColor = Color.RoyalBlue
-            MyArea.BackSecondaryColor = Color.MidnightBlue
+            MyArea.BackColor = Drawing.Color.RoyalBlue
+            MyArea.BackSecondaryColor = Drawing.Color.MidnightBlue
             MyArea.BackGradientStyle = GradientStyle.TopBottom
-            MyArea.BorderColor = Color.RoyalBlue
+            MyArea.BorderColor = Drawing.Color.RoyalBlue
             MyArea.BorderDashStyle = ChartDashStyle.Solid
             MyArea.ShadowOffset = 0
 
@@ -566,19 +566,19 @@ Class Charting
             hsWritelog("zalreVex Debug", "Chart X range " & iXRange.ToString & ", Min=" & DateMin.ToString & ", Max=" & DateMax.ToString)
             MyArea.AxisX.Interval = 0
             MyArea.AxisX.IntervalAutoMode = IntervalAutoMode.VariableCount
-            MyArea.AxisX.LabelStyle.ForeColor = Color.WhiteSmoke
+            MyArea.AxisX.LabelStyle.ForeColor = Drawing.Color.WhiteSmoke
             MyArea.AxisX.LabelStyle.Font = New Font("Verdana", 8, FontStyle.Regular)
             MyArea.AxisX.Enabled = AxisEnabled.Auto
             MyArea.AxisX.MinorGrid.Enabled = False
             MyArea.AxisX.MajorGrid.Enabled = True
             MyArea.AxisX.MinorTickMark.Enabled = True
             MyArea.AxisX.MajorTickMark.Enabled = True
-            MyArea.AxisX.LineColor = Color.WhiteSmoke
+            MyArea.AxisX.LineColor = Drawing.Color.WhiteSmoke
 
             MyArea.AxisX.Title = "Time (" & DateMin.ToShortDateString & " " & DateMin.ToShortTimeString & " - " & DateMax.ToShortDateString & " " & DateMax.ToShortTimeString & ")"
             MyArea.AxisX.TitleAlignment = StringAlignment.Near
             MyArea.AxisX.TitleFont = New Font("Verdana", 8, FontStyle.Regular)
-            MyArea.AxisX.TitleForeColor = Color.WhiteSmoke
+            MyArea.AxisX.TitleForeColor = Drawing.Color.WhiteSmoke
             MyArea.AxisX.TitleAlignment = StringAlignment.Center
             'y1
             MyArea.AxisY.Enabled = AxisEnabled.Auto
@@ -586,9 +586,9 @@ Class Charting
             MyArea.AxisY.MajorGrid.Enabled = True
             MyArea.AxisY.MinorTickMark.Enabled = True
             MyArea.AxisY.MajorTickMark.Enabled = True
-            MyArea.AxisY.MajorTickMark.LineColor = Color.WhiteSmoke
-            MyArea.AxisY.MinorTickMark.LineColor = Color.WhiteSmoke
-            MyArea.AxisY.LineColor = Color.WhiteSmoke
+            MyArea.AxisY.MajorTickMark.LineColor = Drawing.Color.WhiteSmoke
+            MyArea.AxisY.MinorTickMark.LineColor = Drawing.Color.WhiteSmoke
+            MyArea.AxisY.LineColor = Drawing.Color.WhiteSmoke
             If YMin <> NullMaxValue Then
                 MyArea.AxisY.Minimum = YMin
             End If
@@ -598,8 +598,8 @@ Class Charting
 
             MyArea.AxisY.Title = sY1ScaleDesc
             MyArea.AxisY.TitleFont = New Font("Verdana", 9, FontStyle.Regular)
-            MyArea.AxisY.TitleForeColor = Color.WhiteSmoke
-            MyArea.AxisY.LabelStyle.ForeColor = Color.WhiteSmoke
+            MyArea.AxisY.TitleForeColor = Drawing.Color.WhiteSmoke
+            MyArea.AxisY.LabelStyle.ForeColor = Drawing.Color.WhiteSmoke
             MyArea.AxisY.LabelStyle.Font = New Font("Verdana", 9, FontStyle.Regular)
             'y2
             If sY2ScaleDesc <> "" Then
@@ -612,9 +612,9 @@ Class Charting
                 MyArea.AxisY2.MajorGrid.Enabled = False
                 MyArea.AxisY2.MinorTickMark.Enabled = True
                 MyArea.AxisY2.MajorTickMark.Enabled = True
-                MyArea.AxisY2.MajorTickMark.LineColor = Color.Yellow
-                MyArea.AxisY2.MinorTickMark.LineColor = Color.Yellow
-                MyArea.AxisY2.LineColor = Color.Yellow
+                MyArea.AxisY2.MajorTickMark.LineColor = Drawing.Color.Yellow
+                MyArea.AxisY2.MinorTickMark.LineColor = Drawing.Color.Yellow
+                MyArea.AxisY2.LineColor = Drawing.Color.Yellow
                 If Y2Info(0).LockChartAxis Then
                     MyArea.AxisY2.Minimum = MyArea.AxisY.Minimum
                     MyArea.AxisY2.Maximum = MyArea.AxisY.Maximum
@@ -631,8 +631,8 @@ Class Charting
 
             MyArea.AxisY2.Title = sY2ScaleDesc
             MyArea.AxisY2.TitleFont = New Font("Verdana", 9, FontStyle.Regular)
-            MyArea.AxisY2.TitleForeColor = Color.Yellow
-            MyArea.AxisY2.LabelStyle.ForeColor = Color.Yellow
+            MyArea.AxisY2.TitleForeColor = Drawing.Color.Yellow
+            MyArea.AxisY2.LabelStyle.ForeColor = Drawing.Color.Yellow
             MyArea.AxisY2.LabelStyle.Font = New Font("Verdana", 9, FontStyle.Regular)
 
             hsWritelog("zalreVex Debug", "MakeChart Y2 range , Min=" & Y2Min.ToString & ", Max=" & Y2Max.ToString & " " & DateMin.ToString & " " & DateMax.ToString)
@@ -640,11 +640,11 @@ Class Charting
             MyArea = Nothing
 
             With Chart1
-                .BackColor = Color.MidnightBlue
-                .BackSecondaryColor = Color.MidnightBlue
+                .BackColor = Drawing.Color.MidnightBlue
+                .BackSecondaryColor = Drawing.Color.MidnightBlue
                 .BackHatchStyle = ChartHatchStyle.None
                 .BackGradientStyle = GradientStyle.None
-                .BorderColor = Color.SlateBlue
+                .BorderColor = Drawing.Color.SlateBlue
                 .BorderWidth = 1
                 .AntiAliasing = AntiAliasingStyles.All
 
@@ -653,7 +653,7 @@ Class Charting
                 Dim oTitle As Title = .Titles.Add("T")
                 oTitle.Alignment = ContentAlignment.TopCenter
                 oTitle.Font = New Font("Verdana", 12, FontStyle.Regular)
-                oTitle.ForeColor = Color.WhiteSmoke
+                oTitle.ForeColor = Drawing.Color.WhiteSmoke
                 If sTitle = "" Then sTitle = "MQTT Payload"
                 sTitle &= " History"
                 oTitle.Text = sTitle
@@ -672,8 +672,8 @@ Class Charting
                         MyLegend.Docking = System.Web.UI.DataVisualization.Charting.Docking.Top
                         MyLegend.Alignment = StringAlignment.Near
                         MyLegend.TextWrapThreshold = 100
-                        MyLegend.BackColor = Color.Transparent
-                        MyLegend.ForeColor = Color.WhiteSmoke
+                        MyLegend.BackColor = Drawing.Color.Transparent
+                        MyLegend.ForeColor = Drawing.Color.WhiteSmoke
 
                         Chart1.Series(i).Name = MyLegend.Name
 

@@ -129,7 +129,7 @@ Public Class EcoNet
             For Each i As Integer In idToName
                 vIdList.Add(i)
             Next
-            For Each proc In admits
+            For Each proc As Process In admits
                 ' A process can exit during the scan and then throw on access; that entry is
                 ' skipped and the scan goes on.
                 Try

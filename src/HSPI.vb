@@ -600,7 +600,7 @@ Public Class HSPI
                                 ' template also holds a "<<...>>" expression, the replacement is
                                 ' redone on the original template. In that case only the
                                 ' expression becomes "#2" and "$$VALUE:" is left as it was.
-                                Dim sTemplate As String = Replace(oMQTT2.Template, "$$VALUE:", "#2", CompareMethod:=CompareMethod.Text)
+                                Dim sTemplate As String = Replace(oMQTT2.Template, "$$VALUE:", "#2", Compare:=CompareMethod.Text)
                                 Dim iPos As Integer = InStr(oMQTT2.Template, "<<")
                                 If iPos > 0 Then
                                     Dim iPos2 As Integer = InStr(iPos + 2, oMQTT2.Template, ">>")

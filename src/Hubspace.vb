@@ -315,7 +315,7 @@ Friend Class Hubspace
         For i As Integer = 0 To bytearray.Length - 1
             bytearray(i) = CByte(((bytearray(i) Xor 255) And 127))
         Next
-        Return (Text.Encoding.UTF8.GetString(bytearray))
+        Return (Encoding.UTF8.GetString(bytearray))
     End Function
 
     Private Sub GetMetaData()

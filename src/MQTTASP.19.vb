@@ -298,7 +298,7 @@ Partial Friend Class MQTTASP
         End If
 
         If MQTTReceiveRefDictionary.ContainsKey(iSignRef) Then
-            Dim sSignRefTopic As String = MQTTReceiveRefDictionary(iSignRef).Item(0)
+            Dim sSignRefTopic As String = MQTTReceiveRefDictionary(iSignRef)(0)
             oMQTT = MQTTReceiveDictionary.Item(sSignRefTopic)
             Return oMQTT
         End If

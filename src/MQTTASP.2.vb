@@ -144,7 +144,7 @@ Partial Friend Class MQTTASP
                 Next
             Next
 
-            For Each key In MQTTReceiveDictionary.Keys  'recall that MQTTsource does not have a prefix on it when we come here
+            For Each key As String In MQTTReceiveDictionary.Keys  'recall that MQTTsource does not have a prefix on it when we come here
                 If key.StartsWith(sMatch) Then           'Test each key to see if it starts with the base
                     bSuffixMatch = False
                     For Each sKeySetting In splitKeys
@@ -212,7 +212,7 @@ Partial Friend Class MQTTASP
         'If we get here and the receive dictionary is full of non-prefixed topics as keys, then the rebuild is complete
         '   and the embedding can occur on topics with prefixes
         '-------------------------------------------------------------------------------------------------------------------------
-        For Each key In possibleTopics
+        For Each key As String In possibleTopics
 
             ' The candidate's record, its database row, its feature and its ref entry are all
             ' dropped. The topic is then replaced only by its embedded forms.
@@ -309,7 +309,7 @@ Partial Friend Class MQTTASP
             ' from a Dictionary while enumerating its Keys throws.
             Dim arrKeys(MQTTReceiveDictionary.Count - 1) As String
             MQTTReceiveDictionary.Keys.CopyTo(arrKeys, 0) 'make a copy of the keys for iteration
-            For Each key In arrKeys
+            For Each key As String In arrKeys
                 ' Implicit embedded topics are recognised by the "*" that Elevate copies into them
                 ' from the key text.
                 If key.StartsWith(sCompare) AndAlso key.Contains("*") Then
@@ -331,7 +331,7 @@ Partial Friend Class MQTTASP
             Dim TopicKeys As New List(Of String)
             ' Matching topics are only collected here. The removal happens in the next loop so the
             ' dictionary is not changed while it is being enumerated.
-            For Each key In MQTTReceiveDictionary.Keys
+            For Each key As String In MQTTReceiveDictionary.Keys
                 If key.Length > delLen AndAlso key.StartsWith(sEditTopic) Then
                     For Each srcKey In splitKeys
 
@@ -350,7 +350,7 @@ Partial Friend Class MQTTASP
 
             Dim bExpressUpdate As Boolean = False    'update counter for whether need to reset express
             Dim bIsExpress As Boolean = False
-            For Each key In TopicKeys
+            For Each key As String In TopicKeys
                 RemoveObsolete(key, bIsExpress, bExpressUpdate)
             Next
 
@@ -431,7 +431,7 @@ Partial Friend Class MQTTASP
                 MQTTReceiveDictionaryLock.Reset()
 
                 Try
-                    For Each key In MQTTReceiveDictionary.Keys   'acts on the entire dictionary
+                    For Each key As String In MQTTReceiveDictionary.Keys   'acts on the entire dictionary
                         ' The length test excludes the parent itself, so only descendant rows take
                         ' the parent's Express state.
                         If key.Length > iParentLen AndAlso key.StartsWith(sParent) Then
@@ -547,7 +547,7 @@ Partial Friend Class MQTTASP
             gReceiveProtected.Push(PriorType.CheckExpressDuplicate)
             MQTTReceiveDictionaryLock.Reset()
             Try
-                For Each key In MQTTReceiveDictionary
+                For Each key As KeyValuePair(Of String, MqttReport) In MQTTReceiveDictionary
                     If key.Key.Length >= iColon AndAlso key.Key.StartsWith(sComment) Then 'topic exists and at least matches through the element
                         ' The first accepted express record of another device wins. Which one that
                         ' is depends on dictionary order.

@@ -100,8 +100,8 @@ Public Class Midea
     ''' </summary>
     Private Function QuoteArg(sValue As String) As String
         If sValue Is Nothing Then sValue = ""
-        Dim sEscaped As String = Regex.Replace(sValue, "(\\*)""", "$1$1\""")
-        sEscaped = Regex.Replace(sEscaped, "(\\+)$", "$1$1")
+        Dim sEscaped As String = System.Text.RegularExpressions.Regex.Replace(sValue, "(\\*)""", "$1$1\""")
+        sEscaped = System.Text.RegularExpressions.Regex.Replace(sEscaped, "(\\+)$", "$1$1")
         Return """" & sEscaped & """"
     End Function
 

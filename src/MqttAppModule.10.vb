@@ -4,7 +4,6 @@ Imports HomeSeer.PluginSdk.Devices
 Imports Newtonsoft.Json
 
 Partial Module MqttAppModule
-    Public Const PLUGIN_DEBUG As String = "branelorMQTT Debug"
 
     ''' <summary>
     ''' Applies one incoming MQTT report to its device and returns True only when the device's

@@ -19,9 +19,7 @@ Imports System.Web.UI.WebControls
 Imports Scheduler
 
 Partial Module MqttAppModule
-    Public Const PLUGIN_DEBUG = "branelorMQTT Debug"
 
-    Public Const EVENTCHANGED As Int32 = &H100 '256
 
     'Set the lock in case it's used by both class objects
 

@@ -13,7 +13,6 @@ Imports HomeSeer.PluginSdk.Devices.Controls
 
 Partial Module MqttAppModule
 #Region "Constants and Variables"
-    Public Const PLUGIN_DEBUG As String = "branelorMQTT Debug"
 
 #End Region
 

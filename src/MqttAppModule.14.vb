@@ -491,7 +491,7 @@ Partial Module MqttAppModule
                 ElseIf iEncodeType = 2 Then
                     ' Type 2 replaces each run of non-alphanumerics with a single underscore, e.g.
                     ' "a  b" becomes "a_b".
-                    Return Regex.Replace(sData, "[^0-9a-zA-Z]+", "_").Trim
+                    Return RegularExpressions.Regex.Replace(sData, "[^0-9a-zA-Z]+", "_").Trim
                 Else
                     If sData = "" Then Return ""
                 End If
@@ -509,7 +509,7 @@ Partial Module MqttAppModule
                     If iEncodeType = 1 Then
                         sb.Append(Uri.EscapeDataString(sChar))
                     ElseIf iEncodeType = 2 Then
-                        sb.Append(Regex.Replace(sChar, "[^0-9a-zA-Z]+", "_"))
+                        sb.Append(RegularExpressions.Regex.Replace(sChar, "[^0-9a-zA-Z]+", "_"))
                     Else
                         sb.Append(sChar)
                     End If

@@ -13,7 +13,7 @@ Partial Module MqttAppModule
     ''' given, replaces the device value for VALUE and is looked up for STATUS, COMMAND and LABEL.
     ''' sExceptions is only passed on to EncodePayload.
     ''' </summary>
-    Public Function ExpandedPayload(sPayloadIn As String, oMQTT As MqttReport, sExceptions As String, Optional iEncodeHTML As Integer = 0, Optional sCAPI As String = "") As String
+    Public Function ExpandedPayload(sPayloadIn As String, Optional oMQTT As MqttReport = Nothing, Optional sExceptions As String = "", Optional iEncodeHTML As Integer = 0, Optional sCAPI As String = "") As String
 
         Try
 

@@ -7,7 +7,6 @@ Imports HomeSeer.PluginSdk.Devices.Controls
 
 Partial Module MqttAppModule
 
-    Public Const SERIALCLOSE As Double = -2147483648#
 
     Public Sub HSBType(ByVal oMQTT As MqttReport, ByVal bControlable As Boolean)
 

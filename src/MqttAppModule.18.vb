@@ -7,7 +7,6 @@ Imports Newtonsoft.Json
 
 Partial Module MqttAppModule
 
-	Public Const PLUGIN_DEBUG As String = "branelorMQTT Debug"
 
 	Public gMe As Object
     'Possible combinations ----------------------------

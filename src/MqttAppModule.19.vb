@@ -8,8 +8,6 @@ Imports HomeSeer.PluginSdk.Devices
 
 
 Partial Friend Module MqttAppModule
-    Public Const PLUGIN_DEBUG As String = "branelorMQTT Debug"
-    Public Const EVENTCHANGED As Integer = 256
 
     Public Sub RemoveObsolete(ByVal sTopic As String, ByVal bOnlyUnassociated As Boolean, ByVal bUseLike As Boolean)
         If sTopic = "" Then Exit Sub
@@ -537,7 +535,7 @@ Partial Friend Module MqttAppModule
                 Using I As New System.Drawing.Bitmap(IOrig, OSize)
                     g = System.Drawing.Graphics.FromImage(I)
                     With g
-                        .InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
+                        .InterpolationMode = Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
                         .DrawImage(IOrig, New System.Drawing.Rectangle(0, 0, NewWidth, NewHeight), New System.Drawing.Rectangle(0, 0, X, Y), System.Drawing.GraphicsUnit.Pixel)
                         .RotateTransform(90)
                     End With

@@ -90,12 +90,6 @@ Partial Module MqttAppModule
         toDevice = 2
     End Enum
 
-    Public Enum BrokerStates
-        Running = 1
-        NotUsed = 2
-        Restart = 3
-    End Enum
-
 #Region "Variable Declarations"
     ''' <summary>
     ''' Each per-broker array here has six slots, 0 to 5.
@@ -141,7 +135,7 @@ Partial Module MqttAppModule
     ''' VB bounds are inclusive, so (5) gives six slots, 0 to 5.
     ''' </summary>
     Public gResourceEnabled(5) As Boolean
-    Public rdParse As ResourceDictionary
+    Public rdParse As Object
     ''' <summary>
     ''' These six names match the six slots of gResourceEnabled(5), index for index.
     ''' </summary>
@@ -340,12 +334,6 @@ Partial Module MqttAppModule
 
 #Region "New4x"
     Public gNoSubscribedReported(5) As Boolean
-    Public Enum StatusTypes
-        Button = 0
-        Status = 1
-        Number = 2
-        Text = 3
-    End Enum
 #End Region
 
     Public bStatisticsMigrated As Boolean = False
@@ -378,7 +366,7 @@ Partial Module MqttAppModule
 #End Region
 
 
-    Private ReadOnly iqos(0) As Byte
+    Private iqos(0) As Byte
     Public bLimitReceiveQueue As Boolean = False
     Public iDepth As Integer = 0
 

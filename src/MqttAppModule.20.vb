@@ -13,8 +13,6 @@ Imports MQTTnet.Client
 Imports System.Text
 
 Partial Module MqttAppModule
-    Public Const PLUGIN_DEBUG As String = "branelorMQTT Debug"
-    Public Const DATETIMEFORMAT As String = "yyyy-MM-dd HH:mm:ss" '2022.01.06
 
     Public Sub CommandControllableDevice(ByVal oMQTT As MqttReport, ByVal sCAPI As String, Optional ByVal nControlValue As Double = 0) '2572 Change to MQTTClass for Instance support '2079
 

@@ -18,8 +18,6 @@ Partial Module MqttAppModule
     Public Const IFACE_NAME As String = "branelorMQTT"
     Public Const PLUGIN_DEBUG As String = "branelorMQTT Debug"
 
-    Public Const SERIALOPEN As Double = Int32.MaxValue
-    Public Const SERIALCLOSE As Double = Int32.MinValue
 
     'Dictionaries
 

@@ -87,6 +87,16 @@ Partial Module MqttAppModule
         Toggle
         jpgFile
         Slider0
+        Status
+        Config
+        Range
+        Dimmer
+        Motion
+        Binary
+        StatusGraphicsOnly
+        ClosedLoopToggle
+        ClosedLoopSlider
+        ListStatus
     End Enum
 
     ''' <summary>
@@ -205,6 +215,8 @@ Partial Module MqttAppModule
         NonPluginDevices
         AllDevicesChange
         AllDevicesSetOrChange
+        None = 0
+        Off = 0
     End Enum
 
     Public Enum ExternalDatabaseOption

@@ -18,8 +18,6 @@ Partial Module MqttAppModule
 
 #Region "Declarations other there and hsCommon"
 
-    Public Const PLUGIN_DEBUG As String = "branelorMQTT Debug"
-    Public Const DATETIMEFORMAT As String = "yyyy-MM-dd HH:mm:ss"
 
 
 #End Region
@@ -424,7 +422,7 @@ Partial Module MqttAppModule
 
             'If we are on Windows here, check for what errors we will allow to connect anyway.
             'In this case...we will allow Chain errors as long as they are from Untrusted Root (Self-Signed)
-            If chain.ChainStatus(0).Status = Security.Cryptography.X509Certificates.X509ChainStatusFlags.UntrustedRoot Then
+            If chain.ChainStatus(0).Status = System.Security.Cryptography.X509Certificates.X509ChainStatusFlags.UntrustedRoot Then
                 'We found a Self Signed Cert. We will go ahead and allow this cert connection
                 hsWritelog(PLUGIN_NAME, "Found a Self-Signed Cert (OK)")
                 Return True

@@ -10,9 +10,6 @@ Imports MQTTnet
 Imports MQTTnet.Client
 
 Partial Module MqttAppModule
-    Public Const PLUGIN_DEBUG As String = "branelorMQTT Debug"
-    Public Const HEARTBEATTOPIC As String = "branelorMQTT/Heartbeat"
-    Public Const DATETIMEFORMAT As String = "yyyy-MM-dd HH:mm:ss"
 
     ''' <summary>
     ''' A broker is found by matching IP, port and client id together. A client matching no

@@ -9,9 +9,7 @@ Imports HomeSeer.Jui.Views
 
 Partial Module MqttAppModule
 
-    Public Const PLUGIN_DEBUG As String = "branelorMQTT Debug"
 
-    Public Const DATETIMEFORMAT As String = "yyyy-MM-dd HH:mm:ss"
 
     ' Wildcard substitution constants for use in the wildcard template
 

@@ -10,7 +10,6 @@ Imports System.Reflection.Emit
 Partial Module MqttAppModule
 
 
-    Public Const PLUGIN_DEBUG As String = "branelorMQTT Debug"
 
 
     Public Function ApplyRegEx(ByVal sRegex() As String, sValueIn As String) As String
@@ -49,7 +48,7 @@ Partial Module MqttAppModule
                 If (rep = "") Then
                     rep = String.Empty
                 End If
-                sValueOut = Regex.Replace(sValueIn, sRegex(0), rep)
+                sValueOut = System.Text.RegularExpressions.Regex.Replace(sValueIn, sRegex(0), rep)
             End If
         Catch ex As Exception
             hsCommon.hsWritelogEx(PLUGIN_DEBUG, "ApplyRegEx " & sValueIn & ", Pattern=" & sRegex(0) & ", Replace=" & sRegex(1) & ", Match=" & sRegex(2), ex)

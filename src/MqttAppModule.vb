@@ -30,7 +30,6 @@ Partial Module MqttAppModule
     ''' another member on it throws NullReferenceException.
     ''' </summary>
     Public PLUGIN_NAME As String
-    Public Const IFACE_NAME As String = "zalreVex"
     ''' <summary>
     ''' The text ends in "?", so whatever is appended becomes the query string directly. Adding
     ''' another "?" would make it part of the first parameter's name.
@@ -43,7 +42,6 @@ Partial Module MqttAppModule
     Public Const SIGN_PAGE As String = "Sign"
     Public Const SELECTOR_LENGTH As Integer = 50
     Public Const MQTT_COMMAND As String = "MQTT_Command"
-    Public Const PLUGIN_DEBUG As String = "zalreVex Debug"
     ''' <summary>
     ''' Used as file names, changing either points at a different, new file; data stored under the
     ''' old name is not carried over.
@@ -65,7 +63,7 @@ Partial Module MqttAppModule
     ''' this exact text, capitals included. It contains no "+" or "#", so it is a concrete topic
     ''' that can be published to.
     ''' </summary>
-    Public Const HEARTBEATTOPIC As String = "zalreVex/Heartbeat"
+    Public Const HEARTBEATTOPIC As String = "branelorMQTT/Heartbeat"
     ''' <summary>
     ''' This is a topic root; MQTT matching is case-sensitive, so the lowercase spelling is part of
     ''' the match.
@@ -1570,7 +1568,6 @@ Partial Module MqttAppModule
     Public gSignPan As String
 
     Public gLWTTopic() As String
-    Public gAutoAssociateTemplate()() As String
 
     Public gChangetoEditPopup As String
     Public gBeaconDisable As String

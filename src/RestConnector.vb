@@ -138,7 +138,7 @@ Class RestConnector
     End Function
 
     Private Sub CreateCert()
-        Dim req As Object = New Security.Cryptography.X509Certificates.CertificateRequest("cn=this.is.invalid", Security.Cryptography.ECDsa.Create(), Security.Cryptography.HashAlgorithmName.SHA256)
+        Dim req As Object = New System.Security.Cryptography.X509Certificates.CertificateRequest("cn=this.is.invalid", System.Security.Cryptography.ECDsa.Create(), System.Security.Cryptography.HashAlgorithmName.SHA256)
         Dim cert As Object = req.CreateSelfSigned(DateTime.UtcNow.AddDays(-1), DateTime.UtcNow.AddYears(10))
 
         Using cert
@@ -181,7 +181,7 @@ Class RestConnector
             'Send a greeting to anyone listening
             stream.Write(System.Text.Encoding.ASCII.GetBytes("GoTLS" & vbNewLine), 0, 7)
             Using sslStream As Object = New Net.Security.SslStream(stream)
-                Dim cert As Object = New Security.Cryptography.X509Certificates.X509Certificate2(tempCert)
+                Dim cert As Object = New System.Security.Cryptography.X509Certificates.X509Certificate2(tempCert)
                 sslStream.AuthenticateAsServer(cert)
                 'Send welcome
                 sslStream.Write(System.Text.Encoding.ASCII.GetBytes("Hello" & vbNewLine), 0, 7)
@@ -196,7 +196,7 @@ Class RestConnector
         Return System.Text.Encoding.ASCII.GetString(buff, 0, cb)
     End Function
 
-    Private Shared Function CheckCert(sender As Object, certificate As Security.Cryptography.X509Certificates.X509Certificate, chain As Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors) As Boolean
+    Private Shared Function CheckCert(sender As Object, certificate As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors) As Boolean
         Return True
     End Function
 End Class

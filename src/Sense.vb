@@ -620,7 +620,7 @@ Friend Class Sense
             AddHandler ws.OnClose, AddressOf wsClose
             AddHandler ws.OnError, AddressOf wsError
             AddHandler ws.OnMessage, AddressOf wsMessage
-            ws.SslConfiguration.EnabledSslProtocols = Security.Authentication.SslProtocols.Tls12
+            ws.SslConfiguration.EnabledSslProtocols = System.Security.Authentication.SslProtocols.Tls12
             ws.Connect()
         Catch e As WebSocketSharp.WebSocketException
             hsWritelogEx(PLUGIN_NAME, "Sense RealTime Error", e)

@@ -98,7 +98,7 @@ Partial Public Class Shelly
 
                 SaveReceive(oMQTT)
                 UpdateDeviceProperties(oMQTT, False)
-                ShellyModule.AddGraphic(iRef, 6)
+                ShellyModule.AddGraphic(iRef, 6, {})
 
                 ' Graphics are read, cleared and re-added so each shows two decimals plus the
                 ' suffix from additional data slot 0, which is set to " V" below.
@@ -158,7 +158,7 @@ Partial Public Class Shelly
 
                     SaveReceive(oMQTT)
                     UpdateDeviceProperties(oMQTT, False)
-                    ShellyModule.AddGraphic(iRef, iSPType(i))
+                    ShellyModule.AddGraphic(iRef, iSPType(i), {})
 
                     ' Same re-add of graphics as for the ADC, with decimals and suffix taken per
                     ' sensor.

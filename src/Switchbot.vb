@@ -1969,7 +1969,7 @@ Public Class Switchbot
         End If
         Dim oKeyList As List(Of SwitchbotKey) = SwitchbotTypeDictionary(sModel)
         Dim bHide As Boolean = False
-        For Each key In oKeyList
+        For Each key As SwitchbotKey In oKeyList
             ' Matching is by suffix, and the first hit in list order wins. A key that is the tail
             ' of another key of the same model would therefore shadow it.
             If sTopic.EndsWith(key.Key) Then

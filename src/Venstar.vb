@@ -12,7 +12,7 @@ Imports System.Threading
 ''' is indexed by the thermostat's position in gVenstarIP.
 ''' </summary>
 Public Class Venstar
-    Private UDPReceiver As Global.Sockets.Plugin.MyUdpSocketReceiver
+    Private UDPReceiver As Object
     Private venstarIPList As New Dictionary(Of Integer, String)
     Private oVenstarCollection As New Queue
     Private oVenstarQueueWaiting As New AutoResetEvent(False)
