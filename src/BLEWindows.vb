@@ -13,11 +13,11 @@ Imports Windows.Storage.Streams
 ''' </summary>
 Class BLEWindows
 
-    Dim oWorker As BLEWindows.BLEBeacon
+    Dim oWorker As BLEBeacon
 
     Sub New()
         Console.WriteLine("Starting Windows BLEScan")
-        oWorker = New BLEWindows.BLEBeacon(Me)
+        oWorker = New BLEBeacon(Me)
 
     End Sub
     ''' <summary>

@@ -53,7 +53,7 @@ Module Blinds
                 .Source = sSource
                 .Elevate = 1
                 .StatusType = StatusTypes.List
-                .PluginDevice = ReportTypes.Parent
+                .PluginDevice = Enums.PluginDevice.Parent_Link
             End With
 
             MQTTReceiveDictionaryAdd(sSource, oReport)
@@ -232,11 +232,11 @@ Module Blinds
                 With oReport
                     .Init()
                     .Payload = sVal
-                    .Misc = DEFAULTMISC Or ReportMisc.HideWriteString
+                    .Misc = DEFAULTMISC Or EnumMisc.HideWriteString
                     .StatusType = aStatusTypes(iKey)
                     .Broker = 0
                     .Source = sSubSource
-                    .PluginDevice = ReportTypes.Device
+                    .PluginDevice = Enums.PluginDevice.Field
                     .Topic = ""
                     .Template = ""
                     ' The last two keys, voltageMode and wirelessMode (iKey 6 and 7), never get a

@@ -327,7 +327,7 @@ Public Class BroadlinkUI
                 With Receive
                     .Init()
                     .Source = sTopic
-                    .StatusType = MqttReport.REPORT_STATUS.TEMPERATURE
+                    .StatusType = StatusTypes.Number
                     .Accept = True
                     .PluginDevice = 1
                     .Misc = CInt(DEFAULTMISC Or 256L)
@@ -376,7 +376,7 @@ Public Class BroadlinkUI
                 With Receive
                     .Init()
                     .Source = sTopic
-                    .StatusType = MqttReport.REPORT_STATUS.TEMPERATURE
+                    .StatusType = StatusTypes.Number
                     .Accept = True
                     .PluginDevice = 1
                     .Misc = CInt(DEFAULTMISC Or 256L)

@@ -525,31 +525,31 @@ Partial Module Database
         Return d
     End Function
     Public Sub CreateCustomTable()
-        MakeTable(MqttTableEnum.MQTT_Custom, MQTT_CUSTOM_TABLE, arrCustomField, arrCustomKeyType)
+        MakeTable(TableID.Custom, MQTT_CUSTOM_TABLE, arrCustomField, arrCustomKeyType)
     End Sub
     Public Sub CreateVGPTable()
-        MakeTable(MqttTableEnum.MQTT_VGP, "MQTT_VGP", arrVGPField, arrVGPKeyType)
+        MakeTable(TableID.VGP, "MQTT_VGP", arrVGPField, arrVGPKeyType)
     End Sub
     Public Sub CreateRefTable()
-        MakeTable(MqttTableEnum.tblRef, "tblRef", arrRefField, arrRefKeyType)
+        MakeTable(TableID.Ref, "tblRef", arrRefField, arrRefKeyType)
     End Sub
     Public Sub CreateTransformTable()
-        MakeTable(MqttTableEnum.tblTransform, "tblTransform", arrTransformField, arrTransformKeyType)
+        MakeTable(TableID.Transform, "tblTransform", arrTransformField, arrTransformKeyType)
     End Sub
     Public Sub CreateSignTable()
-        MakeTable(MqttTableEnum.tblSign, "tblSign", arrSignField, arrSignKeyType)
+        MakeTable(TableID.Sign, "tblSign", arrSignField, arrSignKeyType)
     End Sub
     Public Sub CreateBeaconTable()
-        MakeTable(MqttTableEnum.tblBeacon, "tblBeacon", arrBeaconField, arrBeaconKeyType)
+        MakeTable(TableID.Beacon, "tblBeacon", arrBeaconField, arrBeaconKeyType)
     End Sub
     Public Sub CreateMqttTable()
-        MakeTable(MqttTableEnum.MQTT_MESSAGE, "MQTT_MESSAGE", arrField, arrKeyType)
+        MakeTable(TableID.Message, "MQTT_MESSAGE", arrField, arrKeyType)
     End Sub
     Public Sub CreateHistoryTable()
         ' These locals shadow the module-level arrays of the same names. Field names and types
         ' must stay aligned index for index.
         Dim arrField() As String = {"Sequence", "Publish", "LastDate", "Topic", "Payload"}
         Dim arrKeyType() As Short = {MqttDataTypeEnum.Integer, MqttDataTypeEnum.TinyInt, MqttDataTypeEnum.Varchar_50, MqttDataTypeEnum.Varchar_2000, MqttDataTypeEnum.Varchar_2000}
-        MakeTable(MqttTableEnum.MQTT_History, "MQTT_HISTORY", arrField, arrKeyType)
+        MakeTable(TableID.History, "MQTT_HISTORY", arrField, arrKeyType)
     End Sub
 End Module

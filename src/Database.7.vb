@@ -280,14 +280,14 @@ Partial Module Database
 									End If
 									' Only devices that exist are registered for history, and each
 									' ref is registered once.
-									If gInfluxIP <> "" AndAlso (gDeviceHistoryAll = eDeviceHistoryAll.eDeviceHistoryAll_InfluxDB OrElse .InfluxDB) Then
+									If gInfluxIP <> "" AndAlso (gDeviceHistoryAll = HistorySaveOption.AllInInfluxDB OrElse .InfluxDB) Then
 										If Not InfluxFieldNameDictionary.ContainsKey(.Ref) Then
 											If bDeviceExists Then
 												AddDeviceToInfluxDictionary(.Ref, .Tag)
 											End If
 										End If
 									End If
-									If (gDeviceHistoryAll = eDeviceHistoryAll.eDeviceHistoryAll_SQLite OrElse .Chart) Then
+									If (gDeviceHistoryAll = HistorySaveOption.AllInSQLite OrElse .Chart) Then
 										If Not SQLiteDeviceList.Contains(.Ref) Then
 											If bDeviceExists Then
 												SQLiteDeviceList.Add(.Ref)
@@ -457,13 +457,13 @@ Partial Module Database
 								.History = BooleanNotNull(rs, "History")
 								Dim iChart As Integer = IntegerNotNull(rs, "Chart", 0)
 								.Chart = (iChart And 1) = 1
-								If .Chart OrElse gDeviceHistoryAll = eDeviceHistoryAll.eDeviceHistoryAll_SQLite Then
+								If .Chart OrElse gDeviceHistoryAll = HistorySaveOption.AllInSQLite Then
 									If Not SQLiteDeviceList.Contains(iRef) Then
 										SQLiteDeviceList.Add(iRef)
 									End If
 								End If
 								.InfluxDB = (iChart And 2) = 2
-								If .InfluxDB OrElse gDeviceHistoryAll = eDeviceHistoryAll.eDeviceHistoryAll_InfluxDB Then
+								If .InfluxDB OrElse gDeviceHistoryAll = HistorySaveOption.AllInInfluxDB Then
 									If Not InfluxFieldNameDictionary.ContainsKey(iRef) Then
 										AddDeviceToInfluxDictionary(iRef, .Tag)
 									End If

@@ -266,6 +266,18 @@ Partial Module Database
 
 #End Region
 
+    ''' <summary>
+    ''' Column types in the codes MakeTable and AddField read (adDate, adVarWChar, adReal,
+    ''' adInteger, adBoolean).
+    ''' </summary>
+    Public Enum MqttDataTypeEnum As Short
+        Varchar_50 = adDate
+        Varchar_2000 = adVarWChar
+        [Double] = adReal
+        [Integer] = adInteger
+        TinyInt = adBoolean
+    End Enum
+
     Public Enum TableID
         Message
         History

@@ -507,7 +507,7 @@ Public Class EcoNet
                 With oMQTT
                     .Init()
                     .Source = sRef
-                    .PluginDevice = PluginDeviceEnum.Input
+                    .PluginDevice = Enums.PluginDevice.Field
                 End With
                 MQTTReceiveDictionaryAdd(sRef, oMQTT)
                 SaveReceive(oMQTT)

@@ -513,9 +513,9 @@ Class Epson
                         ' The value format follows the registered device type. StringText sends
                         ' decimal digits, Number sends the label of the matching status control,
                         ' and every other type sends two hex digits.
-                        If report.StatusType = Constants.RuleType.StringText Then
+                        If report.StatusType = StatusTypes.Text Then
                             sCommand = iValueInt.ToString
-                        ElseIf report.StatusType = Constants.RuleType.Number Then
+                        ElseIf report.StatusType = StatusTypes.Number Then
                             sCommand = hs.GetStatusControlForValue(report.Ref, iValueInt).Label
                         End If
                         SendTCPEpson(sEndPoint & " " & sCommand & vbCr)
@@ -638,7 +638,7 @@ Class Epson
         If MQTTReceiveDictionary.TryGetValue(sDevice + ":" + sEndPoint, report) Then
             iRef = report.Ref
             With report
-                .StatusType = Constants.RuleType.VGP
+                .StatusType = StatusTypes.List
                 .ClearVGP()
                 For i As Integer = 0 To sSource.Length - 1 Step 2
                     Dim Source As String = sSource(i)
@@ -695,7 +695,7 @@ Class Epson
                     .Payload = ""
                     .PluginDevice = 1
                     .Topic = sDevice + "/set"
-                    .StatusType = Constants.RuleType.Number
+                    .StatusType = StatusTypes.Number
                     .Source = sDevice + ":" + sEndPoint
                     .VgpMax = 2
                     Dim vgpItem As New VGPItem
@@ -761,7 +761,7 @@ Class Epson
                     .Payload = ""
                     .PluginDevice = 1
                     .Topic = sDevice + "/set"
-                    .StatusType = Constants.RuleType.VGP
+                    .StatusType = StatusTypes.List
                     .Source = sDevice + ":" + sEndPoint
                     Dim arr As Double() = New Double() {0, 1, 2, 3, 4, 5, -2147483648, 2147483647}
                     ' Six status items are created, one for each PWR reply code from "00" to "05".
@@ -856,7 +856,7 @@ Class Epson
                     .Payload = CurrentStatusValue
                     .PluginDevice = 1
                     .Topic = sDevice + "/set"
-                    .StatusType = Constants.RuleType.Number
+                    .StatusType = StatusTypes.Number
                     .Source = sDevice + ":" + sEndPoint
                     .VgpMax = 2
                     .AddVGPNew("Off", "", "")
@@ -886,7 +886,7 @@ Class Epson
                     .Payload = CurrentStatusValue
                     .PluginDevice = 1
                     .Topic = sDevice + "/set"
-                    .StatusType = Constants.RuleType.VGP
+                    .StatusType = StatusTypes.List
                     .Source = sDevice + ":" + sEndPoint
                     Dim arr As Double() = New Double() {16, 32, 48, 64, 80, 96, 160, 176, 192, 208}
                     .VgpMax = arr.Length
@@ -989,7 +989,7 @@ Class Epson
                     .Payload = CurrentStatusValue
                     .PluginDevice = 1
                     .Topic = sDevice + "/set"
-                    .StatusType = Constants.RuleType.VGP
+                    .StatusType = StatusTypes.List
                     .Source = sDevice + ":" + sEndPoint
                     Dim arr As Double() = New Double() {16, 18, 32, 33, 34, 48, 64, 80, 96, 112, 128, 144}
                     .VgpMax = arr.Length
@@ -1098,7 +1098,7 @@ Class Epson
                     .Payload = CurrentStatusValue
                     .PluginDevice = 1
                     .Topic = sDevice + "/set"
-                    .StatusType = Constants.RuleType.VGP
+                    .StatusType = StatusTypes.List
                     .Source = sDevice + ":" + sEndPoint
                     Dim arr As Double() = New Double() {1, 2, 3, 4, 5, 6, 7, 8, 12, 15, 16, 17, 18, 20, 21, 35}
                     .VgpMax = arr.Length
@@ -1223,7 +1223,7 @@ Class Epson
                     .Payload = CurrentStatusValue
                     .PluginDevice = 1
                     .Topic = sDevice + "/set"
-                    .StatusType = Constants.RuleType.Number
+                    .StatusType = StatusTypes.Number
                     .Source = sDevice + ":" + sEndPoint
                     .VgpMax = 2
                     .AddVGPNew("OFF", "Unmuted", "Unmute")
@@ -1260,7 +1260,7 @@ Class Epson
                     .Payload = CurrentStatusValue
                     .PluginDevice = 1
                     .Topic = sDevice + "/set"
-                    .StatusType = Constants.RuleType.VGP
+                    .StatusType = StatusTypes.List
                     .Source = sDevice + ":" + sEndPoint
                     .Misc = (DEFAULTMISC Or 256)
                     .VgpMax = 32
@@ -1297,7 +1297,7 @@ Class Epson
                     .PluginDevice = 1
                     ' An empty Topic, and no items, because the lamp hours value is only reported.
                     .Topic = ""
-                    .StatusType = Constants.RuleType.StringText
+                    .StatusType = StatusTypes.Text
                     .Source = sDevice + ":" + sEndPoint
                     .Misc = (DEFAULTMISC Or 256)
                     iParent = FindEpsonParent(sDevice)

@@ -694,7 +694,7 @@ Public Class HSPI
                             oShelly = Nothing
                         ElseIf sMQTT1.Contains("/Jacuzzi:") Then
                             Dim sMQTT2() As String = sMQTT1.Split("/")
-                            Dim oSerialC As Serial = SerialDictionary(sMQTT2(1).Replace("_", ":"))
+                            Dim oSerialC As SerialDevice = SerialDictionary(sMQTT2(1).Replace("_", ":"))
                             oSerialC.SendJacuzzi(oMQTT2, sString)
                             bExternal = True
 
@@ -1453,7 +1453,7 @@ Public Class HSPI
                     oPowerView = Nothing
 
                 End If
-                For Each oSerial As Serial In SerialDictionary.Values
+                For Each oSerial As SerialDevice In SerialDictionary.Values
                     oSerial.ClosePort()
                 Next
                 ' RemoveUnusedTopics.exe is started only when gObsoleteUnassociated is set.
@@ -1503,7 +1503,7 @@ Public Class HSPI
             For Each oTCP As TCPRelay In TCPRelayDictionary.Values
                 oTCP.Shutdown()
             Next
-            For Each oSerial As Serial In SerialDictionary.Values
+            For Each oSerial As SerialDevice In SerialDictionary.Values
                 oSerial.Shutdown()
             Next
             For Each oURL As HttpURL In HttpURLDictionary.Values
@@ -1652,7 +1652,7 @@ Public Class HSPI
                         bContinue = False
                         ' ChangeType is a bit set. A VALUE_SET event needs the OnChange bit and a
                         ' VALUE_CHANGE event needs the Change bit.
-                        If (EventType = HomeSeer.PluginSdk.Constants.HSEvent.VALUE_SET AndAlso (oSend.ChangeType And ChangeOption.OnChange)) OrElse (EventType = HomeSeer.PluginSdk.Constants.HSEvent.VALUE_CHANGE AndAlso (oSend.ChangeType And ChangeOption.Change)) Then
+                        If (EventType = HomeSeer.PluginSdk.Constants.HSEvent.VALUE_SET AndAlso (oSend.ChangeType And MyChange.evValueSet)) OrElse (EventType = HomeSeer.PluginSdk.Constants.HSEvent.VALUE_CHANGE AndAlso (oSend.ChangeType And MyChange.evValue)) Then
                             valueNew = parms(2).ToString
                             sLabel = parms(3).ToString
                             bPublish = True
@@ -1681,7 +1681,7 @@ Public Class HSPI
                     If oSend.Accept = True Then
                         bContinue = False
                         ' String changes are published only when ChangeType has the String bit.
-                        If oSend.ChangeType And ChangeOption.String Then
+                        If oSend.ChangeType And MyChange.evString Then
                             valueNew = parms(2).ToString
                             bPublish = True
                         End If

@@ -2210,7 +2210,7 @@ Friend Class Hubspace
     Public Sub StartHubspaceThread()
         If gHubspaceDisconnect = 0 AndAlso gHubspacePassword <> "" AndAlso gHubspaceUsername <> "" Then
             If gHubspacePollrate > 0 Then
-                Threading.ThreadPool.QueueUserWorkItem(AddressOf HubspaceThread)
+                Threading.ThreadPool.QueueUserWorkItem(Sub(o) HubspaceThread())
 
             End If
         End If

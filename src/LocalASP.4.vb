@@ -426,7 +426,7 @@ Partial Friend Class LocalASP
 
     Private Sub AcceptSerialEntry(sRow As String, sValue As String, iColumn As Integer)
 
-        Dim oSerial As Serial = Nothing
+        Dim oSerial As SerialDevice = Nothing
         Dim sPort As String = ""
         Dim sBaud As String = ""
 
@@ -434,7 +434,7 @@ Partial Friend Class LocalASP
         While True
             Dim bFound As Boolean = True
             Dim sRemove As String = ""
-            For Each oTemp As KeyValuePair(Of String, Serial) In SerialDictionary
+            For Each oTemp As KeyValuePair(Of String, SerialDevice) In SerialDictionary
                 If oTemp.Value.Row = sRow Then
                     If bFound Then
                         oSerial = oTemp.Value
@@ -467,7 +467,7 @@ Partial Friend Class LocalASP
                 RemoveMQTTSerialTopics(sPort)
             End If
             If sValue <> "" Then
-                oSerial = New Serial
+                oSerial = New SerialDevice
                 oSerial.Row = sRow
                 oSerial.Port = sValue
                 sPort = sValue
@@ -527,7 +527,7 @@ Partial Friend Class LocalASP
         ' save what has been done so far.
         hs.ClearIniSection("SERIAL", MQTT_INI_FILE)
         Dim i As Integer = 0
-        For Each oSerial As Serial In SerialDictionary.Values
+        For Each oSerial As SerialDevice In SerialDictionary.Values
             ' Rows are renumbered from 0 in dictionary order on every save. After removals, the
             ' stored row numbers can differ from the ones the page sent.
             oSerial.Row = i.ToString

@@ -435,7 +435,7 @@ Partial Friend Class LocalASP
                 ' the last relay row.
                 maxrow = -1
 
-                For Each kvpair As KeyValuePair(Of String, Serial) In SerialDictionary
+                For Each kvpair As KeyValuePair(Of String, SerialDevice) In SerialDictionary
                     stk.Append("<tr>")
                     rowplus = kvpair.Value.Row
                     If rowplus > maxrow Then

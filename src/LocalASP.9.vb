@@ -99,4 +99,30 @@ End Class
 
 Public Class Network
 
+    ''' <summary>
+    ''' Up to iCount free ports, counting up from iStartPort. A port is free when no TCP connection or
+    ''' listener and no UDP listener on this computer uses it. The list is empty when none is found
+    ''' below 65536.
+    ''' </summary>
+    Public Shared Function GetAvailablePort(ByVal iStartPort As Integer, ByVal iCount As Integer) As List(Of Integer)
+        Dim lstPorts As New List(Of Integer)
+        Dim usedPorts As New HashSet(Of Integer)
+        Dim oProperties As System.Net.NetworkInformation.IPGlobalProperties = System.Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties()
+        For Each oConnection As System.Net.NetworkInformation.TcpConnectionInformation In oProperties.GetActiveTcpConnections()
+            usedPorts.Add(oConnection.LocalEndPoint.Port)
+        Next
+        For Each oEndPoint As System.Net.IPEndPoint In oProperties.GetActiveTcpListeners()
+            usedPorts.Add(oEndPoint.Port)
+        Next
+        For Each oEndPoint As System.Net.IPEndPoint In oProperties.GetActiveUdpListeners()
+            usedPorts.Add(oEndPoint.Port)
+        Next
+        If iStartPort < 1 Then iStartPort = 1
+        For iPort As Integer = iStartPort To 65535
+            If lstPorts.Count >= iCount Then Exit For
+            If Not usedPorts.Contains(iPort) Then lstPorts.Add(iPort)
+        Next
+        Return lstPorts
+    End Function
+
 End Class

@@ -278,7 +278,7 @@ Friend Partial Class MQTTASP
 
         Dim stb As New StringBuilder
 
-        If oMQTTReport.StatusType = StatusTypeEnum.Sign Then
+        If oMQTTReport.StatusType = StatusTypes.Sign Then
             Dim iRef As String
 
             iRef = oMQTTReport.Ref.ToString

@@ -255,7 +255,7 @@ Partial Friend Class MQTTASP
         Return JuiCheckbox(MyPageId & "L" & sIndex, "", bExpress, "Check to assign this Topic to Express mode where only update of HS Device will occur.  No other support such as event actions or history will occur in Express mode.", "")
     End Function
     Private Function AcceptEntry(ByVal oMQTT As MqttReport, ByVal sIndex As String, ByVal sToolTip As String) As String
-        If oMQTT.PluginDevice = PluginDeviceType.SettingPage Then
+        If oMQTT.PluginDevice = Enums.PluginDevice.Parent_Link Then
             Return "&nbsp;"
         Else
             Return JuiCheckbox(MyPageId & "A" & sIndex, "", oMQTT.Accept, sToolTip, "")
@@ -305,7 +305,7 @@ Partial Friend Class MQTTASP
         Return JuiTextBox(MyPageId & "MQTTBroker", Join(gMQTTBroker, ";"), "60", "MQTT Broker (e.g. Mosquitto) network name Or IP address. Separate multiple brokers IP address With semicolon.  If left blank then branelorMQTT will spawn its own internal MQTT Broker unless ""No Internal Broker"" is selected.", "")
     End Function
     Private Function RefEntry(oMQTT As MqttReport, sIndex As String) As String
-        If oMQTT.PluginDevice = PluginDeviceType.SettingPage Then
+        If oMQTT.PluginDevice = Enums.PluginDevice.Parent_Link Then
             If oMQTT.Ref = -1 Then
                 Return ""
             Else
@@ -314,15 +314,15 @@ Partial Friend Class MQTTASP
         Else
             Dim Ref As Integer = oMQTT.Ref
             Dim sRef As String = Ref.ToString
-            If oMQTT.PluginDevice = PluginDeviceType.NonPlugin OrElse sRef <> -1 Then
+            If oMQTT.PluginDevice = Enums.PluginDevice.Unconnected OrElse sRef <> -1 Then
                 Dim sSub As New Text.StringBuilder
                 Dim sPopup As String
-                If oMQTT.PluginDevice = PluginDeviceType.NonPlugin Then
+                If oMQTT.PluginDevice = Enums.PluginDevice.Unconnected Then
                     sPopup = oMQTT.Ref.ToString
                     sSub.Append("NonPluginPopup('")
                 Else
                     sPopup = oMQTT.Source
-                    If oMQTT.PluginDevice = PluginDeviceType.SettingPage Then Return sRef
+                    If oMQTT.PluginDevice = Enums.PluginDevice.Parent_Link Then Return sRef
                     sSub.Append("PluginPopup('")
                 End If
                 sSub.Append("/")
@@ -337,7 +337,7 @@ Partial Friend Class MQTTASP
                 Dim sReturn As String = JuiHyperButton("E" & sIndex, sRef, sSub.ToString, "Click to populate device properties and Edit in popup window")
                 Return sReturn
             Else
-                If oMQTT.PluginDevice = PluginDeviceType.UnassociatedTopic Then
+                If oMQTT.PluginDevice = Enums.PluginDevice.Field Then
                     Return JuiTextBox(MyPageId & "N" & sIndex, "", "4", "Enter an existing HS Feature to associate this subscribed topic.  This can be the Ref of a non-plugin device or it can be the Ref of another branelorMQTT device to associate multiple MQTT topics to the same HS device. If new HS device is to be created then check the 'A' box", "")
                 Else
                     Return ""
@@ -348,7 +348,7 @@ Partial Friend Class MQTTASP
     Private Function TopicEntry(ByVal oMQTT As MqttReport, sIndex As String) As String
         Try
             With oMQTT
-                If .PluginDevice = PluginDeviceType.SettingPage Then
+                If .PluginDevice = Enums.PluginDevice.Parent_Link Then
                     Return .Source
                 End If
                 Dim sReturn As New Text.StringBuilder

@@ -117,7 +117,7 @@ Partial Friend Class MQTTASP
             Dim sOut As String, iSignType As Integer
             ' The radio index is 1 only for publishtomessagingsign. A missing report or any other
             ' status type selects "Normal Publish" (index 0).
-            If oMQTT IsNot Nothing AndAlso oMQTT.StatusType = eStatusType.publishtomessagingsign Then
+            If oMQTT IsNot Nothing AndAlso oMQTT.StatusType = StatusTypes.Sign Then
                 iSignType = 1
             Else
                 iSignType = 0
@@ -244,7 +244,7 @@ Partial Friend Class MQTTASP
             Dim sOut As String, iSignType As Integer
             ' This follows the same index rule as the publish version: 1 only for a messaging-sign
             ' status type, otherwise 0, including when no report is given.
-            If oMQTT IsNot Nothing AndAlso oMQTT.StatusType = eStatusType.publishtomessagingsign Then
+            If oMQTT IsNot Nothing AndAlso oMQTT.StatusType = StatusTypes.Sign Then
                 iSignType = 1
             Else
                 iSignType = 0

@@ -209,13 +209,13 @@ Partial Friend Class MQTTASP
     Private Function FindType(oMQTT As MqttReport) As String
         Try
             Dim iNewType As Integer = oMQTT.StatusType
-            If iNewType <> EStatusType.UnspecifiedType Then Return iNewType.ToString
+            If iNewType <> StatusTypes.StatusOnly Then Return iNewType.ToString
             Dim dRef As Integer = oMQTT.Ref
             If dRef = -1 Then Return "0" 'new status, so default to unspecified
             If Not MQTTReceiveRefDictionary.ContainsKey(dRef) Then Return "0" 'double check that it is still there.
             Dim sPayload As String = oMQTT.Payload
             'not defined and a control exists, so base it on the control type
-            If iNewType <> EStatusType.UnspecifiedType Then Return iNewType.ToString
+            If iNewType <> StatusTypes.StatusOnly Then Return iNewType.ToString
 
             If hs.DoesRefExist(dRef) Then
                 Dim Feature As HsFeature = hs.GetFeatureByRef(dRef)
@@ -259,10 +259,10 @@ Partial Friend Class MQTTASP
             Dim sData As New StringBuilder
             Dim oMQTT As New MqttReport
             If MQTTReceiveDictionary.TryGetValue(sEditTopic, oMQTT) Then
-                If oMQTT.StatusType = EStatusType.Numeric OrElse oMQTT.StatusType = EStatusType.NumberChange OrElse
-                    oMQTT.StatusType = EStatusType.Slider OrElse oMQTT.StatusType = EStatusType.RGB OrElse
-                    oMQTT.StatusType = EStatusType.ColorWheelRGBW OrElse oMQTT.StatusType = EStatusType.HSB OrElse
-                    oMQTT.StatusType = EStatusType.COLOR_XY Then
+                If oMQTT.StatusType = StatusTypes.Number OrElse oMQTT.StatusType = StatusTypes.NumberChange OrElse
+                    oMQTT.StatusType = StatusTypes.Slider OrElse oMQTT.StatusType = StatusTypes.ColorPicker OrElse
+                    oMQTT.StatusType = StatusTypes.RGBW OrElse oMQTT.StatusType = StatusTypes.ColorHSB OrElse
+                    oMQTT.StatusType = StatusTypes.ColorXY Then
                     'ignore these types
                     sData.Append("&nbsp;")
                 Else
@@ -396,7 +396,7 @@ Partial Friend Class MQTTASP
             ' empty string.
             sTable.Append(JuiRadio(Me.MyPageId & "SubType", sOptions, iOptions(iPusuedoType), "Identify how UI control will be shown On HS Device.  Button And List are For VSP mappings that update DeviceValue And show DeviceStatus text.  Number, NumberChange And CSV are For DeviceValue updates.  RGB, HSB And ColorXY are For color wheel that use DeviceValue.  Text Is For DeviceString updates.  Sign Is For data send To messaging sign. Jpg File is to store binary data from Payload into file of type .jpg.", ""))
             'We only want to send this number to the sign where the type is sign
-            If iPusuedoType = EStatusType.Sign Then
+            If iPusuedoType = StatusTypes.Sign Then
                 sTable.Append(SignRef(oMQTT))
             End If
             Return sTable.ToString

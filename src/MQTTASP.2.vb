@@ -422,7 +422,7 @@ Partial Friend Class MQTTASP
         If MQTTReceiveDictionary.ContainsKey(sParent) AndAlso ReceiveRowDictionary.TryGetValue(sParent, sChildRow) Then
 
             Dim oMQTT As MqttReport = MQTTReceiveDictionary(sParent)
-            If oMQTT.PluginDevice = PluginDevice.Primary_Device Then
+            If oMQTT.PluginDevice = Enums.PluginDevice.Parent_Link Then
                 ' Accept is changed in memory only; nothing is saved to the database here.
                 oMQTT.Accept = False
                 AjaxUpdate("I" + sChildRow, RefEntry(MQTTReceiveDictionary(sParent), sChildRow))
@@ -477,7 +477,7 @@ Partial Friend Class MQTTASP
         If bNonPluginRecord = False Then      'Allowed to change the interface from a plugin interface
             If sInterface <> PLUGIN_NAME Then      'If new interface is not the plugin
                 Database.DeleteSourceRecord(oMQTT.Source)
-                oMQTT.PluginDevice = PluginDevice.Not_Associated
+                oMQTT.PluginDevice = Enums.PluginDevice.Unconnected
                 If MQTTReceiveDictionary.ContainsKey(sSource) Then
                     MQTTReceiveDictionaryRemove(sSource)
                 End If
@@ -495,9 +495,9 @@ Partial Friend Class MQTTASP
             If sInterface = PLUGIN_NAME Then      'If new interface is the plugin
                 Database.DeleteRefRecord(iRef)
                 If hs.IsRefDevice(iRef) Then   'test to see if it is an actual device or just a shell
-                    oMQTT.PluginDevice = PluginDevice.Primary_Device
+                    oMQTT.PluginDevice = Enums.PluginDevice.Parent_Link
                 Else
-                    oMQTT.PluginDevice = PluginDevice.Embedded_Topic
+                    oMQTT.PluginDevice = Enums.PluginDevice.Field
                 End If
                 If oMQTT.Source = "" Then
                     Dim sLocation1 As String = hs.GetPropertyByRef(iRef, HomeSeer.PluginSdk.Devices.EProperty.Location)

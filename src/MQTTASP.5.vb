@@ -427,7 +427,7 @@ Partial Friend Class MQTTASP
         If MQTTSendDictionary.TryGetValue(iRef, oReport) Then
             ' An empty topic gets the default topic, unless the report feeds InfluxDB or history
             ' is kept for all devices. In those cases it stays empty.
-            If sTemp = "" AndAlso (Not oReport.InfluxDB AndAlso Not gDeviceHistoryAll = Enums.HistoryAllDevices.All) Then
+            If sTemp = "" AndAlso (Not oReport.InfluxDB AndAlso Not gDeviceHistoryAll = HistorySaveOption.AllInInfluxDB) Then
                 oReport.Topic = DefaultTopic(iRef)
             Else
                 oReport.Topic = sTemp

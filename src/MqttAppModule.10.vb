@@ -177,17 +177,17 @@ Partial Module MqttAppModule
                                             ' With no elapsed seconds the rate would divide by
                                             ' zero, so it is skipped unless the interval is
                                             ' Change, which uses the filtered value itself.
-                                            If dRateTimeDiff > 0 OrElse iNextRateInt = eDerivativeInterval.Change Then
-                                                If iNextRateInt = eDerivativeInterval.Change Then
+                                            If dRateTimeDiff > 0 OrElse iNextRateInt = RateIntervals.None Then
+                                                If iNextRateInt = RateIntervals.None Then
                                                     dRateValue = dFilteredValue
                                                 Else
                                                     ' Change per second since LastChange. Example: 100
                                                     ' to 160 over 30 s gives 2, Minute makes it 120, and
                                                     ' Day multiplies by 1440 to give 2880.
                                                     dRateValue = dRateValue / dRateTimeDiff
-                                                    If iNextRateInt = eDerivativeInterval.Minute Then
+                                                    If iNextRateInt = RateIntervals.PerMinute Then
                                                         dRateValue = dRateValue * 60
-                                                    ElseIf iNextRateInt = eDerivativeInterval.Day Then
+                                                    ElseIf iNextRateInt = RateIntervals.PerHour Then
                                                         dRateValue = dRateValue * 1440
                                                     End If
                                                 End If
@@ -203,7 +203,7 @@ Partial Module MqttAppModule
                                                     Dim oMQTT2 = New MqttReport
                                                     If MQTTReceiveDictionary.TryGetValue(sSourceRate, oMQTT2) Then
                                                         With oMQTT2
-                                                            If iNextRateInt <> eDerivativeInterval.Change Then
+                                                            If iNextRateInt <> RateIntervals.None Then
                                                                 .Payload = dRateValue.ToString
                                                             Else
                                                                 .Payload = dFilteredValue.ToString
@@ -261,7 +261,7 @@ Partial Module MqttAppModule
                                                     End If
                                                 End If
 
-                                                If .AccumReset = eAccumReset.Midnight Then         'Midnight
+                                                If .AccumReset = AccumTypes.ResetDelta Then         'Midnight
                                                     ' Midnight reset subtracts the stored baseline from
                                                     ' the reading and clamps at 0. Example: reading
                                                     ' 1250, baseline 1200 gives 50.

@@ -34,7 +34,7 @@ Partial Module MqttAppModule
 			oMQTT = MQTTReceiveDictionary(topic)
 
 			Select Case oMQTT.StatusType
-				Case MqttStatusTypes.CONTACT
+				Case StatusTypes.Toggle
 					ReDim Preserve oMQTTRE(iMQTTRECount)
 					oMQTTRE(iMQTTRECount) = oMQTT
 					oMQTTRE(iMQTTRECount).StorePayload = 0
@@ -42,11 +42,11 @@ Partial Module MqttAppModule
 					' Any CONTACT topic switches the device from the single on/off layout to the
 					' open/close garage layout.
 					bSingleTargetDevice = False
-				Case MqttStatusTypes.BUTTON
+				Case StatusTypes.Button
 					ReDim Preserve oMQTTRE(iMQTTRECount)
 					oMQTTRE(iMQTTRECount) = oMQTT
 					oMQTTRE(iMQTTRECount).StorePayload = 0
-				Case MqttStatusTypes.GARAGE
+				Case StatusTypes.Slider
 					oMQTTRE2 = oMQTT
 					oMQTTRE2.StorePayload = 0
 			End Select
@@ -322,13 +322,13 @@ Partial Module MqttAppModule
 
 	Sub ToggleType(iRef As Integer, bControlable As Boolean, VGPList As Dictionary(Of String, VGPItem), oMQTT As MqttReport)
 		ButtonOrToggleType(iRef, bControlable, VGPList, oMQTT, True)
-		oMQTT.StatusType = MqttStatusTypes.CONTACT
+		oMQTT.StatusType = StatusTypes.Toggle
 	End Sub
 
 
 	Sub ButtonType(iRef As Integer, bControlable As Boolean, VGPList As Dictionary(Of String, VGPItem), oMQTT As MqttReport)
 		ButtonOrToggleType(iRef, bControlable, VGPList, oMQTT, False)
-		oMQTT.StatusType = MqttStatusTypes.BUTTON
+		oMQTT.StatusType = StatusTypes.Button
 	End Sub
 
 	Private Sub ButtonOrToggleType(iRef As Integer, bControlable As Boolean, VGPList As Dictionary(Of String, VGPItem), oMQTT As MqttReport, bToggle As Boolean)
@@ -348,8 +348,8 @@ Partial Module MqttAppModule
 				oTempMQTT = New MqttReport()
 
 				If MQTTReceiveDictionary.TryGetValue(topic, oTempMQTT) Then
-					If oTempMQTT.StatusType = MqttStatusTypes.BUTTON OrElse oTempMQTT.StatusType = MqttStatusTypes.CONTACT Then iButtonTopics += 1
-					If oTempMQTT.StatusType = MqttStatusTypes.GARAGE Then iGarageTopics += 1
+					If oTempMQTT.StatusType = StatusTypes.Button OrElse oTempMQTT.StatusType = StatusTypes.Toggle Then iButtonTopics += 1
+					If oTempMQTT.StatusType = StatusTypes.Slider Then iGarageTopics += 1
 
 					'Found one garage and one button
 					If iGarageTopics > 0 AndAlso iButtonTopics > 0 Then
@@ -683,7 +683,7 @@ Partial Module MqttAppModule
 		Next
 
 		' The type is set only after the controls and graphics are built.
-		oMQTT.StatusType = MqttStatusTypes.DIGITAL
+		oMQTT.StatusType = StatusTypes.Sign
 	End Sub
 
 

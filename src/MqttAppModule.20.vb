@@ -151,7 +151,7 @@ Partial Module MqttAppModule
                         '2619
                     ElseIf sTopics(0) & "/" = SERIALTOPIC AndAlso sTopics.Length = 3 AndAlso SerialDictionary.ContainsKey(sTopics(1).Replace("_", ":")) Then '2838
                         'Serial/COMx/Text/1, sExpTopic should be the text
-                        Dim oSerial As SerialConnection
+                        Dim oSerial As SerialDevice
                         '2838 Replaced ":" with "_" to ensure MQTT topic handled properly
                         oSerial = SerialDictionary(sTopics(1).Replace("_", ":")) '2838
 
@@ -193,19 +193,19 @@ Partial Module MqttAppModule
                 gLastReceiveAcceptedTopic = sTopic
                 gLastReceiveAcceptedPayload = sValue
                 '2827 Test for status object exists
-                If gStatusRef(CLng(branelorMQTT.BridgeStatus.bsReceiveAccepted)) > 0 Then
-                    hs.UpdateFeatureValueByRef(gStatusRef(CLng(branelorMQTT.BridgeStatus.bsReceiveAccepted)), CDbl(gReceiveAcceptedCount))
+                If gStatusRef(CLng(Statistics.ReceiveAcceptedCount)) > 0 Then
+                    hs.UpdateFeatureValueByRef(gStatusRef(CLng(Statistics.ReceiveAcceptedCount)), CDbl(gReceiveAcceptedCount))
                 End If
-                If gStatusRef(CLng(branelorMQTT.BridgeStatus.bsReceiveAcceptedToday)) Then
-                    hs.UpdateFeatureValueByRef(gStatusRef(CLng(branelorMQTT.BridgeStatus.bsReceiveAcceptedToday)), CDbl(gReceiveAcceptedCountToday))
-                End If
-                '2852
-                If gStatusRef(CLng(branelorMQTT.BridgeStatus.bsLastAcceptedReceived)) Then
-                    hs.UpdateFeatureValueStringByRef(gStatusRef(CLng(branelorMQTT.BridgeStatus.bsLastAcceptedReceived)), sTopic)
+                If gStatusRef(CLng(Statistics.ReceiveAcceptedCountToday)) Then
+                    hs.UpdateFeatureValueByRef(gStatusRef(CLng(Statistics.ReceiveAcceptedCountToday)), CDbl(gReceiveAcceptedCountToday))
                 End If
                 '2852
-                If gStatusRef(CLng(branelorMQTT.BridgeStatus.bsLastAcceptedReceivedValue)) Then
-                    hs.UpdateFeatureValueStringByRef(gStatusRef(CLng(branelorMQTT.BridgeStatus.bsLastAcceptedReceivedValue)), sValue)
+                If gStatusRef(CLng(Statistics.LastReceiveAcceptedTopic)) Then
+                    hs.UpdateFeatureValueStringByRef(gStatusRef(CLng(Statistics.LastReceiveAcceptedTopic)), sTopic)
+                End If
+                '2852
+                If gStatusRef(CLng(Statistics.LastReceiveAcceptedPayload)) Then
+                    hs.UpdateFeatureValueStringByRef(gStatusRef(CLng(Statistics.LastReceiveAcceptedPayload)), sValue)
                 End If
             End If
             '2570 Moved in here AFTER check for Accept

@@ -251,8 +251,8 @@ Partial Module MqttAppModule
                     .Accept = True
                     .Ref = hsCommon.UseNextVirtualDevice(sDeviceWebName, .Source,
                                                          HTTPURL_GROUP, iIndex, False)
-                    .PluginDevice = CInt(DeviceType.Virtual)
-                    .StatusType = StatusType.Feature
+                    .PluginDevice = CInt(Enums.PluginDevice.Field)
+                    .StatusType = StatusTypes.Feature
                     ' The arithmetic is done in Long: bit 256 is set, and bit 16 and the sign bit
                     ' are cleared. The result never exceeds Int32.MaxValue, so CInt cannot
                     ' overflow.

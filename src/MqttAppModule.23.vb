@@ -97,6 +97,8 @@ Partial Module MqttAppModule
         ClosedLoopToggle
         ClosedLoopSlider
         ListStatus
+        PluginDeviceTopic
+        Feature
     End Enum
 
     ''' <summary>
@@ -241,5 +243,75 @@ Partial Module MqttAppModule
     Public Enum ReturnTypes
         HTML
         Filename
+    End Enum
+
+    ''' <summary>
+    ''' Misc bits as the code sets them: &amp;H10 is in DEFAULTMISC and cleared once a feature
+    ''' gets a publish topic, &amp;H100 lets a feature be updated externally.
+    ''' </summary>
+    Public Enum EnumMisc
+        HideWriteString = &H10
+        ShowValues = &H100
+    End Enum
+
+    ''' <summary>
+    ''' Values of gDefaultParentOption and gDefaultLocationOption as the radios store them: 1 is
+    ''' the option that uses the default parent ref or the default floor and room.
+    ''' </summary>
+    Public Enum ParentOption
+        Suppress = 1
+    End Enum
+
+    Public Enum eDefaultParentOption
+        [Default] = 1
+    End Enum
+
+    Public Enum eDefaultLocationOption
+        [Default] = 1
+    End Enum
+
+    Public Enum EnergyType
+        No_Energy = 0
+    End Enum
+
+    ''' <summary>
+    ''' MqttReport.StorePayload: 0 stores the payload in the device value, 1 in the device string.
+    ''' </summary>
+    Public Enum enumStorePayload
+        NoStore = 0
+        StorePayload = 1
+    End Enum
+
+    ''' <summary>
+    ''' Tags pushed on gReceiveProtected and left in gReceiveProtected2. Like the literal tags
+    ''' elsewhere they are negative, and each must differ from every other tag.
+    ''' </summary>
+    Public Enum PriorType
+        MQTTReceiveDictionary = -3
+        Parent = -4
+        CheckExpressDuplicate = -5
+        UpdateExpress = -6
+    End Enum
+
+    ''' <summary>
+    ''' The bits of MqttReport.ChangeType, the same as the status flags.
+    ''' </summary>
+    Public Enum MyChange
+        evValue = VALUECHANGE
+        evValueSet = VALUESET
+        evString = STRINGCHANGE
+        evLog = LOGCHANGE
+    End Enum
+
+    ''' <summary>
+    ''' gSubscribeOption: 0 subscribes to "#", which needs no new subscription when topics change.
+    ''' </summary>
+    Public Enum SubscribeOption
+        None = 0
+    End Enum
+
+    Public Enum eBroker
+        MQTT1
+        SOLAR
     End Enum
 End Module

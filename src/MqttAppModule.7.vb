@@ -363,7 +363,7 @@ Partial Module MqttAppModule
                                                         sTemplate = arrValues(0)
                                                     End If
                                                     If s <> "" Then
-                                                        If mr.StatusType = MqttReport.StatusTypeEnum.Sign Then
+                                                        If mr.StatusType = StatusTypes.Sign Then
                                                             ' this is a sign device that uses the control array
                                                             sTopic = SendToSign(mr.Broker, s, mr.Sign)
                                                         ElseIf sTemplate <> "" OrElse .Template = "" OrElse mr.Template.ToUpper = "$$VALUE:" Then

@@ -246,7 +246,7 @@ Partial Module MqttAppModule
                                                     MQTTReceiveDictionaryAdd(newTopic, report1)
                                                 End If
                                                 With report1
-                                                    .PluginDevice = DeviceType.Parent
+                                                    .PluginDevice = Enums.PluginDevice.Parent_Link
                                                     .Ref = deviceRef
                                                     .Source = newTopic
                                                     .Accept = True

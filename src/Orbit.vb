@@ -198,7 +198,7 @@ Public Class Orbit
                     oMqttReportVgp = New MqttReport
                     With oMqttReportVgp
                         .Init()
-                        .StatusType = EMQTTStatusType.sText
+                        .StatusType = StatusTypes.Text
                         .Source = sSensor
                         .Template = oOrbitDevice.id
                         .Topic = ""
@@ -234,7 +234,7 @@ Public Class Orbit
                     oMqttReportVgp = New MqttReport
                     With oMqttReportVgp
                         .Init()
-                        .StatusType = EMQTTStatusType.sNumeric
+                        .StatusType = StatusTypes.Number
                         .Source = sSensor
                         .Template = oOrbitDevice.id
                         .Topic = sStartName & "/" & sFieldName
@@ -283,7 +283,7 @@ Public Class Orbit
                     oMqttReportVgp = New MqttReport
                     With oMqttReportVgp
                         .Init()
-                        .StatusType = EMQTTStatusType.sSelect
+                        .StatusType = StatusTypes.List
                         .Source = sSensor
                         .VgpMax = VspList.Count
                         For iVGP As Integer = 0 To VspList.Count - 1
@@ -343,7 +343,7 @@ Public Class Orbit
                     oMqttReportVgp = New MqttReport
                     With oMqttReportVgp
                         .Init()
-                        .StatusType = EMQTTStatusType.sSelect
+                        .StatusType = StatusTypes.List
                         .Source = sSensor
                         .VgpMax = VspList.Count
                         For iVGP As Integer = 0 To VspList.Count - 1
@@ -396,7 +396,7 @@ Public Class Orbit
                     oMqttReportVgp = New MqttReport
                     With oMqttReportVgp
                         .Init()
-                        .StatusType = EMQTTStatusType.sSelect
+                        .StatusType = StatusTypes.List
                         .Source = sSensor
                         .VgpMax = VspList.Count
                         For iVGP As Integer = 0 To VspList.Count - 1
@@ -435,7 +435,7 @@ Public Class Orbit
                     oMqttReportVgp = New MqttReport
                     With oMqttReportVgp
                         .Init()
-                        .StatusType = EMQTTStatusType.sNumeric
+                        .StatusType = StatusTypes.Number
                         .Source = sSensor
                         .VgpMax = VspList.Count
                         .Template = oOrbitDevice.id
@@ -501,7 +501,7 @@ Public Class Orbit
                             oMqttReportVgp = New MqttReport
                             With oMqttReportVgp
                                 .Init()
-                                .StatusType = EMQTTStatusType.sSelect
+                                .StatusType = StatusTypes.List
                                 .Source = sSensor
                                 .VgpMax = VspList.Count
                                 For iVGP As Integer = 0 To VspList.Count - 1
@@ -559,7 +559,7 @@ Public Class Orbit
                             oMqttReportVgp = New MqttReport
                             With oMqttReportVgp
                                 .Init()
-                                .StatusType = EMQTTStatusType.sAdvanced
+                                .StatusType = StatusTypes.ListStatus
                                 .Source = sSensor
                                 ' Ten extra slots are reserved beyond the current list.
                                 .VgpMax = VspList.Count + 10
@@ -589,7 +589,7 @@ Public Class Orbit
                             oMqttReportVgp = New MqttReport
                             With oMqttReportVgp
                                 .Init()
-                                .StatusType = EMQTTStatusType.sText
+                                .StatusType = StatusTypes.Text
                                 .Source = sSensor
                                 .Template = oOrbitDevice.id
                                 .Topic = ""
@@ -614,7 +614,7 @@ Public Class Orbit
                             With oMqttReportVgp
                                 .Init()
                                 .Source = sSensor
-                                .StatusType = EMQTTStatusType.sText
+                                .StatusType = StatusTypes.Text
                                 .Template = oOrbitDevice.id
                                 .Topic = ""
                                 .Accept = True
@@ -650,7 +650,7 @@ Public Class Orbit
                             oMqttReportVgp = New MqttReport
                             With oMqttReportVgp
                                 .Init()
-                                .StatusType = EMQTTStatusType.sSelect
+                                .StatusType = StatusTypes.List
                                 .Source = sSensor
                                 .VgpMax = VspList.Count
                                 For iVGP As Integer = 0 To VspList.Count - 1
@@ -686,7 +686,7 @@ Public Class Orbit
                             oMqttReportVgp = New MqttReport
                             With oMqttReportVgp
                                 .Init()
-                                .StatusType = EMQTTStatusType.sNumeric
+                                .StatusType = StatusTypes.Number
                                 .Source = sSensor
                                 .Template = oOrbitDevice.id
                                 .Topic = sStartName & "/" & sFieldName
@@ -730,7 +730,7 @@ Public Class Orbit
                             oMqttReportVgp = New MqttReport
                             With oMqttReportVgp
                                 .Init()
-                                .StatusType = EMQTTStatusType.sSelect
+                                .StatusType = StatusTypes.List
                                 .Source = sSensor
                                 .VgpMax = VspList.Count
                                 For iVGP As Integer = 0 To VspList.Count - 1
@@ -776,7 +776,7 @@ Public Class Orbit
                                     oMqttReportVgp = New MqttReport
                                     With oMqttReportVgp
                                         .Init()
-                                        .StatusType = EMQTTStatusType.sPercent
+                                        .StatusType = StatusTypes.Slider
                                         .Source = sSensor
                                         .Template = oOrbitDevice.id
                                         .Topic = sStartName & "/" & sFieldName
@@ -883,7 +883,7 @@ Public Class Orbit
 
                     With oMqttReportVgp
                         .Init()
-                        .StatusType = EMQTTStatusType.sSelect
+                        .StatusType = StatusTypes.List
                         .Source = sSensor
                         .VgpMax = VspList.Count
                         For iVGP As Integer = 0 To VspList.Count - 1
@@ -994,7 +994,7 @@ Public Class Orbit
 
         If oMQTT.Topic <> "" Then
             Dim HsControlType As HomeSeer.PluginSdk.Devices.Controls.EControlType
-            If oMQTT.StatusType = EMQTTStatusType.sPercent Then
+            If oMQTT.StatusType = StatusTypes.Slider Then
                 HsControlType = HomeSeer.PluginSdk.Devices.Controls.EControlType.ValueRangeSlider
             Else
                 HsControlType = HomeSeer.PluginSdk.Devices.Controls.EControlType.TextBoxNumber

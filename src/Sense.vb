@@ -820,8 +820,8 @@ Friend Class Sense
         With mr
             .Init()
             .Source = sSource
-            .StatusType = EStatusType.Status
-            .PluginDevice = EPluginDevice.Device
+            .StatusType = StatusTypes.Status
+            .PluginDevice = Enums.PluginDevice.Field
             MQTTReceiveDictionaryAdd(sSource, mr)
 
             .Ref = AddAssociatedDevice(mr, sSource)
@@ -832,7 +832,7 @@ Friend Class Sense
 
             .Misc = (DEFAULTMISC Or 256L)
 
-            .StorePayload = EPayload.NoPayload
+            .StorePayload = enumStorePayload.NoStore
             hs.UpdateFeatureValueStringByRef(mr.Ref, "")
         End With
 

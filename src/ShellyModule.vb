@@ -50,6 +50,18 @@ Public Module ShellyModule
     Public Const PRESS As Integer = 42
 
     ''' <summary>
+    ''' The AddGraphic codes of the features OpenMQTTGateway pairs with a Shelly BLU device.
+    ''' </summary>
+    Public Enum ePairType
+        VoltageBattery = BATTERY
+        Lightness_Lux = LUX
+        Rotation = TILT
+        Contact = OPENCLOSE
+        Button = PRESS
+        Generic_On_Off = MOTION
+    End Enum
+
+    ''' <summary>
     ''' Each case reads arrStatus by fixed index, so arrStatus needs at least as many entries as the
     ''' highest index its case uses. The graphic value equals the index, so status 2 shows with the
     ''' label arrStatus(2). ROLLER, SHADES and the range cases do not read arrStatus.

@@ -377,7 +377,7 @@ Public Class TankUtility
         Dim sStatusLabels() As String = Nothing
         Dim sSuffix As String = ""
         With oReport
-            .StatusType = MqttReport.eStatusType.String
+            .StatusType = StatusTypes.Text
             ' These case numbers are positions in arrTankUtilityDevices and must match the cases
             ' in UpdateHSStatus.
             Select Case iDeviceIndex
@@ -395,13 +395,13 @@ Public Class TankUtility
                     sDefaultGraphic = sBranelorMQTTDir & "fueltype.png"
                 Case 4
                     ' capacity
-                    .StatusType = MqttReport.eStatusType.Value
+                    .StatusType = StatusTypes.Number
                     iDecimals = 0
                     sSuffix = sLevelScale
                     sDefaultGraphic = sBranelorMQTTDir & "tanklevelfullcapacity.jpg"
                 Case 5
                     ' orientation
-                    .StatusType = MqttReport.eStatusType.Button
+                    .StatusType = StatusTypes.Button
                     Dim vgp1 As VGPItem = New VGPItem
                     vgp1.HSControl = "Horizontal"
                     vgp1.HSStatus = "Horizontal"
@@ -418,7 +418,7 @@ Public Class TankUtility
                     sStatusLabels = {"Horizontal", "Vertical"}
                 Case 6
                     ' battery_level
-                    .StatusType = MqttReport.eStatusType.Button
+                    .StatusType = StatusTypes.Button
                     Dim vgp1 As VGPItem = New VGPItem
                     vgp1.HSControl = "Good"
                     vgp1.HSStatus = "Good"
@@ -451,7 +451,7 @@ Public Class TankUtility
                     ' battery_crit
                 Case 9
                     ' average_consumption
-                    .StatusType = MqttReport.eStatusType.Value
+                    .StatusType = StatusTypes.Number
                     iDecimals = 3
                     ' With gallons this gives " gal/day".
                     sSuffix = sLevelScale & "/day"
@@ -464,18 +464,18 @@ Public Class TankUtility
                     .Payload = "Unknown"
                     hs.UpdateFeatureValueStringByRef(oReport.Ref, oReport.Payload)
                 Case 11
-                    .StatusType = MqttReport.eStatusType.Value
+                    .StatusType = StatusTypes.Number
                     iDecimals = 3
                     sSuffix = sLevelScale
                     sDefaultGraphic = sBranelorMQTTDir & "tanklevelpartial.jpg"
                 Case 12
-                    .StatusType = MqttReport.eStatusType.Value
+                    .StatusType = StatusTypes.Number
                     iDecimals = 2
                     sSuffix = " %"
                     sDefaultGraphic = sBranelorMQTTDir & "gauge-00.png"
                 Case 13
                     ' temperature
-                    .StatusType = MqttReport.eStatusType.Value
+                    .StatusType = StatusTypes.Number
                     iDecimals = 3
                     ' Chr(176) is the degree sign, giving " °F" or " °C".
                     sSuffix = " " & Chr(176) & sTempScale
@@ -485,7 +485,7 @@ Public Class TankUtility
                     sDefaultGraphic = sImgDir & "timers.png"
                 Case 15
                     ' telemetry-rssi
-                    .StatusType = MqttReport.eStatusType.Value
+                    .StatusType = StatusTypes.Number
                     sSuffix = " db"
                     sDefaultGraphic = sImgDir & "volumeup.png"
                 Case 16
@@ -493,7 +493,7 @@ Public Class TankUtility
                     sDefaultGraphic = sImgDir & "volumedown.png"
                 Case 17
                     ' telemetry-time_to_conn
-                    .StatusType = MqttReport.eStatusType.Value
+                    .StatusType = StatusTypes.Number
                     iDecimals = 3
                     sDefaultGraphic = sImgDir & "counters.png"
             End Select

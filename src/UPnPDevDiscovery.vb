@@ -51,7 +51,7 @@ Public Class UPnPDevDiscovery
             ' s.
             maxWaitTimer.AutoReset = False
             maxWaitTimer.Enabled = True
-            AddHandler maxWaitTimer.Elapsed, AddressOf .maxWaitTimerElapsed
+            AddHandler maxWaitTimer.Elapsed, Sub(s, e) .maxWaitTimerElapsed()
         End With
 
         ' Only the timer ends this loop. When it closes the socket, the pending receive

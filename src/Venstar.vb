@@ -887,7 +887,7 @@ Public Class Venstar
                     For Each oVsp As VGPItem In lVsp
                         .AddVGP(oVsp)
                     Next
-                    .PluginDevice = ePluginDevice.Device
+                    .PluginDevice = Enums.PluginDevice.Field
                     .Ref = -1
                     MQTTReceiveDictionaryAdd(sPayload, oMQTT)
                     SaveReceive(oMQTT)
@@ -950,7 +950,7 @@ Public Class Venstar
             ' choice of 70 then posts 21.
             If template <> "" Then .Template = Replace(.Template, "$$VALUE:", template)
             .Accept = True
-            .PluginDevice = ePluginDevice.Device
+            .PluginDevice = Enums.PluginDevice.Field
             MQTTReceiveDictionaryAdd(sTopic, oMQTT)
             .Ref = InitNewSensor(sTopic, "")
 

@@ -6,12 +6,31 @@ Imports HomeSeer.PluginSdk.Devices.Controls
 Imports HomeSeer.PluginSdk.Devices.Identification
 Imports HomeSeer.PluginSdk.Logging
 Imports System.IO
+Imports System.IO.Compression
 Imports System.Text
 Imports System.Threading
 Imports Newtonsoft.Json
 Imports System.Net
 
 Module hsCommon
+    ''' <summary>
+    ''' eEventType values are the codes RegisterEvents takes: 1 value change, 2 string change,
+    ''' 4 value set. PluginDevice values are those stored in MqttReport.PluginDevice: 0 a
+    ''' non-plugin device, 1 a plugin feature, 2 a parent.
+    ''' </summary>
+    Public Class Enums
+        Public Enum eEventType
+            ET_DEVICE = 1
+            ET_POLL = 2
+            ET_CONTROL = 4
+        End Enum
+        Public Enum PluginDevice
+            Unconnected = 0
+            Field = 1
+            Parent_Link = 2
+        End Enum
+    End Class
+
     Public Function StartProcess(programName As String) As Integer
 
         Dim StartInfo As ProcessStartInfo

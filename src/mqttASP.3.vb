@@ -22,7 +22,7 @@ Partial Friend Class MQTTASP
         With NewReport
             .Init()
             .Source = sSource
-            .StatusType = StatusTypeEnum.PluginDeviceTopic
+            .StatusType = StatusTypes.PluginDeviceTopic
             .Ref = iRef
             .Accept = True
             .PluginDevice = 1
@@ -287,7 +287,7 @@ Partial Friend Class MQTTASP
                 hs.UpdatePropertyByRef(iEditRef, EProperty.Misc, MQTTReport.Misc)
 
                 ' Only value and string status topics push the flags on to their parent.
-                If MQTTReport.StatusType = StatusTypeEnum.Status_Value Or MQTTReport.StatusType = StatusTypeEnum.Status_String Then
+                If MQTTReport.StatusType = StatusTypes.Number Or MQTTReport.StatusType = StatusTypes.Text Then
                     SyncMiscToParent(MQTTReport)
                 End If
                 If bEditPopup Then gEditRefChange = iEditRef.ToString
@@ -462,7 +462,7 @@ Partial Friend Class MQTTASP
                         ManageExpress(MQTTReport)
                         .Express = gExpressModeDefault
                         .Accept = True
-                        .StatusType = StatusTypeEnum.Undefined
+                        .StatusType = StatusTypes.StatusOnly
                         .Subscribe = True
                         .PluginDevice = 1
 

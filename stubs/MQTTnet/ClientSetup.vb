@@ -108,6 +108,7 @@ Namespace MQTTnet.Client
                 If Not ar.AsyncWaitHandle.WaitOne(TIMEOUT_MS) Then Throw New TimeoutException("No answer from " & sHost & ":" & iPort.ToString)
                 oTcp.EndConnect(ar)
                 oTcp.NoDelay = True
+                oTcp.SendTimeout = TIMEOUT_MS
                 oStream = oTcp.GetStream()
                 If bTls Then
                     Dim oSsl As New SslStream(oStream, False, AddressOf ValidateServerCertificate)
