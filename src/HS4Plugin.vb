@@ -52,10 +52,6 @@ Public Class HS4Plugin
         oHSPI.OnShutdown()
     End Sub
 
-    Public Function PagePreLoad(pageName As String, queryString As Dictionary(Of String, String)) As String
-        Return oHSPI.PagePreLoad(pageName, queryString)
-    End Function
-
     Public Function PostBackProc(pageName As String, data As String, user As String, userRights As Integer) As String
         Return oHSPI.PostBackProc(pageName, data, user, userRights)
     End Function

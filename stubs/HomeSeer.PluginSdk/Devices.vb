@@ -108,7 +108,7 @@ Namespace HomeSeer.PluginSdk.Devices
 
         ''' <summary>The value rounded to DecimalPlaces, between Prefix and Suffix.</summary>
         Public Function GetStringForValue(value As Double) As String
-            Return Prefix & Math.Round(value, Math.Max(0, Math.Min(15, DecimalPlaces))).ToString("F" & Math.Max(0, DecimalPlaces).ToString, CultureInfo.InvariantCulture) & Suffix
+            Return Prefix & Math.Round(value, Math.Max(0, Math.Min(15, DecimalPlaces)), MidpointRounding.AwayFromZero).ToString("F" & Math.Max(0, DecimalPlaces).ToString, CultureInfo.InvariantCulture) & Suffix
         End Function
 
     End Class
