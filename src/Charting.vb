@@ -757,7 +757,7 @@ Class Charting
 
                     End If
                     sbTable.Append("</tr><tr>")
-                    sbTable.Append(FormatCell(pair.Value.MQTTKey & "&nbsp;" & pair.Value.HSValue.ToString, "1", "Class=""tableroweven"" ", "Left"))
+                    sbTable.Append(FormatCell(pair.Value.MQTTKey & "&nbsp;" & pair.Value.HSValue.ToString, "Class=""tableroweven"" ", "1", "Left"))
 
                 Next
                 sbTable.Append("</tr>")
@@ -772,7 +772,7 @@ Class Charting
                         sbTable.Append(FormatCell(MatrixGroupLast, "Class=""tableheader"" ", "1", "Left"))
                     End If
                     sbTable.Append("</tr><tr>")
-                    sbTable.Append(FormatCell(pair.Value.MQTTKey & "&nbsp;" & pair.Value.HSValue.ToString, "1", "Class=""tableroweven"" ", "Left"))
+                    sbTable.Append(FormatCell(pair.Value.MQTTKey & "&nbsp;" & pair.Value.HSValue.ToString, "Class=""tableroweven"" ", "1", "Left"))
 
                 Next
                 sbTable.Append("</tr>")

@@ -2306,27 +2306,6 @@ Class CloudASP
             cfg.Append("</div>")
             sb.Clear()
 
-            cfg.Append("<div class='tab-pane fade' role='tabpanel' aria-labelledby='settings-page3.tab' id='settings-page3'>")
-            sb.Append("<p><table  width='1200'  align='left' frame='void'><tr>")
-            sb.Append("<td>")
-            sb.Append("<p><table  align='left' frame='void'><tr>")
-            sb.Append(FormatCell("Voice Monkey", "Class=""tableheader"" ", "2", "Left"))
-            sb.Append("</tr><tr>")
-            sb.Append(FormatCell("Token", "Class=""tableroweven"" ", "1", "Left"))
-            sb.Append(FormatCell(JuiPassword(MyPageId & "K", VoiceMonkey.gMonkeyToken, "50", "Enter token from voicemonkey.io dashboard", CLOUD_HTML), "Class=""tableroweven"" ", "1", "Left"))
-            sb.Append("</tr><tr>")
-            sb.Append(FormatCell("Secret Token", "Class=""tablerowodd"" ", "1", "Left"))
-            sb.Append(FormatCell(JuiPassword(MyPageId & "L", VoiceMonkey.gMonkeySecret, "50", "Enter secret from voicemonkey.io dashboard", CLOUD_HTML), "Class=""tablerowodd"" ", "1", "Left"))
-            sb.Append("</table>")
-            sb.Append("</table>")
-            sb.Append("</td>")
-            sb.Append("</table>")
-
-            cfg.Append(sb.ToString)
-
-            cfg.Append("</div>")
-            sb.Clear()
-
             ' NuHeat
             cfg.Append("<div class='tab-pane fade' role='tabpanel' aria-labelledby='settings-page13.tab' id='settings-page13'>")
             sb.Append("<p><table  width='1200'  align='left' frame='void'><tr>")

@@ -73,7 +73,6 @@ Public Class CommandTerminal
 
     Public Function ReadConsole(programName As String, args As String) As String
         Dim output As String = ""
-        ' This branch never reads output, so it returns "" and nothing gets published.
         If gLinux = True Then
             Try
                 Dim startInfo As New ProcessStartInfo()
@@ -81,7 +80,8 @@ Public Class CommandTerminal
                 startInfo.Arguments = "mono " & gHomeseerPath & slash & "bin" & slash & PLUGIN_NAME & slash & programName & " " & args
                 startInfo.UseShellExecute = False
                 startInfo.CreateNoWindow = True
-                Process.Start(startInfo)
+                startInfo.RedirectStandardOutput = True
+                output = Process.Start(startInfo).StandardOutput.ReadToEnd
             Catch ex As Exception
                 hsCommon.hsWritelogEx("branelorMQTT Debug", "StartProcess", ex)
             End Try

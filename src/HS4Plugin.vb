@@ -24,6 +24,8 @@ Public Class HS4Plugin
     Private ReadOnly oHSPI As HSPI
     Private ReadOnly hsHost As IHsController
     Private ReadOnly Trigger2Timers As New Dictionary(Of String, Timer)
+    ' The last state reported for each broker: the core repeats "disconnected" on every status pass.
+    Private ReadOnly BrokerConnected As New Dictionary(Of Integer, Boolean)
 
     Public ReadOnly Property Name As String
 
@@ -149,7 +151,14 @@ Public Class HS4Plugin
         Next
     End Sub
 
+    ''' <summary>A broker connected or disconnected: type 3 triggers fire when its state changes.</summary>
     Public Sub BrokerConnectionEvent(bConnected As Boolean, iBroker As Integer)
+        SyncLock BrokerConnected
+            Dim bWas As Boolean = False
+            BrokerConnected.TryGetValue(iBroker, bWas)
+            If bWas = bConnected Then Return
+            BrokerConnected(iBroker) = bConnected
+        End SyncLock
         For Each kvp In Triggers(eTriggerType.ThreeConnect)
             If kvp.Value.Broker = iBroker AndAlso kvp.Value.Connected = bConnected Then hsHost.TriggerFire(Name, kvp.Key)
         Next
@@ -157,6 +166,7 @@ Public Class HS4Plugin
 
     ''' <summary>The events' triggers changed: subscribe to their topics and rebuild both lists.</summary>
     Public Sub RebuildTriggers()
+        oHSPI.ReBuildTriggerLists()
         oHSPI.ReSubscribe()
     End Sub
 

@@ -882,7 +882,7 @@ Public Class HSPI
             Dim sMessage As String = "{""deviceGid"":" & sDeviceGid & ",""outletOn"":" & sOnOff & ",""parentDeviceGid"":null,""parentChannelNum"":null}"
 
 
-            Dim sControlURL As String = "https://api.emporiaenergy.com/devices/outlet"
+            Dim sControlURL As String = hs.GetINISetting("General", "EmporiaURL", "https://api.emporiaenergy.com", MQTT_INI_FILE) & "/devices/outlet"
             Dim sResponse As String = oHTTP.SendText(sMessage, sControlURL, HTTP_PUT, False)
             ' A response beginning with "~" is an error, and its text without the "~" goes to
             ' "URL/<source before ':'>.Error". Otherwise the "outletOn" value from the response
@@ -1062,6 +1062,8 @@ Public Class HSPI
                 Return ReceiveMqttMessage(parms)
             ElseIf proc = "RegisterTopicReceivedScript" Then
                 Return RegisterTopicReceivedScript(parms)
+            ElseIf proc = "SendSignMessage" Then
+                Return SendSignMessage(parms)
             ElseIf proc = "SendVoiceMonkey" Then
                 SendVoiceMonkey(parms)
                 Return ""
@@ -1150,7 +1152,7 @@ Public Class HSPI
                     Return ""
                 End If
             ElseIf proc = "WriteDatabase" Then
-                Return WriteInflux(parms(0))
+                Return WriteInflux(parms)
 
             ElseIf proc = "ExecuteDatabaseCommand" Then
                 Return ExecuteInflux(parms(0))
@@ -2049,7 +2051,7 @@ Public Class HSPI
                     Catch ex As Exception
                         hsWritelogEx("branelorMQTT Debug", "BuildPublishRows " & sPlayList, ex)
 
-                        Return ex.Message & " while using " & sPlayList
+                        Return False
                     End Try
 
                 End If
@@ -2091,13 +2093,13 @@ Public Class HSPI
 
     ''' <summary>
     ''' Injects a message as if it had been received on broker 0. It needs exactly a topic and a
-    ''' payload; otherwise it returns -1.
+    ''' payload and a finished start-up (the receive queue exists only then); otherwise it returns -1.
     ''' </summary>
     Public Function ReceiveMqttMessage(sArray As String()) As Integer
         Dim sTopic As String
         Dim sPayload As String
 
-        If sArray Is Nothing OrElse sArray.Length <> 2 Then
+        If sArray Is Nothing OrElse sArray.Length <> 2 OrElse Not gInitializationComplete Then
             Return -1
 
         End If
@@ -2258,7 +2260,7 @@ Public Class HSPI
 
     Public Function CreateCustomDatabase(parms As String()) As String
 
-        CreateCustomDatabase2(parms)
+        Return CreateCustomDatabase2(parms)
     End Function
 
 

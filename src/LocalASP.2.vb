@@ -375,6 +375,7 @@ Partial Class LocalASP
                 ElseIf devType = "g" Then
                     'Serial port 5
                     Dim mode As String
+                    value = {"Raw", "Telnet", "SSH"}(CInt(value))
                     If value = "Telnet" Then
                         mode = "1"
                     ElseIf value = "SSH" Then
@@ -390,6 +391,7 @@ Partial Class LocalASP
 
                 ElseIf devType = "q" Then ' Serial sensor generic
                     Dim Protocol As String
+                    value = {"None", "LD2410C", "HEX", "Jacuzzi"}(CInt(value))
                     If value = "LD2410C" Then
                         Protocol = value
                     ElseIf value = "HEX" Then
@@ -419,6 +421,7 @@ Partial Class LocalASP
 
                 ElseIf devType = "O" Then
                     ' playlist selected
+                    value = GetPlaylists().ElementAt(CInt(value))
                     If IsPlaylistFileName(value) Then
                         gPlaylistSelect = value
                     End If
@@ -439,6 +442,7 @@ Partial Class LocalASP
                     AcceptPlaylistRow(value)
 
                 ElseIf devType = "Q" Then
+                    value = If(CInt(value) = 0, "", WLEDIPDictionary.Keys.ElementAt(CInt(value) - 1))
                     PublishPlaylist(value)
 
                 ElseIf devType = "S" Then
@@ -455,7 +459,7 @@ Partial Class LocalASP
                     gGW1000_IP(row) = value
                     If value = "" Then
                         If Not oGW1000(row) Is Nothing Then oGW1000(row).Shutdown()
-                        If row < gGW1000_IP.Length - 2 Then
+                        If row <= gGW1000_IP.Length - 2 Then
                             For i = row To gGW1000_IP.Length - 2
                                 gGW1000_IP(i) = gGW1000_IP(i + 1)
                                 gGW1000_Port(i) = gGW1000_Port(i + 1)

@@ -242,7 +242,7 @@ Partial Friend Class LocalASP
                     .Accept = True
                     .Ref = UseNextVirtualDevice(sTopic, .Source, "SERIAL", iParRef, False)
                     .PluginDevice = 1                           ' make it a plugin device
-                    .StatusType = StatusTypes.Binary
+                    .StatusType = StatusTypes.Text
                     .Misc = DEFAULTMISC Or EnumMisc.ShowValues  ' allow feature to be updated externally
                     AddToMQTTRefDictionary(.Ref, sTopic)
                     MQTTReceiveDictionaryAdd(sTopic, oMQTT)

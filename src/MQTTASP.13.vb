@@ -34,7 +34,6 @@ Friend Partial Class MQTTASP
         Dim stb As New StringBuilder
 
         stb.Append("<div id='" & "Y" & sIndex & "'>")
-        stb.Append("<div id='" & "Y" & sIndex & "'>")
 
         stb.Append(HRefEntry(oMQTT, sIndex))
 
@@ -226,7 +225,6 @@ Friend Partial Class MQTTASP
         Dim sHTML As String
         Dim stb As New StringBuilder
 
-        stb.Append("<div id='" & "G" & sIndex & "'>")
         stb.Append("<div id='" & "G" & sIndex & "'>")
         stb.Append(DateEntry(oMQTT.Ref, sLast))
 

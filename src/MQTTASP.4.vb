@@ -206,7 +206,7 @@ Partial Friend Class MQTTASP
                 Database.SaveNonPlugin(oMQTTnew)
                 Dim iRowNew As String = ""
                 If SendRowDictionary.TryGetValue(iRef, iRowNew) Then
-                    AjaxUpdate("K", HSTopicEntry(oMQTTnew, iRowNew))
+                    AjaxUpdate("K" & iRowNew, HSTopicEntry(oMQTTnew, iRowNew))
                 End If
                 UpdateEditPub(oMQTTnew)
                 MqttAppModule.gSendRebuildNeeded = True
@@ -273,7 +273,7 @@ Partial Friend Class MQTTASP
                                 MqttAppModule.gValueCallback = True
                                 MqttAppModule.gSendRebuildNeeded = True
                                 If SendRowDictionary.TryGetValue(iRef, iRowS) Then
-                                    AjaxUpdate("K", HSTopicEntry(oMQTTnew, iRowS))
+                                    AjaxUpdate("K" & iRowS, HSTopicEntry(oMQTTnew, iRowS))
                                 End If
                                 UpdateEditPub(oMQTTnew)
                             End With

@@ -143,8 +143,8 @@ Partial Friend Class MQTTASP
                 If oYoLink IsNot Nothing Then
                     If sToken.StartsWith(Chr(12) & Chr(11)) Then
                         oYoLink.GetAccessToken(sToken)
+                        Return ""
                     End If
-                    Return ""
                 End If
 
                 gChartModulo += 1

@@ -229,7 +229,7 @@ Partial Friend Class MQTTASP
             .Append(hsCommon.FormatCell("Clear Sign", "Class=""tableroweven"" ", "1", "Left"))
             fsb.Clear()
             fsb.Append("<div id='")
-            fsb.Append("SignOWMAPIEntry")
+            fsb.Append("SignClearEntry")
             fsb.Append("'>")
             fsb.Append(SignClearEntry())
             fsb.Append("</div>")
@@ -333,6 +333,8 @@ Partial Friend Class MQTTASP
                         sB = sr.ReadLine
                     Loop
                 End Using
+                ' A blank last row takes a new message.
+                fsg.Append(PublistRow(iLine, ""))
 
                 For Each kv As KeyValuePair(Of String, String) In dSub
                     ' The key is a one-digit string and converts to the slot number 1 to 4.
@@ -548,6 +550,7 @@ Partial Friend Class MQTTASP
             End If
             ' The pass index keeps each pair's control names unique, for example ChartTopic1 plus
             ' 0 and ChartTopic1B plus 0 after MyPageId.
+            arrChartTopicOptions = arrSel
             fsg.Append(JuiDropdown(MyPageId + sName + i.ToString, arrSel, iSelected, "Select available Topic"))
             fsg.Append(DeviceSelect(sName & "B" & i.ToString, sTopic))
             ' Separator only between pairs, not after the trailing blank pair.
@@ -612,6 +615,7 @@ Partial Friend Class MQTTASP
             arrList(iCnt) = kvp.Key
             If iSelected = CInt(kvp.Value) Then iSelectedName = iCnt
         Next
+        arrChartDeviceOptions = arrList
         DeviceSelect = JuiDropdown(MyPageId + sName, arrList, iSelectedName, "Select Device to be viewed")
     End Function
 

@@ -399,7 +399,9 @@ Partial Module MqttAppModule
                 sb.Append("http://")
                 sb.Append(gInfluxIP)
                 If InStr(gInfluxIP, ":") = 0 Then sb.Append(":8086")
-                sb.Append("/api/v2/write?bucket=")
+                ' InfluxDB 1 takes the write on its own /write endpoint (every 1.x has it; only 1.8
+                ' and later also answer /api/v2/write).
+                sb.Append(If(gExternalDatabase = ExternalDatabaseOption.InfluxDB, "/write?db=", "/api/v2/write?bucket="))
                 sb.Append(gInfluxBucket)
                 sb.Append("&orgID=")
                 sb.Append(gInfluxOrg)

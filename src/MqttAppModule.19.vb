@@ -64,6 +64,8 @@ Partial Friend Module MqttAppModule
             sPattern = ""
         End If
         ObsoleteList(oDeleteList, sPattern)
+        ' ObsoleteList pops only its own marker; this one goes here.
+        If gReceiveProtected.Count > 0 Then gReceiveProtected.Pop()
 
         'also get all Tasmota type devices that are derived and delete those 
         Dim oTopic() As String = Nothing

@@ -28,9 +28,9 @@ Partial Module MqttAppModule
     End Enum
 
     Public Enum BrokerStates
-        NotUsed = 0
         Running = 1
-        Restart = 2
+        NotUsed = 2
+        Restart = 3
     End Enum
 
     Public Enum ChartState
@@ -98,7 +98,7 @@ Partial Module MqttAppModule
         ' on success, or an error message or response body otherwise. RequestItem(0) is the device
         ' ref, RequestItem(1) is the device name optionally followed by ",tag", and RequestItem(2)
         ' is the value text.
-        If gExternalDatabase = ExternalDatabaseOption.InfluxDB OrElse gExternalDatabase = ExternalDatabaseOption.InfluxDB2 AndAlso gInfluxURI IsNot Nothing Then
+        If (gExternalDatabase = ExternalDatabaseOption.InfluxDB OrElse gExternalDatabase = ExternalDatabaseOption.InfluxDB2) AndAlso gInfluxURI IsNot Nothing Then
             Dim oRequest As HttpWebRequest
             Dim oResponse As HttpWebResponse = Nothing
             Dim aBytes() As Byte

@@ -23,12 +23,15 @@ Partial Module MqttAppModule
     End Property
 
     ''' <summary>
-    ''' "$$" tags in a topic are expanded the same way as in a payload. A topic without "$$" is
-    ''' returned as it is.
+    ''' "$$" tags in a topic are expanded the same way as in a payload. As in DoHsEvent, a "//"
+    ''' left by an empty tag, or written as in a relay's "&lt;ip&gt;//SET/RELAYn", becomes "/"
+    ''' unless the topic is a URL.
     ''' </summary>
     Public Function ExpandedTopic(ByVal sTopicIn As String, ByVal oMQTT As MqttReport) As String
-        If sTopicIn = "" OrElse InStr(sTopicIn, "$$") = 0 Then Return sTopicIn
-        Return ExpandedPayload(sTopicIn, oMQTT, "", 0, "")
+        If sTopicIn = "" Then Return sTopicIn
+        Dim sTopic As String = If(InStr(sTopicIn, "$$") = 0, sTopicIn, ExpandedPayload(sTopicIn, oMQTT, "", 0, ""))
+        If IsHTTP(sTopic) Then Return sTopic
+        Return Replace(sTopic, "//", "/")
     End Function
 
     ''' <summary>

@@ -187,7 +187,7 @@ Partial Module MqttAppModule
                                         sPassword = gMQTTBrokerPassword(z)
                                     End If
                                     i = CByte(0)
-                                    oMQTTClient(z).Connect(sMqttName, sUsername, sPassword, gDefaultRetain, gDefaultQOS,
+                                    i = oMQTTClient(z).Connect(sMqttName, sUsername, sPassword, gDefaultRetain, gDefaultQOS,
                                                              True, gLWTTopic(z), "Offline", True, CByte(60))   '60 is hard-coded keepalive time - not yet in use
                                     TagLine = "10.0.1"
                                     hsWritelog(PLUGIN_DEBUG, "MQTT Thread Broker " & (z + 1).ToString & " " & gMQTTBroker(z) & " Connect Response=" & i.ToString)
@@ -354,8 +354,8 @@ Partial Module MqttAppModule
                     Catch
                     End Try
                 End If
-                ' sDiscovery lags one index behind z. Broker 0 writes the key NODISCOVERY & "",
-                ' broker 1 writes NODISCOVERY & "0", and broker 2 writes NODISCOVERY & "1".
+                ' Broker 0 writes the key NODISCOVERY & "", broker 1 writes NODISCOVERY & "1", and
+                ' so on: the keys InitSettings reads.
                 Dim sDiscovery As String = ""
                 For z As Integer = 0 To oMQTTClient.Length - 1
                     ' Counts down once per pass of the loop, and each pass sleeps at least 10 s.
@@ -368,7 +368,7 @@ Partial Module MqttAppModule
                             MQTTSubscribe(z, 1)
                         End If
                     End If
-                    sDiscovery = z.ToString
+                    sDiscovery = (z + 1).ToString
                 Next
                 ' Sleeping in 1 s steps lets shutdown be noticed within about a second instead of
                 ' ten.

@@ -51,18 +51,20 @@ Partial Module MqttAppModule
                 Dim sCopyPath As String = sTempFolderName & slash & HISTORY
                 If Not Directory.Exists(sCopyPath) Then Directory.CreateDirectory(sCopyPath)
 
-                If File.Exists(gHistoryPath & slash & PLUGIN_NAME & "History.db") Then
+                If File.Exists(gHistoryPath & slash & "zalreVexhistory.db") Then
                     gBackupUnderway = True
                     Try
-                        File.Copy(gHistoryPath & slash & PLUGIN_NAME & "History.db", sCopyPath & slash & PLUGIN_NAME & "History.db")
+                        File.Copy(gHistoryPath & slash & "zalreVexhistory.db", sCopyPath & slash & "zalreVexhistory.db")
                     Catch ex As Exception
                         hsWritelogEx(PLUGIN_NAME, "Unable to copy History.db for backup", ex)
                     End Try
                     gBackupUnderway = False
+                    CompressDirectory(sCopyPath, sBackupFolderName)
                 End If
             End If
             Dim bCopiedScripts As Boolean = CopyDirectory(scriptFolder, scriptStagingFolder)
-            Dim bCopieddatajson As Boolean = CopyDirectory(datajsonFile, hsdataStagingFolder)
+            Dim bCopieddatajson As Boolean = File.Exists(datajsonFile)
+            If bCopieddatajson Then Directory.CreateDirectory(hsdataStagingFolder) : File.Copy(datajsonFile, hsdataStagingFolder & slash & "HomeSeerData.json")
 
             If bCopiedConfig Then CompressDirectory(configStagingFolder, sBackupFolderName)
             If bCopiedData Then CompressDirectory(dataStagingFolder, sBackupFolderName)
@@ -645,6 +647,7 @@ Partial Module MqttAppModule
 
         sw.Stop()
         Dim elapsed_time As Long = sw.ElapsedMilliseconds
+        Return elapsed_time
     End Function
 
 End Module

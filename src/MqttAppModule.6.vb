@@ -319,21 +319,21 @@ Partial Module MqttAppModule
                         iTopic += 1
                         ReDim Preserve arrTopic(iTopic)
                         ReDim Preserve iqos(iTopic)
-                        arrTopic(iTopic) = aSource(0)
+                        arrTopic(iTopic) = sTopic
                         iqos(iTopic) = gDefaultQOS
-                        sTopicList.Add(aSource(0))
+                        sTopicList.Add(sTopic)
                     End If
                 Next
                 'Trigger2
                 For Each aSource In Trigger2SourceList
-                    Dim sTopic As String = CheckSubscribeTopic(aSource)
+                    Dim sTopic As String = CheckSubscribeTopic(aSource.Split(":")(0))
                     If sTopic <> "" AndAlso Not sTopicList.Contains(sTopic) Then
                         iTopic += 1
                         ReDim Preserve arrTopic(iTopic)
                         ReDim Preserve iqos(iTopic)
-                        arrTopic(iTopic) = aSource
+                        arrTopic(iTopic) = sTopic
                         iqos(iTopic) = gDefaultQOS
-                        sTopicList.Add(aSource)
+                        sTopicList.Add(sTopic)
                     End If
                 Next
                 ' Marks the receive dictionary busy while it is enumerated. The Set and Pop after

@@ -173,7 +173,7 @@ Partial Module MqttAppModule
             Dim o As ReceiveQueueArgs
             o = New ReceiveQueueArgs
             o.EventArg = eventArg
-            o.Broker = 0
+            o.Broker = iBroker
             ' Producers and the processing thread share this queue, so enqueueing happens under
             ' SyncRoot.
             SyncLock ReceiveQueue.SyncRoot

@@ -1351,7 +1351,8 @@ Public Class ProcessMessage
     End Function
 
     ''' <summary>
-    ''' Writes one flattened key and value and returns the ref whose device value was set, or 0. A
+    ''' Writes one flattened key and value and returns the parent device of the feature whose value
+    ''' was set (-1 when it has none), or 0. A
     ''' known key updates its entry, and the send entry for the same ref replaces it when there is
     ''' one. An unknown key creates an entry unless new devices are disabled.
     ''' </summary>
@@ -1405,7 +1406,7 @@ Public Class ProcessMessage
                 If MQTTReportReceive.Accept Then
                     'Accepted Reports
                     _Ref = MQTTReportReceive.Ref
-                    iGoodRef = SetDeviceValueString(oMqttReport)
+                    If SetDeviceValueString(oMqttReport) Then iGoodRef = GetDeviceRefWithFeature(oMqttReport.Ref)
                     If Not MQTTReportReceive.RefList = "" Then
                         'This topic is used as parent to a number of devices; update each listed device directly in the order of the payload array
                         Try
@@ -1553,7 +1554,7 @@ Public Class ProcessMessage
                                         .Template = gDefaultPayloadTemplate
                                         .Accept = True
                                         gValueCallback = True 'Must set the device value so that the plugin sensor is set and UPnP is called
-                                        iGoodRef = SetDeviceValueString(oMqttReport)
+                                        If SetDeviceValueString(oMqttReport) Then iGoodRef = GetDeviceRefWithFeature(oMqttReport.Ref)
                                         MQTTSendDictionaryRemove(iTopicRef)
                                         MQTTSendDictionaryAdd(iTopicRef, oMqttReport)
                                     End If

@@ -74,7 +74,7 @@ Public Class TCPRelay
                 With mRec
                     .Init()
                     .Source = sTopic
-                    .Topic = sBase & "/SET/RELAY" & (i + 1).ToString
+                    .Topic = sBase & "SET/RELAY" & (i + 1).ToString
                     .Accept = True
                     Dim oV As VGPItem
                     oV.MQTTKey = "Off"
@@ -513,11 +513,16 @@ Public Class TCPRelay
                 SyncLock RelayQueue.SyncRoot
                     request = CType(RelayQueue.Dequeue(), RelayRequest)
                 End SyncLock
-                If request.Commmand = "Status" Then
-                    ReportStatusDirect(request.Index = 1)
-                Else
-                    SetRelayDirect(request.Index, request.Commmand)
-                End If
+                Try
+                    If request.Commmand = "Status" Then
+                        ReportStatusDirect(request.Index = 1)
+                    Else
+                        SetRelayDirect(request.Index, request.Commmand)
+                    End If
+                Catch ex As Exception
+                    ' An unreachable board must not end the worker, nor the plugin with it.
+                    hsWritelogEx(PLUGIN_NAME, "Relay " & sRelayIP & " " & request.Commmand, ex)
+                End Try
             End If
 
             ' Sleeps only when the queue is empty; each QueueRequest sets the event and starts the

@@ -72,8 +72,9 @@ Class TcpHelperUtil
                         ' result.
                         portInfo.ProcessID = Int32.Parse(PID)
                         portInfo.ProcessName = ProcessName
-                        ' This branch never looks up an executable path.
-                        portInfo.Path = ""
+                        ' The process's command line stands in for the executable path WMI gives
+                        ' on Windows.
+                        portInfo.Path = File.ReadAllText("/proc/" & PID & "/cmdline").Replace(vbNullChar, " ")
 
                         boolWithPortDeatils = Tuple.Create(Of Boolean, PortDetail)(True, portInfo)
                         Exit For

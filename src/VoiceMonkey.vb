@@ -24,6 +24,10 @@ Module VoiceMonkey
     ''' </summary>
     Public gArrMonkeyTime(25) As Date
     Public Const VOICEMONKEYX As String = "voicemonkey"
+    ''' <summary>
+    ''' The Voice Monkey API address, INI [General] MonkeyURL, read when the worker starts.
+    ''' </summary>
+    Public gMonkeyURL As String = "https://api-v2.voicemonkey.io"
     Private Const V2 As Boolean = True
     Public Sub VoiceMonkeySend(ByVal sMonkey As String, ByVal sPayload As String)
 
@@ -56,6 +60,7 @@ Module VoiceMonkey
                 sVideo = hsCommon.GetJSONItem("video", sPayload)
                 sVideo_Repeat = hsCommon.GetJSONItem("video_repeat", sPayload)
                 sVoice = hsCommon.GetJSONItem("voice", sPayload)
+                sLanguage = hsCommon.GetJSONItem("language", sPayload)
                 sNoBG = hsCommon.GetJSONItem("no_bg", sPayload)
                 'V2
                 sImage = hsCommon.GetJSONItem("image", sPayload)
@@ -85,10 +90,10 @@ Module VoiceMonkey
 
             If V2 Then
 
-                sb.Append("https://api-v2.voicemonkey.io/announcement?device=")
+                sb.Append(gMonkeyURL & "/announcement?device=")
                 sb.Append(sMonkey)
                 sb.Append("&text=")
-                sb.Append(sAnnouncement)
+                sb.Append(System.Uri.EscapeDataString(sAnnouncement))
                 If Not sVoice = "" Then
                     sb.Append("&voice=")
                     sb.Append(sVoice)
@@ -104,8 +109,8 @@ Module VoiceMonkey
 
                 If Not sWebsite = "" Then
                     sb.Append("&website=")
-                    ' Only the website value is escaped. The other values go into the query
-                    ' exactly as given.
+                    ' The website and text values are escaped. The other values go into the
+                    ' query exactly as given.
                     sb.Append(System.Uri.EscapeDataString(sWebsite))
                 End If
 
@@ -176,6 +181,7 @@ Module VoiceMonkey
 
     End Sub
     Public Sub StartVoiceMonkeyThread()
+        gMonkeyURL = hs.GetINISetting("General", "MonkeyURL", gMonkeyURL, MQTT_INI_FILE)
 
         VoiceMonkeyQueue_Sync = New Queue
         VoiceMonkeyQueue = Queue.Synchronized(VoiceMonkeyQueue_Sync)

@@ -171,7 +171,8 @@ Module hsCommon
                                 Dim dtLast As Date = #1/1/1900#
                                 Dim sDirectory As String = ""
                                 For Each s As String In asDirectory
-                                    If Directory.Exists(s) Then
+                                    ' Only dated folders hold a Config.zip; the staging folder "temp" is newer than each.
+                                    If File.Exists(s & slash & "Config.zip") Then
                                         Dim fi As FileInfo = New FileInfo(s)
                                         Dim dt As DateTime = fi.CreationTime
                                         If dt > dtLast Then
@@ -916,7 +917,7 @@ Module hsCommon
     End Sub
     Public Sub DeleteOldCharts()
         Dim t As String
-        If gChartFileType = 1 Then t = "jpeg" Else t = "png"
+        If gChartFileType = 1 Then t = "jpg" Else t = "png"
         Dim oDirectory As DirectoryInfo = New DirectoryInfo(gHomeseerPath & slash & "html" & slash & PLUGIN_NAME)
         Dim CutoffDate As Date = DateAdd(DateInterval.Day, -7, Now)
         Dim asDelete As New List(Of String)

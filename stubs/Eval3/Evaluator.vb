@@ -220,7 +220,9 @@ Namespace Eval3
                     While j < s.Length AndAlso Char.IsWhiteSpace(s(j))
                         j += 1
                     End While
-                    Dim bCall As Boolean = j < s.Length AndAlso s(j) = "("c
+                    ' A name right after an operand is an infix keyword, as in "a Mod (b)".
+                    Dim bAfterOperand As Boolean = oTokens.Count > 0 AndAlso (IsOperand(oTokens(oTokens.Count - 1)) OrElse oTokens(oTokens.Count - 1) = ")")
+                    Dim bCall As Boolean = j < s.Length AndAlso s(j) = "("c AndAlso Not bAfterOperand
                     Dim bMember As Boolean = oTokens.Count > 0 AndAlso oTokens(oTokens.Count - 1) = "."
                     oTokens.Add(If(bMember, sName, MapName(sName, bCall)))
                 Else
@@ -256,7 +258,8 @@ Namespace Eval3
 
         ''' <summary>
         ''' A VB keyword as its C# operator or literal, an environment member qualified with its
-        ''' object (a method named without brackets is called), any other name as written.
+        ''' object (a method named without brackets is called), any other name as written. Mod
+        ''' followed by a bracket is a call, as in Mod(a, b).
         ''' </summary>
         Private Function MapName(sName As String, bCall As Boolean) As String
             Select Case sName.ToLowerInvariant
@@ -264,7 +267,7 @@ Namespace Eval3
                 Case "or" : Return "|"
                 Case "xor" : Return "^"
                 Case "not" : Return "!"
-                Case "mod" : Return "%"
+                Case "mod" : If Not bCall Then Return "%"
                 Case "andalso" : Return "&&"
                 Case "orelse" : Return "||"
                 Case "true" : Return "true"

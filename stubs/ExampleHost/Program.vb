@@ -69,6 +69,7 @@ Module Program
 
     Private Sub Answer(oContext As HttpListenerContext)
         Dim sReply As String = ""
+        Dim bFile As Byte() = Nothing
         Dim sType As String = "text/plain"
         Dim iStatus As Integer = 200
         Try
@@ -81,8 +82,19 @@ Module Program
             End If
             Dim sPath As String = Uri.UnescapeDataString(oRequest.Url.AbsolutePath)
             Dim sPage As String = Path.GetFileNameWithoutExtension(sPath)
+            Dim sFile As String = Path.Combine(hs.GetAppPath(), "html", sPath.TrimStart("/"c))
 
-            If sPath.StartsWith("/" & sName & "/") AndAlso sPath.EndsWith(".html") Then
+            If oRequest.HttpMethod = "GET" AndAlso Not sPath.EndsWith(".html") AndAlso Not sPath.Contains("..") AndAlso File.Exists(sFile) Then
+                ' The other files of HS's html folder (scripts the plugin writes there, charts) as they are.
+                bFile = File.ReadAllBytes(sFile)
+                Select Case Path.GetExtension(sFile).ToLower
+                    Case ".js" : sType = "application/javascript"
+                    Case ".css" : sType = "text/css"
+                    Case ".png" : sType = "image/png"
+                    Case ".jpg", ".jpeg" : sType = "image/jpeg"
+                    Case Else : sType = "application/octet-stream"
+                End Select
+            ElseIf sPath.StartsWith("/" & sName & "/") AndAlso sPath.EndsWith(".html") Then
                 If oRequest.HttpMethod = "POST" Then
                     sReply = oPlugin.PostBackProc(sPage & ".html", sBody, "", 0)
                 Else
@@ -158,9 +170,9 @@ Module Program
             sReply = ex.ToString
         End Try
         Try
-            Dim bReply As Byte() = Encoding.UTF8.GetBytes(If(sReply, ""))
+            Dim bReply As Byte() = If(bFile, Encoding.UTF8.GetBytes(If(sReply, "")))
             oContext.Response.StatusCode = iStatus
-            oContext.Response.ContentType = sType & "; charset=utf-8"
+            oContext.Response.ContentType = sType & If(bFile Is Nothing, "; charset=utf-8", "")
             oContext.Response.OutputStream.Write(bReply, 0, bReply.Length)
             oContext.Response.Close()
         Catch

@@ -59,6 +59,7 @@ Namespace HomeSeer.PluginSdk
         Private ReadOnly dEnergyDevices As New Dictionary(Of Integer, Constants.enumEnergyDevice)
         Private ReadOnly lEnergyData As New List(Of EnergyData)
         Private ReadOnly dPlugins As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly hDisabled As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly dItems As New Dictionary(Of Integer, HsFeature)
         Private iLastRef As Integer = 0
 
@@ -274,11 +275,41 @@ Namespace HomeSeer.PluginSdk
         Public Function PluginFunction(plugin As String, procName As String, params As Object()) As Object Implements IHsController.PluginFunction
             Dim oPlugin As Object = Nothing
             SyncLock oLock
-                If plugin Is Nothing OrElse Not dPlugins.TryGetValue(plugin, oPlugin) Then
+                If plugin Is Nothing OrElse Not dPlugins.TryGetValue(plugin, oPlugin) OrElse hDisabled.Contains(plugin) Then
                     Throw New InvalidOperationException("Plugin " & plugin & " is not running")
                 End If
             End SyncLock
             Return CallByName(oPlugin, "PluginFunction", CallType.Method, procName, params)
+        End Function
+
+        ''' <summary>The plugins added with AddPlugin; a disabled one stays in the list.</summary>
+        Public Function GetPluginList() As Dictionary(Of String, String) Implements IHsController.GetPluginList
+            SyncLock oLock
+                Return dPlugins.Keys.ToDictionary(Function(k) k, Function(k) If(hDisabled.Contains(k), "Disabled", "Enabled"), StringComparer.OrdinalIgnoreCase)
+            End SyncLock
+        End Function
+
+        ''' <summary>Marks the plugin enabled or disabled, as HS's plugin page does; a disabled plugin answers no PluginFunction.</summary>
+        Private Function SetPluginState(pluginId As String, bEnabled As Boolean, sDone As String) As Boolean
+            SyncLock oLock
+                If pluginId Is Nothing OrElse Not dPlugins.ContainsKey(pluginId) Then Return False
+                If bEnabled Then hDisabled.Remove(pluginId) Else hDisabled.Add(pluginId)
+            End SyncLock
+            AddLog(ELogType.Info.ToString, "Plugin", pluginId & " " & sDone, "")
+            Return True
+        End Function
+
+        Public Function EnablePlugin(pluginId As String) As Boolean Implements IHsController.EnablePlugin
+            Return SetPluginState(pluginId, True, "enabled")
+        End Function
+
+        Public Function DisablePlugin(pluginId As String) As Boolean Implements IHsController.DisablePlugin
+            Return SetPluginState(pluginId, False, "disabled")
+        End Function
+
+        ''' <summary>The plugin process is not restarted here: it is logged and the plugin is enabled.</summary>
+        Public Function RestartPlugin(pluginId As String) As Boolean Implements IHsController.RestartPlugin
+            Return SetPluginState(pluginId, True, "restarted")
         End Function
 
 #End Region

@@ -68,6 +68,14 @@ Namespace HomeSeer.PluginSdk
         Function RunScriptFunc(scr As String, func As String, param As Object, wait As Boolean, singleInstance As Boolean) As Object
         Function PluginFunction(plugin As String, procName As String, params As Object()) As Object
 
+        ' ---- the plugins ----
+        ''' <summary>HomeSeer's plugins by name, each with its state ("Enabled" or "Disabled").</summary>
+        Function GetPluginList() As Dictionary(Of String, String)
+        ''' <summary>False for a plugin HomeSeer does not have.</summary>
+        Function EnablePlugin(pluginId As String) As Boolean
+        Function DisablePlugin(pluginId As String) As Boolean
+        Function RestartPlugin(pluginId As String) As Boolean
+
         ' ---- plugin triggers ----
         Function GetTriggersByType(pluginId As String, triggerNumber As Integer) As TrigActInfo()
         Sub TriggerFire(pluginId As String, trigInfo As TrigActInfo)

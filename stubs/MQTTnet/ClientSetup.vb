@@ -1,6 +1,7 @@
 ' Stand-in for MQTTnet, whose served versions have no net48 build: the ClientSetup wrapper VALNEVIA names in MQTTnet.Client, an MQTT 3.1 / 3.1.1 / 5.0 client over TCP or TLS.
 Option Strict On
 Option Explicit On
+Imports System.Collections.Generic
 Imports System.IO
 Imports System.Net.Security
 Imports System.Net.Sockets
@@ -12,13 +13,19 @@ Imports MQTTnet.Formatter
 Namespace MQTTnet.Client
 
     ''' <summary>
-    ''' One connection to one broker. Connect blocks until the broker answers and throws when it
-    ''' cannot connect or refuses. Received messages are raised on the client's reader thread; a
-    ''' lost connection raises MqttBrokerConnected(False) there too. The caller reconnects by
-    ''' making a new client.
+    ''' One connection to one broker. Connect blocks until the broker answers, returns the CONNACK
+    ''' return code and throws when it cannot reach the broker. Received messages are raised on the
+    ''' client's reader thread; a lost connection raises MqttBrokerConnected(False) there too. Until
+    ''' Disconnect, a client that was refused, could not connect or lost its connection tries again
+    ''' every few seconds with the same settings and raises MqttBrokerConnected(True) when it gets
+    ''' through; it stops once a newer client connects to the same broker with the same client id.
     ''' </summary>
     Public Class ClientSetup
         Private Const TIMEOUT_MS As Integer = 10000
+        Private Const RETRY_MS As Integer = 5000
+
+        ' The newest client for each broker and client id; older ones stop retrying.
+        Private Shared ReadOnly oNewest As New Dictionary(Of String, ClientSetup)
 
         Private ReadOnly sHost As String
         Private ReadOnly iPort As Integer
@@ -41,6 +48,17 @@ Namespace MQTTnet.Client
         Private bConnected As Boolean
         Private bClosing As Boolean
         Private sClientId As String = ""
+        Private sUserName As String
+        Private sUserPassword As String
+        Private bWillRetainFlag As Boolean
+        Private bWillQosLevel As Byte
+        Private bWillFlagSet As Boolean
+        Private sWillTopicName As String
+        Private sWillPayload As String
+        Private bCleanStart As Boolean
+        Private oRetryTimer As Timer
+        Private ReadOnly oRetryLock As New Object
+        Private ReadOnly oTimerLock As New Object
 
         Public Event MqttMsgPublishReceived(sender As Object, e As MqttApplicationMessage)
         Public Event MqttBrokerConnected(sender As Object, connected As Boolean)
@@ -88,19 +106,49 @@ Namespace MQTTnet.Client
         End Property
 
         ''' <summary>
-        ''' Opens the connection and sends CONNECT. An empty user name sends no credentials. The
-        ''' will is sent only when bWillFlag is set and the topic is not empty.
+        ''' Opens the connection and sends CONNECT; returns the broker's return code, 0 when
+        ''' accepted. An empty user name sends no credentials. The will is sent only when bWillFlag
+        ''' is set and the topic is not empty.
         ''' </summary>
-        Public Sub Connect(sId As String, sUser As String, sPassword As String, bWillRetain As Boolean, bWillQos As Byte,
-                           bWillFlag As Boolean, sWillTopic As String, sWillMessage As String, bCleanSession As Boolean, iKeepAlivePeriod As Integer)
+        Public Function Connect(sId As String, sUser As String, sPassword As String, bWillRetain As Boolean, bWillQos As Byte,
+                           bWillFlag As Boolean, sWillTopic As String, sWillMessage As String, bCleanSession As Boolean, iKeepAlivePeriod As Integer) As Byte
             If bConnected Then Disconnect()
             sClientId = If(sId, "")
             iKeepAlive = Math.Max(0, Math.Min(iKeepAlivePeriod, 65535))
+            sUserName = sUser
+            sUserPassword = sPassword
+            bWillRetainFlag = bWillRetain
+            bWillQosLevel = bWillQos
+            bWillFlagSet = bWillFlag
+            sWillTopicName = sWillTopic
+            sWillPayload = sWillMessage
+            bCleanStart = bCleanSession
             bClosing = False
+            SyncLock oNewest
+                oNewest(NewestKey()) = Me
+            End SyncLock
+            Try
+                Dim bCode As Byte = Open()
+                If bCode <> 0 Then StartRetry()
+                Return bCode
+            Catch
+                StartRetry()
+                Throw
+            End Try
+        End Function
+
+        Private Function NewestKey() As String
+            Return sHost & ":" & iPort.ToString & "|" & sClientId
+        End Function
+
+        ''' <summary>
+        ''' One connection attempt with the settings Connect stored.
+        ''' </summary>
+        Private Function Open() As Byte
             Dim bV5 As Boolean = eVersion = MqttProtocolVersion.V500
-            Dim bWill As Boolean = bWillFlag AndAlso Not String.IsNullOrEmpty(sWillTopic)
-            Dim bUser As Boolean = Not String.IsNullOrEmpty(sUser)
-            Dim bPassword As Boolean = bUser AndAlso sPassword IsNot Nothing
+            Dim bWill As Boolean = bWillFlagSet AndAlso Not String.IsNullOrEmpty(sWillTopicName)
+            Dim bUser As Boolean = Not String.IsNullOrEmpty(sUserName)
+            Dim bPassword As Boolean = bUser AndAlso sUserPassword IsNot Nothing
 
             oTcp = New TcpClient()
             Try
@@ -119,8 +167,8 @@ Namespace MQTTnet.Client
                 End If
 
                 Dim bFlags As Integer = 0
-                If bCleanSession Then bFlags = bFlags Or &H2
-                If bWill Then bFlags = bFlags Or &H4 Or ((bWillQos And 3) << 3) Or If(bWillRetain, &H20, 0)
+                If bCleanStart Then bFlags = bFlags Or &H2
+                If bWill Then bFlags = bFlags Or &H4 Or ((bWillQosLevel And 3) << 3) Or If(bWillRetainFlag, &H20, 0)
                 If bPassword Then bFlags = bFlags Or &H40
                 If bUser Then bFlags = bFlags Or &H80
                 Dim oBody As New MqttWriter()
@@ -129,10 +177,10 @@ Namespace MQTTnet.Client
                 oBody.Str(sClientId)
                 If bWill Then
                     If bV5 Then oBody.Properties(Nothing)
-                    oBody.Str(sWillTopic).Str(sWillMessage)
+                    oBody.Str(sWillTopicName).Str(sWillPayload)
                 End If
-                If bUser Then oBody.Str(sUser)
-                If bPassword Then oBody.Str(sPassword)
+                If bUser Then oBody.Str(sUserName)
+                If bPassword Then oBody.Str(sUserPassword)
                 Send(PacketType.Connect, 0, oBody.ToArray())
 
                 oTcp.ReceiveTimeout = TIMEOUT_MS
@@ -142,7 +190,10 @@ Namespace MQTTnet.Client
                 Dim oAckReader As New MqttReader(oAck.Body)
                 oAckReader.Byte1()
                 Dim bCode As Byte = oAckReader.Byte1()
-                If bCode <> 0 Then Throw New IOException("Broker " & sHost & " refused the connection, return code " & bCode.ToString)
+                If bCode <> 0 Then
+                    Close()
+                    Return bCode
+                End If
             Catch
                 Close()
                 Throw
@@ -154,13 +205,49 @@ Namespace MQTTnet.Client
             oReaderThread.Start()
             If iKeepAlive > 0 Then oKeepAliveTimer = New Timer(AddressOf KeepAlive, Nothing, 1000, 1000)
             RaiseEvent MqttBrokerConnected(Me, True)
+            Return 0
+        End Function
+
+        Private Sub StartRetry()
+            SyncLock oTimerLock
+                If bClosing OrElse oRetryTimer IsNot Nothing Then Return
+                oRetryTimer = New Timer(AddressOf Retry, Nothing, RETRY_MS, RETRY_MS)
+            End SyncLock
+        End Sub
+
+        Private Sub StopRetry()
+            SyncLock oTimerLock
+                If oRetryTimer IsNot Nothing Then oRetryTimer.Dispose()
+                oRetryTimer = Nothing
+            End SyncLock
+        End Sub
+
+        Private Sub Retry(state As Object)
+            If Not Monitor.TryEnter(oRetryLock) Then Return
+            Try
+                Dim bNewest As Boolean
+                SyncLock oNewest
+                    bNewest = oNewest(NewestKey()) Is Me
+                End SyncLock
+                If bClosing OrElse bConnected OrElse Not bNewest Then
+                    StopRetry()
+                ElseIf Open() = 0 Then
+                    StopRetry()
+                    If bClosing Then Disconnect()
+                End If
+            Catch
+                ' Still unreachable; the timer tries again.
+            Finally
+                Monitor.Exit(oRetryLock)
+            End Try
         End Sub
 
         ''' <summary>
-        ''' Sends DISCONNECT and closes. No MqttBrokerConnected event follows.
+        ''' Sends DISCONNECT, closes and stops retrying. No MqttBrokerConnected event follows.
         ''' </summary>
         Public Sub Disconnect()
             bClosing = True
+            StopRetry()
             If bConnected Then
                 Try
                     Send(PacketType.Disconnect, 0, New Byte() {})
@@ -281,7 +368,10 @@ Namespace MQTTnet.Client
             Dim bWasConnected As Boolean = bConnected
             bConnected = False
             Close()
-            If bWasConnected AndAlso Not bClosing Then RaiseEvent MqttBrokerConnected(Me, False)
+            If bWasConnected AndAlso Not bClosing Then
+                RaiseEvent MqttBrokerConnected(Me, False)
+                StartRetry()
+            End If
         End Sub
 
         Private Sub Close()
