@@ -66,7 +66,16 @@ Public Class HS4Plugin
         oHSPI.HSEvent(eventType, parms)
     End Sub
 
+    ''' <summary>
+    ''' A script's call. HS4 scripts reach a plugin only through PluginFunction, so the property
+    ''' calls come as "PluginPropertyGet" {property} and "PluginPropertySet" {property, value}.
+    ''' </summary>
     Public Function PluginFunction(proc As String, parms As Object()) As Object
+        If proc = "PluginPropertyGet" Then Return oHSPI.PluginPropertyGet(CStr(parms(0)), parms.Skip(1).ToArray)
+        If proc = "PluginPropertySet" Then
+            oHSPI.PluginPropertySet(CStr(parms(0)), parms(1))
+            Return ""
+        End If
         Return oHSPI.PluginFunction(proc, parms)
     End Function
 

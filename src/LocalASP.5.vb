@@ -204,6 +204,7 @@ Partial Friend Class LocalASP
     Private Sub AcceptResourceEntry(ByVal sRow As String, ByVal sValue As String)
         ' row indexes gResourceEnabled directly. The flags are saved in order as "1;0;1".
         gResourceEnabled(CInt(sRow)) = sValue = "true"
+        gAnyResources = gResourceEnabled.Contains(True)
         Dim sEnabled(gResourceEnabled.Length - 1) As Object
 
         For i As Integer = 0 To gResourceEnabled.Length - 1

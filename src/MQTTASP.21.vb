@@ -82,6 +82,8 @@ Partial Friend Class MQTTASP
                 hs.SaveINISetting(GENERAL, sID, """" & If(sID = INFLUXTOKEN, CryptVBS(sValue, MQTT), sValue) & """", MQTT_INI_FILE)
                 Database.SetConnectionString()
                 MakeInfluxURI()
+                ' The write thread is started at start-up only when an address was set then.
+                If oInfluxQueueWaiting Is Nothing Then StartInfluxWriteThread()
                 If gInfluxIP <> "" Then Database.CreateInflux()
             Case INFLUXFIELDFORMAT, INFLUXFIELDS, DEVICEHISTORYALL
                 If sID = INFLUXFIELDS Then

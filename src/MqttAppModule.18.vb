@@ -329,7 +329,7 @@ Partial Module MqttAppModule
 							' A relationship count of 1 is taken as the parent having only this
 							' feature left, so the whole device is deleted. Its receive entries
 							' are unmapped and saved as not accepted.
-							If hs.GetPropertyByRef(iRefy, EProperty.Relationship).Count = 1 Then 'Delete the device
+							If hs.GetPropertyByRef(iRefy, EProperty.AssociatedDevices).Count = 1 Then 'Delete the device
 								hs.DeleteFeature(iRefx) '2.11.0.8
 								key = ""
 								If MQTTReceiveRefDictionary.ContainsKey(iRefy) Then

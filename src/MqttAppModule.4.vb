@@ -58,7 +58,9 @@ Partial Module MqttAppModule
                     RegisterEvents(4)
                 End If
                 TagLine = "3"
-                For z As Integer = 0 To gMQTTBroker.Length - 1
+                ' Brokers added or removed while running are taken up once the per-broker arrays
+                ' below follow oMQTTClient.
+                For z As Integer = 0 To Math.Min(gMQTTBroker.Length, gConnectedToMQTTBroker.Length) - 1
                     TagLine = "4"
                     ' An empty host leaves that broker slot unused; gDisconnect skips all
                     ' connection attempts.

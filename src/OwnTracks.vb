@@ -2,6 +2,8 @@ Imports System.Text
 
 Public Class OwnTracks
     Dim MyPageId As String
+    ' The reply postBackProcThread leaves for the page's next poll.
+    Dim sPageRefresh As String = ""
     Public Sub New(pagename As String)
         MyPageId = "?"
     End Sub
@@ -37,7 +39,7 @@ Public Class OwnTracks
         Return stb.ToString
     End Function
     Function postBackProc(page As String, data As String, user As String, userRights As Integer) As String
-        Dim ret As String = ""
+        Dim ret As String = Threading.Interlocked.Exchange(sPageRefresh, "")
 
         Return ret
     End Function
@@ -54,6 +56,7 @@ Public Class OwnTracks
         stb.Append(",")
         stb.Append("""true""")
         stb.Append("]")
+        sPageRefresh = stb.ToString
 
     End Sub
 

@@ -431,6 +431,8 @@ Class SerialDevice
                     End If
                 Next
             Catch ex As Exception
+                ' Closing the port ends a read that waits.
+                If Not bOpen OrElse oStream IsNot oStreamRead Then Exit While
                 hsWritelogEx(PLUGIN_NAME, "Serial read " & sPort, ex)
                 Thread.Sleep(1000)
             End Try

@@ -13,8 +13,8 @@ Imports HomeSeer.PluginSdk.Devices.Controls
 ''' brightness on its own topic, "#RRGGBB" on /col and JSON on /api. Segments, effects, palettes,
 ''' scrolling text and playlists use the JSON API over HTTP when the Local page knows the light's
 ''' IP (WLEDIPDictionary), and /api otherwise. Sources are "wled/&lt;name&gt;/&lt;node&gt;:&lt;key&gt;",
-''' segment sources "wled/&lt;name&gt;/&lt;index&gt;/&lt;node&gt;:&lt;key&gt;" with index 1 for the
-''' segment of id 0.
+''' segment sources "wled/&lt;name&gt;/&lt;index&gt;/&lt;node&gt;:&lt;key&gt;" for the segment of that
+''' id (segment 0 is the light itself).
 ''' </summary>
 Public Class WLED
 
@@ -56,7 +56,7 @@ Public Class WLED
             Dim sValue As String = sCommand
             If oMQTT.GetVGP.ContainsKey(sCommand) Then sValue = oMQTT.GetVGP(sCommand).HSValue.ToString
             Dim sSegment As String = ""
-            If arrTopic.Length = 4 AndAlso IsNumeric(arrTopic(2)) Then sSegment = """id"":" & (CInt(arrTopic(2)) - 1).ToString & ","
+            If arrTopic.Length = 4 AndAlso IsNumeric(arrTopic(2)) Then sSegment = """id"":" & CInt(arrTopic(2)).ToString & ","
 
             Dim sSet As String
             Select Case sElement

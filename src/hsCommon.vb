@@ -173,7 +173,7 @@ Module hsCommon
                                 For Each s As String In asDirectory
                                     ' Only dated folders hold a Config.zip; the staging folder "temp" is newer than each.
                                     If File.Exists(s & slash & "Config.zip") Then
-                                        Dim fi As FileInfo = New FileInfo(s)
+                                        Dim fi As DirectoryInfo = New DirectoryInfo(s)
                                         Dim dt As DateTime = fi.CreationTime
                                         If dt > dtLast Then
                                             dtLast = dt

@@ -70,6 +70,7 @@ Module Program
     Private Sub Answer(oContext As HttpListenerContext)
         Dim sReply As String = ""
         Dim bFile As Byte() = Nothing
+        Dim bStop As Boolean = False
         Dim sType As String = "text/plain"
         Dim iStatus As Integer = 200
         Try
@@ -138,7 +139,7 @@ Module Program
                     Case "POST /function"
                         ' {"proc":"Name","parms":[...]}, as a script calls the plugin.
                         Dim oBody As JObject = JObject.Parse(sBody)
-                        Dim oParms As Object() = If(oBody("parms") Is Nothing, {}, oBody("parms").Select(Function(t) CObj(CStr(t))).ToArray)
+                        Dim oParms As String() = If(oBody("parms") Is Nothing, {}, oBody("parms").Select(Function(t) CStr(t)).ToArray)
                         sReply = JsonConvert.SerializeObject(oPlugin.PluginFunction(CStr(oBody("proc")), oParms))
                         sType = "application/json"
                     Case "POST /action"
@@ -159,8 +160,9 @@ Module Program
                     Case "GET /log"
                         sReply = String.Join(vbLf, hs.GetLog())
                     Case "POST /shutdown"
+                        ' The plugin is stopped once this answer is sent.
                         sReply = "OK"
-                        oStopped.Set()
+                        bStop = True
                     Case Else
                         iStatus = 404
                 End Select
@@ -173,10 +175,12 @@ Module Program
             Dim bReply As Byte() = If(bFile, Encoding.UTF8.GetBytes(If(sReply, "")))
             oContext.Response.StatusCode = iStatus
             oContext.Response.ContentType = sType & If(bFile Is Nothing, "; charset=utf-8", "")
+            oContext.Response.ContentLength64 = bReply.Length
             oContext.Response.OutputStream.Write(bReply, 0, bReply.Length)
             oContext.Response.Close()
         Catch
         End Try
+        If bStop Then oStopped.Set()
     End Sub
 
 End Module

@@ -266,6 +266,8 @@ Namespace HomeSeer.PluginSdk
             SyncLock oLock
                 lScriptCalls.Add(New ScriptCall With {.Script = scr, .Func = func, .Param = param})
             End SyncLock
+            Dim sParam As String = If(TypeOf param Is Array, String.Join(",", CType(param, Array).Cast(Of Object)), CStr(param))
+            WriteLog(ELogType.Info, "Run script " & scr & " " & func & "(" & sParam & ")", "HomeSeer", "")
             Dim oScript As Func(Of String, String, Object, Object) = ScriptFunction
             If oScript Is Nothing Then Return Nothing
             Return oScript(scr, func, param)

@@ -12,8 +12,10 @@ Imports Xunit
 ''' </summary>
 <Collection("Plugin")>
 Public Class CloudTests
+    Implements IDisposable
 
     Private ReadOnly F As PluginFixture
+    Private ReadOnly lAdded As New List(Of String)
 
     Public Sub New(fixture As PluginFixture)
         F = fixture
@@ -39,15 +41,19 @@ Public Class CloudTests
     ''' <summary>Adds an HTTP row for sAddress with the page's fields (letter + row = value) and waits until it exists.</summary>
     Private Function AddRow(sAddress As String, ParamArray asFields() As String) As String
         Dim sRow As String = MqttAppModule.HttpURLDictionary.Count.ToString
+        lAdded.Add(sAddress)
         Post({"C" & sRow & "=" & sAddress}.Concat(asFields.Select(Function(s) s.Substring(0, 1) & sRow & s.Substring(1))).ToArray)
         Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.HttpURLDictionary.ContainsKey(sRow) AndAlso MqttAppModule.HttpURLDictionary(sRow).HttpIPRaw = sAddress))
         Return sRow
     End Function
 
-    Private Sub RemoveRow(sAddress As String)
-        Dim sRow As String = MqttAppModule.HttpURLDictionary.FirstOrDefault(Function(kv) kv.Value.HttpIPRaw = sAddress).Key
-        If sRow IsNot Nothing Then Post("C" & sRow & "=")
-        PluginFixture.WaitFor(Function() Not MqttAppModule.HttpURLDictionary.Values.Any(Function(o) o.HttpIPRaw = sAddress))
+    ''' <summary>The rows a test added are cleared on the page again, which stops them.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each sAddress As String In lAdded
+            Dim sRow As String = MqttAppModule.HttpURLDictionary.FirstOrDefault(Function(kv) kv.Value.HttpIPRaw = sAddress).Key
+            If sRow IsNot Nothing Then Post("C" & sRow & "=")
+            PluginFixture.WaitFor(Function() Not MqttAppModule.HttpURLDictionary.Values.Any(Function(o) o.HttpIPRaw = sAddress))
+        Next
     End Sub
 
     Private Shared Function Payload(sSource As String) As String
@@ -68,7 +74,6 @@ Public Class CloudTests
             AddRow("http://127.0.0.1:" & iPort, "D=500", "T=/state")
             Assert.True(PluginFixture.WaitFor(Function() Payload("URL/127.0.0.1-" & iPort & ".GET:temperature") = "21.5" AndAlso Payload("URL/127.0.0.1-" & iPort & ".GET:mode") = "auto"))
             Assert.True(MqttAppModule.MQTTReceiveDictionary.ContainsKey("URL/127.0.0.1-" & iPort & ":Control"))
-            RemoveRow("http://127.0.0.1:" & iPort)
         End Using
     End Sub
 
@@ -84,7 +89,6 @@ Public Class CloudTests
             Assert.True(PluginFixture.WaitFor(Function() oServer.Received.Any(Function(r) r.Method = "POST" AndAlso r.Body = "mode=heat&ref=" & oControl.Ref)))
             Assert.True(F.Plugin.HandleAction(1, "URL/127.0.0.1:" & iPort & "/lamp=on"))
             Assert.True(PluginFixture.WaitFor(Function() oServer.Held("/lamp") = "{""on"":""""}"))
-            RemoveRow(sAddress)
         End Using
     End Sub
 
@@ -108,9 +112,6 @@ Public Class CloudTests
             Assert.True(PluginFixture.WaitFor(Function() Payload("URL/127.0.0.1-" & iUdp & ".UDP") = "door=open"))
             Assert.True(PluginFixture.WaitFor(Function() Payload("URL/127.0.0.1-" & iTcp & ".TCP:window") = "closed"))
             Assert.True(PluginFixture.WaitFor(Function() Payload("URL/127.0.0.1-" & iWs & ".WS:alarm") = "armed"))
-            RemoveRow("127.0.0.1:" & iUdp)
-            RemoveRow("127.0.0.1:" & iTcp)
-            RemoveRow("ws://127.0.0.1:" & iWs)
         End Using
     End Sub
 
@@ -127,7 +128,6 @@ Public Class CloudTests
             ' The page's "New JWT" button takes another token.
             Post("b" & sRow & "=")
             Assert.True(PluginFixture.WaitFor(Function() oServer.Tokens.Count = 2 AndAlso oRow.JWT = oServer.Tokens.Last))
-            RemoveRow("http://127.0.0.1:" & iPort)
         End Using
     End Sub
 
@@ -144,7 +144,6 @@ Public Class CloudTests
             Control(iRef, 1)
             Assert.True(PluginFixture.WaitFor(Function() oServer.Received.Any(Function(r) r.Method = "PUT" AndAlso r.Path = "/devices/outlet")))
             Assert.StartsWith("{""deviceGid"":4711,""outletOn"":true", oServer.Received.Last(Function(r) r.Method = "PUT").Body)
-            RemoveRow("http://127.0.0.1:" & iPort)
         End Using
     End Sub
 
@@ -155,7 +154,7 @@ Public Class CloudTests
         Using oApi As New VoiceMonkeyApi(iPort) With {.Authorization = "tok_sec"}
             Post("K=tok", "L=sec")
             Assert.True(PluginFixture.WaitFor(Function() VoiceMonkey.gVoiceMonkeyThreadActive))
-            F.Plugin.PluginFunction("SendVoiceMonkey", {"kitchen", "Dinner is ready"})
+            F.Plugin.PluginFunction("SendVoiceMonkey", New String() {"kitchen", "Dinner is ready"})
             F.Plugin.HandleAction(1, "voicemonkey/hall=Door open")
             MqttAppModule.SendMQTTInternal("voicemonkey/porch", "{""announcement"":""Tom & Jerry"",""language"":""en-GB""}")
             Assert.True(PluginFixture.WaitFor(Function() oApi.Announcements.Count = 3, 30000))
@@ -224,7 +223,6 @@ Public Class CloudTests
             Assert.Equal(iCount, oServer.Received.Count)
             Control(iRef, Int32.MaxValue)
             Assert.True(PluginFixture.WaitFor(Function() oServer.Received.Count > iCount))
-            RemoveRow("http://127.0.0.1:" & iPort)
         End Using
     End Sub
 

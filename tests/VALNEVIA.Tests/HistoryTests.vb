@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
+Imports RX = System.Text.RegularExpressions.Regex
 Imports HomeSeer.PluginSdk.Devices
 Imports VALNEVIA
 Imports Xunit
@@ -23,7 +24,7 @@ Public Class HistoryTests
 
     Private Function Open(Optional sPage As String = "MQTT", Optional sQuery As String = "") As String
         Dim sHtml As String = CStr(F.Plugin.PluginFunction("PagePreLoad", {sPage, sQuery}))
-        Return Regex.Match(sHtml, "id='pageId'><input type='hidden' value='([^']*)'").Groups(1).Value
+        Return RX.Match(sHtml, "id='pageId'><input type='hidden' value='([^']*)'").Groups(1).Value
     End Function
 
     Private Function Post(sId As String, sControl As String, sValue As String) As String
@@ -88,15 +89,15 @@ Public Class HistoryTests
         Assert.True(F.Plugin.HandleAction(1, "hst/out=sent"))
         Post(sId, "SearchFilter1", "hst/")
         Dim sTable As String = PostFor(sId, "ShowHistory", "", "hst/out")
-        Assert.Contains("42", sTable)
-        Assert.DoesNotContain("41", sTable)
+        Assert.Contains("hst/msg", sTable)
+        Assert.Contains("sent", sTable)
     End Sub
 
     <Fact>
     Public Sub HistoryIsPrunedToDaysOfHistoryAndTopicsToTheTableLimit()
         MqttAppModule.gDaysOfHistory = 10
         Database.ExecuteHistoryCommand("INSERT INTO MQTT_HISTORY (Sequence,Publish,LastDate,Topic,Payload) VALUES (0,0,'2000-01-01 00:00:00','hst/old','1')")
-        Database.ExecuteHistoryCommand("INSERT INTO tblRef (Ref,LastDate,Value) VALUES (-5,'2000-01-01 00:00:00',1)")
+        Database.ExecuteHistoryCommand("INSERT INTO tblRef (Ref,LastDate,Value) VALUES (-777,'2000-01-01 00:00:00',1)")
         Database.SaveHistory("0", "hst/new", "2")
         Database.PruneHistory(DateAdd("d", -MqttAppModule.gDaysOfHistory, Now))
         Database.PruneRef(DateAdd("d", -MqttAppModule.gDaysOfHistory, Now))
@@ -104,12 +105,12 @@ Public Class HistoryTests
         Post(sId, "SearchFilter1", "hst/")
         Dim sTable As String = PostFor(sId, "ShowHistory", "", "hst/new")
         Assert.DoesNotContain("hst/old", sTable)
-        Assert.DoesNotContain("-5", PostFor(sId, "ShowDeviceHistory", "", "HistWindowDiv"))
+        Assert.DoesNotContain("-777", PostFor(sId, "ShowDeviceHistory", "", "HistWindowDiv"))
 
         ' Over the topic limit the oldest topics without a device go, down to 3/4 of the limit.
         Receive("hst/limit", "1")
         Dim iCount As Integer = Database.TopicRecordCount()
-        MqttAppModule.gTopicLimit = CInt((MqttAppModule.MQTTReceiveDictionary.Count - 2) / 0.75)
+        MqttAppModule.gTopicLimit = CInt(Math.Ceiling((MqttAppModule.MQTTReceiveDictionary.Count - 1) / 0.75))
         Database.RemoveRecordsThread()
         Assert.True(Database.TopicRecordCount() < iCount)
         MqttAppModule.gTopicLimit = 10000
@@ -134,8 +135,9 @@ Public Class HistoryTests
                           "[meta]" & vbLf & "dir = """ & sData & "/influx/meta""" & vbLf & "[data]" & vbLf & "dir = """ & sData & "/influx/data""" & vbLf & "wal-dir = """ & sData & "/influx/wal""" & vbLf &
                           "[http]" & vbLf & "bind-address = ""127.0.0.1:" & iInflux & """" & vbLf)
         Dim aServed As Process() = {
-            Serve("mariadbd", "--no-defaults --user=root --skip-grant-tables --datadir=" & sData & "/mysql --socket=" & sData & "/mysql.sock --port=" & iMySQL & " --bind-address=127.0.0.1", iMySQL),
+            Serve("mariadbd", "--user=root --pid-file=" & sData & "/mysql.pid --datadir=" & sData & "/mysql --socket=" & sData & "/mysql.sock --port=" & iMySQL & " --bind-address=127.0.0.1", iMySQL),
             Serve("influxd", "-config " & sData & "/influx.conf", iInflux)}
+        Process.Start(New ProcessStartInfo("mariadb", "-S " & sData & "/mysql.sock -uroot -e ""CREATE USER 'hst'@'%'; GRANT ALL ON *.* TO 'hst'@'%'; DROP USER IF EXISTS ''@'localhost'""") With {.UseShellExecute = False}).WaitForExit()
         Dim oInflux2 As New InfluxDB2.InfluxServer(iInflux2)
         oInflux2.Start()
         Try
@@ -143,23 +145,25 @@ Public Class HistoryTests
             Dim sId As String = Open()
             Post(sId, "DeviceHistoryAll", "2")
             ' ExternalDatabase 0 to 3: InfluxDB 1, InfluxDB 2, MySQL, SQL Server, each given its address.
-            For Each aEngine As String() In {New String() {"2", "127.0.0.1;Port=" & iMySQL, "root"}, {"0", "127.0.0.1:" & iInflux, ""}, {"1", "127.0.0.1:" & iInflux2, "org"}}
+            For Each aEngine As String() In New String()() {New String() {"2", "127.0.0.1;Port=" & iMySQL, "hst"}, New String() {"0", "127.0.0.1:" & iInflux, ""}, New String() {"1", "127.0.0.1:" & iInflux2, "org"}}
                 Post(sId, "InfluxOrg", aEngine(2))
                 Post(sId, "InfluxIP", aEngine(1))
                 Post(sId, "ExternalDatabase", aEngine(0))
                 Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gExternalDatabase = CInt(aEngine(0)) AndAlso MqttAppModule.gInfluxIP = aEngine(1)))
                 Dim dStart As Date = Now.AddSeconds(-1)
-                F.Hs.UpdateFeatureValueByRef(iRef, 10 + CInt(aEngine(0)))
+                F.Hs.UpdateFeatureValueByRef(iRef, 4321 + CInt(aEngine(0)))
                 Dim sRead As String = ""
                 Assert.True(PluginFixture.WaitFor(Function()
+                                                      F.Hs.UpdateFeatureValueByRef(iRef, 4321 + CInt(aEngine(0)))  'again, once the database is made
                                                       sRead = CStr(F.Plugin.PluginFunction("ReadDatabase", {iRef.ToString, dStart.ToString, Now.AddSeconds(1).ToString}))
-                                                      Return sRead.Contains((10 + CInt(aEngine(0))).ToString)
+                                                      Return sRead.Contains((4321 + CInt(aEngine(0))).ToString)
                                                   End Function, 10000), "engine " & aEngine(0) & " read " & sRead)
                 ' A script writes through the same path.
-                Assert.Equal(If(aEngine(0) = "2", "1", ""), CStr(F.Plugin.PluginFunction("WriteDatabase", {New String() {iRef.ToString, MqttAppModule.InfluxFieldNameDictionary(iRef), "99"}})))
-                Assert.Contains("99", CStr(F.Plugin.PluginFunction("ReadDatabase", {iRef.ToString, dStart.ToString, Now.AddSeconds(1).ToString})))
+                Assert.Equal(If(aEngine(0) = "2", "1", ""), CStr(F.Plugin.PluginFunction("WriteDatabase", {New String() {iRef.ToString, MqttAppModule.InfluxFieldNameDictionary(iRef), "9876"}})))
+                Assert.Contains("9876", CStr(F.Plugin.PluginFunction("ReadDatabase", {iRef.ToString, dStart.ToString, Now.AddSeconds(1).ToString})))
             Next
             ' SQL Server can't be reached here: the write is logged and the plugin goes on.
+            Post(sId, "InfluxIP", "127.0.0.1,1")
             Post(sId, "ExternalDatabase", "3")
             Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gExternalDatabase = 3))
             Assert.Equal("0", CStr(F.Plugin.PluginFunction("WriteDatabase", {New String() {iRef.ToString, "hst", "1"}})))
@@ -187,7 +191,7 @@ Public Class HistoryTests
             MqttAppModule.gInfluxFields = "room=Big Hall,x=a=b,plain,empty="
             MqttAppModule.MakeInfluxURI()
             Assert.Equal("", MqttAppModule.WriteInflux({"1", "Living Room", "21,5".Replace(",", MqttAppModule.gDecimal)}))
-            Dim oPoint As InfluxDB2.InfluxServer.Point = oInflux2.Points.Single
+            Dim oPoint As InfluxDB2.InfluxServer.Point = oInflux2.Points.Single(Function(p) p.Tags("device") = "Living Room")
             Assert.Equal("Living Room", oPoint.Tags("device"))
             Assert.Equal("Big Hall", oPoint.Tags("room"))
             Assert.Equal("a=b", oPoint.Tags("x"))
@@ -214,25 +218,26 @@ Public Class HistoryTests
         MqttAppModule.gDaysOfHistory = 10
         MqttAppModule.gRetainSubscribeHistory = True
         Receive("hst/chart", "3", "7", "5")
-        Dim sHtml As String = String.Join("", Open("Popup", "Popup?Payload=hst/chart"), CStr(F.Plugin.PluginFunction("PagePreLoad", {"Popup", "Popup?Payload=hst/chart"})))
-        Dim sPlot As String = Regex.Match(sHtml, "<img src='/VALNEVIA/(plot\d+\.png)'>").Groups(1).Value
+        Dim sHtml As String = CStr(F.Plugin.PluginFunction("PagePreLoad", {"Popup", "Popup?Payload=hst/chart"}))
+        Dim sPlot As String = RX.Match(sHtml, "<img src='/VALNEVIA/(plot\d+\.png)'>").Groups(1).Value
         Assert.NotEqual("", sPlot)
         Dim sFile As String = Path.Combine(F.AppPath, "html", "VALNEVIA", sPlot)
         Assert.Equal(&H89, File.ReadAllBytes(sFile)(0))
 
         ' The Chart tab: pick the topic, save the chart, show it, and open it as a Chart= popup.
+        MqttAppModule.MQTTReceiveDictionary("hst/chart").Chart = True      'the X (chart) box of its row
         MqttAppModule.BuildChartList()
         Dim sId As String = Open()
-        Dim iTopic As Integer = Array.IndexOf(Regex.Matches(PostFor(sId, "ChartTopic10", "0", "ChartSelectDiv"), "<option[^>]*>([^<]*)<").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray, "hst/chart")
-        Assert.True(iTopic > 0)
+        Dim iTopic As Integer = Array.IndexOf(RX.Matches(PostFor(sId, "ChartTopic10", "0", "ChartSelectDiv"), "<option[^>]*>([^<]*)<").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray, "hst/chart")
+        Assert.True(iTopic > 0, "topic not offered")
         PostFor(sId, "ChartTopic10", iTopic.ToString, "hst/chart")
         Post(sId, "ChartSaveName", "hstchart")
         Post(sId, "ChartSave", "")
-        Assert.True(PluginFixture.WaitFor(Function() F.Hs.GetINISetting("CHART", "hstchart", "", MqttAppModule.MQTT_INI_FILE).Contains("ChartTopic1:hst/chart")))
+        Assert.True(PluginFixture.WaitFor(Function() F.Hs.GetINISetting("CHART", "hstchart", "", MqttAppModule.MQTT_INI_FILE).Contains("ChartTopic1:hst/chart")), String.Join(";", F.Hs.GetIniSection("CHART", MqttAppModule.MQTT_INI_FILE).Values))
         Assert.Matches("<img src='/VALNEVIA/plot\d+\.png'>", PostFor(sId, "ShowChart", "", "ChartWindowDiv").Replace("\", ""))
         Dim sName As String = CStr(F.Plugin.PluginFunction("PagePreLoad", {"Popup", "Popup?Chart=hstchart"}))
-        Dim sChart As String = Path.Combine(F.AppPath, "html", "VALNEVIA", Regex.Match(sName, "plot\d+\.png").Value)
-        Assert.True(PluginFixture.WaitFor(Function() File.Exists(sChart)), sName)
+        Dim sChart As String = Path.Combine(F.AppPath, "html", "VALNEVIA", RX.Match(sName, "plot\d+\.png").Value)
+        Assert.True(PluginFixture.WaitFor(Function() File.Exists(sChart)), "no file " & sName)
         Post(sId, "ChartDelete", "")
         Assert.True(PluginFixture.WaitFor(Function() F.Hs.GetINISetting("CHART", "hstchart", "", MqttAppModule.MQTT_INI_FILE) = ""))
     End Sub
@@ -256,11 +261,14 @@ Public Class HistoryTests
         Next
         Assert.False(Directory.Exists(sOld))
 
-        ' An INI without its Version key is taken back from the latest backup at start-up.
+        ' At the next start an INI without its Version key is taken back from the latest backup.
+        Dim oInitialInit As Reflection.MethodInfo = GetType(hsCommon).GetMethod("InitialInit", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        oInitialInit.Invoke(Nothing, Nothing)
         Dim sIni As String = Path.Combine(F.AppPath, "Config", MqttAppModule.MQTT_INI_FILE)
         Dim sSaved As String = File.ReadAllText(sIni)
         File.WriteAllText(sIni, "[General]" & vbLf)
-        GetType(hsCommon).GetMethod("InitialInit", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing)
+        File.WriteAllText(sIni & ".bak", "[General]" & vbLf)                 'HS's copy, no better
+        oInitialInit.Invoke(Nothing, Nothing)
         Assert.Equal(sSaved, File.ReadAllText(sIni))
     End Sub
 

@@ -159,6 +159,18 @@ Public Class MessageTests
         o.Topic = "mtpub/lamp"
         Receive("mtpub/lamp", "")
         Expect("mtpub/lamp=3")
+        ' String changes, and controls that HomeSeer logs, are published when their bit is set.
+        o.ChangeType = MyChange.evString
+        o.Template = "$$STRING:"
+        MqttAppModule.RegisterEvents(2)
+        F.Hs.UpdateFeatureValueStringByRef(iRef, "bright")
+        Expect("mtpub/lamp=bright")
+        o.ChangeType = MyChange.evLog
+        o.Template = "$$VALUE:"
+        MqttAppModule.LogDeviceDictionary.Add("lamp", iRef)
+        MqttAppModule.RegisterEvents(3)
+        F.Hs.SendControlForFeatureByValue(iRef, 9)
+        Expect("mtpub/lamp=9")
     End Sub
 
     <Fact>
@@ -246,12 +258,54 @@ Public Class MessageTests
     End Sub
 
     <Fact>
-    Public Sub CsvTopicListIsIndexedByTheControlValue()
+    Public Sub RampStepsToTheTargetAtTheRateDevicesPace()
+        Receive("mt/ramp", "{""brightness"":0}")
+        Dim o As MqttReport = Report("mt/ramp:brightness")
+        Dim iRate As Integer = F.Hs.CreateDevice(DeviceFactory.CreateDevice("Other").WithName("rate").PrepareForHs())
+        F.Hs.UpdateFeatureValueByRef(iRate, 1)
+        o.StatusType = StatusTypes.Ramp
+        o.Topic = "mtcmd/ramp"
+        o.Template = "$$VALUE:"
+        o.RefList = iRate.ToString
+        Control(o.Ref, 3)
+        Expect("mtcmd/ramp=0")
+        Expect("mtcmd/ramp=1")
+        Expect("mtcmd/ramp=2")
+        Expect("mtcmd/ramp=3")
+    End Sub
+
+    <Fact>
+    Public Sub GroupMemberControlPublishesTheWholeGroup()
+        Dim o As MqttReport = Associate("mt/group", "0,0,0", StatusTypes.ColorHSB, "mtcmd/group")
+        Dim iDevice As Integer = hsCommon.GetDeviceRefWithFeature(o.Ref)
+        Dim aMembers(2) As Integer
+        For i As Integer = 0 To 2
+            aMembers(i) = F.Hs.CreateFeatureForDevice(FeatureFactory.CreateFeature("Other").WithName("part" & i).PrepareForHsDevice(iDevice))
+            Dim oExtra As New PlugExtraData
+            oExtra.AddNamed("hsb", o.Ref.ToString)
+            F.Hs.UpdatePropertyByRef(aMembers(i), EProperty.PlugExtraData, oExtra)
+            F.Hs.UpdateFeatureValueByRef(aMembers(i), 100)
+        Next
+        o.RefList = String.Join(",", aMembers)
+        Control(aMembers(0), 120)
+        Expect("mtcmd/group=120,100,100")
+    End Sub
+
+    <Fact>
+    Public Sub CommandsPickTheirTopicAndRoute()
+        ' A CSV topic list is indexed by the control value, the first topic when out of range.
         Dim o As MqttReport = Associate("mt/scene", "0", StatusTypes.CSV, "mtcmd/scene/a;mtcmd/scene/b", "$$VALUE:")
         MqttAppModule.CommandControllableDevice(o, "go", 1)
         Expect("mtcmd/scene/b=go")
         MqttAppModule.CommandControllableDevice(o, "go", 5)
         Expect("mtcmd/scene/a=go")
+        ' A sign gets its row, colour, duration and text as one JSON message.
+        Dim oSign As MqttReport = Associate("mt/sign", "x", StatusTypes.Sign, "mtcmd/sign")
+        Dim uSign As Sign = oSign.Sign
+        uSign.Text = "Hi"
+        oSign.Sign = uSign
+        MqttAppModule.CommandControllableDevice(oSign, "2")
+        Expect("mtcmd/sign={""row"":2,""color"":""FFFFFF"",""duration"":65535,""text"":""Hi""}")
     End Sub
 
 End Class

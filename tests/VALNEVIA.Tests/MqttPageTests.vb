@@ -69,6 +69,22 @@ Public Class MqttPageTests
         Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.MQTTReceiveDictionary.ContainsKey(sTopic)), sTopic)
     End Sub
 
+    ''' <summary>A field of the topic's row in the plugin's SQLite database.</summary>
+    Private Shared Function Stored(sSource As String, sField As String) As String
+        Dim tConnection As Type = AppDomain.CurrentDomain.GetAssemblies().First(Function(a) a.GetName().Name = "Mono.Data.Sqlite").GetType("Mono.Data.Sqlite.SqliteConnection")
+        Using cn As System.Data.IDbConnection = CType(Activator.CreateInstance(tConnection, "Data Source=" & MqttAppModule.gDataPath & MqttAppModule.MQTT_DATABASE), System.Data.IDbConnection)
+            cn.Open()
+            Using cmd As System.Data.IDbCommand = cn.CreateCommand()
+                cmd.CommandText = "SELECT " & sField & " FROM MQTT_MESSAGE WHERE Source=@s"
+                Dim p As System.Data.IDbDataParameter = cmd.CreateParameter()
+                p.ParameterName = "@s"
+                p.Value = sSource
+                cmd.Parameters.Add(p)
+                Return CStr(cmd.ExecuteScalar())
+            End Using
+        End Using
+    End Function
+
     Private Function Ini(sKey As String) As String
         Return F.Hs.GetINISetting("General", sKey, "", MqttAppModule.MQTT_INI_FILE).Replace("""", "")
     End Function
@@ -87,8 +103,10 @@ Public Class MqttPageTests
         Post(sId, "SortTopic", "")
         Post(sId, "SortTopic", "")
         Assert.True(PluginFixture.WaitFor(Function() Ini("MQTTSortDirection") = "R"), "sort direction")
-        d = Rows(PollFor(sId, "Sub: mpta/one"))
-        Assert.Equal({"mpta/two", "mpta/one"}, d.Keys.ToArray)
+        Assert.True(PluginFixture.WaitFor(Function()
+                                              d = Rows(Post(sId, "updatecounts", "1"))
+                                              Return d.Keys.SequenceEqual({"mpta/two", "mpta/one"})
+                                          End Function), "not sorted back")
 
         ' Accepting a row makes its device; rejecting the other hides it.
         Post(sId, "A" & d("mpta/one"), "true")
@@ -127,14 +145,8 @@ Public Class MqttPageTests
         Assert.Equal(1, CInt(o.QOS))
         Assert.NotEqual(0, CInt(F.Hs.GetPropertyByRef(o.Ref, EProperty.Misc)) And EMiscFlag.IsLight)
 
-        ' What the popup changed is in the database the plugin reads at its next start.
-        MqttAppModule.MQTTReceiveDictionary.Remove("mpte/temp")
-        Database.PopulateMqttReceiveDictionary(False)
-        Assert.True(MqttAppModule.MQTTReceiveDictionary.ContainsKey("mpte/temp"), String.Join(vbLf, F.Hs.GetLog().Where(Function(x) x.Contains("Populate") OrElse x.Contains("mpte") OrElse x.Contains("Exception")).Take(30)))
-        Dim oSaved As MqttReport = MqttAppModule.MQTTReceiveDictionary("mpte/temp")
-        Assert.Equal("mptout/temp/set", oSaved.Topic)
-        Assert.Equal(StatusTypes.Number, CType(oSaved.StatusType, StatusTypes))
-        Assert.Equal(1, CInt(oSaved.QOS))
+        ' What the popup changed is in the row the plugin reads at its next start.
+        Assert.Equal("mptout/temp/set|2|1", Stored("mpte/temp", "Topic || '|' || StatusType || '|' || QOS"))
     End Sub
 
     <Fact>

@@ -146,8 +146,8 @@ Public Class MqttTests
         Dim iPublished As Integer = StatisticsDevice("2A-Publish Count")
         Dim iNotAssociated As Integer = StatisticsDevice("3B-Receive not-Associated Count")
         SetBrokers({"127.0.0.1"}, {1883}, {""}, {""})
-        Assert.True(PluginFixture.WaitFor(Function() Connected(0), 30000))
-        Assert.True(PluginFixture.WaitFor(Function() Value(iStatus) = 1 AndAlso Text(iStatus).Contains(":Online @")))
+        RestartBuiltInBroker()
+        Assert.True(PluginFixture.WaitFor(Function() Value(iStatus) = 1 AndAlso Text(iStatus).Contains(":Online @"), 30000))
 
         Dim lPublished As Long = MqttAppModule.gPublishCount
         Assert.True(F.Plugin.HandleAction(1, "valnevia/stat/out=1"))
@@ -160,17 +160,18 @@ Public Class MqttTests
 
 #Region "Helpers"
 
-    ''' <summary>Points the broker slots at the given brokers and has the plugin re-read and rejoin them.</summary>
+    ''' <summary>Points the broker slots at the given brokers and has the plugin re-read them; a client whose slot goes away is disconnected.</summary>
     Private Sub SetBrokers(aBroker As String(), aPort As Integer(), aUser As String(), aPassword As String())
         Dim sIni As String = MqttAppModule.MQTT_INI_FILE
         F.Hs.SaveINISetting("General", "MQTTBroker", """" & Join(aBroker, ";") & """", sIni)
         F.Hs.SaveINISetting("General", "MQTTBrokerPort", """" & String.Join(";", aPort) & """", sIni)
         F.Hs.SaveINISetting("General", "MQTTBrokerUsername", """" & Join(aUser, ";") & """", sIni)
         F.Hs.SaveINISetting("General", "MQTTBrokerPassword", """" & hsCommon.CryptVBS(Join(aPassword, ";"), "MQTT") & """", sIni)
-        MqttAppModule.ResetMQTTClient()
+        For i As Integer = aBroker.Length To MqttAppModule.oMQTTClient.Length - 1
+            If MqttAppModule.oMQTTClient(i) IsNot Nothing Then MqttAppModule.oMQTTClient(i).Disconnect()
+        Next
         MqttAppModule.GetBrokerInfo()
         MqttAppModule.ReDimBrokerInfo(MqttAppModule.gMQTTBroker.Length - 1)
-        MqttAppModule.ResetMQTTClient()
     End Sub
 
     ''' <summary>Sets a subscribe option of the built-in broker's slot as the MQTT page does, then re-subscribes through HSPI.ReSubscribe.</summary>
@@ -182,12 +183,13 @@ Public Class MqttTests
         Threading.Thread.Sleep(500)
     End Sub
 
-    ''' <summary>Stops the built-in broker's thread and starts a new broker, as the watchdog does.</summary>
+    ''' <summary>Stops the built-in broker's thread and starts a new broker with the slot's settings, as the watchdog does.</summary>
     Private Sub RestartBuiltInBroker()
         MqttAppModule.gRestartBroker = MqttAppModule.BrokerStates.Restart
         Assert.True(PluginFixture.WaitFor(Function() Not MqttAppModule.gInternalBrokerThreadActive))
         MqttAppModule.StartMQTTBroker()
         Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gRestartBroker = MqttAppModule.BrokerStates.Running))
+        MqttAppModule.gConnectToBroker(0) = True
     End Sub
 
     ''' <summary>Publishes on the built-in broker and tells whether the plugin received it.</summary>

@@ -56,6 +56,7 @@ Public Class StartTests
             Try
                 Assert.True(PluginFixture.WaitFor(Function() File.Exists(sIni) AndAlso File.ReadAllText(sIni).Contains("Version="), 60000), "Shelly start-up did not complete")
                 Assert.False(File.Exists(Path.Combine(sApp, "Config", "zalreVex.ini")))
+                Assert.DoesNotContain("LASTTRIGGERS=", File.ReadAllText(sIni))
                 Using oWeb As New WebClient
                     Assert.Contains("tab-pane", oWeb.DownloadString(sUrl & "mcsShelly/-MQTT.html"))
                     oWeb.UploadString(sUrl & "shutdown", "")
