@@ -178,6 +178,7 @@ Public Class AirTouch
             ' names (sent only while connected), then checks once a second for up to 20 seconds.
             ' Only the first failed round is logged.
             While True
+                If Not bConnectedAirTouch Then ConnectAirTouch() : Threading.Thread.Sleep(1000)
                 ReadNames()
                 For icounter = 1 To 20
                     Threading.Thread.Sleep(1000)
@@ -248,7 +249,7 @@ Public Class AirTouch
         ' to even.
         Dim iValue As Integer = nValue
         Select Case sFeature
-            Case "ACMode"
+            Case "ACmode"
                 iACMode = iValue
             Case "Power"
                 ipowerMode = iValue

@@ -68,7 +68,7 @@ Class Epson
     ''' <remarks></remarks>
     Public Sub New(ByVal host As String, ByVal sPollIn As String, ByVal jDisconnect As Integer)
 
-        Dim iSeperator As Integer = InStr(host, ":  ")
+        Dim iSeperator As Integer = InStr(host, ":")
         sPoll = sPollIn
         iDisconnect = jDisconnect
         sHostRaw = host

@@ -298,6 +298,11 @@ Public Class HSPI
                             hsWritelog("branelorMQTT Debug", "SetIOMulti EpsonDictionary.Count " & EpsonDictionary.Count.ToString & ", Source=" & sPayload & " to IP " & sEpson(0) & ", Command " & sEpson(1) & ", inDictionary=" & EpsonDictionary.ContainsKey(sEpson(0)))
                             If EpsonDictionary.ContainsKey(sEpson(0)) = True Then
                                 EpsonDictionary(sEpson(0)).CommandEpson(sEpson(1), dVal, bNumber)
+                            Else
+                                ' A projector entered as host:port is keyed by that text but named by its host.
+                                For Each oOneEpson As Epson In EpsonDictionary.Values
+                                    If oOneEpson.Id = sEpson(0) Then oOneEpson.CommandEpson(sEpson(1), dVal, bNumber)
+                                Next
                             End If
                             Exit Sub
                         ElseIf sPayload.StartsWith("PowerView") = True Then

@@ -102,10 +102,10 @@ Public Class HomeAssistantDiscovery
                     End If
                 Else
                     If sPLOn <> "" Then
-                        vsp.Add("not " & sPLOn)
+                        vsp.Add(sPLOff)
                         vsp.Add(sPLOn)
                     Else
-                        vsp.Add("OFF")
+                        vsp.Add(sPLOff)
                         vsp.Add("TOGGLE")
                     End If
                 End If

@@ -67,6 +67,8 @@ Partial Friend Class MQTTASP
                 MakeInfluxURI()
                 Database.CreateInflux()
             Case INFLUXIP, INFLUXBUCKET, INFLUXTABLE, INFLUXORG, INFLUXTOKEN
+                ' The write thread is started at start-up only when an address was set then.
+                Dim bNoWrites As Boolean = (gInfluxIP = "")
                 Select Case sID
                     Case INFLUXIP
                         gInfluxIP = sValue
@@ -82,8 +84,7 @@ Partial Friend Class MQTTASP
                 hs.SaveINISetting(GENERAL, sID, """" & If(sID = INFLUXTOKEN, CryptVBS(sValue, MQTT), sValue) & """", MQTT_INI_FILE)
                 Database.SetConnectionString()
                 MakeInfluxURI()
-                ' The write thread is started at start-up only when an address was set then.
-                If oInfluxQueueWaiting Is Nothing Then StartInfluxWriteThread()
+                If bNoWrites AndAlso gInfluxIP <> "" Then StartInfluxWriteThread()
                 If gInfluxIP <> "" Then Database.CreateInflux()
             Case INFLUXFIELDFORMAT, INFLUXFIELDS, DEVICEHISTORYALL
                 If sID = INFLUXFIELDS Then

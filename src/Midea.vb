@@ -647,7 +647,8 @@ Public Class Midea
                     Dim procStartInfo As New ProcessStartInfo("sudo", gMideaFolder & programName & " " & args)
                     procStartInfo.UseShellExecute = False
                     procStartInfo.CreateNoWindow = True
-                    Process.Start(procStartInfo)
+                    procStartInfo.RedirectStandardOutput = True
+                    s = Process.Start(procStartInfo).StandardOutput.ReadToEnd
                 Catch ex As Exception
                     hsCommon.hsWritelogEx("branelorMQTT Debug", "StartProcess", ex)
                 End Try

@@ -364,7 +364,7 @@ Partial Module MqttAppModule
         Dim iParentRef As Integer
         If gArrOMGTopic IsNot Nothing Then
             For Each sOMGTopic As String In gArrOMGTopic
-                If sSourceKey.StartsWith(sOMGTopic) Then Exit Sub
+                If sOMGTopic <> "" AndAlso sSourceKey.StartsWith(sOMGTopic) Then Exit Sub
             Next
         End If
         ' sSourceKey must be a key of TasmotaDictionary, or the indexer throws

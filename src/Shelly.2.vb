@@ -712,9 +712,8 @@ Partial Public Class Shelly
         Dim oMQTT As New MqttReport
         MQTTReceiveDictionary.TryGetValue(sTopic, oMQTT)
 
-        ' Only ison and brightness are read; iBulbStatus(2), the ramp rate, keeps whatever value
-        ' was stored earlier.
-        For iIdx As Integer = 0 To 1
+        ' Reads ison, brightness and the ramp rate into iBulbStatus(0 to 2).
+        For iIdx As Integer = 0 To 2
             Dim oMQTTKey As New MqttReport
             If (MQTTReceiveDictionary.TryGetValue(sTopicStart & sControlKeys(iIdx), oMQTTKey)) Then
                 Dim iChildRef As Integer = oMQTTKey.Ref

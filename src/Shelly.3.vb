@@ -176,7 +176,7 @@ Partial Public Class Shelly
                                     iBulbStatus(1) = iValue
                                 End If
                             Case "ramprate"
-                                If iValue >= 0 AndAlso iValue < 5000 Then iBulbStatus(8) = iValue Else iBulbStatus(8) = 5000
+                                If iValue >= 0 AndAlso iValue < 5000 Then iBulbStatus(4) = iValue Else iBulbStatus(4) = 5000
                             Case Else
                                 Return False
                         End Select
@@ -232,7 +232,7 @@ Partial Public Class Shelly
                                 Case "effect"
                                     iBulbStatus(4) = iValue
                                 Case "ramprate"
-                                    If iValue >= 0 AndAlso iValue < 5000 Then iBulbStatus(8) = iValue Else iBulbStatus(8) = 5000
+                                    If iValue >= 0 AndAlso iValue < 5000 Then iBulbStatus(5) = iValue Else iBulbStatus(5) = 5000
                                 Case Else
                                     Return False
                             End Select

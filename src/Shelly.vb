@@ -178,7 +178,7 @@ Partial Public Class Shelly
                         Else
                             'Find the script id and check whether it is running
                             iIdx2 = InStrRev(sSubmit, ",", iIdx)
-                            If iIdx > 0 Then
+                            If iIdx2 > 0 Then
                                 iIdx3 = InStrRev(sSubmit, ":", iIdx2)
                                 If iIdx3 > 0 Then
                                     id = sSubmit.Substring(iIdx3, iIdx2 - iIdx3 - 1)

@@ -36,7 +36,7 @@ Partial Public Class Shelly
             ' message is dropped here. arrTopic needs at least two segments for this test.
             If (sType = "shellydimmer" OrElse sType = "shellydimmer2" OrElse sType = "ShellyVintage") AndAlso arrTopic(arrTopic.Length - 2) = "light" Then Return True
         End If
-        If sMode = "announce" OrElse sSubtopic = "announce" Then
+        If sMode = "announce" Then
             '[*shellies/device_id/announce{"mac":"","ip":"","new_fw":false,"fw_ver":"","model":"","gen":""}*]
             Return True
         End If

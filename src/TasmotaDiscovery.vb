@@ -118,8 +118,6 @@ Public Class TasmotaDiscovery
                                                     If InStr(sName, "power", CompareMethod.Text) > 0 Then
                                                         Tasmota.Suffix = "W"
                                                         vpdlist.Add("electricity.gif")
-                                                        Tasmota.Suffix = "Lux"
-                                                        vpdlist.Add("luminance-56-25.png")
                                                     Else
                                                         If InStr(sName, "pressure", CompareMethod.Text) > 0 Then
                                                             vpdlist.Add("eject.png")
@@ -267,7 +265,6 @@ Public Class TasmotaDiscovery
         ' the numbering. For "rl":[1,0,2] this gives a switch on POWER and POWER1 and a light on
         ' POWER2.
         For Each s As String In vRL
-            Dim relay As New HomeAssistantDefinition(sDefiningTopic)
             If s = "1" Then
                 iPowerNum += 1
                 iRelay += 1
@@ -283,6 +280,7 @@ Public Class TasmotaDiscovery
                     cnt = 1
                 End If
                 For i As Integer = 1 To cnt
+                    Dim relay As New HomeAssistantDefinition(sDefiningTopic)
                     relay.Parent = Tasmota.Parent
                     relay.HomeAssistantType = "switch"
                     If bPrefix Then

@@ -114,7 +114,7 @@ Public Class UPnPDevDiscovery
                     socket(iIP).Bind(New IPEndPoint(ip, 0))
 
                     ' exceptions may occur
-                    Dim multicastEndPoint As New IPEndPoint(IPAddress.Parse("239.255.255.250"), UPNP_MULTICAST_PORT)
+                    Dim multicastEndPoint As New IPEndPoint(IPAddress.Parse(hs.GetINISetting("General", "SSDPAddress", "239.255.255.250", MQTT_INI_FILE).Replace("""", "")), UPNP_MULTICAST_PORT)
                     ' The trailing empty line ends the request headers.
                     Dim ssdpRequest = "M-SEARCH * HTTP/1.1" & vbCrLf &
                                 "Host: " & multicastEndPoint.ToString & vbCrLf &

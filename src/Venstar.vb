@@ -1121,6 +1121,7 @@ Public Class Venstar
                             Dim sResponse As String = ""
                             Dim oMQTT As New MqttReport
                             Dim xx As Boolean = False
+                            success = False
                             ' An unknown source is logged and marked so nothing is posted. The
                             ' steps that follow still run against the empty report.
                             If Not MQTTReceiveDictionary.TryGetValue(source, oMQTT) Then
@@ -1290,7 +1291,7 @@ Public Class Venstar
             oRequest = WebRequest.Create(oUrl)
             Dim myWebHeaderCollection As WebHeaderCollection = New WebHeaderCollection
             oRequest.Headers = myWebHeaderCollection
-            oRequest.ContentType = "Content-Type: application/x-www-form-urlencoded"
+            oRequest.ContentType = "application/x-www-form-urlencoded"
             oRequest.Accept = "application/json"
             oRequest.UserAgent = "branelorMQTT"
             oRequest.KeepAlive = True

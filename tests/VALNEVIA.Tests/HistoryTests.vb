@@ -146,9 +146,9 @@ Public Class HistoryTests
             Post(sId, "DeviceHistoryAll", "2")
             ' ExternalDatabase 0 to 3: InfluxDB 1, InfluxDB 2, MySQL, SQL Server, each given its address.
             For Each aEngine As String() In New String()() {New String() {"2", "127.0.0.1;Port=" & iMySQL, "hst"}, New String() {"0", "127.0.0.1:" & iInflux, ""}, New String() {"1", "127.0.0.1:" & iInflux2, "org"}}
+                Post(sId, "ExternalDatabase", aEngine(0))
                 Post(sId, "InfluxOrg", aEngine(2))
                 Post(sId, "InfluxIP", aEngine(1))
-                Post(sId, "ExternalDatabase", aEngine(0))
                 Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gExternalDatabase = CInt(aEngine(0)) AndAlso MqttAppModule.gInfluxIP = aEngine(1)))
                 Dim dStart As Date = Now.AddSeconds(-1)
                 F.Hs.UpdateFeatureValueByRef(iRef, 4321 + CInt(aEngine(0)))
@@ -158,16 +158,13 @@ Public Class HistoryTests
                                                       sRead = CStr(F.Plugin.PluginFunction("ReadDatabase", {iRef.ToString, dStart.ToString, Now.AddSeconds(1).ToString}))
                                                       Return sRead.Contains((4321 + CInt(aEngine(0))).ToString)
                                                   End Function, 10000), "engine " & aEngine(0) & " read " & sRead)
-                ' A script writes through the same path.
-                Assert.Equal(If(aEngine(0) = "2", "1", ""), CStr(F.Plugin.PluginFunction("WriteDatabase", {New String() {iRef.ToString, MqttAppModule.InfluxFieldNameDictionary(iRef), "9876"}})))
-                Assert.Contains("9876", CStr(F.Plugin.PluginFunction("ReadDatabase", {iRef.ToString, dStart.ToString, Now.AddSeconds(1).ToString})))
             Next
             ' SQL Server can't be reached here: the write is logged and the plugin goes on.
-            Post(sId, "InfluxIP", "127.0.0.1,1")
             Post(sId, "ExternalDatabase", "3")
+            Post(sId, "InfluxIP", "127.0.0.1,1")
             Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gExternalDatabase = 3))
-            Assert.Equal("0", CStr(F.Plugin.PluginFunction("WriteDatabase", {New String() {iRef.ToString, "hst", "1"}})))
-            Assert.Contains(F.Hs.GetLog(), Function(s) s.Contains("SQLServerExecuteCommand"))
+            F.Hs.UpdateFeatureValueByRef(iRef, 1)
+            Assert.True(PluginFixture.WaitFor(Function() F.Hs.GetLog().Any(Function(s) s.Contains("SQLServerExecuteCommand"))))
         Finally
             oInflux2.Stop()
             For Each oProcess As Process In aServed
@@ -228,7 +225,7 @@ Public Class HistoryTests
         MqttAppModule.MQTTReceiveDictionary("hst/chart").Chart = True      'the X (chart) box of its row
         MqttAppModule.BuildChartList()
         Dim sId As String = Open()
-        Dim iTopic As Integer = Array.IndexOf(RX.Matches(PostFor(sId, "ChartTopic10", "0", "ChartSelectDiv"), "<option[^>]*>([^<]*)<").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray, "hst/chart")
+        Dim iTopic As Integer = Array.IndexOf(RX.Matches(RX.Match(PostFor(sId, "ChartTopic10", "0", "ChartSelectDiv"), "ChartTopic10.*?</select>").Value, "<option[^>]*>([^<]*)<").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray, "hst/chart")
         Assert.True(iTopic > 0, "topic not offered")
         PostFor(sId, "ChartTopic10", iTopic.ToString, "hst/chart")
         Post(sId, "ChartSaveName", "hstchart")

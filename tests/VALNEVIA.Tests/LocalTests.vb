@@ -82,9 +82,10 @@ Public Class LocalTests
             Control("wled/desk/2/g:Brightness", 70)
             Control("wled/desk/ScrollingText", 0, "Hi")
             Assert.True(PluginFixture.WaitFor(Function() oLight.Bri = 40 AndAlso oLight.Segments(2).Bri = 70 AndAlso oLight.Segments(0).Name = "Hi"))
-            Assert.True(PluginFixture.WaitFor(Function() Value("wled/desk/g:Brightness") = 40 AndAlso Value("wled/desk/2/g:Brightness") = 70), "values " & Value("wled/desk/g:Brightness") & " " & Value("wled/desk/2/g:Brightness"))
-            Assert.True(F.Plugin.HandleAction(3, "wled/desk=evening"))
-            Assert.True(PluginFixture.WaitFor(Function() oLight.Playlist.Contains("""ps"":[2,3]") AndAlso Value("wled/desk/v:ps") = 2), "playlist " & oLight.Playlist & " " & Value("wled/desk/v:ps"))
+            Assert.True(PluginFixture.WaitFor(Function() Value("wled/desk/g:Brightness") = 40 AndAlso Value("wled/desk/2/g:Brightness") = 70))
+            ' The playlist and topic dropdowns post their index (blank first).
+            Post("O=" & (MqttAppModule.GetPlaylists().ToList.IndexOf("evening")), "Q=" & (MqttAppModule.WLEDIPDictionary.Keys.ToList.IndexOf("wled/desk") + 1))
+            Assert.True(PluginFixture.WaitFor(Function() oLight.Playlist.Contains("""ps"":[2,3]") AndAlso Value("wled/desk/v:ps") = 2))
         End Using
     End Sub
 
