@@ -20,7 +20,7 @@ Imports HomeSeer.PluginSdk.Devices
 Public Class Abode
 
 #Region "Locals"
-	Private Const ABODE_BASE_URL = "https://my.goabode.com"
+	Private ABODE_BASE_URL As String = hs.GetINISetting("General", "AbodeURL", "https://my.goabode.com", MQTT_INI_FILE)
 	Private Const sGraphicPath = "/images/HomeSeer/status/"  'Default graphics path
 	Private Const EVENT_TYPE As String = "event_type"
 	Private Const PANEL_MODE_TOPIC As String = "Abode/Panel:Area1 Mode"
@@ -458,9 +458,9 @@ Public Class Abode
 	End Sub
 
 	''' <summary>
-	''' bRefreshActive blocks re-entry from the refresh timer and from the socket error path. The
-	''' loop retries every five seconds until a new access token arrives, then reloads the panel and
-	''' reconnects the socket if it is down. Shutdown clears the flag to end the loop.
+	''' bRefreshActive blocks re-entry from the refresh timer and from the socket error path. A new
+	''' access token reloads the panel and reconnects the socket if it is down; without one it logs
+	''' in again, retrying every five seconds. Shutdown clears the flag to end the loop.
 	''' </summary>
 	Private Sub Refresh()
 		If bRefreshActive Then Return
@@ -473,6 +473,14 @@ Public Class Abode
 				If Not state.webSocketConnected Then
 					connectEventSocket()
 				End If
+				Exit While
+			End If
+			' No new access token: the session itself has gone, so log in again (which connects
+			' the socket too).
+			ClearLoginState()
+			login()
+			If state.access_token <> "" Then
+				ParsePanel(GetPanel())
 				Exit While
 			End If
 
@@ -724,7 +732,7 @@ Public Class Abode
 
 			hsWritelog("branelorMQTT Debug", "Abode ConnectEventSocket start header count " & arrHeader.Length.ToString)
 
-			oNetwork.CreateWebSocket("wss://my.goabode.com/socket.io/?EIO=3&transport=websocket",
+			oNetwork.CreateWebSocket(hs.GetINISetting("General", "AbodeWSURL", "wss://my.goabode.com/socket.io/?EIO=3&transport=websocket", MQTT_INI_FILE),
 									 arrHeader,
 									 New HttpURL.wsCallback(AddressOf wsMessage),
 									 New HttpURL.wsCallbackOpen(AddressOf wsOpen),
@@ -1946,6 +1954,7 @@ Public Class Abode
 					.StatusType = PluginSdk.Enums.eStatusType.Static
 					.Source = sName
 					.VgpMax = arrIcons.Count
+					arrIcons.Clear()
 					For index As Integer = 0 To filepost.Length - 1
 						Dim vgp As New VGPItem
 						vgp.MQTTKey = filepost(index)

@@ -1799,6 +1799,13 @@ Class CloudASP
             ' gYoLinkDisconnect is Boolean; the radio needs index 0 (connect) or 1.
             If gYoLinkDisconnect Then iMode = 1 Else iMode = 0
             sb.Append(FormatCell(JuiRadio(MyPageId & "B5", {"Connect to YoLink Server", "Disconnect from YoLink Server"}, iMode, "Enable or disable communication with the YoLink Server.", CLOUD_HTML), "Class=""tableroweven"" ", "1", "Left"))
+            ' The account's User Access Credentials, read by AcceptYoLinkServerEntry rows 3 and 4.
+            sb.Append("</tr><tr>")
+            sb.Append(FormatCell("YoLink UAID", "Class=""tablerowodd"" ", "1", "Left"))
+            sb.Append(FormatCell(JuiTextBox(MyPageId & "B3", gYoLinkCSID, "50", "UAID of the User Access Credentials made in the YoLink app (Account, Advanced Settings, Personal Access Credentials).", CLOUD_HTML), "Class=""tablerowodd"" ", "1", "Left"))
+            sb.Append("</tr><tr>")
+            sb.Append(FormatCell("YoLink Secret Key", "Class=""tableroweven"" ", "1", "Left"))
+            sb.Append(FormatCell(JuiPassword(MyPageId & "B4", gYoLinkSecKey, "50", "Secret Key of the same User Access Credentials.", CLOUD_HTML), "Class=""tableroweven"" ", "1", "Left"))
             sb.Append("</table>")
 
             sb.Append("</td>")

@@ -40,7 +40,7 @@ Module Espresense
     Public gEspresenseParentRef As Integer
     Public gEspresenseRawData As Boolean
     Public gEspresenseInhibit As Boolean
-    Public gEspresenseMinExitDwell As Integer
+    Public gEspresenseMinExitDwell As Double
 
     Private defaultExitDwell As Integer = 30
     Private defaultRadius As Double

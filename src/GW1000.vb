@@ -27,7 +27,7 @@ Friend Class GW1000
         Try
             hsCommon.hsWritelog("zalreVex Debug", "GW1000 Init Disconnect " & gGW1000_Disconnect(iUnit).ToString)
             If (gGW1000_Disconnect(iUnit) = 0) Then
-                If gGW1000_IP(iUnit) = "" Then gGW1000_IP(iUnit) = "127.0.0.0"
+                If gGW1000_IP(iUnit) = "" Then gGW1000_IP(iUnit) = "127.0.0.1"
                 If Not IsNumeric(gGW1000_Port(iUnit)) Then gGW1000_Port(iUnit) = "8080"
                 Dim GW1000IP = If(gGW1000_IP(iUnit) = "127.0.0.1" OrElse gGW1000_IP(iUnit) = "0.0.0.0",
             IPAddress.Parse("0"),
@@ -438,8 +438,8 @@ Friend Class GW1000
                 End If
 
                 With myReport
-                    .StatusType = ioStatusType
                     .Ref = hsCommon.AddAssociatedDevice(myReport, key)
+                    .StatusType = ioStatusType
                     If EventBlacklist.Contains(.Ref) Then EventBlacklist.Remove(.Ref)
                     AddToMQTTRefDictionary(.Ref, myReport.Source)
 

@@ -551,7 +551,7 @@ Partial Class LocalASP
                         End If
                         oGW1000(row).StartGW1000()
                     Else
-                        oGW1000(row).StopGW1000()
+                        If oGW1000(row) IsNot Nothing Then oGW1000(row).StopGW1000()
                     End If
                 ElseIf devType = "c" Then
                     Dim row As Integer = CInt(parm)

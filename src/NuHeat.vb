@@ -200,7 +200,7 @@ Public Class NuHeat
             Dim sHTTP As String = "https://"
 
             Dim sURL As String = NuHeatURL
-            Dim myEndPoint As String = sHTTP & sURL & sEndPoint
+            Dim myEndPoint As String = hs.GetINISetting("General", "NuHeatURL", sHTTP & sURL, MQTT_INI_FILE) & sEndPoint
             Dim httpRequestUri As New Uri(myEndPoint)
 
             ' ServicePointManager.SecurityProtocol applies to the whole application domain, not
@@ -670,6 +670,7 @@ Public Class NuHeat
 
         hs.UpdatePropertyByRef(report.Ref, EProperty.DeviceType, type)
         Dim status As List(Of StatusGraphic) = hs.GetPropertyByRef(report.Ref, EProperty.StatusGraphics)
+        hs.ClearStatusGraphicsByRef(report.Ref)
         For Each statusg As StatusGraphic In status
             ' Decimal places come from arrNuHeatDecimals at this index: 1 for temperatures and
             ' days, 0 for mode and heating.

@@ -18,9 +18,9 @@ Imports HomeSeer.PluginSdk.Devices
 ''' are routed.
 ''' </summary>
 Public Class Orbit
-    Private Const API_HOST As String = "https://api.orbitbhyve.com"
+    Private API_HOST As String = hs.GetINISetting("General", "OrbitURL", "https://api.orbitbhyve.com", MQTT_INI_FILE)
     Private Const MY_API_HOST As String = "https://my.api.orbitbhyve.com"
-    Private Const WS_HOST As String = "wss://api.orbitbhyve.com/v1/events"
+    Private WS_HOST As String = hs.GetINISetting("General", "OrbitWSURL", "wss://api.orbitbhyve.com/v1/events", MQTT_INI_FILE)
     Private Const LOGIN_PATH As String = "/v1/session"
     Private Const DEVICES_PATH As String = "/v1/devices"
     Private Const DEVICE_HISTORY_PATH As String = "/v1/watering_events/"
@@ -1507,8 +1507,9 @@ Public Class Orbit
             index = i
         End If
 
-        ' Panel keys here have no numeric suffix after "Panel".
-        Dim sName As String = "Orbit/" & sId & "/Panel"
+        ' Panel keys carry the index after "Panel" from the second panel on, as CreateHSDevices
+        ' builds them.
+        Dim sName As String = "Orbit/" & sId & "/Panel" & If(index > 0, sId, "")
 
         ' Any Orbit Device communication sets a Monitor device to OK
         Dim arrGovi() As Integer
@@ -1815,7 +1816,8 @@ Public Class Orbit
         End Try
     End Sub
     ''' <summary>
-    ''' Returns the raw zone name for a station, or "" when no zone has that station. A "" name
+    ''' Returns the zone name for a station as the feature keys hold it ("/" and ":" made "-"),
+    ''' or "" when no zone has that station. A "" name
     ''' builds a key that does not exist, so the caller's update is skipped.
     ''' </summary>
     Private Function GetZoneName(iPanelIndex As Integer, iStation As Integer) As String
@@ -1825,7 +1827,7 @@ Public Class Orbit
 
         For Each zone As OrbitZone In oDevice.Zones
             If zone.Station = iStation Then
-                sName = zone.Name
+                sName = zone.Name.Replace("/", "-").Replace(":", "-")
                 Exit For
             End If
             index += 1
@@ -1833,13 +1835,13 @@ Public Class Orbit
         Return sName
     End Function
     ''' <summary>
-    ''' Walks stations 1 through the zone count of oOrbitDevices(0). Zones already at
+    ''' Walks stations 1 through the zone count of the panel's device. Zones already at
     ''' watering_complete are skipped entirely, so End Time keeps the moment of the first transition
     ''' and is not moved by repeated idle events.
     ''' </summary>
     Private Sub SetWateringCompleteStatus(ByVal iPanelIndex As Integer)
 
-        Dim x As Integer = oOrbitDevices(0).Zones.Length
+        Dim x As Integer = oOrbitDevices(iPanelIndex).Zones.Length
         For iStation As Integer = 1 To x
             Dim sZoneName As String = GetZoneName(iPanelIndex, iStation)
             Dim sStartName As String = "Orbit/" & iPanelIndex.ToString & "/" & sZoneName & ":Zone" & iStation.ToString & ":"
@@ -1953,14 +1955,14 @@ Public Class Orbit
     End Function
 
     ''' <summary>
-    ''' Re-reads devices, flips Smart_watering_enabled on one zone of the first device's copy,
+    ''' Re-reads devices, flips Smart_watering_enabled on one zone of the panel's device copy,
     ''' strips nulls and PUTs the whole device. The server's reply then replaces the cached device
     ''' at iPanelIndex.
     ''' </summary>
     Public Function SendPanelZoneSmartWatering(ByVal iPanelIndex As Integer, ByVal iZone As Integer, ByVal bSmart As Boolean) As String
         ' "sprinkler_timer_program" - /v1/sprinkler_devices
         Refresh_Devices()
-        Dim oDeviceUpdateO As OrbitDevicesUpdate = hsCommon.ToClass(Of OrbitDevicesUpdate)("{""device"":" & JsonConvert.SerializeObject(oOrbitDevices(0)) & "}", Nothing)
+        Dim oDeviceUpdateO As OrbitDevicesUpdate = hsCommon.ToClass(Of OrbitDevicesUpdate)("{""device"":" & JsonConvert.SerializeObject(oOrbitDevices(iPanelIndex)) & "}", Nothing)
 
         ' Zones(iZone - 1) takes station n to sit at array position n − 1. Station 1 maps to
         ' Zones(0), and a station above the zone count throws.
@@ -2134,7 +2136,7 @@ Public Class Orbit
             request.Headers.Add(header)
 
         Next
-        request.Host = API_HOST.Substring(8)
+        request.Host = New Uri(API_HOST).Authority
 
         Dim sHSException As String = ""
         Dim sReadResponse As String = ""
@@ -2217,7 +2219,7 @@ Public Class Orbit
             request.Headers.Add(header)
 
         Next
-        request.Host = API_HOST.Substring(8)
+        request.Host = New Uri(API_HOST).Authority
 
         Dim sHSException As String = ""
         Dim sReadResponse As String = ""

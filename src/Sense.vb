@@ -163,7 +163,7 @@ Friend Class Sense
             Dim scheme As String = "https://"
             Dim host As String = "api.sense.com"
 
-            Dim sUrl As String = scheme & host & sEndPoint
+            Dim sUrl As String = hs.GetINISetting("General", "SenseURL", scheme & host, MQTT_INI_FILE) & sEndPoint
             Dim myUri As New Uri(sUrl)
 
             ' ServicePointManager is process-wide, so this protocol setting affects every
@@ -613,14 +613,14 @@ Friend Class Sense
         Try
             hsWritelog("branelorMQTT Debug", "Sense StartRealTime")
             ' The realtime feed takes the token in the query string instead of a header.
-            Dim sURL As String = "wss://clientrt.sense.com/monitors/" & sMonitorId & "/realtimefeed?access_token=" & sToken
+            Dim sURL As String = hs.GetINISetting("General", "SenseRealtimeURL", "wss://clientrt.sense.com", MQTT_INI_FILE) & "/monitors/" & sMonitorId & "/realtimefeed?access_token=" & sToken
 
             ws = New WebSocketSharp.WebSocket(sURL)
             AddHandler ws.OnOpen, AddressOf wsOpen
             AddHandler ws.OnClose, AddressOf wsClose
             AddHandler ws.OnError, AddressOf wsError
             AddHandler ws.OnMessage, AddressOf wsMessage
-            ws.SslConfiguration.EnabledSslProtocols = System.Security.Authentication.SslProtocols.Tls12
+            If ws.IsSecure Then ws.SslConfiguration.EnabledSslProtocols = System.Security.Authentication.SslProtocols.Tls12
             ws.Connect()
         Catch e As WebSocketSharp.WebSocketException
             hsWritelogEx(PLUGIN_NAME, "Sense RealTime Error", e)

@@ -712,7 +712,8 @@ Partial Public Class Shelly
         Dim oMQTT As New MqttReport
         MQTTReceiveDictionary.TryGetValue(sTopic, oMQTT)
 
-        ' Reads ison, brightness and the ramp rate into iBulbStatus(0 to 2).
+        ' Reads the on state (its value), the brightness and the ramp rate (their dim settings) into
+        ' iBulbStatus(0 to 2).
         For iIdx As Integer = 0 To 2
             Dim oMQTTKey As New MqttReport
             If (MQTTReceiveDictionary.TryGetValue(sTopicStart & sControlKeys(iIdx), oMQTTKey)) Then
@@ -725,7 +726,7 @@ Partial Public Class Shelly
                     End If
                 End If
 
-                iBulbStatus(iIdx) = CInt(hs.GetPropertyByRef(iChildRef, EProperty.DimSetting))
+                iBulbStatus(iIdx) = CInt(hs.GetPropertyByRef(iChildRef, If(iIdx = ISON, EProperty.Value, EProperty.DimSetting)))
             End If
         Next
 

@@ -32,7 +32,7 @@ Public Class Switchbot
     Private Const REQUESTLIMIT As String = "SwitchbotRequestLimit"
     Private Const REQUESTCOUNT As String = "SwitchbotRequestCount"
     Private Const REQUESTDAY As String = "SwitchBotDay"
-    Private Const SWITCHBOTURL As String = "https://api.switch-bot.com/v1.1/"
+    Private SWITCHBOTURL As String = hs.GetINISetting("General", "SwitchbotURL", "https://api.switch-bot.com/v1.1/", MQTT_INI_FILE)
 
     ''' <summary>
     ''' A queued item. An empty Source is a poll marker. Otherwise Source is a key of
@@ -180,7 +180,7 @@ Public Class Switchbot
                     ' For example, a poll rate of 30000 ms with 4 listed devices gives 30000 × 3 =
                     ' 90000 ms between polls. Hubs count in the length even though no status
                     ' request is made for them.
-                    SwitchbotTimer.Interval = gSwitchbotPollrate * (oSwitchbotData.Body.DeviceList.Length - 1)
+                    SwitchbotTimer.Interval = gSwitchbotPollrate * Math.Max(1, oSwitchbotData.Body.DeviceList.Length - 1)
                 End If
             End If
         End If
@@ -483,6 +483,7 @@ Public Class Switchbot
                         sRes = ""
                         webRequest = SwitchbotRequest(sURL)
                         webRequest.Method = "POST"
+                        webRequest.ContentType = "application/json"
                         ' ContentLength is the UTF-8 byte count of the expanded payload, matching
                         ' the bytes written below.
                         webRequest.ContentLength = BytesBin.Length

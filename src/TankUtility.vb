@@ -92,7 +92,7 @@ Public Class TankUtility
 
     Private Function TankUtilityRequest(ByVal sEndPoint As String, ByVal sHeaderIn As String()) As HttpWebRequest
         Try
-            Dim baseUrl As String = "https://" & TankUtilityURL
+            Dim baseUrl As String = hs.GetINISetting("General", "TankUtilityURL", "https://" & TankUtilityURL, MQTT_INI_FILE)
             Dim getUrl As String = baseUrl & sEndPoint
             Dim requestUri As New Uri(getUrl)
 
@@ -253,6 +253,10 @@ Public Class TankUtility
     End Function
 
     Public Sub StartTankUtilityThread()
+        ' The active flag is set before the worker is queued, so a second call (the constructor's
+        ' ActivateTankUtility and then the Cloud page) does not start a second worker.
+        If gTankUtilityThreadActive Then Return
+        gTankUtilityThreadActive = True
         ' This flag is cleared before the worker is queued.
         bGetToken = False
         ThreadPool.QueueUserWorkItem(AddressOf TankUtilityThread)

@@ -480,13 +480,13 @@ Module hsCommon
                 End If
             End If
             SetupCpuTimer()
+            gOMGEnable = Convert.ToInt32(hs.GetINISetting("General", "OMGEnable", "0", MQTT_INI_FILE).Replace(Chr(34), ""))
             gArrOMGTopic = hs.GetINISetting("General", "OMGTopic", "", MQTT_INI_FILE).Replace(Chr(34), "").Split(CChar(";"))
             If gArrOMGTopic(0) <> "" Then
                 oOMG = New OpenMQTTGateway
                 oOMG.SetupOMGConfiguration()
             End If
 
-            gOMGEnable = Convert.ToInt32(hs.GetINISetting("General", "OMGEnable", "0", MQTT_INI_FILE).Replace(Chr(34), ""))
 
             sTopic = My.Application.Info.Version.ToString
             hs.SaveINISetting("General", "Version", sTopic, MQTT_INI_FILE)

@@ -14,11 +14,11 @@ Public Class Solar
 	' Saved the mapping op solar MQTT short names to MqttReport
 
 	Private oMQTTClient As ClientSetup
-	Const SOLCAST_URL = "https://api.solcast.com.au/rooftop_sites/~1/forecasts?format=json&api_key=~2"
+	Dim SOLCAST_URL As String = hs.GetINISetting("General", "SolcastURL", "https://api.solcast.com.au/rooftop_sites/~1/forecasts?format=json&api_key=~2", MQTT_INI_FILE)
 	Const SOLCAST_HOST = "https://api.solcast.com.au"
 	Const SOLCAST = "Solcast:"
 
-	Const SOLAR_PORT = 1883
+	Dim SOLAR_PORT As Integer = CInt(hs.GetINISetting("General", "SolarMQTTPort", "1883", MQTT_INI_FILE))
 	Const SOLAR_USER = ""
 	Const SOLAR_PASS = ""
 

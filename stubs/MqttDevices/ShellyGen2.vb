@@ -5,7 +5,7 @@ Imports Newtonsoft.Json.Linq
 ''' <summary>
 ''' A Gen2 Shelly "&lt;type&gt;-&lt;mac&gt;" with one switch. On connecting it publishes &lt;id&gt;/online
 ''' (retained, its will is "false"), &lt;id&gt;/status/wifi (its address as sta_ip), status/switch:0 and
-''' status/input:0, and a NotifyFullStatus on &lt;id&gt;/events/rpc. It answers JSON-RPC requests on
+''' status/input:0 (again on status_update at &lt;id&gt;/command), and a NotifyFullStatus on &lt;id&gt;/events/rpc. It answers JSON-RPC requests on
 ''' &lt;id&gt;/rpc (Switch.Set, Switch.Toggle, Switch.GetStatus) on &lt;src&gt;/rpc, and after a change
 ''' publishes NotifyStatus and status/switch:0. Over HTTP it answers /rpc/Script.List, Script.Create,
 ''' Script.PutCode, Script.Start, Script.Stop and Script.SetConfig, keeping the scripts they make.
@@ -31,13 +31,17 @@ Public Class ShellyGen2
         Id = sType & "-" & sMac.ToLower
         Ip = sIp
         If Ip <> "" Then ServeHttp(Ip)
-        Subscribe(Id & "/rpc")
+        Subscribe(Id & "/rpc", Id & "/command")
         Publish(Id & "/online", "true", True)
+        PublishStatus()
+        Publish(Id & "/events/rpc", "{""src"":""" & Id & """,""dst"":""" & Id & "/events"",""method"":""NotifyFullStatus"",""params"":{""ts"":" & Ts() &
+                ",""input:0"":{""id"":0,""state"":false},""switch:0"":" & SwitchStatus("init") & "}}")
+    End Sub
+
+    Private Sub PublishStatus()
         Publish(Id & "/status/wifi", "{""sta_ip"":""" & Ip & """,""status"":""got ip"",""ssid"":""home"",""rssi"":-55}")
         Publish(Id & "/status/switch:0", SwitchStatus("init"))
         Publish(Id & "/status/input:0", "{""id"":0,""state"":false}")
-        Publish(Id & "/events/rpc", "{""src"":""" & Id & """,""dst"":""" & Id & "/events"",""method"":""NotifyFullStatus"",""params"":{""ts"":" & Ts() &
-                ",""input:0"":{""id"":0,""state"":false},""switch:0"":" & SwitchStatus("init") & "}}")
     End Sub
 
     Private Shared Function Ts() As String
@@ -52,6 +56,10 @@ Public Class ShellyGen2
     End Function
 
     Protected Overrides Function OnMessage(sTopic As String, sPayload As String) As Boolean
+        If sTopic = Id & "/command" Then
+            If sPayload = "status_update" Then PublishStatus()
+            Return False
+        End If
         If Not sPayload.StartsWith("{") Then Return False
         Dim o As JObject = JObject.Parse(sPayload)
         Dim sSrc As String = CStr(o("src"))

@@ -71,6 +71,7 @@ Public Class MqttTests
 
     <Fact>
     Public Sub SubscribesAsTheNoDiscoveryOptionSaysAndReSubscribes()
+        Assert.True(PluginFixture.WaitFor(Function() Connected(0), 30000))
         ' 0: everything
         Assert.True(Receives("valnevia/any/topic"))
 
@@ -180,7 +181,7 @@ Public Class MqttTests
         MqttAppModule.gPreviousSubscribeOption(0) = MqttAppModule.gSubscribeOption(0)
         MqttAppModule.gSubscribeOption(0) = iOption
         F.Plugin.RebuildTriggers()
-        Threading.Thread.Sleep(500)
+        Threading.Thread.Sleep(1000)
     End Sub
 
     ''' <summary>Stops the built-in broker's thread and starts a new broker with the slot's settings, as the watchdog does.</summary>
@@ -192,11 +193,11 @@ Public Class MqttTests
         MqttAppModule.gConnectToBroker(0) = True
     End Sub
 
-    ''' <summary>Publishes on the built-in broker and tells whether the plugin received it.</summary>
+    ''' <summary>Publishes on the built-in broker and tells whether the plugin received it within 5 s.</summary>
     Private Function Receives(sTopic As String, Optional sPayload As String = "1") As Boolean
         MqttAppModule.gLastReceiveTopic = ""
         Assert.Equal(0, Publish(sTopic, sPayload, False))
-        Return PluginFixture.WaitFor(Function() MqttAppModule.gLastReceiveTopic = sTopic, 3000)
+        Return PluginFixture.WaitFor(Function() MqttAppModule.gLastReceiveTopic = sTopic, 5000)
     End Function
 
     Private Shared Function Connected(iBroker As Integer) As Boolean

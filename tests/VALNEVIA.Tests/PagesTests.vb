@@ -74,12 +74,12 @@ Public Class PagesTests
                            Return CStr(F.Hs.GetPropertyByRef(o.Ref, EProperty.StatusString))
                        End Function
             Send("48.0005")
-            Assert.True(PluginFixture.WaitFor(Function() Text("owntracks/cat/watch:Park:HereAway") = "Here" AndAlso Text("owntracks/dan/car:Park:HereAway") = "Away"))
+            Assert.True(PluginFixture.WaitFor(Function() Text("owntracks/cat/watch:Park:HereAway") = "Here" AndAlso Text("owntracks/dan/car:Park:HereAway") = "Away"), "geofence devices: " & Text("owntracks/cat/watch:Park:HereAway") & "/" & Text("owntracks/dan/car:Park:HereAway"))
 
             ' With the geofence devices in place the markers follow; an open map is told to refresh.
             Dim sMap As String = PageId("StreetMap")
             Send("48.0006")
-            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.markerList.ContainsKey("car") AndAlso MqttAppModule.markerList.ContainsKey("watch") AndAlso MqttAppModule.markerList("watch").Lat = "48.0006"))
+            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.markerList.ContainsKey("car") AndAlso MqttAppModule.markerList.ContainsKey("watch") AndAlso MqttAppModule.markerList("watch").Lat = "48.0006"), "markers: " & String.Join(",", MqttAppModule.markerList.Keys))
             Assert.True(Polled("StreetMap.html", sMap, "[""PAGE_refresh"",""true""]"))
             Dim sScript As String = IO.File.ReadAllText(IO.Path.Combine(F.AppPath, "html", PluginFixture.PluginName, "OwnTracks.js"))
             Assert.Contains("fromLonLat([11.0,48.0006])", sScript)

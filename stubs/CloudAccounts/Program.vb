@@ -1,0 +1,50 @@
+' Stand-ins for the cloud accounts of the Cloud page (Switchbot, Orbit B-hyve, Abode, Sense, TankUtility, NuHeat, Solcast and a Solar Assistant), run from the command line.
+' Usage: mono CloudAccounts.exe switchbot <port> <token> <secret>
+'        mono CloudAccounts.exe orbit <port> <ws port> <email> <password>
+' Each line read from stdin afterwards is a command to the account (see Command).
+Module Program
+
+    Function Main(args As String()) As Integer
+        If args.Length < 2 Then
+            Console.WriteLine("Usage: CloudAccounts switchbot|orbit <port> ...")
+            Return 1
+        End If
+        Dim o As CloudAccount = Nothing
+        Select Case args(0)
+            Case "switchbot"
+                o = New SwitchbotCloud(CInt(args(1)), args(2), args(3))
+            Case "orbit"
+                o = New OrbitCloud(CInt(args(1)), CInt(args(2)), args(3), args(4))
+        End Select
+        If o Is Nothing Then Return 1
+        Console.WriteLine(args(0) & " on " & o.Url & If(o.WsPort > 0, " and " & o.WsUrl, ""))
+        Dim s As String = Console.ReadLine()
+        While s IsNot Nothing
+            Command(o, s)
+            s = Console.ReadLine()
+        End While
+        Threading.Thread.Sleep(Threading.Timeout.Infinite)
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' "finish &lt;device id&gt;" and "connected|disconnected &lt;device id&gt;" for Orbit;
+    ''' "reading &lt;device id&gt; &lt;name&gt; &lt;value&gt;" for Switchbot.
+    ''' </summary>
+    Private Sub Command(o As CloudAccount, s As String)
+        Dim a As String() = s.Split(" "c)
+        Try
+            Select Case a(0)
+                Case "finish"
+                    CType(o, OrbitCloud).FinishWatering(a(1))
+                Case "connected", "disconnected"
+                    CType(o, OrbitCloud).SetConnected(a(1), a(0) = "connected")
+                Case "reading"
+                    CType(o, SwitchbotCloud).SetReading(a(1), a(2), Newtonsoft.Json.Linq.JToken.Parse(a(3)))
+            End Select
+        Catch ex As Exception
+            Console.WriteLine(ex.Message)
+        End Try
+    End Sub
+
+End Module

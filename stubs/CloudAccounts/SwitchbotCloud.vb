@@ -1,0 +1,155 @@
+' Stand-in for the SwitchBot cloud API v1.1 (api.switch-bot.com), which can't be had here: one account with a hub, a Bot, a Meter, a Plug Mini and an IR TV remote.
+Imports System.Security.Cryptography
+Imports System.Text
+Imports Newtonsoft.Json.Linq
+
+''' <summary>
+''' Every request must carry the account's token as Authorization and the HMAC-SHA256 signature of
+''' token + t + nonce keyed by the secret (Base64, upper case) as "sign", with "t" within five
+''' minutes; otherwise the answer is 401 "Unauthorized". Requests past DailyLimit a day get "Requests
+''' reached the daily limit". Commands need a JSON body (Content-Type application/json) and change
+''' the device's state, which the status requests then report.
+''' </summary>
+Public Class SwitchbotCloud
+    Inherits CloudAccount
+
+    Public ReadOnly Property Token As String
+    Public ReadOnly Property Secret As String
+    Public Property DailyLimit As Integer = 10000
+    Private iToday As Integer
+    Private iCount As Integer
+
+    Private ReadOnly lDevices As New List(Of JObject)
+    Private ReadOnly lRemotes As New List(Of JObject)
+    ''' <summary>Status body of each device, keyed by device id.</summary>
+    Private ReadOnly dStatus As New Dictionary(Of String, JObject)
+    ''' <summary>Commands accepted, as "deviceId command parameter".</summary>
+    Public ReadOnly Property Commands As New List(Of String)
+
+    Public Const HUB As String = "C0A1B2C3D4E5"
+    Public Const BOT As String = "D1E2F3A4B5C6"
+    Public Const METER As String = "E1F2A3B4C5D6"
+    Public Const PLUG As String = "F1A2B3C4D5E6"
+    Public Const REMOTE As String = "02-202301011200-11112222"
+
+    Public Sub New(iPort As Integer, sToken As String, sSecret As String)
+        MyBase.New(iPort)
+        Token = sToken
+        Secret = sSecret
+        AddDevice(HUB, "Hub Mini 1", "Hub Mini", "000000000000", Nothing)
+        AddDevice(BOT, "Kettle", "Bot", HUB, New JObject From {{"power", "off"}, {"battery", 90}, {"version", "V6.3"}, {"deviceMode", "pressMode"}})
+        AddDevice(METER, "Bedroom Meter", "Meter", HUB, New JObject From {{"temperature", 21.4}, {"humidity", 48}, {"battery", 77}, {"version", "V2.1"}})
+        AddDevice(PLUG, "Desk Lamp", "Plug Mini (US)", HUB, New JObject From {{"power", "off"}, {"voltage", 120.1}, {"weight", 0}, {"electricityOfDay", 0}, {"electricCurrent", 0}, {"version", "V1.4"}})
+        lRemotes.Add(New JObject From {{"deviceId", REMOTE}, {"deviceName", "Living TV"}, {"remoteType", "TV"}, {"hubDeviceId", HUB}})
+    End Sub
+
+    Private Sub AddDevice(sId As String, sName As String, sType As String, sHub As String, oStatus As JObject)
+        lDevices.Add(New JObject From {{"deviceId", sId}, {"deviceName", sName}, {"deviceType", sType}, {"enableCloudService", True}, {"hubDeviceId", sHub}})
+        If oStatus IsNot Nothing Then
+            oStatus.AddFirst(New JProperty("hubDeviceId", sHub))
+            oStatus.AddFirst(New JProperty("deviceType", sType))
+            oStatus.AddFirst(New JProperty("deviceId", sId))
+            dStatus(sId) = oStatus
+        End If
+    End Sub
+
+    ''' <summary>A copy of a device's status body.</summary>
+    Public Function Status(sDeviceId As String) As JObject
+        SyncLock dStatus
+            Return CType(dStatus(sDeviceId).DeepClone, JObject)
+        End SyncLock
+    End Function
+
+    ''' <summary>Sets a reading, as the device would report it.</summary>
+    Public Sub SetReading(sDeviceId As String, sName As String, oValue As JToken)
+        SyncLock dStatus
+            dStatus(sDeviceId)(sName) = oValue
+        End SyncLock
+    End Sub
+
+    Private Function Signed(o As CloudRequest) As Boolean
+        If o.Headers("Authorization") <> Token Then Return False
+        Dim sT As String = o.Headers("t") & ""
+        Dim lT As Long
+        If Not Long.TryParse(sT, lT) Then Return False
+        Dim lNow As Long = CLng((DateTime.UtcNow - New DateTime(1970, 1, 1)).TotalMilliseconds)
+        If Math.Abs(lNow - lT) > 300000 Then Return False
+        Using oHmac As New HMACSHA256(Encoding.UTF8.GetBytes(Secret))
+            Dim sSign As String = Convert.ToBase64String(oHmac.ComputeHash(Encoding.UTF8.GetBytes(Token & sT & o.Headers("nonce")))).ToUpper
+            Return sSign = o.Headers("sign")
+        End Using
+    End Function
+
+    Private Shared Function Reply(iCode As Integer, oBody As JToken, sMessage As String) As CloudReply
+        Return New CloudReply(New JObject From {{"statusCode", iCode}, {"body", If(oBody, New JObject)}, {"message", sMessage}})
+    End Function
+
+    Protected Overrides Function Answer(o As CloudRequest) As CloudReply
+        If Not Signed(o) Then Return New CloudReply(401, "{""message"":""Unauthorized""}")
+        SyncLock Commands
+            If iToday <> Now.Day Then
+                iToday = Now.Day
+                iCount = 0
+            End If
+            iCount += 1
+            If iCount > DailyLimit Then Return New CloudReply(200, "{""message"":""Requests reached the daily limit""}")
+        End SyncLock
+        Dim asPath As String() = o.Path.Trim("/"c).Split("/"c)
+        If asPath.Length < 2 OrElse asPath(0) <> "v1.1" OrElse asPath(1) <> "devices" Then Return Nothing
+        If asPath.Length = 2 AndAlso o.Method = "GET" Then
+            Return Reply(100, New JObject From {{"deviceList", New JArray(lDevices.ToArray)}, {"infraredRemoteList", New JArray(lRemotes.ToArray)}}, "success")
+        End If
+        If asPath.Length <> 4 Then Return Nothing
+        Dim sId As String = asPath(2)
+        If asPath(3) = "status" AndAlso o.Method = "GET" Then
+            If Not dStatus.ContainsKey(sId) Then Return Reply(152, Nothing, "device not found")
+            Return Reply(100, Status(sId), "success")
+        End If
+        If asPath(3) = "commands" AndAlso o.Method = "POST" Then
+            If Not (o.Headers("Content-Type") & "").StartsWith("application/json") Then Return New CloudReply(415, "{""message"":""Unsupported Media Type""}")
+            Dim oCommand As JObject = TryCast(o.Json(), JObject)
+            If oCommand Is Nothing Then Return Reply(190, Nothing, "invalid request")
+            Return Command(sId, CStr(oCommand("commandType")), CStr(oCommand("command")), CStr(oCommand("parameter")))
+        End If
+        Return Nothing
+    End Function
+
+    Private Function Command(sId As String, sType As String, sCommand As String, sParameter As String) As CloudReply
+        Dim oRemote As JObject = lRemotes.FirstOrDefault(Function(x) CStr(x("deviceId")) = sId)
+        If oRemote IsNot Nothing Then
+            ' IR remotes keep no state the API reports; the command is only sent on.
+            SyncLock Commands
+                Commands.Add(sId & " " & sCommand & " " & sParameter)
+            End SyncLock
+            Return Reply(100, New JObject, "success")
+        End If
+        If Not dStatus.ContainsKey(sId) Then Return Reply(152, Nothing, "device not found")
+        SyncLock dStatus
+            Dim oStatus As JObject = dStatus(sId)
+            Select Case CStr(oStatus("deviceType")) & "/" & sCommand
+                Case "Bot/turnOn", "Plug Mini (US)/turnOn"
+                    oStatus("power") = "on"
+                Case "Bot/turnOff", "Plug Mini (US)/turnOff"
+                    oStatus("power") = "off"
+                Case "Bot/press"
+                    oStatus("presses") = CInt(If(oStatus("presses"), 0)) + 1
+                Case "Plug Mini (US)/toggle"
+                    oStatus("power") = If(CStr(oStatus("power")) = "on", "off", "on")
+                Case Else
+                    Return Reply(160, Nothing, "unknown command")
+            End Select
+            If CStr(oStatus("deviceType")).StartsWith("Plug") Then
+                Dim bOn As Boolean = CStr(oStatus("power")) = "on"
+                oStatus("weight") = If(bOn, 45, 0)
+                oStatus("electricCurrent") = If(bOn, 0.37, 0)
+            End If
+            SyncLock Commands
+                Commands.Add(sId & " " & sCommand & " " & sParameter)
+            End SyncLock
+            Dim oItem As New JObject From {{"deviceId", sId}, {"code", 100},
+                {"status", New JObject From {{"battery", If(oStatus("battery"), 100)}, {"online", "on"}, {"power", oStatus("power")}}}, {"message", "success"}}
+            Return Reply(100, New JObject From {{"items", New JArray(oItem)}}, "success")
+        End SyncLock
+    End Function
+
+End Class

@@ -1,0 +1,195 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports ClimateUnits
+Imports HomeSeer.PluginSdk.Devices.Controls
+Imports VALNEVIA
+Imports Xunit
+
+''' <summary>
+''' The Local page's air conditioners, thermostats and projector, set up through the page's postbacks
+''' against the stand-ins of stubs/ClimateUnits, each on its own loopback address. Temperatures go to
+''' HomeSeer in °F (the global scale here) and to the units in °C.
+''' </summary>
+<Collection("Plugin")>
+Public Class ClimateTests
+
+    Private ReadOnly F As PluginFixture
+
+    Public Sub New(fixture As PluginFixture)
+        F = fixture
+    End Sub
+
+    ''' <summary>Posts "name=value" pairs as the Local view does, with the page id of a fresh page.</summary>
+    Private Sub Post(ParamArray asFields() As String)
+        Dim sPage As String = CStr(F.Plugin.PluginFunction("PagePreLoad", {"Local", ""}))
+        Dim sId As String = System.Text.RegularExpressions.Regex.Match(sPage, "id='pageId'><input type='hidden' value='([^']*)'").Groups(1).Value
+        For Each s As String In asFields
+            F.Plugin.PostBackProc("Local.html", sId & s, "", 0)
+        Next
+    End Sub
+
+    ''' <summary>The report of a source once it has a device.</summary>
+    Private Shared Function Report(sSource As String) As MqttReport
+        Dim o As MqttReport = Nothing
+        Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.MQTTReceiveDictionary.TryGetValue(sSource, o) AndAlso o.Ref > 0, 20000), sSource & " has no device")
+        Return o
+    End Function
+
+    Private Function Value(sSource As String) As Double
+        Return F.Hs.GetFeatureByRef(Report(sSource).Ref).Value
+    End Function
+
+    Private Sub Control(sSource As String, dValue As Double)
+        F.Plugin.SetIOMulti(New List(Of ControlEvent) From {New ControlEvent(Report(sSource).Ref) With {.ControlValue = dValue}})
+    End Sub
+
+    Private Shared Function Until(condition As Func(Of Boolean)) As Boolean
+        Return PluginFixture.WaitFor(condition, 25000)
+    End Function
+
+    <Fact>
+    Public Sub DaikinUnitOverHttpIsPolledAndSet()
+        Using oUnit As New DaikinUnit("127.0.0.21")
+            Post("D" & MqttAppModule.DaikinDictionary.Count & "=127.0.0.21")
+            Assert.True(Until(Function() Value("Daikin/127.0.0.21:Mode") = 3 AndAlso Value("Daikin/127.0.0.21:InsideTemp") = 24.5))
+            Control("Daikin/127.0.0.21:Power", 1)
+            Control("Daikin/127.0.0.21:TempSetpoint", 77)
+            Assert.True(Until(Function() oUnit.Setting("pow") = "1" AndAlso oUnit.Setting("stemp") = "25.0"))
+            oUnit.InsideTemperature = 21.5
+            Assert.True(Until(Function() Value("Daikin/127.0.0.21:Power") = 1 AndAlso Value("Daikin/127.0.0.21:InsideTemp") = 21.5))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DaikinUnitWithAKeyAnswersOnceTheTerminalIsRegistered()
+        Using oUnit As New DaikinUnit("127.0.0.22", 80, "0123456789abc")
+            Post("D" & MqttAppModule.DaikinDictionary.Count & "=http://127.0.0.22")
+            Dim iRow As Integer = MqttAppModule.DaikinDictionary.Keys.ToList.IndexOf("http://127.0.0.22")
+            Assert.Equal(0.0, Value("Daikin/127.0.0.22:InsideTemp"))
+            Post("b" & iRow & "=0123456789abc")
+            Assert.True(Until(Function() oUnit.Terminals = 1))
+            Assert.StartsWith("0;0123456789abc;X-Daikin-uuid: ", F.Hs.GetINISetting("DAIKIN", "http://127.0.0.22", "", MqttAppModule.MQTT_INI_FILE))
+            Assert.True(Until(Function() Value("Daikin/127.0.0.22:InsideTemp") = 24.5))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IntesisWmpUnitIsPolledAndSetOverTcp()
+        ' The unit stays up for the run: a WMP link that loses its unit reconnects without pause.
+        Dim oUnit As New IntesisUnit("127.0.0.23")
+        Post("D" & MqttAppModule.DaikinDictionary.Count & "=127.0.0.23")
+        Post("N" & MqttAppModule.DaikinDictionary.Keys.ToList.IndexOf("127.0.0.23") & "=true")
+        Assert.True(Until(Function() Report("Daikin/127.0.0.23:InsideTemp").Payload = "74.3" AndAlso Report("Daikin/127.0.0.23:Power").Payload = "Off"))
+        Control("Daikin/127.0.0.23:Power", 1)
+        Control("Daikin/127.0.0.23:TempSetpoint", 77)
+        Assert.True(Until(Function() oUnit.Function("ONOFF") = "ON" AndAlso oUnit.Function("SETPTEMP") = "250"))
+        Assert.True(Until(Function() Report("Daikin/127.0.0.23:Power").Payload = "On" AndAlso Report("Daikin/127.0.0.23:TempSetpoint").Payload = "77"))
+    End Sub
+
+    <Fact>
+    Public Sub AirTouchUnitsAreNamedPolledAndSet()
+        Using oUnit As New AirTouchUnit("127.0.0.24", {"Living", "Bedroom"})
+            Post("MP=10", "M0=127.0.0.24")
+            Assert.True(Until(Function() Value("AirTouch/127.0.0.24/Bedroom:ACmode") = 4 AndAlso Value("AirTouch/127.0.0.24/Bedroom:Temperature") = 73))
+            Control("AirTouch/127.0.0.24/Bedroom:ACmode", 1)
+            Control("AirTouch/127.0.0.24/Bedroom:Power", 3)
+            Control("AirTouch/127.0.0.24/Bedroom:Setpoint", 79)
+            Assert.True(Until(Function() oUnit.Units(1).Mode = 1 AndAlso oUnit.Units(1).Power = 1 AndAlso oUnit.Units(1).Setpoint = 160 AndAlso oUnit.Units(0).Power = 0))
+            Assert.True(Until(Function() Value("AirTouch/127.0.0.24/Bedroom:ACmode") = 1 AndAlso Value("AirTouch/127.0.0.24/Bedroom:Power") = 1 AndAlso Value("AirTouch/127.0.0.24/Bedroom:Setpoint") = 79))
+            Post("M0=")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EpsonProjectorOnItsOwnPortIsPolledAndSet()
+        Dim oFree As New TcpListener(IPAddress.Parse("127.0.0.25"), 0)
+        oFree.Start()
+        Dim iPort As Integer = CType(oFree.LocalEndpoint, IPEndPoint).Port
+        oFree.Stop()
+        Using oProjector As New EpsonProjector("127.0.0.25", iPort)
+            Dim iRow As Integer = MqttAppModule.EpsonDictionary.Count
+            Post("d" & iRow & "=127.0.0.25:" & iPort, "e" & iRow & "=10")
+            Assert.True(Until(Function() Value("Epson/127.0.0.25:Power") = 4 AndAlso Value("Epson/127.0.0.25:Source") = &H30))
+            Control("Epson/127.0.0.25:Power", Integer.MaxValue)
+            Control("Epson/127.0.0.25:Source", &HA0)
+            Assert.True(Until(Function() oProjector.Setting("PWR") = "01" AndAlso oProjector.Setting("SOURCE") = "A0"))
+            Assert.True(Until(Function() Value("Epson/127.0.0.25:Power") = 1 AndAlso Value("Epson/127.0.0.25:Source") = &HA0))
+            Post("d" & iRow & "=")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VenstarThermostatIsPolledAndSet()
+        Using oThermostat As New VenstarThermostat("127.0.0.26")
+            Dim iRow As Integer = If(MqttAppModule.oVenstar?.IP?.Length, 0)
+            Post("lP=1000", "l" & iRow & "=127.0.0.26")
+            Assert.True(Until(Function() Value("Venstar/127.0.0.26:HeatTemp") = 68 AndAlso Value("Venstar/127.0.0.26:SpaceTemp") = 72))
+            Control("Venstar/127.0.0.26:HeatTemp", 65)
+            Assert.True(Until(Function() oThermostat.Value("heattemp") = 65 AndAlso Value("Venstar/127.0.0.26:HeatTemp") = 65))
+            Control("Venstar/127.0.0.26:Mode", 1)
+            Assert.True(Until(Function() oThermostat.Value("mode") = 1 AndAlso Value("Venstar/127.0.0.26:Mode") = 1))
+            Post("l" & Array.IndexOf(MqttAppModule.oVenstar.IP, "127.0.0.26") & "=")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VenstarThermostatIsFoundBySsdp()
+        F.Hs.SaveINISetting("General", "SSDPAddress", "127.0.0.27", MqttAppModule.MQTT_INI_FILE)
+        Try
+            Using oThermostat As New VenstarThermostat("127.0.0.27")
+                Dim oAnswers = New UPnPDevDiscovery().SearchDevicesAsync({IPAddress.Loopback}, "venstar:thermostat:ecp").Result
+                Assert.Contains(oAnswers, Function(s) s.Contains("Location: http://127.0.0.27/"))
+                Dim iRow As Integer = Array.IndexOf(MqttAppModule.oVenstar.IP, "127.0.0.27")
+                Assert.Equal("colortouch;Hallway;r", MqttAppModule.oVenstar.Info(iRow))
+                Post("l" & iRow & "=")
+            End Using
+        Finally
+            F.Hs.SaveINISetting("General", "SSDPAddress", "", MqttAppModule.MQTT_INI_FILE)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MideaUnitIsDiscoveredPolledAndSetThroughTheTool()
+        ' The tool's launcher as it is installed in the folder named on the page.
+        Dim sFolder As String = Path.Combine(F.AppPath, "midea")
+        Directory.CreateDirectory(sFolder)
+        File.WriteAllText(Path.Combine(sFolder, "midea-beautiful-air-cli.exe"), "#!/bin/sh" & vbLf & "exec mono '" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ClimateUnits.exe") & "' midea ""$(dirname ""$0"")/midea-units.txt"" ""$@""" & vbLf)
+        Process.Start("chmod", "+x " & Path.Combine(sFolder, "midea-beautiful-air-cli.exe")).WaitForExit()
+        Post("oF=" & sFolder, "oA=me@example.com", "oW=secret", "oI=127.0.0.28", "oP=1000")
+        Try
+            Assert.True(Until(Function() Value("Midea/127.0.0.28:mode") = 2 AndAlso Value("Midea/127.0.0.28:indoor") = 26.5))
+            Control("Midea/127.0.0.28:mode", 4)
+            Control("Midea/127.0.0.28:running", 1)
+            Assert.True(Until(Function() File.ReadAllText(Path.Combine(sFolder, "midea-units.txt")).Contains(";running=True;mode=4;")))
+            Assert.True(Until(Function() Value("Midea/127.0.0.28:mode") = 4 AndAlso Value("Midea/127.0.0.28:running") = 1))
+        Finally
+            Post("oP=0")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MessageClientReportsConnectDataAndClose()
+        Dim oServer As New TcpListener(IPAddress.Loopback, 0)
+        oServer.Start()
+        Dim oEvents As New List(Of String)
+        Using oClient As New MessageClient("127.0.0.1", CType(oServer.LocalEndpoint, IPEndPoint).Port, CObj(Nothing))
+            AddHandler oClient.ConnectionAccepted, Sub(s, e) oEvents.Add("accepted " & e.Host.ToString)
+            AddHandler oClient.MessageReceived, Sub(s, e) oEvents.Add("message " & BitConverter.ToString(e.Bytes) & " " & e.Message)
+            AddHandler oClient.ConnectionClosed, Sub(s, e) oEvents.Add("closed")
+            oClient.Connect()
+            Using oPeer As TcpClient = oServer.AcceptTcpClient()
+                Assert.True(PluginFixture.WaitFor(Function() oEvents.Contains("accepted 127.0.0.1:" & CType(oServer.LocalEndpoint, IPEndPoint).Port)))
+                oClient.Send("PWR?" & vbCr)
+                Dim aRead(4) As Byte
+                Assert.Equal(5, oPeer.GetStream.Read(aRead, 0, 5))
+                Assert.Equal("PWR?" & vbCr, System.Text.Encoding.ASCII.GetString(aRead))
+                oPeer.GetStream.Write({&H55, &H55, &H41}, 0, 3)
+                Assert.True(PluginFixture.WaitFor(Function() oEvents.Contains("message 55-55-41 UUA")))
+            End Using
+            Assert.True(PluginFixture.WaitFor(Function() oEvents.Contains("closed")))
+        End Using
+        oServer.Stop()
+    End Sub
+
+End Class
