@@ -4,6 +4,7 @@ Imports WebSocketSharp.Server
 
 ''' <summary>
 ''' A WebSocket server on 127.0.0.1 (path "/"): it keeps what its clients send (Received) and
+''' the origin and cookies each client opened with (Openings, "origin|name=value;..."), and
 ''' sends text to every connected client (Send).
 ''' </summary>
 Public Class WebSocketPeer
@@ -12,16 +13,32 @@ Public Class WebSocketPeer
     Private Shared ReadOnly dPeers As New Dictionary(Of Integer, WebSocketPeer)
     Private ReadOnly oServer As WebSocketServer
     Private ReadOnly lReceived As New List(Of String)
+    Private ReadOnly lOpenings As New List(Of String)
     Private ReadOnly iPort As Integer
 
     ''' <summary>One client connection; what it sends goes to the peer of its port.</summary>
     Public Class Connection
         Inherits WebSocketBehavior
-        Protected Overrides Sub OnMessage(e As MessageEventArgs)
+        Private Function Peer() As WebSocketPeer
             Dim oPeer As WebSocketPeer = Nothing
             SyncLock dPeers
                 dPeers.TryGetValue(Context.ServerEndPoint.Port, oPeer)
             End SyncLock
+            Return oPeer
+        End Function
+        Protected Overrides Sub OnOpen()
+            Dim oPeer As WebSocketPeer = Peer()
+            If oPeer Is Nothing Then Exit Sub
+            Dim lCookies As New List(Of String)
+            For Each oCookie As WebSocketSharp.Net.Cookie In Context.CookieCollection
+                lCookies.Add(oCookie.Name & "=" & oCookie.Value)
+            Next
+            SyncLock oPeer.lOpenings
+                oPeer.lOpenings.Add(Context.Origin & "|" & String.Join(";", lCookies))
+            End SyncLock
+        End Sub
+        Protected Overrides Sub OnMessage(e As MessageEventArgs)
+            Dim oPeer As WebSocketPeer = Peer()
             If oPeer Is Nothing Then Exit Sub
             SyncLock oPeer.lReceived
                 oPeer.lReceived.Add(e.Data)
@@ -49,6 +66,12 @@ Public Class WebSocketPeer
     Public Function Received() As List(Of String)
         SyncLock lReceived
             Return New List(Of String)(lReceived)
+        End SyncLock
+    End Function
+
+    Public Function Openings() As List(Of String)
+        SyncLock lOpenings
+            Return New List(Of String)(lOpenings)
         End SyncLock
     End Function
 

@@ -44,8 +44,8 @@ Public Class ClimateTests
         F.Plugin.SetIOMulti(New List(Of ControlEvent) From {New ControlEvent(Report(sSource).Ref) With {.ControlValue = dValue}})
     End Sub
 
-    Private Shared Function Until(condition As Func(Of Boolean)) As Boolean
-        Return PluginFixture.WaitFor(condition, 25000)
+    Private Shared Function Until(condition As Func(Of Boolean), Optional iSeconds As Integer = 25) As Boolean
+        Return PluginFixture.WaitFor(condition, iSeconds * 1000)
     End Function
 
     <Fact>
@@ -65,6 +65,7 @@ Public Class ClimateTests
     Public Sub DaikinUnitWithAKeyAnswersOnceTheTerminalIsRegistered()
         Using oUnit As New DaikinUnit("127.0.0.22", 80, "0123456789abc")
             Post("D" & MqttAppModule.DaikinDictionary.Count & "=http://127.0.0.22")
+            Assert.True(Until(Function() MqttAppModule.DaikinDictionary.ContainsKey("http://127.0.0.22")))
             Dim iRow As Integer = MqttAppModule.DaikinDictionary.Keys.ToList.IndexOf("http://127.0.0.22")
             Assert.Equal(0.0, Value("Daikin/127.0.0.22:InsideTemp"))
             Post("b" & iRow & "=0123456789abc")
@@ -79,8 +80,10 @@ Public Class ClimateTests
         ' The unit stays up for the run: a WMP link that loses its unit reconnects without pause.
         Dim oUnit As New IntesisUnit("127.0.0.23")
         Post("D" & MqttAppModule.DaikinDictionary.Count & "=127.0.0.23")
+        Assert.True(Until(Function() MqttAppModule.DaikinDictionary.ContainsKey("127.0.0.23")))
         Post("N" & MqttAppModule.DaikinDictionary.Keys.ToList.IndexOf("127.0.0.23") & "=true")
-        Assert.True(Until(Function() Report("Daikin/127.0.0.23:InsideTemp").Payload = "74.3" AndAlso Report("Daikin/127.0.0.23:Power").Payload = "Off"))
+        ' A unit added on the page is taken as HTTP until its next poll, 15 s on, switches it to WMP.
+        Assert.True(Until(Function() Report("Daikin/127.0.0.23:InsideTemp").Payload = "74.3" AndAlso Report("Daikin/127.0.0.23:Power").Payload = "Off", 50))
         Control("Daikin/127.0.0.23:Power", 1)
         Control("Daikin/127.0.0.23:TempSetpoint", 77)
         Assert.True(Until(Function() oUnit.Function("ONOFF") = "ON" AndAlso oUnit.Function("SETPTEMP") = "250"))

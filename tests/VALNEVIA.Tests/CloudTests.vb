@@ -116,6 +116,29 @@ Public Class CloudTests
     End Sub
 
     <Fact>
+    Public Sub WebSocketClientCallsBackAsAbodeAndOrbitExpect()
+        Dim iPort As Integer = FreePort()
+        Using oPeer As New WebSocketPeer(iPort)
+            Dim lEvents As New Concurrent.ConcurrentQueue(Of String)
+            Dim o As New HttpURL
+            o.CreateWebSocket("ws://127.0.0.1:" & iPort & "/", {"Origin=https://example.test", "uuid=42"},
+                              Sub(s) lEvents.Enqueue("message " & s),
+                              Sub() lEvents.Enqueue("open"),
+                              Sub() lEvents.Enqueue("close"),
+                              Sub() lEvents.Enqueue("error"))
+            ' Sent at once, before the socket is open: it waits for the open.
+            o.wsSendText("2")
+            Assert.True(PluginFixture.WaitFor(Function() oPeer.Received.Contains("2")))
+            Assert.Equal("https://example.test|uuid=42", oPeer.Openings.Single)
+            oPeer.Send("3")
+            Assert.True(PluginFixture.WaitFor(Function() lEvents.Contains("message 3")))
+            o.StopWebSocket()
+            Threading.Thread.Sleep(300)
+            Assert.Equal({"open", "message 3"}, lEvents.ToArray)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OAuth2RowGetsItsTokenAndUsesIt()
         Dim iPort As Integer = FreePort()
         Using oServer As New HttpEndpoint(iPort) With {.ClientId = "abc", .ClientSecret = "s3cret"}
@@ -152,6 +175,8 @@ Public Class CloudTests
         Dim iPort As Integer = FreePort()
         F.Hs.SaveINISetting("General", "MonkeyURL", "http://127.0.0.1:" & iPort, MqttAppModule.MQTT_INI_FILE)
         Using oApi As New VoiceMonkeyApi(iPort) With {.Authorization = "tok_sec"}
+            ' One Voice Monkey tab on the page.
+            Assert.Single(System.Text.RegularExpressions.Regex.Matches(CStr(F.Plugin.PluginFunction("PagePreLoad", {"Cloud", ""})), "id='settings-page3'"))
             Post("K=tok", "L=sec")
             Assert.True(PluginFixture.WaitFor(Function() VoiceMonkey.gVoiceMonkeyThreadActive))
             F.Plugin.PluginFunction("SendVoiceMonkey", New String() {"kitchen", "Dinner is ready"})

@@ -212,12 +212,12 @@ Public Class DiscoveryTests
     Public Sub DiscoveryConfigsKeepEachEntrysTopicsAndUnits()
         ' Tasmota: POWER and POWER1 of the first relay are two entries; power is in watts.
         Receive("tasmota/discovery/A4CF120000F2/config", "{""dn"":""Plug"",""hn"":""plug-f2"",""mac"":""A4CF120000F2"",""ofln"":""Offline"",""onln"":""Online"",""state"":[""OFF"",""ON"",""TOGGLE"",""HOLD""],""t"":""plug_f2"",""ft"":""%prefix%/%topic%/"",""rl"":[1,0],""ver"":1}")
-        Receive("tasmota/discovery/A4CF120000F2/sensors", "{""sn"":{""Time"":""2024-01-01T00:00:00"",""ENERGY"":{""Power"":12}},""ver"":1}")
+        Receive("tasmota/discovery/A4CF120000F2/sensors", "{""sn"":{""Time"":""2024-01-01T00:00:00"",""SolaxX1"":{""Power"":1200}},""ver"":1}")
         Dim d As Dictionary(Of String, HomeAssistantDefinition) = MqttAppModule.TasmotaDictionary
-        Assert.True(PluginFixture.WaitFor(Function() d.ContainsKey("tele/plug_f2/SENSOR:ENERGY:Power")))
+        Assert.True(PluginFixture.WaitFor(Function() d.ContainsKey("tele/plug_f2/SENSOR:SolaxX1:Power")))
         Assert.Equal("cmnd/plug_f2/POWER", d("tele/plug_f2/STATE:POWER").PubTopic)
         Assert.Equal("cmnd/plug_f2/POWER1", d("tele/plug_f2/STATE:POWER1").PubTopic)
-        Assert.Equal("W", d("tele/plug_f2/SENSOR:ENERGY:Power").Suffix)
+        Assert.Equal("W", d("tele/plug_f2/SENSOR:SolaxX1:Power").Suffix)
 
         ' Home Assistant: a binary sensor's off state is its payload_off.
         Receive("homeassistant/binary_sensor/doorf3/contact/config", "{""name"":""Door"",""state_topic"":""doorf3/contact"",""payload_on"":""open"",""payload_off"":""closed"",""device_class"":""door""}")

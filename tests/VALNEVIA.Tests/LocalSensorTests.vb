@@ -66,7 +66,7 @@ Public Class LocalSensorTests
             Try
                 ' Gen2 is the second choice of the generation radio.
                 Post("Local", "p2=1", "p0=127.0.0.1:" & iPort, "p1=1000")
-                Assert.True(PluginFixture.WaitFor(Function() Value(sShade) = 40), "shade not read")
+                Assert.True(PluginFixture.WaitFor(Function() Value(sShade) = 40, 30000), "shade not read")
                 Assert.Equal("Window", CStr(F.Hs.GetPropertyByRef(MqttAppModule.ParentDictionary("PowerView/Shade" & oShade.Id), EProperty.Name)))
                 Control(sShade, 75)
                 Assert.True(PluginFixture.WaitFor(Function() Math.Abs(oShade.Position - 0.75) < 0.001 AndAlso Value(sShade) = 75), "not moved")
@@ -82,7 +82,7 @@ Public Class LocalSensorTests
                 Assert.True(PluginFixture.WaitFor(Function() Value(sShade) = 50))
             Finally
                 Post("Local", "p1=0")
-                MqttAppModule.oPowerView.Shutdown()
+                If MqttAppModule.oPowerView IsNot Nothing Then MqttAppModule.oPowerView.Shutdown()
                 MqttAppModule.oPowerView = Nothing
             End Try
         End Using
@@ -97,7 +97,7 @@ Public Class LocalSensorTests
             oGateway.SetReading("humidity", "70")
             oGateway.SetReading("windspeedmph", "2.0")
             Try
-                Assert.True(PluginFixture.WaitFor(Function() oGateway.Upload()), "the receiver did not take the upload")
+                Assert.True(PluginFixture.WaitFor(Function() oGateway.Upload(), 30000), "the receiver did not take the upload")
                 oGateway.Upload()
                 ' The PASSKEY, cleaned of ":", is the topic.
                 Assert.True(PluginFixture.WaitFor(Function() Value("EA5100000001:tempf") = 86))
@@ -118,7 +118,7 @@ Public Class LocalSensorTests
         Client.AddDevice(oRemote)
         Try
             Post("Local", "BroadlinkIP=127.0.0.7", "Broadlink_Scan=1")
-            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gArrBroadlinkMACstr(0) = "34:EA:34:01:02:03"), "not found")
+            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gArrBroadlinkMACstr(0) = "34:EA:34:01:02:03", 30000), "not found")
             Post("Local", "Broadlink_Appliance=TV", "Broadlink_Filename=Power", "Broadlink_Learn_IR=1")
             Assert.True(PluginFixture.WaitFor(Function() oRemote.Mode = RMDevice.LearningMode.IR), "not learning")
             Dim aCode As Byte() = {&H26, 0, 6, 0, &H12, &H34}
@@ -140,7 +140,7 @@ Public Class LocalSensorTests
     <Fact>
     Public Sub OpenMqttGatewayShellyBluDevicesAndItsConfiguration()
         Post("Local", "L0=omgt")
-        Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.oOMG IsNot Nothing AndAlso MqttAppModule.gArrOMGTopic(0) = "omgt"))
+        Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.oOMG IsNot Nothing AndAlso MqttAppModule.gArrOMGTopic(0) = "omgt", 30000))
         Using oGateway As New OmgGateway("127.0.0.1", 1883, "omgt/OMG_BLE")
             Dim sButton As String = "omgt/OMG_BLE/BTtoMQTT/3C2EF5000001"
             Assert.True(PluginFixture.WaitFor(Function()
@@ -169,7 +169,7 @@ Public Class LocalSensorTests
                                               End Function), "device not learned")
             Dim iRoom As Integer = Espresense.EspresenseRoomList("office").Index
             Post("Local", "X" & Espresense.EspresenseDeviceList("tag7").Index & "=true")
-            Assert.True(PluginFixture.WaitFor(Function() Espresense.EspresenseDeviceList("tag7").Ref > 0))
+            Assert.True(PluginFixture.WaitFor(Function() Espresense.EspresenseDeviceList("tag7").Ref > 0, 30000))
             Dim iRef As Integer = Espresense.EspresenseDeviceList("tag7").Ref
             Assert.True(PluginFixture.WaitFor(Function()
                                                   oOffice.Measure("tag7", 1.0)

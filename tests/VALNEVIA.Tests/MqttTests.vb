@@ -34,7 +34,9 @@ Public Class MqttTests
             MqttAppModule.gSubscribeOption(i) = 0
         Next
         SetBrokers({"127.0.0.1"}, {1883}, {""}, {""})
-        Assert.True(PluginFixture.WaitFor(Function() Connected(0), 30000), "built-in broker not rejoined")
+        Dim bOk = PluginFixture.WaitFor(Function() Connected(0), 30000)
+        If Not bOk Then File.WriteAllText("/tmp/mqtt2diag.txt", String.Join(vbLf, F.Hs.GetLog()) & vbLf & "-----" & vbLf & DebugLog())
+        Assert.True(bOk, "built-in broker not rejoined")
     End Sub
 
     <Fact>
@@ -129,6 +131,7 @@ Public Class MqttTests
 
     <Fact>
     Public Sub BuiltInBrokerAsksForTheUserAndPasswordOfItsSlot()
+        MqttAppModule.gDebugLog = True
         SetBrokers({"127.0.0.1"}, {1883}, {"hsuser"}, {"hspass"})
         Try
             RestartBuiltInBroker()
