@@ -122,6 +122,7 @@ Class Carrier
     ''' </summary>
     Public Sub SendCarrierCommand(sSource As String, nControlValue As Double, sControlString As String)
 
+        Dim oCarrierTelemetry As CarrierTelemetry = Me.oCarrierTelemetry
         If oCarrierTelemetry Is Nothing Then
             hsWritelog(PLUGIN_NAME & " Debug", sSource & " Carrier action cannot be executed because Carrier server has not yet provided data")
             Exit Sub
@@ -141,6 +142,8 @@ Class Carrier
             If IsNumeric(oReport.Template) Then  'Template on the mqtt report is used to keep thermostat id in this plugin
                 sThermostatId = oReport.Template
             End If
+            ' Zones, mode and limits are read from the thermostat this feature belongs to.
+            oCarrierTelemetry = oCarrierTelemetryData.Devices(CInt(sThermostatId))
             Dim oVGP = oReport.GetVGP
             For Each vgpItem In oVGP.Values
                 ' CInt rounds, halves to even, before matching. With no match sValue stays "" and
@@ -305,12 +308,12 @@ Class Carrier
             hsWritelog(PLUGIN_NAME & " Debug", "CarrierSendCommand " & sExePath & " processId " & iCarrierProcessId.ToString & " Function " & sFunctionIndex & " Parms " & Join(parms, ","))
             hsWritelog(PLUGIN_NAME & " Debug", "CarrierPythonPresent " & IO.File.Exists(sExePath).ToString)
 
-            ' GetProcessById throws once the process has exited, which clears the id and forces a
-            ' relaunch below.
+            ' GetProcessById throws once the process has exited, or under Mono returns it as exited,
+            ' which clears the id and forces a relaunch below.
             If iCarrierProcessId <> 0 Then
                 Try
                     Dim process As Process = process.GetProcessById(iCarrierProcessId)
-                    If process Is Nothing Then iCarrierProcessId = 0
+                    If process Is Nothing OrElse process.HasExited Then iCarrierProcessId = 0
                 Catch
                     iCarrierProcessId = 0
                 End Try
@@ -521,8 +524,7 @@ Class Carrier
 
             For thermostatId = 0 To oCarrierTelemetryData.Devices.Length - 1
                 ' Each thermostat's array index becomes its id, stored by UpdateHouse in the
-                ' report Template. After the loop oCarrierTelemetry holds the last thermostat, and
-                ' SendCarrierCommand reads zones, mode and limits from it.
+                ' report Template, from which SendCarrierCommand finds the thermostat again.
                 oCarrierTelemetry = oCarrierTelemetryData.Devices(thermostatId)
                 UpdateHouse(thermostatId)
             Next
@@ -1030,7 +1032,7 @@ Class Carrier
 
                         ' Index 0 is the blank entry and index 1 is "Indefinite", matching
                         ' sSetValue above and the hold_until case in SendCarrierCommand.
-                        sOptions = {" ", "Indefinite", "00:00", "01:00", "02:00", "03:00", "04:00", "05:00", "06:00", "07:00", "07:00", "09:00", "10:00", "11:00", "12:00", "13:00", "14:00", "15:00", "16:00", "17:00", "18:00", "19:00", "20:00", "21:00", "22:00", "23:00", "23:45"}
+                        sOptions = {" ", "Indefinite", "00:00", "01:00", "02:00", "03:00", "04:00", "05:00", "06:00", "07:00", "08:00", "09:00", "10:00", "11:00", "12:00", "13:00", "14:00", "15:00", "16:00", "17:00", "18:00", "19:00", "20:00", "21:00", "22:00", "23:00", "23:45"}
 
                         i = 0
                         For Each sActivity In sOptions

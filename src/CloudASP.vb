@@ -1047,7 +1047,7 @@ Class CloudASP
             sName = "EcoNetDisconnect"
             If sValue = "0" Then
                 gEcoNetDisconnect = 0
-                ' Connect starts a client at once. Disconnect stops it, but on a pool thread.
+                ' Connect starts a client at once, and disconnect stops it.
                 StartEcoNet()
             Else
                 gEcoNetDisconnect = 1
@@ -1087,8 +1087,8 @@ Class CloudASP
 
     Private Sub StopEcoNet()
         If oEcoNet IsNot Nothing Then
-            ' The stop runs on a thread-pool thread so the postback does not wait for it.
-            System.Threading.ThreadPool.QueueUserWorkItem(AddressOf EcoNetStopThread)
+            ' The stop ends before any start that follows it, so it cannot kill the new process.
+            EcoNetStopThread()
         End If
     End Sub
 

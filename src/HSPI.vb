@@ -1530,6 +1530,10 @@ Public Class HSPI
             oHubspace.Shutdown(True)
             oHubspace = Nothing
         End If
+        ' The helper programs of EcoNet, Carrier and Omnilogic end with the plugin.
+        If oEcoNet IsNot Nothing Then oEcoNet.StopEcoNet()
+        If oCarrier IsNot Nothing Then oCarrier.Shutdown(True)
+        If oOmnilogic IsNot Nothing Then oOmnilogic.Shutdown(True)
 
         If oSwitchbot IsNot Nothing Then oSwitchbot.Shutdown()
 

@@ -218,8 +218,9 @@ Friend Class Hubspace
             Dim x As Integer = InStrRev(gHubspaceScriptPath, slash)
             If x > 0 Then oStartInfo.WorkingDirectory = gHubspaceScriptPath.Substring(0, x - 1)
             oStartInfo.UseShellExecute = True
-            ' Quoted so an interpreter path containing spaces stays one file name.
-            oStartInfo.FileName = """" & gHubspacePythonPath & """"
+            ' Quoted on Windows so an interpreter path containing spaces stays one file name; Linux
+            ' takes the path as it is.
+            oStartInfo.FileName = If(slash = "/", gHubspacePythonPath, """" & gHubspacePythonPath & """")
 
             ' Positional argument order: script path, account user, transformed account password,
             ' broker host, broker port, then broker user and transformed broker password.
@@ -485,17 +486,6 @@ Friend Class Hubspace
                                 End If
                                 CreateHSDevice(sBav & "/" & oDevicing.FriendlyName, sValueIndex, sHSData)
 
-                            Else
-                                ' An existing feature whose topic ends in "on" and reports 0 is
-                                ' written back to 01, so the device is switched on again on every
-                                ' poll that finds it off. The reported value is still added to the
-                                ' result below.
-                                If oMqttReport.Topic.EndsWith("on") Then
-                                    If sHSData = "0" Then
-                                        SendCommand("Write", oDevice.DeviceID, oAttribute.Id.ToString, "01")
-
-                                    End If
-                                End If
                             End If
 
                             ' The first entry gets no leading comma, and a poll with nothing to

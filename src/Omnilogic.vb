@@ -493,12 +493,12 @@ Class Omnilogic
         hsWritelog("branelorMQTT Debug", "OmnilogicSendCommand " & sPythonApp & " processId " & iOmnilogicProcessId.ToString & " Function " & sFunctionIndex & " Parms " & Join(parms, ","))
         hsWritelog("branelorMQTT Debug", "OmnilogicPythonPresent " & File.Exists(sPythonApp).ToString)
 
-        ' GetProcessById throws when no process has that id, so a dead script clears the id and is
-        ' relaunched below.
+        ' GetProcessById throws when no process has that id, and under Mono returns an exited one as
+        ' exited, so a dead script clears the id and is relaunched below.
         If iOmnilogicProcessId <> 0 Then
             Try
                 Dim p = Process.GetProcessById(iOmnilogicProcessId)
-                If p Is Nothing Then
+                If p Is Nothing OrElse p.HasExited Then
                     iOmnilogicProcessId = 0
                 End If
             Catch ex As Exception
@@ -1573,7 +1573,7 @@ UpdateValue:
             ' requested only when the counter wraps to 0, so a full poll period is 100 slices,
             ' while shutdown is still noticed within one slice. Example: gOmnilogicPollrate 30000
             ' gives 300 ms slices and a telemetry request about every 30 s.
-            Do While bShutdown = False AndAlso gOmnilogicDisconnect = False
+            Do While bShutdown = False AndAlso gOmnilogicDisconnect = False AndAlso Not gShutdown
                 ' A control write sets this flag. The loop then waits 20 s for the equipment to
                 ' act and restarts the counter at 0, so fresh telemetry is requested right away
                 ' instead of at the next scheduled poll.

@@ -2064,9 +2064,11 @@ Public Class Orbit
                 Dim iF2 As Integer = InStrRev(sData, """", iP - 2)
                 ' Steps back one more character when a comma comes before the opening quote, so
                 ' the comma goes with the dropped member and the result keeps one separator.
-                If iF2 > 1 AndAlso sData.Substring(iF2 - 2, 1) = "," Then iF2 -= 1
+                If iF2 > [iF] AndAlso sData.Substring(iF2 - 2, 1) = "," Then iF2 -= 1
                 sb.Append(sData.Substring([iF] - 1, iF2 - [iF]))
                 [iF] = iP + 5
+                ' A dropped first member has no comma before it, so the one after it goes instead.
+                If sb.ToString.EndsWith("{") AndAlso sData.Length > iP + 4 AndAlso sData.Substring(iP + 4, 1) = "," Then [iF] += 1
             Else
                 sb.Append(sData.Substring([iF] - 1))
                 [iF] = 0 ' end while

@@ -34,7 +34,7 @@ Public Class PowerView
     Public Sub New()
         sIP = gPowerViewIP
         bGen2 = (gPowerViewURL = 1)
-        oPollTimer = New Timers.Timer(Math.Max(gPowerViewInterval, 1000)) With {.AutoReset = True, .Enabled = True}
+        oPollTimer = New Timers.Timer(gPowerViewInterval) With {.AutoReset = True, .Enabled = True}
         ThreadPool.QueueUserWorkItem(Sub() Poll())
     End Sub
 

@@ -185,6 +185,45 @@ Public Class DiscoveryTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The example host under the Shelly name, its client on this broker (under that name): the
+    ''' relay appears in its devices and its control reaches the relay.
+    ''' </summary>
+    <Fact>
+    Public Sub ShellyModeMakesAndControlsAShellyRelay()
+        Dim sExe As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ExampleHost.exe")
+        Dim sApp As String = F.AppPath & "-shellymode"
+        Dim sUrl As String = "http://" & FreeAddress() & "/"
+        Using oHost As Process = Process.Start(New ProcessStartInfo("mono", """" & sExe & """ " & sUrl.Split(":"c)(2).TrimEnd("/"c) & " """ & sApp & """ mcsShelly") With {
+                .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = IO.Path.GetDirectoryName(sExe)})
+            Try
+                Dim oWeb As New WebClient
+                Dim fDevices = Function()
+                                   Try
+                                       Return Newtonsoft.Json.Linq.JArray.Parse(oWeb.DownloadString(sUrl & "devices"))
+                                   Catch ex As WebException
+                                       Return New Newtonsoft.Json.Linq.JArray
+                                   End Try
+                               End Function
+                Assert.True(PluginFixture.WaitFor(Function() fDevices().Count > 0 AndAlso MqttAppModule.gMQTTInternalBroker.GetClientList().Exists(Function(c) c.Id = "mcsShelly"), 60000), "Shelly mode is not on the broker")
+                Threading.Thread.Sleep(1000)
+                Dim oRelay = Add(New ShellyGen1("127.0.0.1", 1883, "shelly1", "A4CF120000F6", ""))
+                Dim iRef As Integer = -1
+                Assert.True(PluginFixture.WaitFor(Function()
+                                                      Dim o = fDevices().FirstOrDefault(Function(t) CStr(t("name")) = oRelay.Id & "-relay")
+                                                      If o IsNot Nothing Then iRef = CInt(o("ref"))
+                                                      Return o IsNot Nothing
+                                                  End Function, 20000), "no relay in Shelly mode")
+                oWeb.UploadString(sUrl & "control", "{""ref"":" & iRef & ",""value"":1}")
+                Expect(Function() oRelay.On, oRelay)
+                oWeb.UploadString(sUrl & "shutdown", "")
+                Assert.True(oHost.WaitForExit(30000))
+            Finally
+                If Not oHost.HasExited Then oHost.Kill()
+            End Try
+        End Using
+    End Sub
+
     Private Sub Receive(sTopic As String, sPayload As String)
         Assert.Equal(0, F.Plugin.PluginFunction("ReceiveMqttMessage", New String() {sTopic, sPayload}))
     End Sub

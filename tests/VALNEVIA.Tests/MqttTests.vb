@@ -34,9 +34,7 @@ Public Class MqttTests
             MqttAppModule.gSubscribeOption(i) = 0
         Next
         SetBrokers({"127.0.0.1"}, {1883}, {""}, {""})
-        Dim bOk = PluginFixture.WaitFor(Function() Connected(0), 30000)
-        If Not bOk Then File.WriteAllText("/tmp/mqtt2diag.txt", String.Join(vbLf, F.Hs.GetLog()) & vbLf & "-----" & vbLf & DebugLog())
-        Assert.True(bOk, "built-in broker not rejoined")
+        Assert.True(PluginFixture.WaitFor(Function() Connected(0), 30000), "built-in broker not rejoined")
     End Sub
 
     <Fact>
@@ -50,6 +48,9 @@ Public Class MqttTests
         Assert.True(oLwt.WaitForExit(20000))
         Assert.Equal("Online", oLwt.StandardOutput.ReadToEnd().Trim())
         Assert.True(PluginFixture.WaitFor(Function() StatisticPayload("1A-Broker Connection Status(2)").Contains(":Online @"), 20000))
+        Dim dSent As Date = Now
+        Assert.Equal(0, Publish("valnevia/external", "1", False, MosquittoArgs()))
+        Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gLastReceiveTime(1) >= dSent), "not counted as broker 2's message")
 
         StopMosquitto()
         Assert.True(PluginFixture.WaitFor(Function() Not Connected(1), 20000), "loss of mosquitto not seen")
@@ -65,7 +66,7 @@ Public Class MqttTests
         StartMosquitto()
         SetBrokers({"127.0.0.1", "127.0.0.2"}, {1883, iMosquittoPort}, {"", "user"}, {"", "wrong"})
 
-        ' 5: refused, not authorized (the first connects of the thread also name it in words)
+        ' 5 is "Refused not authorized"; the MQTT thread names it in words only for its first five connects.
         Assert.True(PluginFixture.WaitFor(Function() DebugLog().Contains("Broker 2 127.0.0.2 Connect Response=5"), 30000), "refusal not logged")
         Assert.False(Connected(1))
         MqttAppModule.gDebugLog = False
@@ -131,12 +132,11 @@ Public Class MqttTests
 
     <Fact>
     Public Sub BuiltInBrokerAsksForTheUserAndPasswordOfItsSlot()
-        MqttAppModule.gDebugLog = True
         SetBrokers({"127.0.0.1"}, {1883}, {"hsuser"}, {"hspass"})
         Try
             RestartBuiltInBroker()
             Assert.NotEqual(0, Publish("valnevia/auth", "x", False))
-            Assert.Equal(0, Publish("valnevia/auth", "x", False, "-u hsuser -P hspass"))
+            Assert.Equal(0, Publish("valnevia/auth", "x", False, "-h 127.0.0.1 -p 1883 -u hsuser -P hspass"))
             Assert.True(PluginFixture.WaitFor(Function() Connected(0), 30000), "plugin not rejoined with its slot's user")
         Finally
             SetBrokers({"127.0.0.1"}, {1883}, {""}, {""})
@@ -150,7 +150,9 @@ Public Class MqttTests
         Dim iPublished As Integer = StatisticsDevice("2A-Publish Count")
         Dim iNotAssociated As Integer = StatisticsDevice("3B-Receive not-Associated Count")
         SetBrokers({"127.0.0.1"}, {1883}, {""}, {""})
-        RestartBuiltInBroker()
+        StopBuiltInBroker()
+        Assert.True(PluginFixture.WaitFor(Function() Text(iStatus).Contains("Client Disconnected"), 30000))
+        StartBuiltInBroker()
         Assert.True(PluginFixture.WaitFor(Function() Value(iStatus) = 1 AndAlso Text(iStatus).Contains(":Online @"), 30000))
 
         Dim lPublished As Long = MqttAppModule.gPublishCount
@@ -189,8 +191,16 @@ Public Class MqttTests
 
     ''' <summary>Stops the built-in broker's thread and starts a new broker with the slot's settings, as the watchdog does.</summary>
     Private Sub RestartBuiltInBroker()
+        StopBuiltInBroker()
+        StartBuiltInBroker()
+    End Sub
+
+    Private Sub StopBuiltInBroker()
         MqttAppModule.gRestartBroker = MqttAppModule.BrokerStates.Restart
         Assert.True(PluginFixture.WaitFor(Function() Not MqttAppModule.gInternalBrokerThreadActive))
+    End Sub
+
+    Private Sub StartBuiltInBroker()
         MqttAppModule.StartMQTTBroker()
         Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gRestartBroker = MqttAppModule.BrokerStates.Running))
         MqttAppModule.gConnectToBroker(0) = True
@@ -243,8 +253,8 @@ Public Class MqttTests
         GetType(MqttAppModule).GetField(sField, BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, oValue)
     End Sub
 
-    Private Shared Function Publish(sTopic As String, sPayload As String, bRetain As Boolean, Optional sAuth As String = "") As Integer
-        Dim sArgs As String = "-h 127.0.0.1 -p 1883 " & sAuth & " -t " & Quote(sTopic) & If(sPayload = "", " -n", " -m " & Quote(sPayload)) & If(bRetain, " -r", "")
+    Private Shared Function Publish(sTopic As String, sPayload As String, bRetain As Boolean, Optional sServer As String = "-h 127.0.0.1 -p 1883") As Integer
+        Dim sArgs As String = sServer & " -t " & Quote(sTopic) & If(sPayload = "", " -n", " -m " & Quote(sPayload)) & If(bRetain, " -r", "")
         Using oClient As Process = StartClient("mosquitto_pub", sArgs)
             oClient.WaitForExit(15000)
             Return oClient.ExitCode
