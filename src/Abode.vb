@@ -1954,15 +1954,6 @@ Public Class Abode
 					.StatusType = PluginSdk.Enums.eStatusType.Static
 					.Source = sName
 					.VgpMax = arrIcons.Count
-					arrIcons.Clear()
-					For index As Integer = 0 To filepost.Length - 1
-						Dim vgp As New VGPItem
-						vgp.MQTTKey = filepost(index)
-						vgp.HSValue = index
-						vgp.HSControl = filepost(index)
-						vgp.HSStatus = filepost(index)
-						arrIcons.Add(vgp)
-					Next
 					For Each icon As VGPItem In arrIcons
 						.AddVGP(icon)
 					Next

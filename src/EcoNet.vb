@@ -275,7 +275,8 @@ Public Class EcoNet
                                 Dim sIcon As String = CInt(i * dSetpointIcon).ToString
                                 sTemperature(i) = "Thermometer-" & sIcon & "0.png"
                             Next
-                            If bConstraint Then
+                            ' A device that exists has its list rebuilt; a new one is created.
+                            If oMQTT.Accept Then
                                 Dim oVGP As Dictionary(Of String, VGPItem) = oMQTT.GetVGP
                                 ListType(oMQTT.Ref, True, oVGP, oMQTT)
                                 Dim sImageBath As String = "/images/HomeSeer/status/"

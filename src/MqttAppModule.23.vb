@@ -87,8 +87,6 @@ Partial Module MqttAppModule
         Toggle
         jpgFile
         Slider0
-        Status
-        Config
         Range
         Dimmer
         Motion
@@ -99,6 +97,8 @@ Partial Module MqttAppModule
         ListStatus
         PluginDeviceTopic
         Feature
+        Status = StatusOnly
+        Config = StatusOnly
     End Enum
 
     ''' <summary>

@@ -1591,7 +1591,8 @@ UpdateValue:
                 iterations = (iterations + 1) Mod 100
             Loop
 
-            oOmnilogic = Nothing
+            ' At plugin shutdown the object is left for OnShutdown, which also ends the script.
+            If Not gShutdown Then oOmnilogic = Nothing
 
         Catch ex As Exception
             hsWritelogEx("branelorMQTT Debug", "Omnilogic thread exit on error", ex)

@@ -18,7 +18,6 @@ Public Class DaikinUnit
 
     Public Property InsideTemperature As Double = 24.5
     Public Property OutsideTemperature As Double = 18.0
-    Public ReadOnly Requests As New List(Of String)
 
     Public Sub New(sAddress As String, Optional iPort As Integer = 80, Optional sKeyIn As String = "")
         sKey = sKeyIn
@@ -41,7 +40,6 @@ Public Class DaikinUnit
         Dim sUuid As String = ""
         oRequest.Headers.TryGetValue("x-daikin-uuid", sUuid)
         SyncLock oSettings
-            Requests.Add(oRequest.Path & If(oRequest.Query.Count > 0, "?" & String.Join("&", oRequest.Query.Select(Function(k) k.Key & "=" & k.Value)), ""))
             If oRequest.Path = "/common/register_terminal" Then
                 If sKey = "" OrElse Not oRequest.Query.ContainsKey("key") OrElse oRequest.Query("key") <> sKey OrElse sUuid = "" Then Return Ok("ret=PARAM NG")
                 oTerminals.Add(sUuid)

@@ -136,7 +136,8 @@ Public Class AbodeCloud
                 If Not {"standby", "away", "home"}.Contains(sMode) OrElse Not {"1", "2"}.Contains(asPath(4)) Then Return New CloudReply(400, "{""code"":400,""message"":""Invalid mode""}")
                 oPanel("mode")("area_" & asPath(4)) = sMode
                 oPanel("mode")("area_" & asPath(4) & "_label") = Char.ToUpper(sMode(0)) & sMode.Substring(1)
-                If asPath(4) = "1" Then Emit("com.goabode.gateway.mode", sMode)
+                ' The gateway announces the new mode once it has taken it, after the answer.
+                If asPath(4) = "1" Then Threading.Tasks.Task.Delay(500).ContinueWith(Sub(t) Emit("com.goabode.gateway.mode", sMode))
                 Return New CloudReply(New JObject From {{"area", asPath(4)}, {"mode", sMode}})
             End If
             ' PUT /api/v1/control/lock/<id> {"status":0|1}
@@ -155,6 +156,12 @@ Public Class AbodeCloud
     End Function
 
     Protected Overrides Sub SocketOpened(oChannel As Channel)
+        SyncLock lSessions
+            If Not lSessions.Contains(oChannel.Cookie("SESSION")) Then
+                oChannel.SendText("44""Not Authorized""")
+                Exit Sub
+            End If
+        End SyncLock
         oChannel.SendText("0{""sid"":""" & NewId() & """,""upgrades"":[],""pingInterval"":25000,""pingTimeout"":60000}")
         oChannel.SendText("40")
     End Sub

@@ -113,6 +113,13 @@ Public MustInherit Class CloudAccount
             End Get
         End Property
 
+        ''' <summary>The value of a cookie the client sent, without quotes, or "".</summary>
+        Public Function Cookie(sName As String) As String
+            Dim o As WebSocketSharp.Net.Cookie = Context.CookieCollection(sName)
+            If o Is Nothing Then Return ""
+            Return o.Value.Trim(""""c)
+        End Function
+
         Public Sub SendText(sText As String)
             Send(sText)
         End Sub

@@ -6,7 +6,8 @@
 # with the devices in the shape of clsCarrierInfinity.vb (CarrierTelemetry), read afresh for every request, so an edit
 # of the file is the equipment changing. Requests come on Carrier/Request as one quoted string: "Telemetry" answers the
 # devices on Carrier/Telemetry, "Write,<function>,<thermostat>,..." changes the thermostat and is written back to the
-# file, "Exit" ends the bridge. Carrier/LWT carries {"Online":true|false,"pid":<pid>}.
+# file, "Start" logs in and "Exit" ends the bridge. Carrier/LWT carries {"Online":true,"pid":<pid>} once logged in and
+# {"Online":false,"pid":<pid>} when the bridge ends.
 import json
 import os
 import sys
@@ -83,19 +84,20 @@ def write(account, parms):
 
 def on_connect(client, userdata, flags, rc):
     client.subscribe("Carrier/Request")
-    client.publish("Carrier/LWT", json.dumps({"Online": True, "pid": PID}, separators=(",", ":")))
 
 
 def on_message(client, userdata, message):
     request = message.payload.decode().strip().strip('"').split(",")
     if request[0] == "Exit":
-        client.publish("Carrier/LWT", json.dumps({"Online": False, "pid": PID}, separators=(",", ":"))).wait_for_publish()
+        client.publish("Carrier/LWT", json.dumps({"Online": False, "pid": PID}, separators=(",", ":")))
         client.disconnect()
         return
     try:
         account = load()
         if account.get("user") != USER or account.get("password") != PASSWORD:
             client.publish("Carrier/Telemetry", "Login failed for " + USER)
+        elif request[0] == "Start":
+            client.publish("Carrier/LWT", json.dumps({"Online": True, "pid": PID}, separators=(",", ":")))
         elif request[0] == "Telemetry":
             stamp = time.strftime("%Y-%m-%dT%H:%M:%S")
             for device in account["devices"]:

@@ -8,7 +8,8 @@
 # attributes in that of HubspaceAttributes, read afresh for every request, so an edit of the file is a device changing.
 # Requests come on Hubspace/request as one quoted string: "Meta" and "Attributes" answer the two lists on Hubspace/Meta
 # and Hubspace/Attributes, "Write,<device id>,<attribute id>,<hex data>" sets the attribute and is written back to the
-# file, "Exit" ends the bridge. Hubspace/LWT carries {"Online":true|false,"pid":<pid>}.
+# file, "Start" logs in and "Exit" ends the bridge. Hubspace/LWT carries {"Online":true,"pid":<pid>} once logged in and
+# {"Online":false,"pid":<pid>} when the bridge ends.
 import json
 import os
 import sys
@@ -51,13 +52,12 @@ def write(account, device_id, key, data):
 
 def on_connect(client, userdata, flags, rc):
     client.subscribe("Hubspace/request")
-    client.publish("Hubspace/LWT", lwt(True))
 
 
 def on_message(client, userdata, message):
     request = message.payload.decode().strip().strip('"').split(",")
     if request[0] == "Exit":
-        client.publish("Hubspace/LWT", lwt(False)).wait_for_publish()
+        client.publish("Hubspace/LWT", lwt(False))
         client.disconnect()
         return
     try:
@@ -65,6 +65,8 @@ def on_message(client, userdata, message):
             account = json.load(f)
         if account.get("user") != USER or account.get("password") != PASSWORD:
             client.publish("Hubspace/Meta", "Login failed for " + USER)
+        elif request[0] == "Start":
+            client.publish("Hubspace/LWT", lwt(True))
         elif request[0] == "Meta":
             client.publish("Hubspace/Meta", json.dumps(account["meta"]))
         elif request[0] == "Attributes":

@@ -84,7 +84,8 @@ Module Program
                         ' A set point outside the heater's limits is held to them, as the heater does.
                         Dim oLimits As JToken = oOld("constraints")
                         If oLimits IsNot Nothing AndAlso oLimits("lowerLimit") IsNot Nothing Then
-                            oValue = Math.Min(Math.Max(CDbl(oValue), CDbl(oLimits("lowerLimit"))), CDbl(oLimits("upperLimit")))
+                            Dim dValue As Double = Math.Min(Math.Max(CDbl(oValue), CDbl(oLimits("lowerLimit"))), CDbl(oLimits("upperLimit")))
+                            oValue = If(dValue = Math.Floor(dValue), New JValue(CLng(dValue)), New JValue(dValue))
                         End If
                         oOld("value") = oValue
                         ' A disabled heater stops heating.

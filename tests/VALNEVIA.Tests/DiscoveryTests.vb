@@ -205,7 +205,7 @@ Public Class DiscoveryTests
                                        Return New Newtonsoft.Json.Linq.JArray
                                    End Try
                                End Function
-                Assert.True(PluginFixture.WaitFor(Function() fDevices().Count > 0 AndAlso MqttAppModule.gMQTTInternalBroker.GetClientList().Exists(Function(c) c.Id = "mcsShelly"), 60000), "Shelly mode is not on the broker")
+                Assert.True(PluginFixture.WaitFor(Function() fDevices().Count > 0 AndAlso MqttAppModule.gMQTTInternalBroker.GetClientList().Exists(Function(c) c.Id.StartsWith("mcsShelly")), 60000), "Shelly mode is not on the broker")
                 Threading.Thread.Sleep(1000)
                 Dim oRelay = Add(New ShellyGen1("127.0.0.1", 1883, "shelly1", "A4CF120000F6", ""))
                 Dim iRef As Integer = -1

@@ -121,6 +121,7 @@ Public Class HistoryTests
         Dim iRef As Integer = NewFeature("hst device")
         MqttAppModule.SQLiteDeviceList.Add(iRef)
         F.Hs.UpdateFeatureValueByRef(iRef, 17.25)
+        Assert.True(F.Hs.WaitForEvents(10000))
         Dim sId As String = Open()
         Assert.Contains("17.25", PostFor(sId, "ShowDeviceHistory", "", iRef.ToString))
     End Sub
@@ -132,51 +133,60 @@ Public Class HistoryTests
         Directory.CreateDirectory(Path.Combine(sData, "influx"))
         Process.Start(New ProcessStartInfo("mariadb-install-db", "--no-defaults --datadir=" & sData & "/mysql --user=root --auth-root-authentication-method=normal") With {.UseShellExecute = False, .RedirectStandardOutput = True}).WaitForExit()
         File.WriteAllText(Path.Combine(sData, "influx.conf"), "reporting-enabled = false" & vbLf & "bind-address = ""127.0.0.1:" & FreePort() & """" & vbLf &
-                          "[meta]" & vbLf & "dir = """ & sData & "/influx/meta""" & vbLf & "[data]" & vbLf & "dir = """ & sData & "/influx/data""" & vbLf & "wal-dir = """ & sData & "/influx/wal""" & vbLf &
-                          "[http]" & vbLf & "bind-address = ""127.0.0.1:" & iInflux & """" & vbLf)
+                          "[meta]" & vbLf & "dir = """ & sData & "/influx/meta""" & vbLf & "[data]" & vbLf & "dir = """ & sData & "/influx/data""" & vbLf & "wal-dir = """ & sData & "/influx/wal""" & vbLf & "query-log-enabled = false" & vbLf &
+                          "[http]" & vbLf & "bind-address = ""127.0.0.1:" & iInflux & """" & vbLf & "log-enabled = false" & vbLf & "[logging]" & vbLf & "level = ""error""" & vbLf)
         Dim aServed As Process() = {
             Serve("mariadbd", "--user=root --pid-file=" & sData & "/mysql.pid --datadir=" & sData & "/mysql --socket=" & sData & "/mysql.sock --port=" & iMySQL & " --bind-address=127.0.0.1", iMySQL),
             Serve("influxd", "-config " & sData & "/influx.conf", iInflux)}
         Process.Start(New ProcessStartInfo("mariadb", "-S " & sData & "/mysql.sock -uroot -e ""CREATE USER 'hst'@'%'; GRANT ALL ON *.* TO 'hst'@'%'; DROP USER IF EXISTS ''@'localhost'""") With {.UseShellExecute = False}).WaitForExit()
         Dim oInflux2 As New InfluxDB2.InfluxServer(iInflux2)
         oInflux2.Start()
+        Dim sId As String = Open()
         Try
+            ' Every device goes to the external database; its first change names its field.
             Dim iRef As Integer = NewFeature("hst outside")
-            Dim sId As String = Open()
             Post(sId, "DeviceHistoryAll", "2")
-            ' ExternalDatabase 0 to 3: InfluxDB 1, InfluxDB 2, MySQL, SQL Server, each given its address.
+            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gDeviceHistoryAll = 2))
+            F.Hs.UpdateFeatureValueByRef(iRef, 1)
+            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.InfluxFieldNameDictionary.ContainsKey(iRef)))
+            Dim sField As String = MqttAppModule.InfluxFieldNameDictionary(iRef)
+            Dim dStart As Date = Now.AddSeconds(-1)
+            Dim Read As Func(Of String) = Function() CStr(F.Plugin.PluginFunction("ReadDatabase", New String() {iRef.ToString, dStart.ToString, Now.AddSeconds(1).ToString}))
+
+            ' ExternalDatabase 2, 0, 1: MySQL, InfluxDB 1, InfluxDB 2, each given its address. The
+            ' script's WriteDatabase is repeated until the database made for the new setting takes
+            ' it; then a device change goes through the write queue.
             For Each aEngine As String() In New String()() {New String() {"2", "127.0.0.1;Port=" & iMySQL, "hst"}, New String() {"0", "127.0.0.1:" & iInflux, ""}, New String() {"1", "127.0.0.1:" & iInflux2, "org"}}
+                Dim iEngine As Integer = CInt(aEngine(0))
                 Post(sId, "ExternalDatabase", aEngine(0))
                 Post(sId, "InfluxOrg", aEngine(2))
                 Post(sId, "InfluxIP", aEngine(1))
-                Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gExternalDatabase = CInt(aEngine(0)) AndAlso MqttAppModule.gInfluxIP = aEngine(1)))
-                Dim dStart As Date = Now.AddSeconds(-1)
-                F.Hs.UpdateFeatureValueByRef(iRef, 4321 + CInt(aEngine(0)))
-                Dim sRead As String = ""
+                Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gExternalDatabase = iEngine AndAlso MqttAppModule.gInfluxIP = aEngine(1)))
                 Assert.True(PluginFixture.WaitFor(Function()
-                                                      F.Hs.UpdateFeatureValueByRef(iRef, 4321 + CInt(aEngine(0)))  'again, once the database is made
-                                                      sRead = CStr(F.Plugin.PluginFunction("ReadDatabase", {iRef.ToString, dStart.ToString, Now.AddSeconds(1).ToString}))
-                                                      Return sRead.Contains((4321 + CInt(aEngine(0))).ToString)
-                                                  End Function, 10000), "engine " & aEngine(0) & " read " & sRead)
+                                                      F.Plugin.PluginFunction("WriteDatabase", New String() {iRef.ToString, sField, (5300 + iEngine).ToString})
+                                                      Return Read().Contains((5300 + iEngine).ToString)
+                                                  End Function), "engine " & iEngine & " script write: " & Read())
+                F.Hs.UpdateFeatureValueByRef(iRef, 4300 + iEngine)
+                Assert.True(PluginFixture.WaitFor(Function() Read().Contains((4300 + iEngine).ToString)), "engine " & iEngine & " device write: " & Read())
             Next
+
             ' SQL Server can't be reached here: the write is logged and the plugin goes on.
+            Post(sId, "InfluxIP", "127.0.0.1,1;Connect Timeout=1")
             Post(sId, "ExternalDatabase", "3")
-            Post(sId, "InfluxIP", "127.0.0.1,1")
             Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gExternalDatabase = 3))
-            F.Hs.UpdateFeatureValueByRef(iRef, 1)
-            Assert.True(PluginFixture.WaitFor(Function() F.Hs.GetLog().Any(Function(s) s.Contains("SQLServerExecuteCommand"))))
+            Assert.Equal("0", F.Plugin.PluginFunction("WriteDatabase", New String() {iRef.ToString, sField, "1"}))
+            Assert.Contains(F.Hs.GetLog(), Function(s) s.Contains("SQLServerExecuteCommand"))
         Finally
             oInflux2.Stop()
             For Each oProcess As Process In aServed
                 oProcess.Kill()
             Next
-            MqttAppModule.gExternalDatabase = 0
-            MqttAppModule.gInfluxIP = ""
-            MqttAppModule.gDeviceHistoryAll = 0
-            MqttAppModule.MakeInfluxURI()
+            Post(sId, "InfluxIP", "")
+            Post(sId, "ExternalDatabase", "0")
+            Post(sId, "DeviceHistoryAll", "0")
+            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gExternalDatabase = 0 AndAlso MqttAppModule.gDeviceHistoryAll = 0 AndAlso MqttAppModule.gInfluxIP = "", 30000))
         End Try
     End Sub
-
     <Fact>
     Public Sub InfluxLinesEscapeTagsAndAWriteWithoutAddressIsSkipped()
         Dim iPort As Integer = FreePort()
@@ -206,7 +216,9 @@ Public Class HistoryTests
         Finally
             oInflux2.Stop()
             MqttAppModule.gExternalDatabase = 0
+            MqttAppModule.gInfluxIP = ""
             MqttAppModule.gInfluxFields = ""
+            MqttAppModule.MakeInfluxURI()
         End Try
     End Sub
 

@@ -151,7 +151,10 @@ Public Class MqttTests
         Dim iNotAssociated As Integer = StatisticsDevice("3B-Receive not-Associated Count")
         SetBrokers({"127.0.0.1"}, {1883}, {""}, {""})
         StopBuiltInBroker()
-        Assert.True(PluginFixture.WaitFor(Function() Text(iStatus).Contains("Client Disconnected"), 30000))
+        Dim bX = PluginFixture.WaitFor(Function() Text(iStatus).Contains("Client Disconnected"), 30000)
+        Console.WriteLine("DIAGLOG " & String.Join(vbLf, F.Hs.GetLog()))
+        Console.WriteLine("DIAG " & iStatus & " " & MqttAppModule.gStatusRef(0) & " [" & Text(iStatus) & "] " & Connected(0) & " " & MqttAppModule.ConnectTime() & " " & MqttAppModule.gRestartBroker.ToString & " " & MqttAppModule.gInternalBrokerThreadActive)
+        Assert.True(bX)
         StartBuiltInBroker()
         Assert.True(PluginFixture.WaitFor(Function() Value(iStatus) = 1 AndAlso Text(iStatus).Contains(":Online @"), 30000))
 
