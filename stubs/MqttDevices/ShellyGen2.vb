@@ -5,9 +5,9 @@ Imports Newtonsoft.Json.Linq
 ''' <summary>
 ''' A Gen2 Shelly "&lt;type&gt;-&lt;mac&gt;" with one switch. On connecting it publishes &lt;id&gt;/online
 ''' (retained, its will is "false"), &lt;id&gt;/status/wifi (its address as sta_ip), status/switch:0 and
-''' status/input:0 (again on status_update at &lt;id&gt;/command), and a NotifyFullStatus on &lt;id&gt;/events/rpc. It answers JSON-RPC requests on
-''' &lt;id&gt;/rpc (Switch.Set, Switch.Toggle, Switch.GetStatus) on &lt;src&gt;/rpc, and after a change
-''' publishes NotifyStatus and status/switch:0. Over HTTP it answers /rpc/Script.List, Script.Create,
+''' status/input:0 (again on status_update at &lt;id&gt;/command), and a NotifyFullStatus on
+''' &lt;id&gt;/events/rpc. It answers JSON-RPC requests on &lt;id&gt;/rpc (Switch.Set, Switch.Toggle,
+''' Switch.GetStatus) on &lt;src&gt;/rpc, and after a change publishes NotifyStatus and status/switch:0. Over HTTP it answers /rpc/Script.List, Script.Create,
 ''' Script.PutCode, Script.Start, Script.Stop and Script.SetConfig, keeping the scripts they make.
 ''' </summary>
 Public Class ShellyGen2

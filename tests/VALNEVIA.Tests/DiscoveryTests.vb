@@ -300,6 +300,8 @@ Public Class DiscoveryTests
         ExpectValue("pool/state/circuits/2/aux1:isOn", 1)
         Control("pool/state/temps/bodies/1/pool/setPoint:setPoint", 85)
         Expect(Function() oPool.SetPoint(1) = 85, oPool)
+        Control("pool/state/chemControllers/1/chemcontroller1/alarms/ph:setpoint", 7.2)
+        Expect(Function() oPool.PhSetpoint = 7.2 AndAlso oPool.OrpSetpoint = 700, oPool)
 
         ' Super-chlorination: hours in the number box switch it on, the Off button switches it off.
         Control(sChlor & "superChlorHours:superChlorHours", 4)

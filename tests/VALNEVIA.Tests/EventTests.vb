@@ -216,7 +216,7 @@ Public Class EventTests
     <Fact>
     Public Sub ScriptPluginCalls()
         Assert.Equal(PluginFixture.PluginName, F.Plugin.PluginFunction("Name", New String() {}))
-        Assert.Equal(False, F.Plugin.PluginFunction("PluginPropertyGet", New String() {"VoiceMonkeyValid"}))
+        Assert.Equal(VoiceMonkey.gMonkeySecret <> "" AndAlso VoiceMonkey.gMonkeyToken <> "", F.Plugin.PluginFunction("PluginPropertyGet", New String() {"VoiceMonkeyValid"}))
         Assert.Null(F.Plugin.PluginFunction("PluginPropertyGet", New String() {"NoSuchProperty"}))
         F.Plugin.PluginFunction("PluginPropertySet", New Object() {"NoSuchProperty", 1})
         Assert.Contains(F.Hs.GetLog(), Function(l) l.Contains("Property NoSuchProperty does Not exist in this plugin."))

@@ -146,6 +146,7 @@ Public Class MqttTests
 
     <Fact>
     Public Sub StatusAndStatisticsDevicesFollowTheBrokerAndTheMessages()
+        MqttAppModule.gDebugLog = True
         Dim iStatus As Integer = StatisticsDevice("1A-Broker Connection Status")
         Dim iPublished As Integer = StatisticsDevice("2A-Publish Count")
         Dim iNotAssociated As Integer = StatisticsDevice("3B-Receive not-Associated Count")
@@ -153,6 +154,9 @@ Public Class MqttTests
         StopBuiltInBroker()
         Dim bX = PluginFixture.WaitFor(Function() Text(iStatus).Contains("Client Disconnected"), 30000)
         Console.WriteLine("DIAGLOG " & String.Join(vbLf, F.Hs.GetLog()))
+        StartBuiltInBroker()
+        Threading.Thread.Sleep(20000)
+        Console.WriteLine("DIAGDEBUG " & DebugLog())
         Console.WriteLine("DIAG " & iStatus & " " & MqttAppModule.gStatusRef(0) & " [" & Text(iStatus) & "] " & Connected(0) & " " & MqttAppModule.ConnectTime() & " " & MqttAppModule.gRestartBroker.ToString & " " & MqttAppModule.gInternalBrokerThreadActive)
         Assert.True(bX)
         StartBuiltInBroker()
