@@ -312,6 +312,8 @@ Partial Module MqttAppModule
 
     Public Enum eBroker
         MQTT1
-        SOLAR
+        ' Solar Assistant's messages come in as the first broker's: the receive path and the LWT
+        ' topics know only the configured brokers' indexes.
+        SOLAR = MQTT1
     End Enum
 End Module

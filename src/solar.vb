@@ -146,8 +146,7 @@ Public Class Solar
 						Try
 							Dim sUser As String = ""
 							Dim sPass As String = ""
-							' Without an LWT topic of its own the Solar connection uses broker 0's, as the brokers do.
-							oMQTTClient.Connect(sName, sUser, sPass, gDefaultRetain, gDefaultQOS, True, gLWTTopic(If(eBroker.SOLAR < gLWTTopic.Length, eBroker.SOLAR, 0)), "Offline", True, 60)
+							oMQTTClient.Connect(sName, sUser, sPass, gDefaultRetain, gDefaultQOS, True, gLWTTopic(eBroker.SOLAR), "Offline", True, 60)
 							If bDebug Then hsCommon.hsWritelog("mcsMQTT Debug", "Solar Server Connect Response=" & iConnectResponseCode.ToString)
 						Catch ex As Exception
 							If gDebugLog Then

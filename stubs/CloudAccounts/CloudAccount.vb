@@ -71,6 +71,8 @@ Public MustInherit Class CloudAccount
     Private bStopped As Boolean
     Public ReadOnly Property Port As Integer
     Public ReadOnly Property WsPort As Integer
+    ''' <summary>Whether what comes and goes is also written to the console (the command line sets it).</summary>
+    Public Shared Property Echo As Boolean
 
     ''' <summary>One WebSocket client; what it does goes to the account of its port.</summary>
     Public Class Channel
@@ -169,7 +171,7 @@ Public MustInherit Class CloudAccount
         SyncLock lReceived
             lReceived.Add(sLine)
         End SyncLock
-        Console.WriteLine(Me.GetType.Name & " " & sLine)
+        If Echo Then Console.WriteLine(Me.GetType.Name & " " & sLine)
     End Sub
 
     ''' <summary>Adds a WebSocket path; the server starts with the first one.</summary>

@@ -28,7 +28,7 @@ Public Class OrbitCloud
         Email = sEmail
         Password = sPassword
         lDevices.Add(NewDevice(FRONT, "Front Yard", {"Lawn", "Beds/Roses"}))
-        lDevices.Add(NewDevice(BACK, "Back Yard", {"Garden"}))
+        lDevices.Add(NewDevice(BACK, "Back Yard", {"Garden", "Hedge", "Drip"}))
         lPrograms.Add(New JObject From {{"id", "5c1d2e3f4a5b6c7d8e9f0a1b"}, {"device_id", FRONT}, {"name", "Morning"}, {"program", "a"}, {"enabled", True},
             {"budget", 100}, {"frequency", New JObject From {{"type", "days"}, {"days", New JArray(1, 3, 5)}}}, {"start_times", New JArray("06:00")},
             {"run_times", New JArray(New JObject From {{"run_time", 10}, {"station", 1}}, New JObject From {{"run_time", 5}, {"station", 2}})},

@@ -16,6 +16,7 @@ Module Program
             Return 1
         End If
         Dim o As CloudAccount = Nothing
+        CloudAccount.Echo = True
         Select Case args(0)
             Case "switchbot"
                 o = New SwitchbotCloud(CInt(args(1)), args(2), args(3))

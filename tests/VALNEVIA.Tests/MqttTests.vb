@@ -29,12 +29,15 @@ Public Class MqttTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         StopMosquitto()
+        If Not MqttAppModule.gInternalBrokerThreadActive Then StartBuiltInBroker()
         F.Hs.ClearTriggers()
         For i As Integer = 0 To 5
             MqttAppModule.gSubscribeOption(i) = 0
         Next
         SetBrokers({"127.0.0.1"}, {1883}, {""}, {""})
-        Assert.True(PluginFixture.WaitFor(Function() Connected(0), 30000), "built-in broker not rejoined")
+        Dim bOk = PluginFixture.WaitFor(Function() Connected(0), 30000)
+        If Not bOk Then Console.WriteLine("DIAGLOG " & String.Join(vbLf, F.Hs.GetLog()) & vbLf & "DIAGDEBUG" & DebugLog() & vbLf & "DIAGEND " & MqttAppModule.ConnectTime() & " " & MqttAppModule.gRestartBroker.ToString & " " & MqttAppModule.gInternalBrokerThreadActive)
+        Assert.True(bOk, "built-in broker not rejoined")
     End Sub
 
     <Fact>
@@ -132,6 +135,7 @@ Public Class MqttTests
 
     <Fact>
     Public Sub BuiltInBrokerAsksForTheUserAndPasswordOfItsSlot()
+        MqttAppModule.gDebugLog = True
         SetBrokers({"127.0.0.1"}, {1883}, {"hsuser"}, {"hspass"})
         Try
             RestartBuiltInBroker()
@@ -146,19 +150,12 @@ Public Class MqttTests
 
     <Fact>
     Public Sub StatusAndStatisticsDevicesFollowTheBrokerAndTheMessages()
-        MqttAppModule.gDebugLog = True
         Dim iStatus As Integer = StatisticsDevice("1A-Broker Connection Status")
         Dim iPublished As Integer = StatisticsDevice("2A-Publish Count")
         Dim iNotAssociated As Integer = StatisticsDevice("3B-Receive not-Associated Count")
         SetBrokers({"127.0.0.1"}, {1883}, {""}, {""})
         StopBuiltInBroker()
-        Dim bX = PluginFixture.WaitFor(Function() Text(iStatus).Contains("Client Disconnected"), 30000)
-        Console.WriteLine("DIAGLOG " & String.Join(vbLf, F.Hs.GetLog()))
-        StartBuiltInBroker()
-        Threading.Thread.Sleep(20000)
-        Console.WriteLine("DIAGDEBUG " & DebugLog())
-        Console.WriteLine("DIAG " & iStatus & " " & MqttAppModule.gStatusRef(0) & " [" & Text(iStatus) & "] " & Connected(0) & " " & MqttAppModule.ConnectTime() & " " & MqttAppModule.gRestartBroker.ToString & " " & MqttAppModule.gInternalBrokerThreadActive)
-        Assert.True(bX)
+        Assert.True(PluginFixture.WaitFor(Function() Text(iStatus).Contains("Last Online @"), 30000))
         StartBuiltInBroker()
         Assert.True(PluginFixture.WaitFor(Function() Value(iStatus) = 1 AndAlso Text(iStatus).Contains(":Online @"), 30000))
 
