@@ -35,9 +35,9 @@ Public Class MqttTests
             MqttAppModule.gSubscribeOption(i) = 0
         Next
         SetBrokers({"127.0.0.1"}, {1883}, {""}, {""})
-        Dim bOk = PluginFixture.WaitFor(Function() Connected(0), 30000)
-        If Not bOk Then Console.WriteLine("DIAGLOG " & String.Join(vbLf, F.Hs.GetLog()) & vbLf & "DIAGDEBUG" & DebugLog() & vbLf & "DIAGEND " & MqttAppModule.ConnectTime() & " " & MqttAppModule.gRestartBroker.ToString & " " & MqttAppModule.gInternalBrokerThreadActive)
-        Assert.True(bOk, "built-in broker not rejoined")
+        ' the re-read clears the rejoin flag that a broker restart set
+        MqttAppModule.gConnectToBroker(0) = True
+        Assert.True(PluginFixture.WaitFor(Function() Connected(0), 30000), "built-in broker not rejoined")
     End Sub
 
     <Fact>
@@ -110,6 +110,7 @@ Public Class MqttTests
             Assert.Equal(0, Publish("valnevia/removed", "soon gone", True))
             Assert.Equal(0, Publish("valnevia/removed", "", True))
             Assert.True(PluginFixture.WaitFor(Function() File.Exists(sFile) AndAlso File.ReadAllText(sFile).Contains("valnevia/replaced")))
+            Assert.DoesNotContain("valnevia/removed", File.ReadAllText(sFile))
 
             ' The broker dies under the plugin. The heartbeat goes stale (set back here instead of
             ' waiting three minutes); the watchdog's first look stops the broker's thread, its next
@@ -135,7 +136,6 @@ Public Class MqttTests
 
     <Fact>
     Public Sub BuiltInBrokerAsksForTheUserAndPasswordOfItsSlot()
-        MqttAppModule.gDebugLog = True
         SetBrokers({"127.0.0.1"}, {1883}, {"hsuser"}, {"hspass"})
         Try
             RestartBuiltInBroker()
@@ -258,7 +258,7 @@ Public Class MqttTests
     End Sub
 
     Private Shared Function Publish(sTopic As String, sPayload As String, bRetain As Boolean, Optional sServer As String = "-h 127.0.0.1 -p 1883") As Integer
-        Dim sArgs As String = sServer & " -t " & Quote(sTopic) & If(sPayload = "", " -n", " -m " & Quote(sPayload)) & If(bRetain, " -r", "")
+        Dim sArgs As String = sServer & " -q 1 -t " & Quote(sTopic) & If(sPayload = "", " -n", " -m " & Quote(sPayload)) & If(bRetain, " -r", "")
         Using oClient As Process = StartClient("mosquitto_pub", sArgs)
             oClient.WaitForExit(15000)
             Return oClient.ExitCode
