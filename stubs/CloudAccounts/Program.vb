@@ -56,7 +56,9 @@ Module Program
 
     ''' <summary>
     ''' "finish &lt;device id&gt;" and "connected|disconnected &lt;device id&gt;" for Orbit;
-    ''' "reading &lt;device id&gt; &lt;name&gt; &lt;value&gt;" for Switchbot.
+    ''' "door open|closed" and "endsession" for Abode; "watts &lt;device&gt; &lt;w&gt;" for Sense;
+    ''' "tank &lt;id&gt; &lt;percent&gt; &lt;temperature&gt;" for TankUtility; "reading &lt;device id&gt;
+    ''' &lt;name&gt; &lt;value&gt;" for Switchbot ("reading &lt;name&gt; &lt;value&gt;" for Solar Assistant).
     ''' </summary>
     Private Sub Command(o As CloudAccount, s As String)
         Dim a As String() = s.Split(" "c)
