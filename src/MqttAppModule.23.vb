@@ -98,7 +98,7 @@ Partial Module MqttAppModule
         PluginDeviceTopic
         Feature
         Status = StatusOnly
-        Config = StatusOnly
+        Config = Number
     End Enum
 
     ''' <summary>

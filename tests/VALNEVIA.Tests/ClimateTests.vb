@@ -83,11 +83,11 @@ Public Class ClimateTests
         Assert.True(Until(Function() MqttAppModule.DaikinDictionary.ContainsKey("127.0.0.23")))
         Post("N" & MqttAppModule.DaikinDictionary.Keys.ToList.IndexOf("127.0.0.23") & "=true")
         ' A unit added on the page is taken as HTTP until its next poll, 15 s on, switches it to WMP.
-        Assert.True(Until(Function() Report("Daikin/127.0.0.23:InsideTemp").Payload = "74.3" AndAlso Report("Daikin/127.0.0.23:Power").Payload = "Off", 50))
+        Assert.True(Until(Function() Report("Daikin/127.0.0.23:InsideTemp").Payload = "74.3" AndAlso Value("Daikin/127.0.0.23:InsideTemp") = 74.3 AndAlso Report("Daikin/127.0.0.23:Power").Payload = "Off", 50))
         Control("Daikin/127.0.0.23:Power", 1)
         Control("Daikin/127.0.0.23:TempSetpoint", 77)
         Assert.True(Until(Function() oUnit.Function("ONOFF") = "ON" AndAlso oUnit.Function("SETPTEMP") = "250"))
-        Assert.True(Until(Function() Report("Daikin/127.0.0.23:Power").Payload = "On" AndAlso Report("Daikin/127.0.0.23:TempSetpoint").Payload = "77"))
+        Assert.True(Until(Function() Report("Daikin/127.0.0.23:Power").Payload = "On" AndAlso Value("Daikin/127.0.0.23:Power") = 1 AndAlso Report("Daikin/127.0.0.23:TempSetpoint").Payload = "77" AndAlso Value("Daikin/127.0.0.23:TempSetpoint") = 77))
     End Sub
 
     <Fact>

@@ -29,6 +29,7 @@ Public Class MqttTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         StopMosquitto()
+        If Directory.Exists(sMosquittoPath) Then Directory.Delete(sMosquittoPath, True)
         If Not MqttAppModule.gInternalBrokerThreadActive Then StartBuiltInBroker()
         F.Hs.ClearTriggers()
         For i As Integer = 0 To 5
@@ -65,14 +66,18 @@ Public Class MqttTests
 
     <Fact>
     Public Sub WrongPasswordIsLoggedAsRefused()
+        Dim bDebugLog As Boolean = MqttAppModule.gDebugLog
         MqttAppModule.gDebugLog = True
-        StartMosquitto()
-        SetBrokers({"127.0.0.1", "127.0.0.2"}, {1883, iMosquittoPort}, {"", "user"}, {"", "wrong"})
+        Try
+            StartMosquitto()
+            SetBrokers({"127.0.0.1", "127.0.0.2"}, {1883, iMosquittoPort}, {"", "user"}, {"", "wrong"})
 
-        ' 5 is "Refused not authorized"; the MQTT thread names it in words only for its first five connects.
-        Assert.True(PluginFixture.WaitFor(Function() DebugLog().Contains("Broker 2 127.0.0.2 Connect Response=5"), 30000), "refusal not logged")
-        Assert.False(Connected(1))
-        MqttAppModule.gDebugLog = False
+            ' 5 is "Refused not authorized"; the MQTT thread names it in words only for its first five connects.
+            Assert.True(PluginFixture.WaitFor(Function() DebugLog().Contains("Broker 2 127.0.0.2 Connect Response=5"), 30000), "refusal not logged")
+            Assert.False(Connected(1))
+        Finally
+            MqttAppModule.gDebugLog = bDebugLog
+        End Try
     End Sub
 
     <Fact>
