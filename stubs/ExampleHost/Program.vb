@@ -30,7 +30,7 @@ Module Program
 
         Dim sHtml As String = Path.Combine(sApp, "html", sName)
         Directory.CreateDirectory(sHtml)
-        For Each sView As String In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "html"), "*.html")
+        For Each sView As String In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "html"))
             File.Copy(sView, Path.Combine(sHtml, Path.GetFileName(sView)), True)
         Next
 
