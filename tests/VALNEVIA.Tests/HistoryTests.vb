@@ -107,12 +107,16 @@ Public Class HistoryTests
         Assert.DoesNotContain("hst/old", sTable)
         Assert.DoesNotContain("-777", PostFor(sId, "ShowDeviceHistory", "", "HistWindowDiv"))
 
-        ' Over the topic limit the oldest topics without a device go, down to 3/4 of the limit.
+        ' Over the topic limit the oldest topics without a device go, down to 3/4 of the limit:
+        ' here one, this test's own topic, dated back to be the oldest.
         Receive("hst/limit", "1")
+        MqttAppModule.MQTTReceiveDictionary("hst/limit").LastDate = #1/1/2000#
+        Database.SaveReceive(MqttAppModule.MQTTReceiveDictionary("hst/limit"))
         Dim iCount As Integer = Database.TopicRecordCount()
         MqttAppModule.gTopicLimit = CInt(Math.Ceiling((MqttAppModule.MQTTReceiveDictionary.Count - 1) / 0.75))
         Database.RemoveRecordsThread()
         Assert.True(Database.TopicRecordCount() < iCount)
+        Assert.False(MqttAppModule.MQTTReceiveDictionary.ContainsKey("hst/limit"))
         MqttAppModule.gTopicLimit = 10000
     End Sub
 
