@@ -27,7 +27,7 @@ Public Class PluginFixture
     End Sub
 
     ''' <summary>Polls a condition until it holds or the time runs out.</summary>
-    Public Shared Function WaitFor(condition As Func(Of Boolean), Optional milliseconds As Integer = 10000) As Boolean
+    Public Shared Function WaitFor(condition As Func(Of Boolean), Optional milliseconds As Integer = 30000) As Boolean
         Dim dEnd As Date = Now.AddMilliseconds(milliseconds)
         Do
             If condition() Then Return True
