@@ -40,6 +40,10 @@ Public Class HS4Plugin
     End Sub
 
     Public Sub InitIO()
+        ' The plugin keeps many of its loops (receive queue, events, postbacks, charts, each relay,
+        ' each cloud account...) on pool threads for good. The pool starts with room for them, so
+        ' that a new work item or an I/O completion doesn't wait seconds for the pool to grow.
+        Threading.ThreadPool.SetMinThreads(100, 100)
         oHSPI.Init1()
         oHSPI.Init2()
     End Sub

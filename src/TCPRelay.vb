@@ -138,10 +138,14 @@ Public Class TCPRelay
             Next
         End If
 
-        RelayQueue_Sync = New Queue
-        RelayQueue = Queue.Synchronized(RelayQueue_Sync)
-        oRelayQueueWaiting = New AutoResetEvent(False)
-        System.Threading.ThreadPool.QueueUserWorkItem(AddressOf RelayThread)
+        ' One worker per relay: a later call (port or poll set) keeps it, as a new queue and event
+        ' would leave the running worker waiting on the old event for good.
+        If RelayQueue Is Nothing Then
+            RelayQueue_Sync = New Queue
+            RelayQueue = Queue.Synchronized(RelayQueue_Sync)
+            oRelayQueueWaiting = New AutoResetEvent(False)
+            System.Threading.ThreadPool.QueueUserWorkItem(AddressOf RelayThread)
+        End If
     End Sub
     Public Property RelayPort() As String
         Get

@@ -30,8 +30,9 @@ def load():
 
 
 def save(account):
-    with open(ACCOUNT, "w") as f:
+    with open(ACCOUNT + ".new", "w") as f:  # replaced whole, so a reader never sees half a file
         json.dump(account, f, indent=2)
+    os.replace(ACCOUNT + ".new", ACCOUNT)
 
 
 def zone_of(device, api_id):

@@ -73,8 +73,9 @@ def on_message(client, userdata, message):
             client.publish("Hubspace/Attributes", json.dumps(account["attributes"]))
         elif request[0] == "Write":
             write(account, request[1], request[2], request[3])
-            with open(ACCOUNT, "w") as f:
+            with open(ACCOUNT + ".new", "w") as f:  # replaced whole, so a reader never sees half a file
                 json.dump(account, f, indent=2)
+            os.replace(ACCOUNT + ".new", ACCOUNT)
     except Exception as ex:
         client.publish("Hubspace/Meta", "Request " + ",".join(request) + " failed: " + repr(ex))
 

@@ -100,8 +100,9 @@ def on_message(client, userdata, message):
             client.publish("Omnilogic/Telemetry", json.dumps({"devices": account["devices"]}))
         elif request[0] == "Write":
             write(account, request[1:])
-            with open(ACCOUNT, "w") as f:
+            with open(ACCOUNT + ".new", "w") as f:  # replaced whole, so a reader never sees half a file
                 json.dump(account, f, indent=2)
+            os.replace(ACCOUNT + ".new", ACCOUNT)
     except Exception as ex:
         client.publish("Omnilogic/Telemetry", "Request " + ",".join(request) + " failed: " + repr(ex))
 
