@@ -311,6 +311,8 @@ Class Epson
             ' The raw response text, for example "01", is stored only for devices that are
             ' registered and accepting updates.
             If report.Accept Then
+                ' A Number device's labelled reply (MUTE=ON) selects its entry, as its label is sent.
+                If report.StatusType = StatusTypes.Number AndAlso report.VGPValue(sValue).HSValue <> -1 Then sValue = report.VGPValue(sValue).HSValue.ToString
                 report.Payload = sValue
                 report.LastDate = Now
                 MqttAppModule.SetDeviceValueString(report)

@@ -1149,7 +1149,7 @@ Public Class HSPI
                         Dim sDeviceName As String = sDevice(0).Replace(Chr(34), Chr(34) & Chr(34))
 
                         Dim sSQL As String = "SELECT LastDate,value FROM " & gInfluxTable & " WHERE device=" & Chr(34) & sDeviceName & Chr(34) & " And LastDate>=" & SQLDate(dStart) & " And LastDate<=" & SQLDate(dEnd)
-                        Return GetMySQL(sSQL)
+                        Return GetSQLServer(sSQL)
                     End If
 
                 Else
@@ -1386,6 +1386,8 @@ Public Class HSPI
             hsWritelog(PLUGIN_NAME, "Shutdown " & PLUGIN_NAME)
             ' gShutdown is set before anything is stopped.
             gShutdown = True
+            ' EcoNet.exe is told to stop while the clients are still connected.
+            If oEcoNet IsNot Nothing Then oEcoNet.StopEcoNet()
             Try
                 ' These steps share one Try, so an exception in any of them skips the rest of the
                 ' group.
@@ -1530,8 +1532,7 @@ Public Class HSPI
             oHubspace.Shutdown(True)
             oHubspace = Nothing
         End If
-        ' The helper programs of EcoNet, Carrier and Omnilogic end with the plugin.
-        If oEcoNet IsNot Nothing Then oEcoNet.StopEcoNet()
+        ' The helper programs of Carrier and Omnilogic end with the plugin.
         If oCarrier IsNot Nothing Then oCarrier.Shutdown(True)
         If oOmnilogic IsNot Nothing Then oOmnilogic.Shutdown(True)
 
@@ -2216,7 +2217,7 @@ Public Class HSPI
                     oSign.QOS = byQos
                     oSign.Retain = bRetain
 
-                    Dim sResult As String = SendToSign(0, sArray(0), oSign)
+                    Dim sResult As String = SendToSign(iBroker, sArray(0), oSign)
                     If sResult = "" Then iResult = -1
                     gPublishCount += 1
                     gPublishCountToday += 1

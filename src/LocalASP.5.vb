@@ -119,21 +119,23 @@ Partial Friend Class LocalASP
 
         Dim bRemoveBase As Boolean = False
         Dim bRemoveDevice As Boolean = False
+        ' Its devices are keyed by host alone, as Epson.New keys a host:port entry.
+        Dim sOldID As String = Split(sOldIP, ":")(0)
         ' The old printer is shut down before it leaves the dictionary. Its child topics and its
         ' base topic are both removed.
         If sOldIP <> "" Then
             EpsonDictionary(sOldIP).Shutdown()
             EpsonDictionary.Remove(sOldIP)
-            RemoveObsolete("Epson/" & sOldIP & ":#", bRemoveDevice, bRemoveBase)
-            RemoveObsolete("Epson/" & sOldIP, bRemoveDevice, bRemoveBase)
+            RemoveObsolete("Epson/" & sOldID & ":#", bRemoveDevice, bRemoveBase)
+            RemoveObsolete("Epson/" & sOldID, bRemoveDevice, bRemoveBase)
         End If
 
         ' An empty value deletes the row.
         If sValue <> "" Then
             EpsonDictionary.Add(sValue, New Epson(sValue, sPoll, iDisconnect))
         Else
-            RemoveObsolete("Epson/" & sOldIP & ":#", bRemoveDevice, bRemoveBase)
-            RemoveObsolete("Epson/" & sOldIP, bRemoveDevice, bRemoveBase)
+            RemoveObsolete("Epson/" & sOldID & ":#", bRemoveDevice, bRemoveBase)
+            RemoveObsolete("Epson/" & sOldID, bRemoveDevice, bRemoveBase)
         End If
 
         ' The whole section is rewritten so that a renamed IP key does not linger. Each value is

@@ -162,6 +162,8 @@ Partial Friend Class MQTTASP
                     oMQTT.History = bChecked
                 ElseIf sCell = CHARTCELL Then
                     oMQTT.Chart = bChecked
+                    ' The device's next value goes to SQLite (or no longer), as the start-up fill lists it.
+                    If bChecked OrElse gDeviceHistoryAll = HistorySaveOption.AllInSQLite Then Espresense.AddSqliteRecording(oMQTT.Ref) Else SQLiteDeviceList.Remove(oMQTT.Ref)
                 Else
                     oMQTT.InfluxDB = bChecked
                 End If

@@ -95,6 +95,15 @@ Partial Friend Class MQTTASP
                     gInfluxFieldFormat = sValue
                 Else
                     gDeviceHistoryAll = CInt(sValue)
+                    ' SQLite history follows at once, as the start-up fill lists it: every device, or the marked ones.
+                    If gDeviceHistoryAll = HistorySaveOption.AllInSQLite Then
+                        For Each iRef As Integer In hs.GetAllRefs()
+                            Espresense.AddSqliteRecording(iRef)
+                        Next
+                    Else
+                        SQLiteDeviceList.RemoveAll(Function(r) Not MQTTSendDictionary.Values.Concat(MQTTReceiveDictionary.Values).Any(Function(o) o.Ref = r AndAlso o.Chart) AndAlso
+                            (Espresense.EspresenseDeviceList Is Nothing OrElse Not Espresense.EspresenseDeviceList.Values.Any(Function(o) o.Ref = r AndAlso o.Sqlite)))
+                    End If
                 End If
                 hs.SaveINISetting(GENERAL, sID, """" & sValue & """", MQTT_INI_FILE)
                 RebuildInfluxFieldDictionary()
@@ -213,11 +222,11 @@ Partial Friend Class MQTTASP
                 sChartSaveName = sValue
             Case CHARTSAVE
                 ' The setup is kept as GetChartParameters reads it: "{key:value,...}" with the two
-                ' dates joined by "-" and several topics by ";".
+                ' dates joined by "-" (a "-" within a date written as "/") and several topics by ";".
                 If sChartSaveName = "" Then sChartSaveName = gChartSelect
                 If sChartSaveName = "" OrElse sChartSaveName = "All" Then Return True
                 Dim sb As New StringBuilder("{")
-                sb.Append("ChartDates:").Append(Replace(gChartDates, ",", "-"))
+                sb.Append("ChartDates:").Append(Replace(Replace(gChartDates, "-", "/"), ",", "-"))
                 sb.Append(",ChartStartTime:").Append(gChartStartTime)
                 sb.Append(",ChartEndTime:").Append(gChartEndTime)
                 sb.Append(",Duration:").Append(gChartDuration)

@@ -57,7 +57,8 @@ Partial Friend Module MqttAppModule
         Dim sPattern As String
         ' MQTT wildcards become SQL LIKE wildcards. ":#" and "/#" are replaced before a lone "#"
         ' so the separator goes too: "home/#" gives "home%", and "home/+/t" gives "home/%/t".
-        If sTopic.EndsWith("#") OrElse InStr(sTopic, "+") > 0 Then
+        ' Only unassociated topics go key by key, so the rows of associated ones stay.
+        If Not bOnlyUnassociated AndAlso (sTopic.EndsWith("#") OrElse InStr(sTopic, "+") > 0) Then
             sPattern = sTopic.Replace(":#", "%").Replace("/#", "%").Replace("#", "%").Replace("+", "%")
         Else
             ' An empty pattern makes ObsoleteList delete rows key by key with exact matches.

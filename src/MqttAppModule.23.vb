@@ -87,8 +87,6 @@ Partial Module MqttAppModule
         Toggle
         jpgFile
         Slider0
-        Range
-        Dimmer
         Motion
         Binary
         StatusGraphicsOnly
@@ -99,6 +97,10 @@ Partial Module MqttAppModule
         Feature
         Status = StatusOnly
         Config = Number
+        ' The numeric types of JSON express, as the other express path reads them: a dimmer is a
+        ' Number, written on every message, and a range a Slider, written when it changes.
+        Range = Slider
+        Dimmer = Number
     End Enum
 
     ''' <summary>

@@ -149,16 +149,15 @@ Public Class WLED
                     For Each oMatch As Match In System.Text.RegularExpressions.Regex.Matches(sPayload, "<(\w+)>([^<]*)</\1>")
                         UpdateFeature(sWLED & "/v:" & oMatch.Groups(1).Value, oMatch.Groups(2).Value)
                     Next
-                    ' Segments are read back over HTTP, as are the effect and palette names once.
+                    ' Segments are read back over HTTP, as are the effect and palette names while missing.
                     Dim sIP As String = ""
                     If WLEDIPDictionary.TryGetValue(sWLED, sIP) AndAlso sIP <> "" Then
                         UpdateWLEDSegmentStatus(sWLED, sIP)
                         Dim oFx As New MqttReport
-                        If MQTTReceiveDictionary.TryGetValue(sWLED & "/v:fx", oFx) AndAlso oFx.GetVGP.Count = 0 Then
-                            Dim sSegments As String = hs.GetINISetting("WLED", sWLED, "0;", MQTT_INI_FILE).Split(";"c)(0)
-                            GetEffects(sIP, sSegments)
-                            GetPalette(sIP, sSegments)
-                        End If
+                        Dim oFp As New MqttReport
+                        Dim sSegments As String = hs.GetINISetting("WLED", sWLED, "0;", MQTT_INI_FILE).Split(";"c)(0)
+                        If MQTTReceiveDictionary.TryGetValue(sWLED & "/v:fx", oFx) AndAlso oFx.GetVGP.Count = 0 Then GetEffects(sIP, sSegments)
+                        If MQTTReceiveDictionary.TryGetValue(sWLED & "/v:fp", oFp) AndAlso oFp.GetVGP.Count = 0 Then GetPalette(sIP, sSegments)
                     End If
             End Select
         Catch ex As Exception

@@ -295,7 +295,6 @@ Module hsCommon
                     iRemove = CInt(iSeconds - gTopicLimit * 0.75)
                     Dim sRemove As String
                     If iRemove > 1000 Then sRemove = "all" Else sRemove = iRemove.ToString
-                    Database.RemoveRecords(iRemove)
                     hsWritelog(PLUGIN_NAME, "MQTT Association Table now at " & MQTTReceiveDictionary.Count.ToString & " records.  Warning limit is " & gTopicLimit.ToString & ". Removing " & sRemove & " unassociated records.")
                     Database.RemoveRecords(iRemove)
                 End If

@@ -147,9 +147,10 @@ Namespace System.Web.UI.DataVisualization.Charting
                 End Using
             End If
 
-            ' The series, clipped to the plot.
+            ' The series, clipped to the plot with its right and bottom edges, where the last and the
+            ' lowest points lie.
             Dim oClip As Region = g.Clip
-            g.SetClip(rPlot)
+            g.SetClip(New Rectangle(rPlot.X, rPlot.Y, rPlot.Width + 1, rPlot.Height + 1))
             Dim oColumns As List(Of Series) = oChart.Series.Where(Function(s) s.ChartType = SeriesChartType.Column).ToList
             Dim fColumn As Single = ColumnWidth(oColumns, fnX)
             For i As Integer = 0 To oChart.Series.Count - 1

@@ -118,7 +118,12 @@ Public Class ClimateTests
             Control("Epson/127.0.0.25:Source", &HA0)
             Assert.True(Until(Function() oProjector.Setting("PWR") = "01" AndAlso oProjector.Setting("SOURCE") = "A0"))
             Assert.True(Until(Function() Value("Epson/127.0.0.25:Power") = 1 AndAlso Value("Epson/127.0.0.25:Source") = &HA0))
+            ' Mute is sent and read back by its entry's label.
+            Control("Epson/127.0.0.25:Mute", 1)
+            Assert.True(Until(Function() oProjector.Setting("MUTE") = "ON" AndAlso Value("Epson/127.0.0.25:Mute") = 1))
+            ' Deleting the row removes its devices, kept under the host.
             Post("d" & iRow & "=")
+            Assert.True(Until(Function() Not MqttAppModule.MQTTReceiveDictionary.ContainsKey("Epson/127.0.0.25:Mute")))
         End Using
     End Sub
 

@@ -47,14 +47,38 @@ Public Class CloudTests
         Return sRow
     End Function
 
-    ''' <summary>The rows a test added are cleared on the page again, which stops them.</summary>
+    ''' <summary>
+    ''' The rows a test added are cleared on the page again, which stops them. The page numbers the
+    ''' rows anew after each delete, so the next row is looked up once that is done.
+    ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each sAddress As String In lAdded
-            Dim sRow As String = MqttAppModule.HttpURLDictionary.FirstOrDefault(Function(kv) kv.Value.HttpIPRaw = sAddress).Key
-            If sRow IsNot Nothing Then Post("C" & sRow & "=")
-            PluginFixture.WaitFor(Function() Not MqttAppModule.HttpURLDictionary.Values.Any(Function(o) o.HttpIPRaw = sAddress))
+            Dim sRow As String = Nothing
+            If Not PluginFixture.WaitFor(Function() RowOf(sAddress, sRow), 1000) Then Continue For
+            Dim iLeft As Integer = MqttAppModule.HttpURLDictionary.Count - 1
+            Post("C" & sRow & "=")
+            PluginFixture.WaitFor(Function() RowGone(sAddress, iLeft))
         Next
     End Sub
+
+    Private Shared Function RowOf(sAddress As String, ByRef sRow As String) As Boolean
+        Try
+            sRow = MqttAppModule.HttpURLDictionary.FirstOrDefault(Function(kv) kv.Value.HttpIPRaw = sAddress).Key
+            Return sRow IsNot Nothing
+        Catch ex As InvalidOperationException
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>Whether the address's row is gone and the rest are numbered 0 to iCount - 1 (False while the page changes them).</summary>
+    Private Shared Function RowGone(sAddress As String, iCount As Integer) As Boolean
+        Try
+            Return MqttAppModule.HttpURLDictionary.Count = iCount AndAlso Enumerable.Range(0, iCount).All(Function(i) MqttAppModule.HttpURLDictionary.ContainsKey(i.ToString)) AndAlso
+                Not MqttAppModule.HttpURLDictionary.Values.Any(Function(o) o.HttpIPRaw = sAddress)
+        Catch ex As InvalidOperationException
+            Return False
+        End Try
+    End Function
 
     Private Shared Function Payload(sSource As String) As String
         Dim o As MqttReport = Nothing
