@@ -1,4 +1,7 @@
 ' Stand-in for Broadlink.NET, which no registry serves: a plain Broadlink hub that lets VALNEVIA run without one. Only the types and members VALNEVIA calls.
+' The hubs on its network are those a host adds with Client.AddDevice and those named in Config/broadlink.txt under the
+' current directory (HomeSeer's folder, where HS4 runs a plugin), one a line: address, MAC, temperature, humidity and,
+' optionally, the hex code the remote's button gives while a hub learns, e.g. "127.0.0.7 34:EA:34:01:02:03 21.5 48 2600060012340000".
 Option Strict On
 Option Explicit On
 Imports System.Net
@@ -8,8 +11,8 @@ Imports System.Threading.Tasks
 Namespace Broadlink.NET
 
     ''' <summary>
-    ''' One hub on the network. The stand-in talks to nothing: authorization is answered at once,
-    ''' and the identity it reports is what was set on it.
+    ''' One hub on the network. The stand-in talks to nothing: authorization is answered at once
+    ''' by a hub on the stand-in network, and the identity it reports is what was set on it.
     ''' </summary>
     Public Class BroadlinkDevice
         Public Property EndPoint As IPEndPoint
@@ -40,11 +43,15 @@ Namespace Broadlink.NET
         End Property
 
         ''' <summary>
-        ''' A real hub answers with its id and session key. Here the device keeps what it holds and
-        ''' raises OnDeviceReady.
+        ''' A real hub answers with its id and session key. Here a hub on the network at this
+        ''' address gives its id and OnDeviceReady is raised; at any other address nothing answers.
         ''' </summary>
         Public Function AuthorizeAsync() As Task
-            RaiseEvent OnDeviceReady(Me, EventArgs.Empty)
+            Dim oListed As BroadlinkDevice = Client.Find(EndPoint)
+            If oListed IsNot Nothing Then
+                DeviceId = oListed.DeviceId
+                RaiseEvent OnDeviceReady(Me, EventArgs.Empty)
+            End If
             Return Task.FromResult(0)
         End Function
 
@@ -64,9 +71,9 @@ Namespace Broadlink.NET
     End Class
 
     ''' <summary>
-    ''' An RM remote. Learning hands back the code a host gives it through ReceiveCode,
-    ''' SendRemoteCommandAsync records what was sent, and the temperature and humidity are the
-    ''' values the device holds.
+    ''' An RM remote. Learning hands back the code its line of the file names, or the one a host
+    ''' gives it through ReceiveCode, SendRemoteCommandAsync records and prints what was sent, and
+    ''' the temperature and humidity are the values the hub on the network at its address holds.
     ''' </summary>
     Public Class RMDevice
         Inherits BroadlinkDevice
@@ -93,6 +100,10 @@ Namespace Broadlink.NET
         Public Property Temperature As Single
         Public Property Humidity As Single
         Public ReadOnly Property Mode As LearningMode = LearningMode.None
+        ''' <summary>
+        ''' The code the remote's button gives while the hub learns, as its line of the file names it.
+        ''' </summary>
+        Friend Property RemoteCode As Byte()
 
         Public Sub New(rfType As Short)
             Me.RFType = rfType
@@ -110,8 +121,11 @@ Namespace Broadlink.NET
         End Property
 
         Public Function GetTemperatureAsync() As Task
-            RaiseEvent OnTemperature(Me, Temperature)
-            RaiseEvent OnHumidity(Me, Humidity)
+            Dim oListed As RMDevice = TryCast(Client.Find(EndPoint), RMDevice)
+            If oListed IsNot Nothing Then
+                RaiseEvent OnTemperature(Me, oListed.Temperature)
+                RaiseEvent OnHumidity(Me, oListed.Humidity)
+            End If
             Return Task.FromResult(0)
         End Function
 
@@ -119,21 +133,31 @@ Namespace Broadlink.NET
             SyncLock oSent
                 oSent.Add(data)
             End SyncLock
+            Console.WriteLine("Broadlink " & EndPoint.ToString & " sends " & data.ByteToHex)
             Return Task.FromResult(0)
         End Function
 
         Public Function EnterIRLearningModeAsync() As Task
             _Mode = LearningMode.IR
-            Return Task.FromResult(0)
+            Return Hear()
         End Function
 
         Public Function EnterRFLearningModeAsync() As Task
             _Mode = LearningMode.RFFrequency
-            Return Task.FromResult(0)
+            Return Hear()
         End Function
 
         Public Function EnterRFLearningCodeModeAsync() As Task
             _Mode = LearningMode.RFCode
+            Return Hear()
+        End Function
+
+        ''' <summary>
+        ''' The remote's button pressed at the hub: the code that its line of the file names, if any.
+        ''' </summary>
+        Private Function Hear() As Task
+            Dim oListed As RMDevice = TryCast(Client.Find(EndPoint), RMDevice)
+            If oListed IsNot Nothing AndAlso oListed.RemoteCode IsNot Nothing Then ReceiveCode(oListed.RemoteCode)
             Return Task.FromResult(0)
         End Function
 
@@ -168,8 +192,8 @@ Namespace Broadlink.NET
     End Class
 
     ''' <summary>
-    ''' Discovery. No network is probed: the devices a host has added with AddDevice are the ones
-    ''' found.
+    ''' Discovery. No network is probed: the devices a host has added with AddDevice and those of
+    ''' Config/broadlink.txt are the ones found.
     ''' </summary>
     Public Class Client
         Implements IDisposable
@@ -195,16 +219,39 @@ Namespace Broadlink.NET
         End Sub
 
         ''' <summary>
+        ''' The devices added with AddDevice, then those of Config/broadlink.txt, read anew.
+        ''' </summary>
+        Private Shared Function Network() As List(Of BroadlinkDevice)
+            Dim oFound As List(Of BroadlinkDevice)
+            SyncLock oNetwork
+                oFound = New List(Of BroadlinkDevice)(oNetwork)
+            End SyncLock
+            Dim sFile As String = IO.Path.Combine("Config", "broadlink.txt")
+            If Not IO.File.Exists(sFile) Then Return oFound
+            For Each sLine As String In IO.File.ReadAllLines(sFile)
+                Dim a As String() = sLine.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
+                If a.Length < 4 Then Continue For
+                oFound.Add(New RMDevice(2) With {.EndPoint = New IPEndPoint(IPAddress.Parse(a(0)), 80), .MacAddress = a(1).HexToBytes,
+                    .DeviceId = New Byte() {1, 0, 0, 0}, .Temperature = Single.Parse(a(2), Globalization.CultureInfo.InvariantCulture),
+                    .Humidity = Single.Parse(a(3), Globalization.CultureInfo.InvariantCulture), .RemoteCode = If(a.Length > 4, a(4).HexToBytes, Nothing)})
+            Next
+            Return oFound
+        End Function
+
+        ''' <summary>
+        ''' The device on the network at the address of endPoint, or Nothing.
+        ''' </summary>
+        Friend Shared Function Find(endPoint As IPEndPoint) As BroadlinkDevice
+            Return Network().Find(Function(d) d.EndPoint.Address.Equals(endPoint.Address))
+        End Function
+
+        ''' <summary>
         ''' Raises DeviceHandler once for each device on the network. The address names the local
         ''' interface a real client would probe from; it does not narrow the search.
         ''' </summary>
         Public Function DiscoverAsync(Optional localAddress As String = "") As Task
             If bDisposed Then Throw New ObjectDisposedException("Client")
-            Dim oFound As BroadlinkDevice()
-            SyncLock oNetwork
-                oFound = oNetwork.ToArray
-            End SyncLock
-            For Each oDevice As BroadlinkDevice In oFound
+            For Each oDevice As BroadlinkDevice In Network()
                 RaiseEvent DeviceHandler(Me, oDevice)
             Next
             Return Task.FromResult(0)

@@ -33,6 +33,8 @@ Module Program
         For Each sView As String In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "html"))
             File.Copy(sView, Path.Combine(sHtml, Path.GetFileName(sView)), True)
         Next
+        ' HS4 runs a plugin in HomeSeer's folder.
+        Directory.SetCurrentDirectory(sApp)
 
         hs = New HsController(sApp)
         oPlugin = New HS4Plugin(hs, sName)

@@ -117,6 +117,10 @@ Public Class LocalSensorTests
             .MacAddress = {&H34, &HEA, &H34, 1, 2, 3}, .DeviceId = {1, 0, 0, 0}, .Temperature = 21.5, .Humidity = 48}
         Client.AddDevice(oRemote)
         Try
+            ' A hub that is not on the network does not answer authorization.
+            Dim oAbsent As New RMDevice(2) With {.EndPoint = New IPEndPoint(IPAddress.Parse("127.0.0.8"), 80)}
+            AddHandler oAbsent.OnDeviceReady, Sub() Assert.Fail("127.0.0.8 was authorized")
+            oAbsent.AuthorizeAsync()
             Post("Local", "BroadlinkIP=127.0.0.7", "Broadlink_Scan=1")
             Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gArrBroadlinkMACstr(0) = "34:EA:34:01:02:03", 30000), "not found")
             Post("Local", "Broadlink_Appliance=TV", "Broadlink_Filename=Power", "Broadlink_Learn_IR=1")
