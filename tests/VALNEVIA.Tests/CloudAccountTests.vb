@@ -129,7 +129,12 @@ Public Class CloudAccountTests
             Dim oSiren As YoLinkCloud.Device = oCloud.AddDevice("Siren", "Bell", "{""state"":""closed""}")
             ' Without credentials the button sends the browser to the authorization page.
             Post("B5=0", "B3=", "B4=", "B8=1")
-            Assert.True(PluginFixture.WaitFor(Function() Post("updatecounts=1").Contains("PAGE_newpage")))
+            Dim sReply As String = ""
+            Assert.True(PluginFixture.WaitFor(Function()
+                                                  sReply = Post("updatecounts=1")
+                                                  Return sReply.Contains("PAGE_newpage")
+                                              End Function))
+            Assert.Contains(F.Hs.GetINISetting("General", "YoLinkURL", "", MqttAppModule.MQTT_INI_FILE) & "/oauth/v2/authorization.htm?", sReply)
             Assert.False(MqttAppModule.oYoLink.Authorized)
             ' Its redirect brings the code back to the MQTT page behind two marker characters.
             F.Plugin.PluginFunction("PagePreLoad", {"MQTT", "?Payload=" & Chr(12) & Chr(11) & oCloud.AuthorizationCode()})

@@ -123,11 +123,14 @@ Public Class HistoryTests
     <Fact>
     Public Sub DeviceValuesGoToSQLiteHistory()
         Dim iRef As Integer = NewFeature("hst device")
-        MqttAppModule.SQLiteDeviceList.Add(iRef)
+        Dim sId As String = Open()
+        Post(sId, "DeviceHistoryAll", "1")
+        Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.SQLiteDeviceList.Contains(iRef)))
         F.Hs.UpdateFeatureValueByRef(iRef, 17.25)
         Assert.True(F.Hs.WaitForEvents(10000))
-        Dim sId As String = Open()
         Assert.Contains("17.25", PostFor(sId, "ShowDeviceHistory", "", iRef.ToString))
+        Post(sId, "DeviceHistoryAll", "0")
+        Assert.True(PluginFixture.WaitFor(Function() Not MqttAppModule.SQLiteDeviceList.Contains(iRef)))
     End Sub
 
     <Fact>
@@ -245,8 +248,11 @@ Public Class HistoryTests
         Assert.True(iTopic > 0, "topic not offered")
         PostFor(sId, "ChartTopic10", iTopic.ToString, "hst/chart")
         Post(sId, "ChartSaveName", "hstchart")
+        MqttAppModule.gChartDates = Now.AddDays(-1).ToString("yyyy-MM-dd") & "," & Now.ToString("yyyy-MM-dd")
         Post(sId, "ChartSave", "")
         Assert.True(PluginFixture.WaitFor(Function() F.Hs.GetINISetting("CHART", "hstchart", "", MqttAppModule.MQTT_INI_FILE).Contains("ChartTopic1:hst/chart")), String.Join(";", F.Hs.GetIniSection("CHART", MqttAppModule.MQTT_INI_FILE).Values))
+        ' ISO dates come back as the two dates they were.
+        Assert.Contains("ChartDates:" & Now.AddDays(-1).ToString("yyyy/MM/dd") & "-" & Now.ToString("yyyy/MM/dd") & ",", F.Hs.GetINISetting("CHART", "hstchart", "", MqttAppModule.MQTT_INI_FILE))
         Assert.Matches("<img src='/VALNEVIA/plot\d+\.png'>", PostFor(sId, "ShowChart", "", "ChartWindowDiv").Replace("\", ""))
         Dim sName As String = CStr(F.Plugin.PluginFunction("PagePreLoad", {"Popup", "Popup?Chart=hstchart"}))
         Dim sChart As String = Path.Combine(F.AppPath, "html", "VALNEVIA", RX.Match(sName, "plot\d+\.png").Value)

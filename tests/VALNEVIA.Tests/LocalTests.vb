@@ -83,6 +83,10 @@ Public Class LocalTests
             Control("wled/desk/ScrollingText", 0, "Hi")
             Assert.True(PluginFixture.WaitFor(Function() oLight.Bri = 40 AndAlso oLight.Segments(2).Bri = 70 AndAlso oLight.Segments(0).Name = "Hi"))
             Assert.True(PluginFixture.WaitFor(Function() Value("wled/desk/g:Brightness") = 40 AndAlso Value("wled/desk/2/g:Brightness") = 70))
+            ' The palettes load though the segments filled the effect list first.
+            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.MQTTReceiveDictionary("wled/desk/v:fp").GetVGP.Count > 0))
+            Control("wled/desk/v:fp", 7)
+            Assert.True(PluginFixture.WaitFor(Function() oLight.Segments(0).Pal = 7))
             ' The playlist and topic dropdowns post their index (blank first).
             Post("O=" & (MqttAppModule.GetPlaylists().ToList.IndexOf("evening")), "Q=" & (MqttAppModule.WLEDIPDictionary.Keys.ToList.IndexOf("wled/desk") + 1))
             Assert.True(PluginFixture.WaitFor(Function() oLight.Playlist.Contains("""ps"":[2,3]") AndAlso Value("wled/desk/v:ps") = 2))

@@ -118,6 +118,13 @@ Public Class MessageTests
         Assert.True(PluginFixture.WaitFor(Function() Value(o.Ref) = 7))
         ' The express path bypasses the discovery path, which records the last topic received.
         Assert.NotEqual("mt/express", MqttAppModule.gLastReceiveTopic)
+        ' A JSON key's number sets its device's value.
+        Receive("mt/expjson", "{""level"":1}")
+        Dim oKey As MqttReport = Report("mt/expjson:level")
+        oKey.StatusType = StatusTypes.Number
+        MqttAppModule.ExpressDictionary.Add("mt/expjson", {oKey.Ref, oKey.PluginDevice})
+        Receive("mt/expjson", "{""level"":72}")
+        Assert.True(PluginFixture.WaitFor(Function() Value(oKey.Ref) = 72))
     End Sub
 
     <Fact>

@@ -216,9 +216,14 @@ Public Class MqttPageTests
 
         ' A retained topic that is not associated goes from the broker and from the table.
         oClient.Publish("mptret/x", "keep", 0, True)
-        Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.MQTTReceiveDictionary.ContainsKey("mptret/x")))
+        oClient.Publish("mptret/y", "7", 0, False)
+        Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.MQTTReceiveDictionary.ContainsKey("mptret/x") AndAlso MqttAppModule.MQTTReceiveDictionary.ContainsKey("mptret/y")))
+        MqttAppModule.MQTTReceiveDictionary("mptret/y").Accept = True
+        Database.SaveReceive(MqttAppModule.MQTTReceiveDictionary("mptret/y"))
         Post(sId, "RetainTemplate", "mptret/#")
         Assert.True(PluginFixture.WaitFor(Function() Not MqttAppModule.MQTTReceiveDictionary.ContainsKey("mptret/x"), 15000))
+        ' An associated topic keeps its row.
+        Assert.Equal("mptret/y", Stored("mptret/y", "Source"))
         Dim qLater As New ConcurrentQueue(Of String)
         Dim oLater As New MQTTnet.Client.ClientSetup("127.0.0.1", 1883, False, Nothing, Nothing, Security.Authentication.SslProtocols.None, MQTTnet.Formatter.MqttProtocolVersion.V311, Nothing)
         AddHandler oLater.MqttMsgPublishReceived, Sub(s, e) qLater.Enqueue(e.Topic)
