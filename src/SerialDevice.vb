@@ -6,13 +6,14 @@ Imports System.IO.Ports
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
+Imports Renci.SshNet
 
 ''' <summary>
 ''' One serial port, or a serial-over-IP address such as 192.168.1.21:6639, from the Local page's
 ''' serial table. The same class serves the code's Serial and SerialConnection. A port name without
 ''' its prefix gets the INI setting SerialPortPrefix (COM on Windows, /dev/ttyUSB on Linux); a name
-''' with a colon is a network address, raw or Telnet (Protocol 1), with Credentials "user:password"
-''' answering the login prompts. Received lines (ended by the EOL byte, or by three quiet seconds
+''' with a colon is a network address, raw, Telnet (Protocol 1) or SSH (Protocol 2), with Credentials
+''' "user:password" logging in. Received lines (ended by the EOL byte, or by three quiet seconds
 ''' when EOL is blank) go in as messages on Serial/&lt;port&gt;/Receive and as the port device's
 ''' string; the decoders HEX, LD2410C and Jacuzzi pass the bytes as hex instead.
 ''' </summary>
@@ -30,6 +31,7 @@ Class SerialDevice
 
     Private oPort As SerialPort
     Private oTcp As TcpClient
+    Private oSsh As SshClient
     Private oStream As Stream
     Private bOpen As Boolean = False
     Private dLastSend As Date = Date.MinValue
@@ -42,6 +44,9 @@ Class SerialDevice
     Private sPrompt As String = ""
 
     Private Const TELNET_IAC As Byte = 255
+    Private Const FIONREAD As Integer = &H541B
+
+    Private Declare Function ioctl Lib "libc" (ByVal iFd As Integer, ByVal iRequest As Long, ByRef iCount As Integer) As Integer
 
     Public Sub New()
     End Sub
@@ -164,14 +169,18 @@ Class SerialDevice
         Try
             If bOpen Then ClosePort()
             If InStr(sPortName, ":") > 0 Then
-                If sProtocol = "2" Then
-                    hsWritelog(PLUGIN_NAME, "Serial " & sPortName & ": SSH is not available")
-                    Exit Sub
-                End If
                 Dim iColon As Integer = sPortName.LastIndexOf(":"c)
-                oTcp = New TcpClient()
-                oTcp.Connect(sPortName.Substring(0, iColon), CInt(sPortName.Substring(iColon + 1)))
-                oStream = oTcp.GetStream()
+                If sProtocol = "2" Then
+                    ' A shell on a plain terminal: its lines go and come as on a Telnet row.
+                    Dim asCredentials() As String = sCredentials.Split(New Char() {":"c}, 2)
+                    oSsh = New SshClient(sPortName.Substring(0, iColon), CInt(sPortName.Substring(iColon + 1)), asCredentials(0), If(asCredentials.Length > 1, asCredentials(1), ""))
+                    oSsh.Connect()
+                    oStream = oSsh.CreateShellStream("dumb", 80, 24, 0, 0, 1024)
+                Else
+                    oTcp = New TcpClient()
+                    oTcp.Connect(sPortName.Substring(0, iColon), CInt(sPortName.Substring(iColon + 1)))
+                    oStream = oTcp.GetStream()
+                End If
             Else
                 Dim sPrefix As String = hs.GetINISetting("General", "SerialPortPrefix", If(gLinux, "/dev/ttyUSB", "COM"), MQTT_INI_FILE).Replace(Chr(34), "")
                 Dim sName As String = sPortName
@@ -211,11 +220,14 @@ Class SerialDevice
         Try
             If oPort IsNot Nothing Then oPort.Close()
             If oTcp IsNot Nothing Then oTcp.Close()
+            If oStream IsNot Nothing Then oStream.Close()
+            If oSsh IsNot Nothing Then oSsh.Dispose()
         Catch ex As Exception
             hsWritelogEx(PLUGIN_NAME, "Serial ClosePort " & sPort, ex)
         End Try
         oPort = Nothing
         oTcp = Nothing
+        oSsh = Nothing
         oStream = Nothing
         ShowState()
     End Sub
@@ -360,8 +372,8 @@ Class SerialDevice
                     Exit Sub
                 End If
                 If IsNumeric(sRate) AndAlso CInt(sRate) > 0 Then
-                    Dim iWait As Integer = CInt(sRate) - CInt(Now.Subtract(dLastSend).TotalMilliseconds)
-                    If iWait > 0 Then Thread.Sleep(iWait)
+                    Dim dWait As Double = CInt(sRate) - Now.Subtract(dLastSend).TotalMilliseconds
+                    If dWait > 0 Then Thread.Sleep(CInt(dWait))
                 End If
                 oStream.Write(aBytes, 0, aBytes.Length)
                 oStream.Flush()
@@ -388,15 +400,23 @@ Class SerialDevice
                     iAvailable = oPort.BytesToRead
                 ElseIf oTcp IsNot Nothing Then
                     iAvailable = oTcp.Available
-                    ' Readable with nothing to read: the other side has closed.
-                    If iAvailable = 0 AndAlso oTcp.Client.Poll(0, SelectMode.SelectRead) Then
+                    ' Readable with still nothing to read: the other side has closed.
+                    If iAvailable = 0 AndAlso oTcp.Client.Poll(0, SelectMode.SelectRead) AndAlso oTcp.Available = 0 Then
+                        hsWritelog(PLUGIN_NAME, "Serial " & sPort & " closed by the other side")
+                        ClosePort()
+                        Exit While
+                    End If
+                ElseIf oSsh IsNot Nothing Then
+                    iAvailable = CInt(oStreamRead.Length)
+                    If iAvailable = 0 AndAlso Not oSsh.IsConnected Then
                         hsWritelog(PLUGIN_NAME, "Serial " & sPort & " closed by the other side")
                         ClosePort()
                         Exit While
                     End If
                 Else
-                    ' A device file: the read below waits for data.
-                    iAvailable = aBuffer.Length
+                    ' A device file: the bytes waiting, as BytesToRead asks the line, so that no read
+                    ' waits on a file that ClosePort closes.
+                    If ioctl(CType(oStreamRead, FileStream).SafeFileHandle.DangerousGetHandle.ToInt32, FIONREAD, iAvailable) <> 0 Then iAvailable = 0
                 End If
                 If iAvailable = 0 Then
                     If sEOL = "" AndAlso aLine.Count > 0 AndAlso Now.Subtract(dLastByte).TotalSeconds >= 3 Then
@@ -431,7 +451,7 @@ Class SerialDevice
                     End If
                 Next
             Catch ex As Exception
-                ' Closing the port ends a read that waits.
+                ' A read of a port that ClosePort has just closed fails.
                 If Not bOpen OrElse oStream IsNot oStreamRead Then Exit While
                 hsWritelogEx(PLUGIN_NAME, "Serial read " & sPort, ex)
                 Thread.Sleep(1000)

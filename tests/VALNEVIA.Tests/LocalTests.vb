@@ -8,8 +8,8 @@ Imports Xunit
 
 ''' <summary>
 ''' The Local page: TCP relays, WLED, serial ports, computer resources and the APC UPS, set up through
-''' the page's postbacks against the stand-ins of stubs/LocalDevices, stubs/Apcaccess and a socat
-''' pseudo-terminal pair.
+''' the page's postbacks against the stand-ins of stubs/LocalDevices, stubs/Apcaccess, a socat
+''' pseudo-terminal pair and Debian's sshd.
 ''' </summary>
 <Collection("Plugin")>
 Public Class LocalTests
@@ -100,23 +100,43 @@ Public Class LocalTests
         Using oSocat As Process = Process.Start(New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & sFolder & "/line0 pty,raw,echo=0,link=" & sFolder & "/peer0") With {.UseShellExecute = False})
             Assert.True(PluginFixture.WaitFor(Function() File.Exists(sFolder & "/peer0")))
             F.Hs.SaveINISetting("General", "SerialPortPrefix", sFolder & "/line", MqttAppModule.MQTT_INI_FILE)
-            Post("E0=0", "G0=10", "F0=9600")
+            Post("E0=0", "G0=10", "H0=100", "F0=9600")
             Assert.True(PluginFixture.WaitFor(Function() Value("Serial/0") = MqttAppModule.SERIALOPEN))
             Using oPeer As New FileStream(sFolder & "/peer0", FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1)
                 Control("Serial/0", 0, "hello")
                 Dim aRead(5) As Byte
                 Dim iRead As Integer = 0
-                While iRead < 6
-                    iRead += oPeer.Read(aRead, iRead, 6 - iRead)
-                End While
+                ' The first send after opening keeps to the Rate too.
+                Assert.True(Task.Run(Sub()
+                                         While iRead < 6
+                                             iRead += oPeer.Read(aRead, iRead, 6 - iRead)
+                                         End While
+                                     End Sub).Wait(30000))
                 Assert.Equal("hello" & vbLf, System.Text.Encoding.ASCII.GetString(aRead))
                 oPeer.Write(System.Text.Encoding.ASCII.GetBytes("world" & vbLf), 0, 6)
                 oPeer.Flush()
                 Assert.True(PluginFixture.WaitFor(Function() F.Hs.GetFeatureByRef(Report("Serial/0").Ref).StatusString = "world"))
+                Control("Serial/0", MqttAppModule.SERIALCLOSE, "", EControlUse.Off)
+                Assert.True(PluginFixture.WaitFor(Function() Value("Serial/0") = MqttAppModule.SERIALCLOSE))
+                ' A closed line reads nothing.
+                oPeer.Write(System.Text.Encoding.ASCII.GetBytes("late" & vbLf), 0, 5)
+                oPeer.Flush()
+                Threading.Thread.Sleep(1000)
+                Assert.Equal("world", F.Hs.GetFeatureByRef(Report("Serial/0").Ref).StatusString)
             End Using
-            Control("Serial/0", MqttAppModule.SERIALCLOSE, "", EControlUse.Off)
-            Assert.True(PluginFixture.WaitFor(Function() Value("Serial/0") = MqttAppModule.SERIALCLOSE))
-            Assert.StartsWith("0;0;9600;10;;False;0;", F.Hs.GetINISetting("SERIAL", "0", "", MqttAppModule.MQTT_INI_FILE))
+            Assert.StartsWith("0;0;9600;10;100;False;0;", F.Hs.GetINISetting("SERIAL", "0", "", MqttAppModule.MQTT_INI_FILE))
+            ' An SSH row logs in with its credentials; its lines go and come as on a serial line.
+            Dim iSsh As Integer = FreePort(), sSsh As String = "Serial/127.0.0.1_" & iSsh, oSsh As SerialDevice = Nothing
+            Process.Start("sh", "-c ""useradd -M -s /bin/sh valnevia 2>/dev/null; echo valnevia:Ssh-test1 | chpasswd; mkdir -p /run/sshd""").WaitForExit()
+            Using oSshd As Process = Process.Start(New ProcessStartInfo("/usr/sbin/sshd", "-D -p " & iSsh & " -o ListenAddress=127.0.0.1") With {.UseShellExecute = False})
+                Assert.True(PluginFixture.WaitFor(Function() NetworkInformation.IPGlobalProperties.GetIPGlobalProperties.GetActiveTcpListeners.Any(Function(e) e.Port = iSsh)))
+                Post("E1=127.0.0.1:" & iSsh, "G1=10", "g1=2", "h1=valnevia:Ssh-test1")
+                Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.SerialDictionary.TryGetValue("127.0.0.1:" & iSsh, oSsh) AndAlso oSsh.Credentials <> "" AndAlso Value(sSsh) = MqttAppModule.SERIALOPEN))
+                Control(sSsh, 0, "echo ssh-$((6*7))")
+                Assert.True(PluginFixture.WaitFor(Function() F.Hs.GetFeatureByRef(Report(sSsh).Ref).StatusString = "ssh-42"))
+                Post("E1=")
+                oSshd.Kill()
+            End Using
             Post("E0=")
             oSocat.Kill()
         End Using
