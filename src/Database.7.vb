@@ -378,8 +378,8 @@ Partial Module Database
 
 			If .StatusType <> 3 AndAlso .StatusType <> 15 Then
 				If .PluginDevice <> 0 Then
-					If hs.GetPropertyByRef(.Ref, EProperty.AdditionalStatusData) <> "" Then
-						hs.UpdatePropertyByRef(.Ref, EProperty.AdditionalStatusData, "")
+					If hs.GetPropertyByRef(.Ref, EProperty.AdditionalStatusData).Count > 0 Then
+						hs.UpdatePropertyByRef(.Ref, EProperty.AdditionalStatusData, New List(Of String))
 					End If
 				End If
 

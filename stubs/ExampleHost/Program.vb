@@ -64,6 +64,7 @@ Module Program
         oThread.Start()
         oStopped.WaitOne()
         oPlugin.OnShutdown()
+        hs.SaveDevices()
         oListener.Stop()
         Console.WriteLine("Stopped")
         Return 0
@@ -124,12 +125,24 @@ Module Program
                         Next
                         sReply = oDevices.ToString
                         sType = "application/json"
+                    Case "POST /device"
+                        ' {"name":"lamp","value":3}: a plain HomeSeer device of no plugin; the answer is its ref.
+                        Dim oBody As JObject = JObject.Parse(sBody)
+                        Dim iRef As Integer = hs.CreateDevice(DeviceFactory.CreateDevice("").WithName(CStr(oBody("name"))).PrepareForHs())
+                        If oBody("value") IsNot Nothing Then hs.UpdateFeatureValueByRef(iRef, CDbl(oBody("value")))
+                        sReply = iRef.ToString
                     Case "POST /control"
                         ' {"ref":12,"value":1} or {"ref":12,"string":"text"}: the control a click in HS sends.
+                        ' A device that is not the plugin's HS sets itself, raising the events the plugin registered for.
                         Dim oBody As JObject = JObject.Parse(sBody)
                         Dim oControl As New ControlEvent(CInt(oBody("ref"))) With {
                             .ControlValue = If(oBody("value") Is Nothing, 0, CDbl(oBody("value"))),
                             .ControlString = If(oBody("string") Is Nothing, "", CStr(oBody("string")))}
+                        If CStr(hs.GetPropertyByRef(oControl.TargetRef, EProperty.Interface)) <> sName Then
+                            If oBody("string") Is Nothing Then hs.SendControlForFeatureByValue(oControl.TargetRef, oControl.ControlValue) Else hs.UpdateFeatureValueStringByRef(oControl.TargetRef, oControl.ControlString)
+                            sReply = "OK"
+                            Exit Select
+                        End If
                         Dim oStatus As StatusControl = hs.GetStatusControlForValue(oControl.TargetRef, oControl.ControlValue)
                         If oStatus IsNot Nothing Then
                             oControl.ControlType = oStatus.ControlType

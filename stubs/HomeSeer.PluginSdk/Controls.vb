@@ -50,6 +50,7 @@ Namespace HomeSeer.PluginSdk.Devices.Controls
     ''' <summary>
     ''' One control of a feature: a single target value or, when IsRange, a range of values.
     ''' </summary>
+    <Serializable>
     Public Class StatusControl
 
         Public Property ControlType As EControlType
@@ -78,6 +79,7 @@ Namespace HomeSeer.PluginSdk.Devices.Controls
     ''' <summary>
     ''' The controls of one feature.
     ''' </summary>
+    <Serializable>
     Public Class StatusControlCollection
 
         Private ReadOnly _controls As New List(Of StatusControl)

@@ -85,6 +85,7 @@ Namespace HomeSeer.PluginSdk.Devices
     ''' <summary>
     ''' A range of values, with the text put before and after a value shown in it.
     ''' </summary>
+    <Serializable>
     Public Class ValueRange
 
         Public Property Min As Double
@@ -116,6 +117,7 @@ Namespace HomeSeer.PluginSdk.Devices
     ''' <summary>
     ''' The image and text a feature shows for one value or, when IsRange, for a range of values.
     ''' </summary>
+    <Serializable>
     Public Class StatusGraphic
 
         Public Property Graphic As String = ""
@@ -220,6 +222,7 @@ Namespace HomeSeer.PluginSdk.Devices
     ''' <summary>
     ''' Data a plugin keeps on a device or feature, as named text entries.
     ''' </summary>
+    <Serializable>
     Public Class PlugExtraData
 
         Private ReadOnly _named As New Dictionary(Of String, String)
@@ -275,6 +278,7 @@ Namespace HomeSeer.PluginSdk.Devices
     ''' <summary>
     ''' What devices and features have in common.
     ''' </summary>
+    <Serializable>
     Public MustInherit Class AbstractHsDevice
 
         Public Property Ref As Integer
@@ -350,6 +354,7 @@ Namespace HomeSeer.PluginSdk.Devices
     ''' <summary>
     ''' A feature: a child of a device with a value, controls and status graphics.
     ''' </summary>
+    <Serializable>
     Public Class HsFeature
         Inherits AbstractHsDevice
 

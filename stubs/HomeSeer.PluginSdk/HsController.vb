@@ -1,6 +1,7 @@
 ' Stand-in for the HomeSeer HS4 plugin SDK, which no registry serves: only the types and members VALNEVIA calls.
 Imports System.Collections.Generic
 Imports System.IO
+Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Text
 Imports HomeSeer.PluginSdk.Devices
 Imports HomeSeer.PluginSdk.Devices.Controls
@@ -12,11 +13,13 @@ Imports HomeSeer.PluginSdk.Logging
 Namespace HomeSeer.PluginSdk
 
     ''' <summary>
-    ''' A plain in-memory HomeSeer for one plugin process. Devices and features live in memory only;
-    ''' INI files are read and written for real under &lt;appPath&gt;/Config. What the plugin does to
-    ''' the host (log lines, fired triggers, registered pages, script calls, energy data) is kept for
-    ''' the host to read. Value, string and log events reach EventCallback for the event types the
-    ''' plugin registered with RegisterEventCB, in order, on a thread of the controller.
+    ''' A plain in-memory HomeSeer for one plugin process. Devices and features, with their refs and
+    ''' the last ref used, are loaded from &lt;appPath&gt;/Config/devices.bin when the controller is
+    ''' created and written there by SaveDevices, which the host calls at shutdown. INI files are read
+    ''' and written for real under &lt;appPath&gt;/Config. What the plugin does to the host (log lines,
+    ''' fired triggers, registered pages, script calls, energy data) is kept for the host to read.
+    ''' Value, string and log events reach EventCallback for the event types the plugin registered
+    ''' with RegisterEventCB, in order, on a thread of the controller.
     ''' </summary>
     Public Class HsController
         Implements IHsController
@@ -71,11 +74,18 @@ Namespace HomeSeer.PluginSdk
 
         ''' <summary>
         ''' appPath is HomeSeer's folder: GetAppPath returns it and the INI files live in its Config
-        ''' folder, which is created when missing.
+        ''' folder, which is created when missing. The devices saved there before are loaded.
         ''' </summary>
         Public Sub New(appPath As String)
             sAppPath = appPath.TrimEnd("/"c, "\"c)
             Directory.CreateDirectory(ConfigPath)
+            If File.Exists(DevicesPath) Then
+                Using oFile As FileStream = File.OpenRead(DevicesPath)
+                    Dim oSaved As Object() = CType(New BinaryFormatter().Deserialize(oFile), Object())
+                    iLastRef = CInt(oSaved(0))
+                    dItems = CType(oSaved(1), Dictionary(Of Integer, HsFeature))
+                End Using
+            End If
         End Sub
 
         ''' <summary>
@@ -98,6 +108,12 @@ Namespace HomeSeer.PluginSdk
         Public ReadOnly Property ConfigPath As String
             Get
                 Return Path.Combine(sAppPath, "Config")
+            End Get
+        End Property
+
+        Private ReadOnly Property DevicesPath As String
+            Get
+                Return Path.Combine(ConfigPath, "devices.bin")
             End Get
         End Property
 
@@ -148,6 +164,15 @@ Namespace HomeSeer.PluginSdk
         Public Sub AddPlugin(pluginId As String, plugin As Object)
             SyncLock oLock
                 dPlugins(pluginId) = plugin
+            End SyncLock
+        End Sub
+
+        ''' <summary>Writes every device and feature and the last ref used to Config/devices.bin, as HS keeps them in its database.</summary>
+        Public Sub SaveDevices()
+            SyncLock oLock
+                Using oFile As FileStream = File.Create(DevicesPath)
+                    Call New BinaryFormatter().Serialize(oFile, New Object() {iLastRef, dItems})
+                End Using
             End SyncLock
         End Sub
 

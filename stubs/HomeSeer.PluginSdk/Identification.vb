@@ -169,6 +169,7 @@ Namespace HomeSeer.PluginSdk.Devices.Identification
     ''' <summary>
     ''' The type of a device or feature: its API, type and subtype numbers.
     ''' </summary>
+    <Serializable>
     Public Class TypeInfo
 
         Public Property ApiType As EApiType

@@ -1,6 +1,8 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports HomeSeer.PluginSdk
+Imports HomeSeer.PluginSdk.Devices
 Imports VALNEVIA
 Imports Xunit
 
@@ -36,7 +38,8 @@ Public Class StartTests
 
     ''' <summary>
     ''' The example host under the Shelly name on a new folder: its own INI file and page; POST
-    ''' /shutdown runs OnShutdown, the process ends and the INI keeps what was saved.
+    ''' /shutdown runs OnShutdown, the process ends and the INI keeps what was saved, and HomeSeer
+    ''' keeps a device made through the host under its ref.
     ''' </summary>
     <Fact>
     Public Sub ShellyModeStartsWithItsOwnIniAndStops()
@@ -57,14 +60,17 @@ Public Class StartTests
                 Assert.True(PluginFixture.WaitFor(Function() File.Exists(sIni) AndAlso File.ReadAllText(sIni).Contains("Version="), 60000), "Shelly start-up did not complete")
                 Assert.False(File.Exists(Path.Combine(sApp, "Config", "zalreVex.ini")))
                 Assert.DoesNotContain("LASTTRIGGERS=", File.ReadAllText(sIni))
+                Dim iRef As Integer
                 Using oWeb As New WebClient
                     Assert.Contains("tab-pane", oWeb.DownloadString(sUrl & "mcsShelly/-MQTT.html"))
+                    iRef = CInt(oWeb.UploadString(sUrl & "device", "{""name"":""lamp"",""value"":3}"))
                     oWeb.UploadString(sUrl & "shutdown", "")
                 End Using
                 Assert.True(oHost.WaitForExit(30000), "the host process did not end")
                 Dim sSaved As String = File.ReadAllText(sIni)
                 Assert.Contains("LASTTRIGGERS=", sSaved)
                 Assert.Contains("FirstPass=1", sSaved)
+                Assert.Equal(3.0, CDbl(New HsController(sApp).GetPropertyByRef(iRef, EProperty.Value)))
             Finally
                 If Not oHost.HasExited Then oHost.Kill()
             End Try
