@@ -1508,7 +1508,7 @@ Class CloudASP
                 ' Without authorization the browser is sent to the account authorization page
                 ' through PAGE_newpage. Once authorized, the same button syncs devices.
                 If Not oYoLink.Authorized Then
-                    Dim sAuthCapture As String = hs.GetINISetting("General", "YoLinkURL", "https://api.yosmart.com", MQTT_INI_FILE) & "/oauth/v2/authorization.htm"
+                    Dim sAuthCapture As String = oYoLink.sURL & "/oauth/v2/authorization.htm"
                     Dim sParams As String = "?response_type=code&redirect_uri=http://plugin-auth.example/AuthCapture.htm&client_id=" & YoLinkConstant.YOLINK_USER & "&client_secret=" & YoLinkConstant.YOLINK_PASS & "&state=1"
                     AjaxUpdate("PAGE_newpage", sAuthCapture & sParams)
                 Else

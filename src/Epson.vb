@@ -312,7 +312,8 @@ Class Epson
             ' registered and accepting updates.
             If report.Accept Then
                 ' A Number device's labelled reply (MUTE=ON) selects its entry, as its label is sent.
-                If report.StatusType = StatusTypes.Number AndAlso report.VGPValue(sValue).HSValue <> -1 Then sValue = report.VGPValue(sValue).HSValue.ToString
+                Dim iEntry As Integer = report.VGPValue(sValue).HSValue
+                If report.StatusType = StatusTypes.Number AndAlso iEntry <> -1 Then sValue = iEntry.ToString
                 report.Payload = sValue
                 report.LastDate = Now
                 MqttAppModule.SetDeviceValueString(report)

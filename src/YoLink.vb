@@ -24,7 +24,7 @@ Public Class YoLink
     ''' <summary>
     ''' The service's address and its broker, settings so that another server can stand in.
     ''' </summary>
-    Private ReadOnly sURL As String
+    Friend ReadOnly sURL As String
     Private ReadOnly sMQTTHost As String
     Private ReadOnly iMQTTPort As Integer
     Private oClient As MQTTnet.Client.ClientSetup
