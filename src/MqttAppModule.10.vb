@@ -183,12 +183,12 @@ Partial Module MqttAppModule
                                                 Else
                                                     ' Change per second since LastChange. Example: 100
                                                     ' to 160 over 30 s gives 2, Minute makes it 120, and
-                                                    ' Day multiplies by 1440 to give 2880.
+                                                    ' Hour multiplies by 3600 to give 7200.
                                                     dRateValue = dRateValue / dRateTimeDiff
                                                     If iNextRateInt = RateIntervals.PerMinute Then
                                                         dRateValue = dRateValue * 60
                                                     ElseIf iNextRateInt = RateIntervals.PerHour Then
-                                                        dRateValue = dRateValue * 1440
+                                                        dRateValue = dRateValue * 3600
                                                     End If
                                                 End If
                                                 Dim sSourceRate As String = oMQTT.Source & "-Rate"

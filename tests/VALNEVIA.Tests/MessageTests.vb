@@ -202,6 +202,19 @@ Public Class MessageTests
         o.Transform = oTransform
         Receive("mt/scaled", "21")
         Assert.True(PluginFixture.WaitFor(Function() Value(o.Ref) = 42))
+        ' A rate device per hour: 100 to 110 over an hour is 10 an hour.
+        Dim oRate As MqttReport = Associate("mt/rate", "100", StatusTypes.Number)
+        Receive("mt/rate", "100")
+        Assert.True(PluginFixture.WaitFor(Function() Value(oRate.Ref) = 100))
+        Dim iRate As Integer = F.Hs.CreateDevice(DeviceFactory.CreateDevice("Other").WithName("rate").PrepareForHs())
+        oTransform = oRate.Transform
+        oTransform.RateDevice = iRate
+        oTransform.RateInterval = RateIntervals.PerHour
+        oTransform.RateSensitivity = 1
+        oRate.Transform = oTransform
+        F.Hs.UpdatePropertyByRef(oRate.Ref, EProperty.LastChange, Now.AddHours(-1))
+        Receive("mt/rate", "110")
+        Assert.True(PluginFixture.WaitFor(Function() Math.Round(Value(iRate), 1) = 10), "rate " & Value(iRate))
 
         ' GW1000's on/off transform calls Mod as a function; the Mod operator still works.
         Assert.Equal("100", MqttAppModule.ApplyExpression("LIMIT(MOD(0+1,2)*100/1,0,100)").ToString)

@@ -175,7 +175,14 @@ Public Class MqttPageTests
         Post(sId, "Q1", "mptout/b=x\=y")
         Post(sId, "PublistSubstitution1", "world")
         Dim sFile As String = Path.Combine(MqttAppModule.gDataPath, sName & ".pub")
-        Assert.True(PluginFixture.WaitFor(Function() File.Exists(sFile) AndAlso File.ReadAllText(sFile).Contains("$$1:=world")))
+        ' Each change deletes the file and writes it anew, so a read may find it missing.
+        Assert.True(PluginFixture.WaitFor(Function()
+                                              Try
+                                                  Return File.ReadAllText(sFile).Contains("$$1:=world")
+                                              Catch ex As IOException
+                                                  Return False
+                                              End Try
+                                          End Function))
         Assert.Contains("mptout/b=x\=y", File.ReadAllText(sFile))
 
         Post(sId, "ExecutePublist", "")
