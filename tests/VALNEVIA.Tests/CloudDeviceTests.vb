@@ -127,9 +127,12 @@ Public Class CloudDeviceTests
                 ' The motion sensor's states are listed once.
                 Assert.Equal(2, MqttAppModule.MQTTReceiveDictionary("Abode/RF^00000003:event_type").GetVGP.Count)
 
-                ' A session the cloud has ended is logged in again, and events come in again.
+                ' A session the cloud has ended is logged in again, and events come in again on a
+                ' new socket; the old one may still count among the clients while it closes.
+                Dim Opened = Function() oCloud.Received.Where(Function(s) s = "WS open " & AbodeCloud.SOCKET_PATH).Count
+                Dim iOpened As Integer = Opened()
                 oCloud.EndSession()
-                Assert.True(PluginFixture.WaitFor(Function() oCloud.Logins = 2 AndAlso oCloud.Clients(AbodeCloud.SOCKET_PATH) > 0, 20000))
+                Assert.True(PluginFixture.WaitFor(Function() oCloud.Logins = 2 AndAlso Opened() > iOpened, 20000))
                 oCloud.SetDoor(True)
                 Assert.True(PluginFixture.WaitFor(Function() Payload("Abode/RF^00000001:event_type") = "Open"))
             Finally
