@@ -1421,6 +1421,9 @@ Class Carrier
 
                 iCounter = (iCounter + 1) Mod 100
             Loop
+            ' A disconnect ends the loop as well, so the object goes and a later connect on the
+            ' page makes a new one, as Hubspace and Omnilogic do.
+            oCarrier = Nothing
 
         Catch ex As Exception
 

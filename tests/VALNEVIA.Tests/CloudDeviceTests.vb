@@ -83,9 +83,10 @@ Public Class CloudDeviceTests
             Setting("OrbitWSURL", oCloud.WsUrl & OrbitCloud.EVENTS_PATH)
             Post("d0=o@example.org", "d1=pw", "d3=0")
             Try
-                ' Run mode goes out on the event socket; the second timer's features are "Panel1".
+                ' Run mode goes out on the event socket once the socket has sent its session token
+                ' (the cloud drops commands before it); the second timer's features are "Panel1".
                 Ref("Orbit/1/Panel1:Run Mode")
-                Assert.True(PluginFixture.WaitFor(Function() oCloud.Clients(OrbitCloud.EVENTS_PATH) > 0))
+                Assert.True(PluginFixture.WaitFor(Function() oCloud.Received.Any(Function(s) s.Contains("""app_connection"""))))
                 Control("Orbit/1/Panel1:Run Mode", 0)
                 Assert.True(PluginFixture.WaitFor(Function() Payload("Orbit/1/Panel1:Run Mode") = "off"))
                 Assert.Equal("off", CStr(oCloud.Device(OrbitCloud.BACK)("status")("run_mode")))
