@@ -153,7 +153,10 @@ Public Class HistoryTests
             ' Every device goes to the external database; its first change names its field.
             Dim iRef As Integer = NewFeature("hst outside")
             Post(sId, "DeviceHistoryAll", "2")
-            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gDeviceHistoryAll = 2))
+            ' Postbacks are handled in turn: once the page has answered the next one, the setting has
+            ' rebuilt its list of fields, which would drop a field named before.
+            PostFor(sId, "HistPageNum", "0", "HistPageNumDiv")
+            Assert.Equal(2, MqttAppModule.gDeviceHistoryAll)
             F.Hs.UpdateFeatureValueByRef(iRef, 1)
             Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.InfluxFieldNameDictionary.ContainsKey(iRef)))
             Dim sField As String = MqttAppModule.InfluxFieldNameDictionary(iRef)
