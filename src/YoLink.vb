@@ -126,24 +126,27 @@ Public Class YoLink
         If Not JoinBroker() Then Exit Sub
         Dim aDevices() As YoLinkDevices = DeviceList()
         If aDevices Is Nothing Then Exit Sub
-        Dim bChanged As Boolean = False
-        For Each sCode As String In YoLinkList.Keys.ToList
-            Dim sValue As String = YoLinkList(sCode).Replace("""", "")
-            For Each oDevice As YoLinkDevices In aDevices
-                If oDevice.DeviceUDID = sCode OrElse oDevice.DeviceId = sValue Then
-                    If sValue <> oDevice.DeviceId Then
-                        YoLinkList(sCode) = oDevice.DeviceId
-                        bChanged = True
+        ' The start and the Cloud page's sync may go over the code list at once; one goes at a time.
+        SyncLock oDeviceLock
+            Dim bChanged As Boolean = False
+            For Each sCode As String In YoLinkList.Keys.ToList
+                Dim sValue As String = YoLinkList(sCode).Replace("""", "")
+                For Each oDevice As YoLinkDevices In aDevices
+                    If oDevice.DeviceUDID = sCode OrElse oDevice.DeviceId = sValue Then
+                        If sValue <> oDevice.DeviceId Then
+                            YoLinkList(sCode) = oDevice.DeviceId
+                            bChanged = True
+                        End If
+                        AddDevice(oDevice)
                     End If
-                    AddDevice(oDevice)
-                End If
+                Next
             Next
-        Next
-        ' Devices whose code was removed from the page are no longer followed.
-        For Each sId As String In dDevices.Keys.ToList
-            If Not YoLinkList.ContainsValue(sId) Then dDevices.Remove(sId)
-        Next
-        If bChanged Then SaveYoLinkList()
+            ' Devices whose code was removed from the page are no longer followed.
+            For Each sId As String In dDevices.Keys.ToList
+                If Not YoLinkList.ContainsValue(sId) Then dDevices.Remove(sId)
+            Next
+            If bChanged Then SaveYoLinkList()
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -154,11 +157,13 @@ Public Class YoLink
         If Not JoinBroker() Then Exit Sub
         Dim aDevices() As YoLinkDevices = DeviceList()
         If aDevices Is Nothing Then Exit Sub
-        For Each oDevice As YoLinkDevices In aDevices
-            If Not YoLinkList.ContainsValue(oDevice.DeviceId) Then YoLinkList(oDevice.DeviceUDID) = oDevice.DeviceId
-            AddDevice(oDevice)
-        Next
-        SaveYoLinkList()
+        SyncLock oDeviceLock
+            For Each oDevice As YoLinkDevices In aDevices
+                If Not YoLinkList.ContainsValue(oDevice.DeviceId) Then YoLinkList(oDevice.DeviceUDID) = oDevice.DeviceId
+                AddDevice(oDevice)
+            Next
+            SaveYoLinkList()
+        End SyncLock
     End Sub
 
     ''' <summary>
