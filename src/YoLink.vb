@@ -295,17 +295,15 @@ Public Class YoLink
     End Sub
 
     ''' <summary>
-    ''' Follows the device and reads its state. The start and the Cloud page may add the same
-    ''' device at once, so one adds at a time.
+    ''' Follows the device and reads its state. Its callers hold oDeviceLock, since the start and
+    ''' the Cloud page may add the same device at once.
     ''' </summary>
     Private Sub AddDevice(ByVal oDevice As YoLinkDevices)
-        SyncLock oDeviceLock
-            dDevices(oDevice.DeviceId) = oDevice
-            CloudParent("YoLink/" & oDevice.DeviceId & "/report", "YoLink " & oDevice.Name, "YoLink")
-            If oDevice.Type = "SpeakerHub" Then AddFeature(oDevice, "message", "")
-            Dim oState As JObject = Api(oDevice.Type & ".getState", Nothing, oDevice)
-            If oState IsNot Nothing Then Report(oDevice, Flatten(oState("data")), oDevice.Type & ".getState")
-        End SyncLock
+        dDevices(oDevice.DeviceId) = oDevice
+        CloudParent("YoLink/" & oDevice.DeviceId & "/report", "YoLink " & oDevice.Name, "YoLink")
+        If oDevice.Type = "SpeakerHub" Then AddFeature(oDevice, "message", "")
+        Dim oState As JObject = Api(oDevice.Type & ".getState", Nothing, oDevice)
+        If oState IsNot Nothing Then Report(oDevice, Flatten(oState("data")), oDevice.Type & ".getState")
     End Sub
 
     ''' <summary>
