@@ -504,11 +504,11 @@ Public Class Abode
 			Dim oJson As New StringBuilder
 			oJson.Append("{")
 			oJson.Append("""id"":""")
-			oJson.Append(gAbodeUsername)
+			oJson.Append(JsonEscape(gAbodeUsername))
 			oJson.Append("""")
 			oJson.Append(",")
 			oJson.Append("""password"":""")
-			oJson.Append(gAbodePassword)
+			oJson.Append(JsonEscape(gAbodePassword))
 			oJson.Append("""")
 			oJson.Append(",")
 			oJson.Append("""mfa_code"":""")
@@ -550,6 +550,12 @@ Public Class Abode
 			Threading.Thread.Sleep(5000)
 		End While
 	End Sub
+
+	Private Function JsonEscape(ByVal sValue As String) As String
+		If sValue Is Nothing Then Return ""
+		Dim sQuoted As String = JsonConvert.ToString(sValue)
+		Return sQuoted.Substring(1, sQuoted.Length - 2)
+	End Function
 
 	Public Sub GetState()
 		Try
@@ -870,6 +876,7 @@ Public Class Abode
 	''' The list is cleared even after a failure, so a ref that failed is not retried.
 	''' </summary>
 	Private Sub MotionReset()
+		SyncLock motionList
 		Try
 			hsWritelog("branelorMQTT Debug", "MotionReset List Size=" & motionList.Count.ToJson(False, Nothing))
 			For Each Index As Integer In motionList
@@ -880,6 +887,7 @@ Public Class Abode
 			hsWritelogEx("branelorMQTT Debug", "MotionReset ListCount " & motionList.Count.ToString, ex)
 		End Try
 		motionList.Clear()
+		End SyncLock
 	End Sub
 	''' <summary>
 	''' Drains the whole queue in one tick. Each image is downloaded into
@@ -888,8 +896,12 @@ Public Class Abode
 	''' snapshot feature, the download stays in the subfolder.
 	''' </summary>
 	Private Sub DownloadImage()
-		While imageQueue.Count > 0
-			Dim img As Abode.ImageInfo = imageQueue.Dequeue()
+		While True
+			Dim img As Abode.ImageInfo
+			SyncLock imageQueue
+				If imageQueue.Count = 0 Then Exit While
+				img = imageQueue.Dequeue()
+			End SyncLock
 			Dim sFile As String = DoHttpRequest("GET", "/" & img.Filepath, img.CameraId)
 			If Not sFile.StartsWith("~") Then
 				Dim sName As String = "Abode/" & img.CameraId & ":snapshot"
@@ -1072,9 +1084,11 @@ Public Class Abode
 				End If
 				' A timeline event removes its device from the pending batch, so eventTimer does
 				' not fetch it as well.
-				If PendingEventList.Contains(sDeviceId) Then
-					PendingEventList.Remove(sDeviceId)
-				End If
+				SyncLock PendingEventList
+					If PendingEventList.Contains(sDeviceId) Then
+						PendingEventList.Remove(sDeviceId)
+					End If
+				End SyncLock
 				Dim rptValue As New MqttReport
 				Dim sDevice As String = "Abode/" & sDeviceId.Replace(":", "^")
 				' Image and video captures both queue a file download. The short cameraTimer runs
@@ -1083,14 +1097,18 @@ Public Class Abode
 					Dim img As New ImageInfo
 					img.Filepath = oEvent.File_path
 					img.CameraId = oEvent.Device_id.Replace(":", "^")
-					imageQueue.Enqueue(img)
+					SyncLock imageQueue
+						imageQueue.Enqueue(img)
+					End SyncLock
 					cameraTimer.Start()
 					DoFaultUpdate(oEvent)
 				ElseIf oEvent.Event_type = "Video Capture" Then
 					Dim img As New ImageInfo
 					img.Filepath = oEvent.File_path
 					img.CameraId = oEvent.Device_id.Replace(":", "^")
-					imageQueue.Enqueue(img)
+					SyncLock imageQueue
+						imageQueue.Enqueue(img)
+					End SyncLock
 					cameraTimer.Start()
 					DoFaultUpdate(oEvent)
 				Else
@@ -1164,7 +1182,9 @@ Public Class Abode
 								SetDeviceValueString(rptValue)
 								' Every motion event restarts the ten-second window. When it ends,
 								' all listed refs go back to 0 together.
-								If Not motionList.Contains(rptValue.Ref) Then motionList.Add(rptValue.Ref)
+								SyncLock motionList
+									If Not motionList.Contains(rptValue.Ref) Then motionList.Add(rptValue.Ref)
+								End SyncLock
 								motionTimer.Stop()
 								motionTimer.Start()
 							End If
@@ -1238,6 +1258,7 @@ Public Class Abode
 
 		' An empty id can be added here; eventTimer skips empty ids.
 		Dim sUpdateDeviceId As String = GetJSONItem("com.goabode.device.update", sData)
+		SyncLock PendingEventList
 		If Not PendingEventList.Contains(sUpdateDeviceId) Then
 			PendingEventList.Add(sUpdateDeviceId)
 			' Stopping first restarts the one-second window, because Start on a timer that is
@@ -1247,6 +1268,7 @@ Public Class Abode
 			eventTimer.Stop()
 			eventTimer.Start()  'Timer will batch all these together and process them once. if one timer is already running, just let it fire for as many as there are. 
 		End If
+		End SyncLock
 		If sData.Contains("com.goabode.alarm") Then
 			'This is an Alarm add (3) or Alarm delete (4)
 			'We don't know if this is a single alarm or global alarm.
@@ -1304,9 +1326,10 @@ Public Class Abode
 						UpdateHSFault(sId, oFaults)
 					End If
 				Else
-					' A zero fault flag clears the payload. In both branches the current payload
-					' is then written to the device.
-					rptValue.Payload = ""
+					' A zero fault flag sets the payload to 0 and the text to No Faults. In both
+					' branches the current payload is then written to the device.
+					rptValue.Payload = "0"
+					hs.UpdateFeatureValueStringByRef(rptValue.Ref, arrFault(0))
 				End If
 				SetDeviceValueString(rptValue)
 			End If
@@ -1336,8 +1359,11 @@ Public Class Abode
 	Private Sub eventTimer_Elapsed(Sender As Object, e As Timers.ElapsedEventArgs) Handles eventTimer.Elapsed
 		' The list is copied and cleared first, so ids that arrive during the fetches start a new
 		' batch.
-		Dim arr As String() = PendingEventList.ToArray
-		PendingEventList.Clear()
+		Dim arr As String()
+		SyncLock PendingEventList
+			arr = PendingEventList.ToArray
+			PendingEventList.Clear()
+		End SyncLock
 		For Each sDeviceId As String In arr
 			Console.WriteLine("Pending event " & sDeviceId)
 			If sDeviceId <> "" Then
@@ -1902,7 +1928,9 @@ Public Class Abode
 					.LastDate = Date.Now
 					.IsDirty = True
 					SetDeviceValueString(oMQTT)
-					If Not motionList.Contains(oMQTT.Ref) Then motionList.Add(oMQTT.Ref)
+					SyncLock motionList
+						If Not motionList.Contains(oMQTT.Ref) Then motionList.Add(oMQTT.Ref)
+					End SyncLock
 					motionTimer.Stop()
 					motionTimer.Start()
 				Case "GLASS"
@@ -2840,11 +2868,11 @@ Public Class Abode
 			})
 
 			' Values double from 1 to 64 for arrFault indexes 1 to 7, matching the bits in
-			' UpdateHSFault. The key holds the index and the value holds the bit.
+			' UpdateHSFault. The key and the value both hold the bit.
 			Dim nValue As Integer = 1
 			For index As Integer = 1 To arrFault.Length - 1
 				Dim vgp As New VGPItem
-				vgp.MQTTKey = index.ToString
+				vgp.MQTTKey = nValue.ToString
 				vgp.HSValue = nValue
 				vgp.HSControl = arrFault(index)
 				vgp.HSStatus = arrFault(index)
