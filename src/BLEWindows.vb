@@ -107,7 +107,7 @@ End Class
         End Function
 
         Private Function RetrieveStringFromUtf8IBuffer(theBuffer As IBuffer) As String
-            Using oReader As Object = DataReader.FromBuffer(theBuffer)
+            Using oReader As DataReader = DataReader.FromBuffer(theBuffer)
                 oReader.UnicodeEncoding = UnicodeEncoding.Utf8  'convert character values from UTF8 into string which is default in C#
                 Return oReader.ReadString(theBuffer.Length)
             End Using
@@ -156,12 +156,12 @@ End Class
 
         ''' <summary>
         ''' Formats a 48-bit address as six dotted pairs: &amp;HAABBCCDDEEFF gives
-        ''' "AA.BB.CC.DD.EE.FF". Hex() drops leading zeros, so an 11-digit result gets one zero
-        ''' back. Any length other than 12 returns "".
+        ''' "AA.BB.CC.DD.EE.FF". Hex() drops leading zeros, so a shorter result is padded with
+        ''' zeros back to 12 digits. Any length other than 12 returns "".
         ''' </summary>
         Public Function ToHexAddress(ByVal uL As UInt64) As String
             Dim s As String
-            s = Hex(uL)
+            s = Hex(uL).PadLeft(12, "0"c)
             ' With "Beacon/" in front, a 12-digit address gives the 24-character topic that
             ' BeaconCommon requires. An empty result gives a 7-character topic, which BeaconCommon
             ' drops.
