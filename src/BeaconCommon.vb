@@ -113,8 +113,15 @@ Public Class BeaconCommon
 
             ' Loops over a snapshot, so entries that advertisements add during the pass cannot
             ' break the enumeration.
-            Dim blist(BeaconList.Count - 1) As String
-            BeaconList.CopyTo(blist, 0)
+            Dim blist() As String = Nothing
+            Do
+                Try
+                    ReDim blist(BeaconList.Count - 1)
+                    BeaconList.CopyTo(blist, 0)
+                    Exit Do
+                Catch ex As ArgumentException
+                End Try
+            Loop
 
             For Each sId As String In blist
                 Dim BRec As New MqttReport
@@ -143,16 +150,20 @@ Public Class BeaconCommon
                         If DateAndTime.DateDiff(DateInterval.Second, BRec.LastDate, DateAndTime.Now, Microsoft.VisualBasic.FirstDayOfWeek.Sunday, Microsoft.VisualBasic.FirstWeekOfYear.Jan1) >= BRec.BeaconTimeout / 2 Then
                             ' A beacon already at -1 stays at -1 without another restart.
                             If Not (dbSignal = -1) Then
-                                If Not bleRestartDictionary.TryGetValue(sId, bRestart) Then
-                                    bRestart = True
-                                    bleRestartDictionary.Add(sId, bRestart)
-                                End If
+                                SyncLock bleRestartDictionary
+                                    If Not bleRestartDictionary.TryGetValue(sId, bRestart) Then
+                                        bRestart = True
+                                        bleRestartDictionary.Add(sId, bRestart)
+                                    End If
+                                End SyncLock
                                 ' The first silence restarts the scanner and resets LastDate. A
                                 ' second silence with no advertisement in between writes -1.
                                 If bRestart Then
                                     BRec.LastDate = Now
-                                    bleRestartDictionary.Remove(sId)
-                                    bleRestartDictionary.Add(sId, False)
+                                    SyncLock bleRestartDictionary
+                                        bleRestartDictionary.Remove(sId)
+                                        bleRestartDictionary.Add(sId, False)
+                                    End SyncLock
                                     If Not gLinux Then
                                         If Not oBLEWatcher Is Nothing Then
 
@@ -253,7 +264,9 @@ Public Class BeaconCommon
             End If
 
             ' Hearing from the beacon re-arms one scanner restart.
-            If bleRestartDictionary.ContainsKey(sTopic) Then bleRestartDictionary.Remove(sTopic)
+            SyncLock bleRestartDictionary
+                If bleRestartDictionary.ContainsKey(sTopic) Then bleRestartDictionary.Remove(sTopic)
+            End SyncLock
 
         End If
 
