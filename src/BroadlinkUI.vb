@@ -651,6 +651,7 @@ Public Class BroadlinkUI
         'Add Tweaking repeats and pulse adjustment
         Dim sSource() As String = selected.Split("|"c)
         Dim sCode As String = hs.GetINISetting(sSource(0), sSource(1) & "|" & sSource(2), "", "BROADLINK.ini")
+        sCode = sCode.Split("|"c)(0)
         If sCode = "" Then
             hsWritelog("zalreVex Debug", "BroadlinkPlayTweakedCodeAsync Code " & selected & " has not yet been learned")
             Return ""
@@ -660,8 +661,8 @@ Public Class BroadlinkUI
             hsWritelog("zalreVex Debug", "BroadlinkPlayTweakedCodeAsync Code " & selected & " is too short in library")
             Return ""
         End If
-        ' Here the repeat and pulse come from the caller, and the whole stored value is used
-        ' as the hex code.
+        ' Here the repeat and pulse come from the caller, and only the hex part of the stored
+        ' value is used as the code.
         Dim sTweakCode As String = TweakCode(sCode, sRepeat, sPulse)
         Await RMDevice.SendRemoteCommandAsync(sTweakCode.HexToBytes)
         Return ""
