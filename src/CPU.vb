@@ -215,6 +215,7 @@ Module CPU
                     If gLinux Then
                         Dim ProcName As String = ""
                         Dim sKey As String = ""
+                        Dim Reported As New Generic.HashSet(Of String)
 
                         For Each Proc As System.Diagnostics.Process In System.Diagnostics.Process.GetProcesses
 
@@ -245,10 +246,11 @@ Module CPU
                                         sKey = "proc." & ProcName
                                     End If
 
-                                    bResult = PluginList.ContainsKey(ProcName)
-                                    bProcessFound = bResult
+                                    DefaultInList = PluginList.ContainsKey(sKey)
+                                    bResult = Not DefaultInList AndAlso PluginList.ContainsKey(ProcName)
+                                    bProcessFound = DefaultInList OrElse bResult
 
-                                    If bResult = False Then
+                                    If bProcessFound = False Then
 
                                         Dim sConsole As String = "no response"
 
@@ -290,6 +292,7 @@ Module CPU
                                                 End If
 
                                                 IdToName.Add(Proc.Id, ProcName)
+                                                sKey = "proc." & ProcName
 
                                                 DefaultInList = PluginList.ContainsKey(sKey)
                                                 If Not DefaultInList Then
@@ -303,11 +306,14 @@ Module CPU
 
                                         End While
 
+                                        NewProccess.WaitForExit()
+                                        NewProccess.Dispose()
+
                                     End If
 
                                 End If
 
-                                If bProcessFound Then
+                                If bProcessFound AndAlso Reported.Add(If(bResult, ProcName, sKey)) Then
 
 
                                     ' A bare-name match keys PluginList by the name. Otherwise the
@@ -438,6 +444,8 @@ Module CPU
                                 End If
                             Catch
 
+                            Finally
+                                Proc.Dispose()
                             End Try
 
                         Next
@@ -461,10 +469,12 @@ Module CPU
 
 
                                     ' Add this plugin to the CPU usage percentage list
-                                    If Not bFirst Then
+                                    If Not If(idx = 0, bFirst, bResource(idx)) Then
                                         sb.Append(",")
-                                    Else
+                                    ElseIf idx = 0 Then
                                         bFirst = False
+                                    Else
+                                        bResource(idx) = False
                                     End If
 
                                     sb.Append("""")
@@ -662,7 +672,7 @@ Module CPU
 
                     ' bPrintFinal decides the shape of the output. When CPU is measured, each
                     ' group follows a comma and the closing brace goes last. Otherwise the first
-                    ' group has no leading comma.
+                    ' group has a leading comma only when earlier entries were written.
                     If gResourceEnabled(0) OrElse bForceCPUMesurement Then
                         bPrintFinal = True
                     Else
@@ -679,7 +689,7 @@ Module CPU
                     For idx As Integer = 1 To gResourceEnabled.Length - 1
                         If gResourceEnabled(idx) Then
 
-                            If bPrintFinal Then
+                            If bPrintFinal OrElse .Length > 1 Then
                                 .Append(",")
                             End If
 
@@ -700,6 +710,8 @@ Module CPU
 
                     If gResourceEnabled(0) OrElse bForceCPUMesurement Then
                         .Append(sFinal)
+                    Else
+                        .Append("}")
                     End If
 
                     ' Example with CPU and one resource enabled:
