@@ -18,6 +18,7 @@ Class Charting
     Dim oRequest As ChartModulo
 
     Private Sub Dispose() Implements IDisposable.Dispose
+        If Chart1 IsNot Nothing Then Chart1.Dispose()
         Chart1 = Nothing
         Line1info = New DataInfo
         Line2Info = New DataInfo
@@ -606,6 +607,8 @@ Class Charting
                 If Y2Info(0).LockChartAxis Then   ' a new bahavior to set limits to y1 values scale when y2 scale is locked
                     If YMax = NullMaxValue Then YMax = Line1info.MaxValue
                     If YMin = NullMaxValue Then YMin = Line1info.MinValue
+                    MyArea.AxisY.Minimum = YMin
+                    MyArea.AxisY.Maximum = YMax
                 End If
                 MyArea.AxisY2.Enabled = AxisEnabled.Auto
                 MyArea.AxisY2.MinorGrid.Enabled = False
@@ -876,6 +879,7 @@ Class Charting
     Private Function MakeDateRange(sDates As String, sStartTime As String, sEndTime As String) As Date()
         Dim DatesRange(1) As Date
         Dim sDates2() As String
+        Dim bDefaultEnd As Boolean = False
         sDates2 = Split(sDates, ",")
 
         If sDates2.Length = 1 Then
@@ -887,6 +891,7 @@ Class Charting
             sDates2(0) = DateAdd(DateInterval.Day, -gDaysOfHistory, Now()).ToShortDateString
 
             sDates2(1) = Now.ToString("yyyy-MM-dd")
+            bDefaultEnd = True
         End If
 
 
@@ -913,6 +918,8 @@ Class Charting
             'set time
             DatesRange(1) = dEndDate.Add(New TimeSpan(CInt(sTime(0)), CInt(sTime(1)), 0))
 
+        ElseIf bDefaultEnd Then
+            DatesRange(1) = Now()
         Else
             DatesRange(1) = dEndDate
 
@@ -947,7 +954,7 @@ Class Charting
             If i > 0 Then strTopic &= "/"
 
             If bIsRef Then sTopic = GetName(sTopic)
-            strTopic = sTopic
+            strTopic &= sTopic
             If bIsRef AndAlso Not MQTTReceiveDictionary.ContainsKey(sTopic) Then
                 If gExternalDatabase = ExternalDatabaseOption.InfluxDB2 Then
                     sInfluxSQL = GetInflux2SQL(YInfo(i))
@@ -968,7 +975,7 @@ Class Charting
             Dim strHSTopic As String
 
 
-            Dim iEmbedCmdSeparator As Integer = InStr(strTopic, ":")
+            Dim iEmbedCmdSeparator As Integer = InStr(sTopic, ":")
             Dim isRef As Boolean = Not bIsRef AndAlso iEmbedCmdSeparator > 0
             If isRef Then
                 strHSTopic = YInfo(i).Name.Substring(0, iEmbedCmdSeparator - 1)
@@ -1137,7 +1144,6 @@ Class Charting
         sbWhere.Append(InfluxDateWhereGE(dateStart))  'was sql server style
         sbWhere.Append(" AND ")
         sbWhere.Append(InfluxDateWhereLT(dateEnd))    'was sql server style
-        sTable = gInfluxTable
         sbWhere.Append(")")
         sbWhere.Append(" AND (")
         sbWhere.Append(sInfluxDevice)

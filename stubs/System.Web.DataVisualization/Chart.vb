@@ -238,6 +238,7 @@ Namespace System.Web.UI.DataVisualization.Charting
     End Class
 
     Public Class Chart
+        Implements IDisposable
         Public ReadOnly Property Series As New ChartNamedElementCollection(Of Series)
         Public ReadOnly Property ChartAreas As New ChartNamedElementCollection(Of ChartArea)
         Public ReadOnly Property Legends As New ChartNamedElementCollection(Of Legend)
@@ -262,6 +263,12 @@ Namespace System.Web.UI.DataVisualization.Charting
                 End Using
                 oBitmap.Save(imageFileName, If(format = ChartImageFormat.Jpeg, Drawing.Imaging.ImageFormat.Jpeg, Drawing.Imaging.ImageFormat.Png))
             End Using
+        End Sub
+
+        ''' <summary>
+        ''' The chart holds no drawing resources between draws, so there is nothing to release.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
