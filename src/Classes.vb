@@ -269,7 +269,7 @@ Class MqttReport
         ' Removing the old entry first lets a repeated key replace its item instead of
         ' throwing on Add.
         If VGPList.ContainsKey(sTopic) Then VGPList.Remove(sTopic)
-        If VGPList.Count > iVGPMax Then Exit Sub
+        If VGPList.Count >= iVGPMax Then Exit Sub
         VGPList.Add(sTopic, VGP)
         ' The dirty flag is set only when an item is actually stored.
         bVGPIsDirty = True
@@ -682,6 +682,7 @@ End Class
 Module WritelogFile
     Private oStopwatch As New System.Diagnostics.Stopwatch
     Private oStream As FileStream
+    Private oListener As Diagnostics.TextWriterTraceListener
     Private bEnableTrace As Boolean
 
     Public Property EnableTrace As Boolean
@@ -718,7 +719,7 @@ Module WritelogFile
             If aryFi.Length < 11 Then
                 Dim lIndex(9) As Boolean
                 For Each fi In aryFi
-                    strl = fi.Name.Substring(13, 1)
+                    strl = fi.Name.Substring(sPrefix.Length, 1)
                     If IsNumeric(strl) Then lIndex(CInt(strl)) = True
                 Next
                 For i = 0 To 9
@@ -735,7 +736,7 @@ Module WritelogFile
                         sFirstUsed = fi.Name
                     End If
                 Next
-                strl = sFirstUsed.Substring(13, 1) 'trim {sPrefix & "[0-9].txt"}
+                strl = sFirstUsed.Substring(sPrefix.Length, 1) 'trim {sPrefix & "[0-9].txt"}
                 If Not IsNumeric(strl) Then strl = "0"
             End If
 
@@ -758,6 +759,7 @@ Module WritelogFile
                 oStream = New FileStream(sTargetFileWrite, FileMode.OpenOrCreate)
                 Dim strTrace As New Diagnostics.TextWriterTraceListener(oStream)
                 Trace.Listeners.Add(strTrace)
+                oListener = strTrace
                 oStopwatch = New Stopwatch
                 oStopwatch.Start()
             End If
@@ -772,6 +774,8 @@ Module WritelogFile
         ' Buffered trace text is flushed before the stream is closed so that it reaches the
         ' file.
         Trace.Flush()
+        If oListener IsNot Nothing Then Trace.Listeners.Remove(oListener)
+        oListener = Nothing
         oStream.Close()
         oStream = Nothing
         oStopwatch.Stop()

@@ -806,8 +806,8 @@ Public Class Pool
         vgpCommand = {0, 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11}
         .Source = "pool/state/circuits/" & sIndex & "/poollight/lightingTheme:lightingTheme:desc"
       End If
-      ' VgpMax is the last theme index, e.g. 23 or 11.
-      .VgpMax = vgpMqtt.Length - 1
+      ' VgpMax is the number of themes, e.g. 24 or 12.
+      .VgpMax = vgpMqtt.Length
       For X As Integer = 0 To vgpMqtt.Length - 1
         Dim vgp As VGPItem
         vgp = New VGPItem
