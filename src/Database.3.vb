@@ -10,11 +10,11 @@ Partial Module Database
     ''' </summary>
     Function ASQLCommand(ByVal RequestItem() As String) As String
         Dim sSQL As String
-        Dim sKV As String = RequestItem(1)
-        Dim arrVar() As String = RequestItem(1).Split(","c)
         Dim sTable As String = gInfluxTable
         Dim sTimestamp As String = "LastDate"
         Try
+            Dim sKV As String = RequestItem(1)
+            Dim arrVar() As String = RequestItem(1).Split(","c)
             Dim arrKey As New List(Of String)
             Dim arrValue As New List(Of String)
             If gInfluxFields <> "" Then
@@ -77,7 +77,7 @@ Partial Module Database
             End If
             sbCommand.Append(")")
             sbCommand.Append(" Values ('")
-            sbCommand.Append(LastDate.ToString("yyyy-MM-dd HH:mm:ss"))
+            sbCommand.Append(LastDate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture))
             sbCommand.Append("','")
             ' Only single quotes are doubled. This is the only escaping applied to the device
             ' text.
