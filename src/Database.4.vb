@@ -186,7 +186,7 @@ Partial Module Database
 
             End If
         Catch ex As Exception
-            hsCommon.hsWritelog(PLUGIN_NAME, "MakeTable")
+            hsCommon.hsWritelogEx(PLUGIN_NAME, "MakeTable " + sTableIn, ex)
         End Try
     End Sub
 
@@ -216,8 +216,12 @@ Partial Module Database
                 sb.Append(" TEXT NULL ")
             ElseIf (iType = 3) Then
                 sb.Append(" INT NULL ")
+            ElseIf (iType = 10) Then
+                sb.Append(" FLOAT NULL ")
             ElseIf (iType = 11) Then
                 sb.Append(" INT NULL ")
+            ElseIf (iType = 9) Then
+                sb.Append(" REAL NULL ")
             End If
             If (iTableID = 1) Then
                 HistoryExecuteCommand(sb.ToString)
@@ -337,7 +341,7 @@ Partial Module Database
             sb.Append(" Values (")
             sb.Append(iRef.ToString)
             sb.Append(",'")
-            sb.Append(dtNow.ToString("yyyy-MM-dd HH:mm:ss"))
+            sb.Append(dtNow.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
             sb.Append("','")
             sb.Append(nValue.ToString)
             sb.Append("')")
