@@ -98,13 +98,13 @@ Partial Module Database
         Dim Count As Integer = SQLiteFirst.Length
         For i As Integer = 2 To Count
             If bElevateKeys Then
-                ' An elevated segment "a-b" becomes a":b for JSON-format status types, or a":"b"
+                ' An elevated segment "a-b" becomes a":b" for JSON-format status types, or a":"b"
                 ' otherwise. It then matches a key/value pair ending in a comma instead of a key
                 ' followed by a colon.
                 Dim SplitUnits As String() = SQLiteFirst(i - 1).Split("-"c)
                 If SplitUnits.Length > 1 Then
                     If bIsJSONFormat Then
-                        SQLiteFirst(i - 1) = SplitUnits(0) & Chr(34) & ":" & SplitUnits(1)
+                        SQLiteFirst(i - 1) = SplitUnits(0) & Chr(34) & ":" & SplitUnits(1) & Chr(34)
                     Else
                         SQLiteFirst(i - 1) = SplitUnits(0) & Chr(34) & ":" & Chr(34) & SplitUnits(1) & Chr(34)
                     End If
