@@ -371,6 +371,9 @@ Partial Module Database
         Try
             Conn = New SqlConnection(sConnectionStringSQLServer)
             Conn.Open()
+            Conn.Close()
+            Conn.Dispose()
+            Conn = Nothing
         Catch ex As Exception
             If Not Conn Is Nothing Then
                 Conn.Close()
@@ -602,9 +605,7 @@ Partial Module Database
                                 s.Append(rst.GetName(i1))
                                 s.Append("""")
                                 s.Append(":")
-                                s.Append("""")
-                                s.Append(rst(i1))
-                                s.Append("""")
+                                s.Append(JsonConvert.ToString(Convert.ToString(rst(i1))))
                             Next
                             s.Append("}")
                             k = ","
