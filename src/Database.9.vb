@@ -50,13 +50,9 @@ Partial Module Database
                                 Else
                                     bFirstTime = False
                                 End If
-                                sb.Append("""")
-                                sb.Append(RS.GetName(i))
-                                sb.Append("""")
+                                sb.Append(JsonConvert.ToString(RS.GetName(i)))
                                 sb.Append(":")
-                                sb.Append("""")
-                                sb.Append(RS(i))
-                                sb.Append("""")
+                                sb.Append(JsonConvert.ToString(RS(i).ToString()))
                             Next
                             sb.Append("}")
                             sLabel = ","
