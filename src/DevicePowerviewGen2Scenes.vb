@@ -3,12 +3,12 @@ Imports Newtonsoft.Json
 
 ''' <summary>
 ''' Scene list in Gen2 form. SceneData holds the scene records, and SceneIds is bound to the
-''' JSON key sceneCollectionIds.
+''' JSON key sceneIds.
 ''' </summary>
 Class PowerViewSceneGen2
 	<JsonProperty("sceneData")>
 	Public Property SceneData As PowerViewSceneDataGen2()
-	<JsonProperty("sceneCollectionIds")>
+	<JsonProperty("sceneIds")>
 	Public Property SceneIds As Integer()
 End Class
 
