@@ -286,7 +286,9 @@ Class Epson
                             If bResponseReceived Then Exit For
                             Threading.Thread.Sleep(1000)
                         Next
-                    Catch
+                    Catch ex As Exception
+                        hsWritelogEx("branelorMQTT Debug", "EpsonSendThread " & epsonLastCommandSent, ex)
+                        bConnectedEpson = False
                     End Try
                 End If
                 If EpsonSendQueue.Count = 0 AndAlso Not gShutdown Then
@@ -358,7 +360,7 @@ Class Epson
                         Case "MUTE"
                             UpdateEpsonStatus("Mute", arr(1))
                         Case "VOL"
-                            UpdateEpsonStatus("Volume", arr(1))
+                            UpdateEpsonStatus("Vol", arr(1))
                         Case "LAMP"
                             UpdateEpsonStatus("Lamp", arr(1))
                         Case "CMODE"
