@@ -335,6 +335,7 @@ Module Espresense
                         For r As Integer = 0 To EspresenseRoomList.Count - 1
                             EspresenseMatrix(r, j) = EspresenseMatrix(r, index)
                         Next
+                        EspresenseAssignedRoom(j) = EspresenseAssignedRoom(index)
                     End If
                 End If
             Next
@@ -477,7 +478,7 @@ Module Espresense
                             ' room.
                             For r As Integer = 2 To EspresenseRoomList.Count - 1
                                 EspInfo = EspresenseMatrix(r, MqttName.Index)
-                                If EspInfo.LastDate < dLastDate Then dLastDate = EspInfo.LastDate
+                                If EspInfo.LastDate > dLastDate Then dLastDate = EspInfo.LastDate
                                 If r <> iRoom Then
                                     If EspInfo.Distance < 999.9 Then
                                         Room = EspresenseRoomIndex(r)
@@ -541,6 +542,7 @@ Module Espresense
                                 ' AssignDeviceToRoom converts to feet again when Fahrenheit is
                                 ' set, so the distance is turned back into metres first.
                                 If gGlobalTempScaleF Then dDist /= 3.2808399
+                                dDist /= MqttName.TxGain
                                 ' Passing True keeps LastDate unchanged, so the re-fed reading
                                 ' does not count as a new sighting.
                                 AssignDeviceToRoom(sDestTopic, dDist.ToString, True)
@@ -734,7 +736,7 @@ Module Espresense
 
                 If iCurrentRoom = 1 Then
                     Dim sAwayName As String = "Home-" & sMQTTDevice
-                    EspresenseMatrix(1, iDeviceIndex) = EspInfo
+                    EspresenseMatrix(1, iDeviceIndex) = EspresenseMatrix(iRoomIndex, iDeviceIndex)
                 End If
             End If
 
@@ -771,7 +773,7 @@ Module Espresense
                 EspInfo.Distance = 999.9
                 EspInfo.ExitDate = #1/1/2000#
 
-                For d As Integer = 1 To EspresenseDeviceList.Count - 1
+                For d As Integer = 0 To EspresenseDeviceList.Count - 1
                     EspresenseMatrix(iRoom, d) = EspInfo
                 Next
             End If
