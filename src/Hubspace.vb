@@ -69,7 +69,7 @@ Friend Class Hubspace
     ''' Publishes Exit on the request topic; no process is killed here.
     ''' </summary>
     Private Sub ExitAllHubspacePython()
-        SendCommand("Exit", "0", "0", "0")
+        DefaultPublish("Hubspace/request", ControlChars.Quote & "Exit" & ControlChars.Quote, 0, False)
 
     End Sub
     Private Sub StartHubspacePython()
@@ -224,7 +224,7 @@ Friend Class Hubspace
 
             ' Positional argument order: script path, account user, transformed account password,
             ' broker host, broker port, then broker user and transformed broker password.
-            sJson.Append(gHubspaceScriptPath)
+            sJson.Append(QuotedArgument(gHubspaceScriptPath))
             sJson.Append(" ")
             sJson.Append(QuotedArgument(gHubspaceUsername))
             sJson.Append(" ")
@@ -251,7 +251,10 @@ Friend Class Hubspace
             Dim ProcessReturn As Process = Process.Start(oStartInfo)
             hsCommon.hsWritelog("branelorMQTT Debug", "HubspaceStartPython " & gHubspaceScriptPath & " cmd " & (ProcessReturn Is Nothing).ToString)
             If ProcessReturn IsNot Nothing Then hsCommon.hsWritelog("branelorMQTT Debug", "HubspaceStartPythonProcId " & ProcessReturn.Id.ToString)
-            iHubspaceProcessId = ProcessReturn.Id
+            If ProcessReturn IsNot Nothing Then
+                iHubspaceProcessId = ProcessReturn.Id
+                ProcessReturn.Dispose()
+            End If
             ' On the first launch, before any device is known, the caller waits one second before
             ' publishing the command below. Relaunches with devices already known do not wait.
             If hubspaceDeviceDictionary.Count = 0 Then Thread.Sleep(1000)
@@ -578,13 +581,14 @@ Friend Class Hubspace
     ''' </summary>
     Private Sub CreateHSDevice(sTopic As String, sItem As String, sPayload As String)
         Try
-            ' Parts are taken by position 0 to 3, so this relies on the four-part layout built in
-            ' BuildKeyDictionary.
+            ' Function, key and device id are taken from the end, and the leading parts form the
+            ' friendly name, which may itself contain underscores. This relies on the layout built
+            ' in BuildKeyDictionary.
             Dim sParts As String() = sItem.Split("_"c)
-            Dim sDeviceName As String = sParts(0)
-            Dim sFunction As String = sParts(1)
-            Dim sKey As String = sParts(2)
-            Dim sDeviceId As String = sParts(3)
+            Dim sDeviceName As String = String.Join("_", sParts, 0, sParts.Length - 3)
+            Dim sFunction As String = sParts(sParts.Length - 3)
+            Dim sKey As String = sParts(sParts.Length - 2)
+            Dim sDeviceId As String = sParts(sParts.Length - 1)
             Dim oMqttReport As New MqttReport
 
             Dim sSource As String
