@@ -118,7 +118,7 @@ Class HydrawiseRunSummary
     <JsonProperty("startWeek")>
     Public Property StartWeek As Integer
 
-    <JsonProperty("endtWeek")>
+    <JsonProperty("endWeek")>
     Public Property EndWeek As Integer
 
     <JsonProperty("year")>
@@ -129,10 +129,10 @@ Class HydrawiseRunSummary
 End Class
 
 Class HydrawiseZoneRunSummaryDetails
-    <JsonProperty("totalNormalRunTime:")>
+    <JsonProperty("totalNormalRunTime")>
     Public Property totalNormalRunTime As Integer
 
-    <JsonProperty("totalActualRunTime:")>
+    <JsonProperty("totalActualRunTime")>
     Public Property totalActualRunTime As Integer
 
     <JsonProperty("totalWaterVolume")>
