@@ -116,6 +116,7 @@ Partial Class LocalASP
                             arrBytes(iIndex + 1) = CByte((iTicks >> 8) And 255)
                             arrBytes(iIndex + 2) = CByte(iTicks And 255)
                             iIndex += 3
+                            iCount = CUShort(iCount + 2)
                         End If
                     Next
                     iCount = CUShort(iCount + 2)
@@ -435,9 +436,10 @@ Partial Class LocalASP
 
     Private Sub BroadlinkSyncOne(ByVal sTopic As String)
         Dim oReport As MqttReport
+        Dim dictIni As Dictionary(Of String, String) = MqttAppModule.hs.GetIniSection(sTopic.ToUpper(), "BROADLINK.ini")
         For iUnit As Integer = 0 To MqttAppModule.gArrBroadlinkIP.Length - 1
+            If MqttAppModule.gArrBroadlinkIP(iUnit) = "" Then Continue For
             Dim sBase As String = "Broadlink/" & hsCommon.IPOnly(MqttAppModule.gArrBroadlinkIP(iUnit)) & "/" & sTopic
-            Dim dictIni As Dictionary(Of String, String) = MqttAppModule.hs.GetIniSection(sTopic.ToUpper(), "BROADLINK.ini")
             Dim dictNew As New Dictionary(Of String, String)
             Dim bRenamed As Boolean
             MqttAppModule.gReceiveProtected.Push(-72)
