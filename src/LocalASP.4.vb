@@ -470,6 +470,7 @@ Partial Friend Class LocalASP
                 oSerial = New SerialDevice
                 oSerial.Row = sRow
                 oSerial.Port = sValue
+                oSerial.Baud = sBaud
                 sPort = sValue
                 If Not SerialDictionary.ContainsKey(sValue) Then SerialDictionary.Add(oSerial.Port, oSerial)
             Else
@@ -574,9 +575,11 @@ Partial Friend Class LocalASP
             ' check assignments and devices
             For Each oDevice In Espresense.EspresenseDeviceList.Values
                 With oDevice
-                    ' Room indices at or above the deleted row are reduced by one, matching the
-                    ' renumbering of the rooms above.
-                    If Espresense.EspresenseAssignedRoom(.Index) >= iRow Then
+                    ' A device in the deleted room is set Away (0). Room indices above the deleted
+                    ' row are reduced by one, matching the renumbering of the rooms above.
+                    If Espresense.EspresenseAssignedRoom(.Index) = iRow Then
+                        Espresense.EspresenseAssignedRoom(.Index) = 0
+                    ElseIf Espresense.EspresenseAssignedRoom(.Index) > iRow Then
                         Espresense.EspresenseAssignedRoom(.Index) -= 1
                     End If
                     Dim iRef As Integer = .Ref
@@ -584,7 +587,11 @@ Partial Friend Class LocalASP
                         ' The hub's Location2 property holds the room index, so it is shifted the
                         ' same way as the assignment list.
                         Dim iLocation As Integer = CInt(hs.GetPropertyByRef(iRef, EProperty.Location2))
-                        If iLocation >= iRow Then hs.UpdatePropertyByRef(iRef, EProperty.Location2, CDbl(iLocation - 1))
+                        If iLocation = iRow Then
+                            hs.UpdatePropertyByRef(iRef, EProperty.Location2, CDbl(-1))
+                        ElseIf iLocation > iRow Then
+                            hs.UpdatePropertyByRef(iRef, EProperty.Location2, CDbl(iLocation - 1))
+                        End If
                     End If
 
                 End With
