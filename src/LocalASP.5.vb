@@ -101,8 +101,9 @@ Partial Friend Class LocalASP
         Dim sPoll As String = ""
         Dim sOldIP As String = ""
         Dim iDisconnect As Integer = 0
+        ' If the same IP is already listed at any row, nothing changes.
+        If EpsonDictionary.ContainsKey(sValue) Then Exit Sub
         For Each s As String In EpsonDictionary.Keys
-            ' If the same IP is already listed at or before this row, nothing changes.
             If s = sValue Then Exit Sub
             If iCount = row Then
                 sOldIP = s
@@ -242,6 +243,8 @@ Partial Friend Class LocalASP
                 ReDim Preserve gArrExtraProcess(gArrExtraProcess.Length - 2)
             End If
         Else
+            sPlugin = "proc." & sOldProcess
+            If sOldProcess <> "" AndAlso Array.IndexOf(gArrExtraProcess, sOldProcess) < 0 AndAlso PluginList.ContainsKey(sPlugin) Then PluginList.Remove(sPlugin)
             ' A new process starts with all counters at zero.
             Dim NewResource As Resource = New Resource
             NewResource.CPU = New TimeSpan
@@ -250,7 +253,7 @@ Partial Friend Class LocalASP
             NewResource.PagedRAM = 0
             NewResource.ThreadCount = 0
             NewResource.VirtualRAM = 0
-            PluginList.Add("proc." & sValue, NewResource)
+            If Not PluginList.ContainsKey("proc." & sValue) Then PluginList.Add("proc." & sValue, NewResource)
 
             ' Filling the trailing empty slot adds a new empty slot after it.
             If row = gArrExtraProcess.Length - 1 Then
@@ -422,6 +425,7 @@ Partial Friend Class LocalASP
             End If
 
             If sValue = "" Then
+                If Not EntryDict.ContainsKey(iRow) Then Exit Sub
                 Dim sIP As String = EntryDict(iRow)
                 ' Removing one device shuts all of them down. The survivors are rebuilt from
                 ' EntryDict in their original order.
