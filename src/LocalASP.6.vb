@@ -11,11 +11,13 @@ Partial Friend Class LocalASP
         Dim sKey As String = ""
         Dim sHeader As String = ""
 
+        ' If the new address is already listed at any row, the edit stops and nothing changes.
+        If DaikinDictionary.ContainsKey(sValue) Then
+            Exit Sub
+        End If
         ' The row number is matched against the order in which the dictionary keys are enumerated,
         ' so rows must be listed in that same order.
         For Each sIP As String In DaikinDictionary.Keys
-            ' If the new address matches a key reached before the row is found, the edit stops and
-            ' nothing changes.
             If (sIP = sValue) Then
                 Exit Sub
             End If
