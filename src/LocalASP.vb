@@ -53,8 +53,8 @@ Partial Class LocalASP
                 sb.Append("""")
 
                 ' Escapes double and single quotes with a backslash so a value cannot end the JSON
-                ' string early. Backslashes already in the value are left as they are.
-                sb.Append(Replace(Replace(AjaxUpdateList(sKey), """", "\"""), "'", "\'"))
+                ' string early. Backslashes already in the value are doubled first.
+                sb.Append(Replace(Replace(Replace(AjaxUpdateList(sKey), "\", "\\"), """", "\"""), "'", "\'"))
                 ' Each key is dropped once it is written, so the next poll gets only newer
                 ' updates.
                 AjaxUpdateList.Remove(sKey)
