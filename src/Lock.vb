@@ -1,5 +1,6 @@
 Friend Class Lock
     Private tokenLocked As Boolean
+    Private ReadOnly tokenSync As New Object
 
     ''' <summary>
     ''' Checks every 10 ms for up to 1000 tries, about ten seconds, then returns.
@@ -8,12 +9,13 @@ Friend Class Lock
 
         Dim iCount As Integer
         For iCount = 1 To 1000
-            If tokenLocked = False Then
-                tokenLocked = True
-                Exit Sub
-            Else
-                System.Threading.Thread.Sleep(10)
-            End If
+            SyncLock tokenSync
+                If tokenLocked = False Then
+                    tokenLocked = True
+                    Exit Sub
+                End If
+            End SyncLock
+            System.Threading.Thread.Sleep(10)
         Next
     End Sub
     Public Sub Unlock()
