@@ -79,8 +79,8 @@ Friend Partial Class MQTTASP
                 If oVGP.Count > 0 Then
                     For Each sVGP As VGPItem In oVGP.Values
                         If rsearch.Matches(sVGP.MQTTKey).Count > 0 Then Return True
-                        If rsearch.Matches(sVGP.HSStatus).Count > 0 Then Return True
-                        If rsearch.Matches(sVGP.HSControl).Count > 0 Then Return True
+                        If sVGP.HSStatus IsNot Nothing AndAlso rsearch.Matches(sVGP.HSStatus).Count > 0 Then Return True
+                        If sVGP.HSControl IsNot Nothing AndAlso rsearch.Matches(sVGP.HSControl).Count > 0 Then Return True
                     Next
                 End If
                 If rsearch.Matches(.Transform.Expression).Count > 0 Then Return True
@@ -103,8 +103,8 @@ Friend Partial Class MQTTASP
                 If oVGP.Count > 0 Then
                     For Each sVGP As VGPItem In oVGP.Values
                         If rsearch.Matches(sVGP.MQTTKey).Count > 0 Then Return True
-                        If rsearch.Matches(sVGP.HSStatus).Count > 0 Then Return True
-                        If rsearch.Matches(sVGP.HSControl).Count > 0 Then Return True
+                        If sVGP.HSStatus IsNot Nothing AndAlso rsearch.Matches(sVGP.HSStatus).Count > 0 Then Return True
+                        If sVGP.HSControl IsNot Nothing AndAlso rsearch.Matches(sVGP.HSControl).Count > 0 Then Return True
                     Next
                 End If
                 If rsearch.Matches(.Transform.Expression).Count > 0 Then Return True
