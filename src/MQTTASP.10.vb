@@ -59,7 +59,7 @@ Partial Friend Class MQTTASP
             If arrDates(1) = arrDates(0) Then
                 dEndRange = DateAdd(DateInterval.Day, 1, dEndRange)
             End If
-            If gExternalDatabase <> ExternalDatabaseOption.InfluxDB2 Then
+            If gExternalDatabase <> ExternalDatabaseOption.InfluxDB2 OrElse Not bUseInflux Then
                 Dim sDate As String
                 If gExternalDatabase = ExternalDatabaseOption.InfluxDB Then
                     sDate = "time"
@@ -321,7 +321,7 @@ Partial Friend Class MQTTASP
                 End If
                 ' Any other sort key is reset to LastDate. Building this header therefore also
                 ' changes the sort used by later device history queries.
-                If Not bFound AndAlso sDeviceHistSort <> "Device" AndAlso sDeviceHistSort <> "LastDate" AndAlso sDeviceHistSort <> "Payload" Then
+                If Not bFound AndAlso sDeviceHistSort <> "Device" AndAlso sDeviceHistSort <> "LastDate" AndAlso sDeviceHistSort <> "Value" Then
                     sDeviceHistSort = "LastDate"
                 End If
                 If sDeviceHistSort = "LastDate" Then
@@ -341,12 +341,12 @@ Partial Friend Class MQTTASP
                 Else
                     sb.Append(hsCommon.FormatCell(JuiButton(MyPageId & "DeviceSortDevice", sTemp, "Sort On Publish Or Subscribe", ""), "Class=""tableheader"" ", "1", "Center"))
                 End If
-                If sDeviceHistSort = "Payload" Then
+                If sDeviceHistSort = "Value" Then
                     sTemp = "Value".ToUpper
                 Else
                     sTemp = "Value".ToLower
                 End If
-                sb.Append(hsCommon.FormatCell(JuiButton(MyPageId & "DeviceSortPayload", sTemp, "Sort On Value", ""), "Class=""tableheader"" ", "1", "Center"))
+                sb.Append(hsCommon.FormatCell(JuiButton(MyPageId & "DeviceSortValue", sTemp, "Sort On Value", ""), "Class=""tableheader"" ", "1", "Center"))
                 If dbFields.Count > 3 Then
                     Dim j As Integer = 0
                     For Each sKey As String In dbFields.Keys
@@ -378,17 +378,17 @@ Partial Friend Class MQTTASP
             If arrHistoryTable IsNot Nothing Then
                 ' Clamps the page to the array. With 25 rows and 10 per page, a start of 10 shows
                 ' rows 10 to 19. A start of 20 gives a last row of 24, and the start is pulled
-                ' back to 14. An empty array gives iLast -1, so only the header is written.
+                ' back to 15. An empty array gives iLast -1, so only the header is written.
                 If iHistDisplayRow > arrHistoryTable.Length - 1 Then
                     iLast = arrHistoryTable.Length - 1
-                    iHistDisplayRow = iLast - iRowPerPage
+                    iHistDisplayRow = iLast - iRowPerPage + 1
                     If iHistDisplayRow < 0 Then iHistDisplayRow = 0
                 Else
                     If iHistDisplayRow < 0 Then iHistDisplayRow = 0
                     iLast = iHistDisplayRow + iRowPerPage - 1
                     If iLast > arrHistoryTable.Length - 1 Then
                         iLast = arrHistoryTable.Length - 1
-                        iHistDisplayRow = iLast - iRowPerPage
+                        iHistDisplayRow = iLast - iRowPerPage + 1
                         If iHistDisplayRow < 0 Then iHistDisplayRow = 0
                     End If
                 End If
@@ -429,14 +429,14 @@ Partial Friend Class MQTTASP
                 ' history table also moves the start row of the other.
                 If iHistDisplayRow > arrDeviceHistoryTable.Length - 1 Then
                     iLast = arrDeviceHistoryTable.Length - 1
-                    iHistDisplayRow = iLast - iRowPerPage
+                    iHistDisplayRow = iLast - iRowPerPage + 1
                     If iHistDisplayRow < 0 Then iHistDisplayRow = 0
                 Else
                     If iHistDisplayRow < 0 Then iHistDisplayRow = 0
                     iLast = iHistDisplayRow + iRowPerPage - 1
                     If iLast > arrDeviceHistoryTable.Length - 1 Then
                         iLast = arrDeviceHistoryTable.Length - 1
-                        iHistDisplayRow = iLast - iRowPerPage
+                        iHistDisplayRow = iLast - iRowPerPage + 1
                         If iHistDisplayRow < 0 Then iHistDisplayRow = 0
                     End If
                 End If
