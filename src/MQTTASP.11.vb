@@ -47,10 +47,10 @@ Partial Friend Class MQTTASP
             If Not arrAssociationTable Is Nothing Then
                 ' When the start row is past the end of the table, the page is pulled back to end
                 ' at the last row. With a length of 50 and iRowPerPage of 20, iDisplayRow becomes
-                ' 49 - 20 = 29.
+                ' 49 - 20 + 1 = 30.
                 If iDisplayRow > arrAssociationTable.Length - 1 Then
                     iLastDisplayRow = arrAssociationTable.Length - 1
-                    iDisplayRow = iLastDisplayRow - iRowPerPage
+                    iDisplayRow = iLastDisplayRow - iRowPerPage + 1
                     If iDisplayRow < 0 Then
                         iDisplayRow = 0
                     End If
@@ -60,12 +60,12 @@ Partial Friend Class MQTTASP
                     End If
                     ' Here the start row is inside the table, but the page may run past the end.
                     ' With a length of 50, iRowPerPage of 20 and iDisplayRow of 40, the last row
-                    ' is clamped to 49 and the start moves back to 29. Starts below zero are
+                    ' is clamped to 49 and the start moves back to 30. Starts below zero are
                     ' raised to 0.
                     iLastDisplayRow = iDisplayRow + iRowPerPage - 1
                     If iLastDisplayRow > arrAssociationTable.Length - 1 Then
                         iLastDisplayRow = arrAssociationTable.Length - 1
-                        iDisplayRow = iLastDisplayRow - iRowPerPage
+                        iDisplayRow = iLastDisplayRow - iRowPerPage + 1
                         If iDisplayRow < 0 Then
                             iDisplayRow = 0
                         End If
