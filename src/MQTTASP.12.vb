@@ -150,10 +150,10 @@ Partial Friend Class MQTTASP
                                 If Not FillSearchRecord(MqttMsg) Then Continue For
                                 If NonPluginSubscriptionList.Contains(MqttMsg.Ref) Then Continue For
                                 iAssocTableSize += 1
-                                ' The 1000000 offset keeps the whole-number part of the OADate at
+                                ' The 1000000 offset and the fixed format keep the OADate text at
                                 ' a fixed width, so text comparison follows date order. The
-                                ' counter then only lengthens the fraction.
-                                sort.Add((1000000.0 + MqttMsg.LastDate.ToOADate).ToString & iAssocTableSize.ToString, MqttMsg)
+                                ' counter then only breaks ties.
+                                sort.Add((1000000.0 + MqttMsg.LastDate.ToOADate).ToString("0000000.0000000000") & iAssocTableSize.ToString, MqttMsg)
                             Next
 
                         Case Else 'Device
@@ -297,7 +297,7 @@ Partial Friend Class MQTTASP
                                 If Not FillDeviceRecord(MqttMsg) Then Continue For
                                 If Not FillSearchRecord(MqttMsg) Then Continue For
                                 iAssocTableSize += 1
-                                sort.Add((1000000.0 + MqttMsg.LastDate.ToOADate).ToString & iAssocTableSize.ToString, MqttMsg)
+                                sort.Add((1000000.0 + MqttMsg.LastDate.ToOADate).ToString("0000000.0000000000") & iAssocTableSize.ToString, MqttMsg)
                             Next
 
                         Case Else 'Device
@@ -433,7 +433,7 @@ Partial Friend Class MQTTASP
                                 If Not FillDeviceRecord(MqttMsg) Then Continue For
                                 If Not FillSearchRecord(MqttMsg) Then Continue For
                                 iAssocTableSize += 1
-                                sort.Add((1000000.0 + MqttMsg.LastDate.ToOADate).ToString & iAssocTableSize.ToString, MqttMsg)
+                                sort.Add((1000000.0 + MqttMsg.LastDate.ToOADate).ToString("0000000.0000000000") & iAssocTableSize.ToString, MqttMsg)
                             Next
 
                         Case Else 'Device
