@@ -212,10 +212,10 @@ Partial Friend Class MQTTASP
                                                 'Nothing
                                             Else
                                                 iAssocTableSize += 1
-                                                ' The same offset is applied to the OLE Automation
-                                                ' date, so its whole-day part has seven digits
-                                                ' before the counter suffix is appended.
-                                                _sortedDictionary.Add((1000000 + MR.LastDate.ToOADate).ToString & iAssocTableSize.ToString, MR)
+                                                ' The same offset and a fixed format are applied to
+                                                ' the OLE Automation date, so its text has a fixed
+                                                ' width before the counter suffix is appended.
+                                                _sortedDictionary.Add((1000000 + MR.LastDate.ToOADate).ToString("0000000.0000000000") & iAssocTableSize.ToString, MR)
                                             End If
                                         End If
                                     End If
@@ -401,7 +401,7 @@ Partial Friend Class MQTTASP
                                     If FillDeviceRecord(MR) Then
                                         If FillSearchRecord(MR) Then
                                             iAssocTableSize += 1
-                                            _sortedDictionary.Add((1000000 + MR.LastDate.ToOADate).ToString & iAssocTableSize.ToString, MR)
+                                            _sortedDictionary.Add((1000000 + MR.LastDate.ToOADate).ToString("0000000.0000000000") & iAssocTableSize.ToString, MR)
                                         End If
                                     End If
                                 End If
@@ -535,7 +535,6 @@ Partial Friend Class MQTTASP
 
                         StringBuilder.Append(FormatCell(RefColumn(sIndex, MR), Style, "1", "Center"))
                         If MR.PluginDevice = 2 Then
-                            arrIndex(iCurrentRow - 1) = arrIndex(iCurrentRow - 1) & "Parent"
                             Dim iSpan As Integer
                             ' The span covers the cells a non-parent row places after Ref. Topic,
                             ' Payload, History, Chart, Influx and Date make 6; without the history
