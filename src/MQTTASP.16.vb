@@ -69,7 +69,7 @@ Partial Friend Class MQTTASP
     End Function
     Private Function StatTime(dDate As Date) As String
         Dim dLocal As Date = dDate.ToLocalTime
-        If dLocal.Day = Now.Day Then
+        If dLocal.Date = Now.Date Then
             Return dLocal.ToString("HH:mm:ss")
         Else
             Return dLocal.ToString("yyyy-MM-dd") & "<br>" & dLocal.ToString("HH:mm:ss")
@@ -331,7 +331,7 @@ Partial Friend Class MQTTASP
                 sSub.Append("Popup.html?")
                 sSub.Append("Edit")
                 sSub.Append("=")
-                sSub.Append(sPopup.Replace("?", "^3").Replace("&", "^4"))
+                sSub.Append(HttpUtility.JavaScriptStringEncode(sPopup.Replace("?", "^3").Replace("&", "^4")).Replace("\""", "\u0022"))
                 sSub.Append("');")
 
                 Dim sReturn As String = JuiHyperButton("E" & sIndex, sRef, sSub.ToString, "Click to populate device properties and Edit in popup window")
