@@ -278,7 +278,7 @@ Partial Friend Class MQTTASP
                 ' The length test keeps Substring inside the string. A key no longer than the
                 ' topic cannot carry a colon at that position.
                 If sMatch.Length > iSourceLen Then
-                    If sMatch.Substring(iSourceLen, 1) = ":" Then
+                    If sMatch.Substring(iSourceLen, 1) = ":" AndAlso sMatch.StartsWith(sSource, StringComparison.Ordinal) Then
                         bContainsLongerKeys = True
                         Exit For
                     End If
