@@ -102,7 +102,7 @@ Partial Friend Class MQTTASP
         'WATTS     Save as Watts  -1       1
 
         Try
-            Return JuiRadio(MyPageId & "SubEnergy", {"Do not save", "Save as Watts"}, iEnergy, "Enter energy sensor that provides readings in Watts.  Plug-in will compute the delta usage since last sensor report to store in HS Energy database.", "")
+            Return JuiRadio(MyPageId & "SubEnergy", {"Do not save", "Save as Watts"}, If(iEnergy <> 0, 1, 0), "Enter energy sensor that provides readings in Watts.  Plug-in will compute the delta usage since last sensor report to store in HS Energy database.", "")
         Catch ex As Exception
             hsCommon.hsWritelogEx(PLUGIN_NAME, "SubEnergy " & iEnergy.ToString, ex)
             Return ""
@@ -120,7 +120,7 @@ Partial Friend Class MQTTASP
         'WATTS     Save as Watts  -1       1
 
         Try
-            Return JuiRadio(MyPageId & "PubEnergy", {"Do not save", "Save as Watts"}, iEnergy, "Enter energy sensor that provides readings in Watts.  Plug-in will compute the delta usage since last sensor report to store in HS Energy database.", "")
+            Return JuiRadio(MyPageId & "PubEnergy", {"Do not save", "Save as Watts"}, If(iEnergy <> 0, 1, 0), "Enter energy sensor that provides readings in Watts.  Plug-in will compute the delta usage since last sensor report to store in HS Energy database.", "")
         Catch ex As Exception
             hsCommon.hsWritelogEx(PLUGIN_NAME, "PubEnergy " & iEnergy.ToString, ex)
             Return ""
@@ -448,7 +448,7 @@ Partial Friend Class MQTTASP
                         End If
 
 
-                        TasmotaDictionary.Remove(sCommand)
+                        TasmotaDictionary.Remove(sEntry)
                     End If
 
                     If MqttMatch(sTopic, sEntry) OrElse MqttLike(sTopic, sEntry) Then
