@@ -507,6 +507,7 @@ Partial Friend Class MQTTASP
                     ' A record without a source gets one built from the device location and name.
                     ' Example: "Kitchen/Floor/Lamp".
                     oMQTT.Source = sLocation1 + "/" + sLocation2 + "/" + sName
+                    sSource = oMQTT.Source
                 End If
                 If MQTTSendDictionary.ContainsKey(iRef) = True Then
                     MQTTSendDictionaryRemove(iRef)
