@@ -261,7 +261,8 @@ Partial Friend Class MQTTASP
                                 .Topic = oMQTT.Topic
                                 If .Topic = "" Then
                                     If Not .InfluxDB AndAlso MqttAppModule.gDeviceHistoryAll <> 2 Then
-                                        oMQTT.Topic = DefaultTopic(iRef)
+                                        .Topic = DefaultTopic(iRef)
+                                        MqttAppModule.AddToMQTTSendTopicList(MqttAppModule.ExpandSendTopic(oMQTTnew))
                                     End If
                                 Else
                                     Dim sTopic As String = MqttAppModule.ExpandSendTopic(oMQTTnew)
