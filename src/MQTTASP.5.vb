@@ -74,16 +74,18 @@ Partial Friend Class MQTTASP
                         tt = hs.GetPropertyByRef(iPos, EProperty.DeviceType)
                         tt.ApiType = EApiType.Feature
                         hs.UpdatePropertyByRef(iPos, EProperty.DeviceType, tt)
-                        Dim existRootList As HashSet(Of Integer) = hs.GetPropertyByRef(existRoot, EProperty.AssociatedDevices)
-                        If existRootList.Contains(iPos) Then existRootList.Remove(iPos)
-                        hs.UpdatePropertyByRef(existRoot, EProperty.AssociatedDevices, existRootList)
-                        hs.UpdatePropertyByRef(existRoot, EProperty.Relationship, ERelationship.Device)
-                        tt = hs.GetPropertyByRef(existRoot, EProperty.DeviceType)
-                        tt.ApiType = EApiType.Device
-                        hs.UpdatePropertyByRef(existRoot, EProperty.DeviceType, tt)
-                        ' A root left with no features is deleted.
-                        If existRootList.Count = 0 Then
-                            hs.DeleteDevice(existRoot)
+                        If existRoot <> -1 Then
+                            Dim existRootList As HashSet(Of Integer) = hs.GetPropertyByRef(existRoot, EProperty.AssociatedDevices)
+                            If existRootList.Contains(iPos) Then existRootList.Remove(iPos)
+                            hs.UpdatePropertyByRef(existRoot, EProperty.AssociatedDevices, existRootList)
+                            hs.UpdatePropertyByRef(existRoot, EProperty.Relationship, ERelationship.Device)
+                            tt = hs.GetPropertyByRef(existRoot, EProperty.DeviceType)
+                            tt.ApiType = EApiType.Device
+                            hs.UpdatePropertyByRef(existRoot, EProperty.DeviceType, tt)
+                            ' A root left with no features is deleted.
+                            If existRootList.Count = 0 Then
+                                hs.DeleteDevice(existRoot)
+                            End If
                         End If
                     End If
                 Next
@@ -196,7 +198,7 @@ Partial Friend Class MQTTASP
                                 End If
                             Next
                         End If
-                        If bIsParent Then
+                        If bIsParent AndAlso iOldParent <> iParent Then
                             iOldChildrenSet.Remove(iOldParent)
                             ' The old parent is swapped for the new one in the same set, keeping
                             ' any other refs the feature holds.
@@ -291,11 +293,11 @@ Partial Friend Class MQTTASP
 
             'remove any existing receive topic (should be at most 1)
             Dim oOldReport As New MqttReport
-            ' The previous receive entry is keyed by the unexpanded Source and is removed from
+            ' The previous receive entry is keyed by the expanded Source and is removed from
             ' both the dictionary and the database.
-            If MQTTReceiveDictionary.TryGetValue(oReport.Source, oOldReport) Then
-                MQTTReceiveDictionaryRemove(oReport.Source)
-                Database.DeleteSourceRecord(oReport.Source)
+            If MQTTReceiveDictionary.TryGetValue(sOldExpand, oOldReport) Then
+                MQTTReceiveDictionaryRemove(sOldExpand)
+                Database.DeleteSourceRecord(sOldExpand)
             End If
 
             If oReport.PluginDevice <> Enums.PluginDevice.Unconnected Then
@@ -318,7 +320,7 @@ Partial Friend Class MQTTASP
                     Dim sTempArray2 As String() = New String(sTempArray.Length - 2) {}
                     Dim k As Integer = 0
                     For Each sTemp2 As String In sTempArray
-                        If sTemp2 <> oReport.Source Then
+                        If sTemp2 <> sOldExpand Then
                             If k < sTempArray2.Length Then
                                 sTempArray2(k) = sTemp2
                                 k += 1
@@ -499,7 +501,7 @@ Partial Friend Class MQTTASP
                 Dim iRef As Integer = oReport.Ref
 
                 'if either old or new topic is null then need to update device props
-                If sOldTopic = "" OrElse sValue = "" Then
+                If sOldTopic = "" OrElse sTemp = "" Then
                     hsCommon.UpdateDeviceProperties(oReport, False)
                     bStateUpdate = True
                 End If
@@ -507,7 +509,7 @@ Partial Friend Class MQTTASP
                 'URL is a weird situation so because the sent topic and the subscribed topic are the same the control is never shown because
                 'the subscribed topic is always the last value of the sent topic.  The following we just set a test variable that forces a device update
                 'During the send control update the if is reset so that an echo of the send control to the send mqtt will not cause a loop
-                If sValue = "" AndAlso sSource.StartsWith("URL/") Then
+                If sTemp = "" AndAlso sSource.StartsWith("URL/") Then
                     hs.ClearStatusControlsByRef(oReport.Ref)
                     Dim scNew As New StatusControl(EControlType.Button)
                     scNew.IsRange = False 'mark as non-range
