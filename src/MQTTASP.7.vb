@@ -88,6 +88,7 @@ Partial Friend Class MQTTASP
                             For Each _MReport In MQTTSendDictionary.Values
                                 If _MReport.Source = sEditSelect Then
                                     _EditPluginReport = _MReport
+                                    iSourceDevice = 0
                                     Exit For
                                 End If
                             Next
