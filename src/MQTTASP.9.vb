@@ -24,14 +24,14 @@ Partial Friend Class MQTTASP
             Dim PDName(oSortedChartDictionary.Count + 1) As String
             PDName(0) = ""
             PDName(1) = "All"
-            Dim selected As Integer = 0
+            Dim selected As Integer = If(sSelected = "All", 1, 0)
             Dim i As Integer = 2
             Dim P As String
             For Each kvp As KeyValuePair(Of String, String) In oSortedChartDictionary
                 P = kvp.Key
                 PDName(i) = P
-                ' Only saved chart keys are compared here. When nothing matches, selected stays 0
-                ' and the blank entry is shown.
+                ' Only saved chart keys are compared here. When nothing matches and All was not
+                ' chosen, selected stays 0 and the blank entry is shown.
                 If sSelected = P Then selected = i
                 i += 1
             Next
