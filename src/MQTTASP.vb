@@ -138,13 +138,13 @@ Partial Friend Class MQTTASP
                         strb.Append(",")
                     End If
                     strb.Append(Chr(34))
-                    strb.Append(sCollectionKey)
+                    strb.Append(Replace(Replace(Replace(sCollectionKey, "\", "\\"), Chr(34), "\" & Chr(34)), "'", "\'"))
                     strb.Append(Chr(34))
                     strb.Append(",")
                     strb.Append(Chr(34))
                     ' Double and single quotes in the value get a backslash so the value stays
                     ' inside its quotes. A value of say "hi" goes out as \"hi\".
-                    strb.Append(Replace(Replace(AjaxUpdateList(sCollectionKey), Chr(34), "\" & Chr(34)), "'", "\'"))        ' Quoted replace to avoid colorizing error
+                    strb.Append(Replace(Replace(Replace(AjaxUpdateList(sCollectionKey), "\", "\\"), Chr(34), "\" & Chr(34)), "'", "\'"))        ' Quoted replace to avoid colorizing error
                     ' Each key is removed once it is written, so each pending update goes to the
                     ' browser only once. Keys was read before the loop, so the removal does not
                     ' change what is iterated.
