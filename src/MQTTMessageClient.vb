@@ -250,7 +250,7 @@ Public Class MessageClient
                     ' The next read is started before handlers run, which is why message and
                     ' bytes must not share the reused buffer.
                     stream.BeginRead(buffer, 0, BufferSize, AddressOf Read, buffer)
-                    OnMessageReceived(New MessageReceivedEventArgs(server, message.ToString(), bytes))
+                    OnMessageReceived(New MessageReceivedEventArgs(server, Encoding.GetString(bytes), bytes))
                 End If
             End If
         Catch IOEx As IO.IOException
@@ -259,7 +259,11 @@ Public Class MessageClient
     End Sub
 
     Private Sub Write(ar As IAsyncResult)
-        stream.EndWrite(ar)
+        Try
+            stream.EndWrite(ar)
+        Catch ex As Exception
+            OnConnectionFailed(New ConnectionEventArgs(server))
+        End Try
     End Sub
 
 End Class
