@@ -89,7 +89,7 @@ Partial Module MqttAppModule
                             ' Each child feature is attached to this parent, and the parent
                             ' records the child's ref.
                             oFeature.Relationship = ERelationship.Feature
-                            oFeature.AssociatedDevices = Nothing
+                            oFeature.AssociatedDevices = New HashSet(Of Integer)
                             oFeature.AssociatedDevices.Add(iRelated)
                             oDevice.AssociatedDevices.Add(iFRef)
                         End If
@@ -99,9 +99,10 @@ Partial Module MqttAppModule
                 End If
             Next
 
-        Catch
+        Catch ex As Exception
+            hsWritelogEx(PLUGIN_DEBUG, "AssociateTopic", ex)
         End Try
-        ' Reached whether or not the scan threw, because the empty Catch absorbs errors, so the
+        ' Reached whether or not the scan threw, because the Catch logs and does not rethrow, so the
         ' marker is popped and the lock released.
         gReceiveProtected2 = -29
         If gReceiveProtected.Count > 0 Then
