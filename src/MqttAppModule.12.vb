@@ -95,8 +95,8 @@ Partial Module MqttAppModule
                     Case 2 'MQTTBROKERUSERNAME
                         gMQTTBrokerUsername(irem) = aTmp(irem)
                     Case 3 'MQTTBROKERPORT  
-                        ' A non-numeric port makes CInt throw here.
-                        gMQTTBrokerPort(irem) = CInt(aTmp(irem))
+                        ' A non-numeric port makes CInt throw here; a blank port uses the default.
+                        gMQTTBrokerPort(irem) = CInt(If(aTmp(irem) = "", aDfl(jx), aTmp(irem)))
                     Case 4 'MQTTCLIENTID
                         gMQTTClientID(irem) = aTmp(irem)
                     Case 5 'MQTTBROKERCACERT
