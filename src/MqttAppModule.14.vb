@@ -117,7 +117,7 @@ Partial Module MqttAppModule
                         End If
                     Else
                         If Net.IPAddress.TryParse(gArrBroadlinkIP(i), oiPAddress) Then
-                            gArrBroadlinkEndPoint(i) = New System.Net.IPEndPoint(oiPAddress, oiPPort)
+                            gArrBroadlinkEndPoint(i) = New System.Net.IPEndPoint(oiPAddress, 80)
                         End If
                     End If
                 Else
@@ -238,8 +238,8 @@ Partial Module MqttAppModule
         If oMQTTClient.Length > 1 Then
             For i = 2 To oMQTTClient.Length
                 Dim arrStatistics() As String = {STATISTICSTOPIC & arrStatisticsDeviceName(0) & "(" & i.ToString & ")",
-                                                STATISTICSTOPIC & arrStatisticsDeviceName(iSize - 2) & "(" & i.ToString & ")",
-                                                STATISTICSTOPIC & arrStatisticsDeviceName(iSize - 1) & "(" & i.ToString & ")"}
+                                                STATISTICSTOPIC & arrStatisticsDeviceName(iSize - 3) & "(" & i.ToString & ")",
+                                                STATISTICSTOPIC & arrStatisticsDeviceName(iSize - 2) & "(" & i.ToString & ")"}
                 For Each sTopic As String In arrStatistics
                     If IsNumeric(arrList(iStatisticsIndex)) Then
                         gStatusRef(iStatisticsIndex) = CInt(arrList(iStatisticsIndex))
@@ -254,7 +254,7 @@ Partial Module MqttAppModule
                         With oMQTTReceive
                             .Init()
                             .Source = sTopic
-                            .Accept = True
+                            .Accept = If(gStatusRef(iStatisticsIndex) = -1, False, True)
                             .PluginDevice = 1
                             .Ref = gStatusRef(iStatisticsIndex)
                         End With
@@ -333,11 +333,11 @@ Partial Module MqttAppModule
         End If
         Dim bUserAbort As Boolean = False
         Dim bSuppressDisplay As Boolean = False
-        For i As Integer = 1 To oMQTTClient.Length - 1
+        For i As Integer = 1 To MQTTReceiveDictionary.Count
             If oMQTTClient.Length <= i Then
                 Dim arrStatistics() As String = {STATISTICSTOPIC & arrStatisticsDeviceName(0) & "(" & (i + 1).ToString & ")",
-                                                STATISTICSTOPIC & arrStatisticsDeviceName(iSize - 2) & "(" & (i + 1).ToString & ")",
-                                                STATISTICSTOPIC & arrStatisticsDeviceName(iSize - 1) & "(" & (i + 1).ToString & ")"}
+                                                STATISTICSTOPIC & arrStatisticsDeviceName(iSize - 3) & "(" & (i + 1).ToString & ")",
+                                                STATISTICSTOPIC & arrStatisticsDeviceName(iSize - 2) & "(" & (i + 1).ToString & ")"}
                 For Each sTopic As String In arrStatistics
                     If MQTTReceiveDictionary.ContainsKey(sTopic) Then
                         RemoveObsolete(sTopic, bSuppressDisplay, bUserAbort)
