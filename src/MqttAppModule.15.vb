@@ -69,6 +69,8 @@ Partial Module MqttAppModule
                     ' Both suffixes are 11 characters long, hence the length test. _URI_ENCODE is
                     ' stripped before _UNDERSCORE, so when both are used it has to come last, as
                     ' in NAME_UNDERSCORE_URI_ENCODE.
+                    bURIEncode = False
+                    bUnderscore = False
                     If sTag.Length > 11 Then
                         If sTag.Substring(sTag.Length - 11, 11) = "_URI_ENCODE" Then
                             bURIEncode = True
@@ -77,7 +79,7 @@ Partial Module MqttAppModule
                             bURIEncode = False
                         End If
 
-                        If sTag.Substring(sTag.Length - 11, 11) = "_UNDERSCORE" Then
+                        If sTag.Length > 11 AndAlso sTag.Substring(sTag.Length - 11, 11) = "_UNDERSCORE" Then
                             bUnderscore = True
                             sTag = sTag.Substring(0, sTag.Length - 11)
                         Else
@@ -298,7 +300,6 @@ Partial Module MqttAppModule
                                         End If
                                     Next
 
-                                    sValue = oMQTT.Payload
                                 End If
                             Else
                                 ' A source that is not a key on its own is retried with the
@@ -540,7 +541,8 @@ Partial Module MqttAppModule
                                         Next
                                     End If
                                 Else
-                                    sValue = hs.GetStatusControlForValue(iRef, hs.GetPropertyByRef(iRef, EProperty.Value)).Label
+                                    Dim scS As HomeSeer.PluginSdk.Devices.Controls.StatusControl = hs.GetStatusControlForValue(iRef, hs.GetPropertyByRef(iRef, EProperty.Value))
+                                    If scS IsNot Nothing Then sValue = scS.Label
                                 End If
                             Else
                                 sValue = sCAPI
@@ -562,7 +564,8 @@ Partial Module MqttAppModule
                                         Next
                                     End If
                                 Else
-                                    sValue = hs.GetStatusControlForValue(iRef, hs.GetPropertyByRef(iRef, EProperty.Value)).Label
+                                    Dim scC As HomeSeer.PluginSdk.Devices.Controls.StatusControl = hs.GetStatusControlForValue(iRef, hs.GetPropertyByRef(iRef, EProperty.Value))
+                                    If scC IsNot Nothing Then sValue = scC.Label
                                 End If
                             Else
                                 sValue = sCAPI
@@ -668,7 +671,8 @@ Partial Module MqttAppModule
 
                             Dim iDSA As Integer = hs.GetFeatureByAddress(sSource).Ref
                             If iDSA <> -1 Then
-                                sValue = hs.GetStatusControlForValue(iDSA, hs.GetPropertyByRef(iDSA, EProperty.Value)).Label
+                                Dim scA As HomeSeer.PluginSdk.Devices.Controls.StatusControl = hs.GetStatusControlForValue(iDSA, hs.GetPropertyByRef(iDSA, EProperty.Value))
+                                If scA IsNot Nothing Then sValue = scA.Label
                             Else
                                 sValue = ""
                             End If
@@ -679,7 +683,8 @@ Partial Module MqttAppModule
                             If IsNumeric(sSource) Then
                                 Dim srefdev As Integer = CInt(sSource)
                                 If hs.DoesRefExist(srefdev) Then
-                                    sValue = hs.GetStatusControlForValue(srefdev, hs.GetPropertyByRef(srefdev, EProperty.Value)).Label
+                                    Dim scR As HomeSeer.PluginSdk.Devices.Controls.StatusControl = hs.GetStatusControlForValue(srefdev, hs.GetPropertyByRef(srefdev, EProperty.Value))
+                                    If scR IsNot Nothing Then sValue = scR.Label
                                 Else
                                     sValue = ""
                                 End If
