@@ -122,6 +122,7 @@ Partial Module MqttAppModule
                 oStatuscontrol.ControlUse = EControlUse.NotSpecified
                 hs.AddStatusControlToFeature(iEta, oStatuscontrol)
                 Dim oStatusgraphic As StatusGraphic = New StatusGraphic("/images/HomeSeer/status/eject.png", 0, 4294967295)
+                hs.AddStatusGraphicToFeature(iEta, oStatusgraphic)
                 Dim oFeature As HsFeature = hs.GetFeatureByRef(iEta)
                 oFeature.AddMiscFlag(EVENTCHANGED)
             End If
@@ -248,6 +249,7 @@ Partial Module MqttAppModule
             Dim iParentRef As Integer = hsCommon.GetDeviceRefWithFeature(iRef)
 
             If iCommandType = 13 AndAlso oReport.StatusType <> 13 Then
+                If oReport.StatusType = 9 OrElse oReport.StatusType = 10 Then DeleteCSVDevices(oReport)
                 oReport.StatusType = iCommandType
                 'Add virtual device for transrate 
                 Dim sNewSource As String
