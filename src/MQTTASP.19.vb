@@ -406,7 +406,7 @@ Partial Friend Class MQTTASP
                 Try
                     If sEntry Is Nothing Then Continue For ' Handle the case of when aDeletedTopics Is only partially full
 
-                    If MqttMatch(sTopic, sEntry) OrElse MqttLike(sTopic, sEntry) Then
+                    If MqttMatch(sTopic & "/#", sEntry) OrElse MqttLike(sTopic, sEntry) Then
                         ' Keys containing ":" are never published as topics; they are only removed
                         ' from TasmotaDictionary.
                         If Not sEntry.Contains(":") Then
@@ -440,7 +440,7 @@ Partial Friend Class MQTTASP
                     ' its own key. Either match clears that topic on every broker, because these
                     ' entries carry no broker of their own.
                     Dim sCommand As String = TasmotaDictionary(sEntry).DefiningTopic
-                    If MqttMatch(sTopic, sCommand) OrElse MqttLike(sTopic, sCommand) Then
+                    If MqttMatch(sTopic & "/#", sCommand) OrElse MqttLike(sTopic, sCommand) Then
                         If Not sCommand.Contains(":") Then
                             For iBroker As Integer = 0 To oMQTTClient.Length - 1
                                 oMQTTClient(iBroker).Publish(sCommand, "", gDefaultQOS, True)
@@ -451,7 +451,7 @@ Partial Friend Class MQTTASP
                         TasmotaDictionary.Remove(sEntry)
                     End If
 
-                    If MqttMatch(sTopic, sEntry) OrElse MqttLike(sTopic, sEntry) Then
+                    If MqttMatch(sTopic & "/#", sEntry) OrElse MqttLike(sTopic, sEntry) Then
                         If Not sEntry.Contains(":") Then
                             For iBroker As Integer = 0 To oMQTTClient.Length - 1
                                 oMQTTClient(iBroker).Publish(sEntry, "", gDefaultQOS, True)

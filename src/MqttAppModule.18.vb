@@ -170,10 +170,11 @@ Partial Module MqttAppModule
 			If Trg(i) = "#" Then Return True
 			If Trg(i) = "+" Then Continue For
 			If Src.Length <= i Then Return False
-			' Levels beyond the end of the trigger are not checked, so "a/b" matches "a/b/c". '#'
+			' Levels beyond the end of the trigger fail the match, so "a/b" does not match "a/b/c". '#'
 			' ends the match at any level, not only the last.
 			If Src(i).ToLower <> Trg(i).ToLower Then Return False
 		Next
+		If Src.Length > ub + 1 Then Return False
 		Return True
 	End Function
 
@@ -304,7 +305,8 @@ Partial Module MqttAppModule
                         ' The payload part must equal the payload exactly, case included.
                         If bFound AndAlso sTopicPayload.Length > 1 Then bFound = (sTopicPayload(1) = sPayload) 'add 2.11.14/15
                     Else
-                        bFound = MqttMatch(s, sTopic)
+                        bFound = MqttMatch(sTopicPayload(0), sTopic)
+                        If bFound AndAlso sTopicPayload.Length > 1 Then bFound = (sTopicPayload(1) = sPayload)
                     End If
                     If bFound Then
                         gMe.RestartTrigger2Timer(s)
@@ -353,7 +355,7 @@ Partial Module MqttAppModule
 						End If
 					Else
 						For Each kvp As KeyValuePair(Of String, Integer) In ParentDictionary
-							If kvp.Value = iRefy Then 'delete all other connections too
+							If kvp.Value = iRefx Then 'delete all other connections too
 								' Removing while enumerating works only because the loop exits at
 								' once, so only the first entry with this value is removed.
 								ParentDictionary.Remove(kvp.Key)
@@ -367,7 +369,7 @@ Partial Module MqttAppModule
 						If Not bUnprotected Then gReceiveProtected.Push(-36) : MQTTReceiveDictionaryLock.Reset()
 						Try
 							For Each kvp As KeyValuePair(Of String, MqttReport) In MQTTReceiveDictionary
-								If kvp.Value.Ref = iRefy Then
+								If kvp.Value.Ref = iRefx Then
 									kvp.Value.Ref = -1
 								End If
 							Next
@@ -379,6 +381,8 @@ Partial Module MqttAppModule
 							If gReceiveProtected.Count > 0 Then gReceiveProtected.Pop()
 							MQTTReceiveDictionaryLock.Set()
 						End If
+						MQTTReceiveRefDictionary.Remove(iRefx)
+						hs.DeleteDevice(iRefx)
 					End If
 				End If
 			End If

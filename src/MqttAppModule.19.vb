@@ -20,7 +20,8 @@ Partial Friend Module MqttAppModule
         Try
             For Each oEntry In MQTTReceiveDictionary
                 Dim sEntry As String = oEntry.Key
-                If MqttMatch(sTopic, sEntry) OrElse (bUseLike AndAlso MqttLike(sTopic, sEntry)) Then
+                ' A topic also takes the levels and the keys under it: "a/b" removes "a/b/c" and "a/b:x".
+                If MqttMatch(sTopic & "/#", sEntry) OrElse (bUseLike AndAlso MqttLike(sTopic, sEntry)) Then
                     ' With bOnlyUnassociated, entries whose Accept is true are kept.
                     If Not bOnlyUnassociated OrElse Not oEntry.Value.Accept Then
                         oDeleteList.Add(sEntry)
@@ -79,7 +80,7 @@ Partial Friend Module MqttAppModule
             Dim i As Integer
             Try
                 ' Unlike the receive pass, MqttLike is applied here whatever bUseLike says.
-                If MqttMatch(sTopic, sT) OrElse MqttLike(sTopic, sT) Then
+                If MqttMatch(sTopic & "/#", sT) OrElse MqttLike(sTopic, sT) Then
                     ' Only base topics without ":" have broker state cleared. An empty retained
                     ' message on each broker removes the retained message for that topic.
                     If Not sT.Contains(":") Then
