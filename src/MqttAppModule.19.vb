@@ -367,6 +367,7 @@ Partial Friend Module MqttAppModule
                     MakeThumbnail(sText, oSign.ImageScale)  'make thumbnail before sending
                     Dim sFile As String = gDataPath & SIGNIMAGEFILE
                     Dim oStream As System.IO.FileStream = System.IO.File.Open(sFile, IO.FileMode.Open)
+                    Try
                     ' 123 bytes: a three-byte header (type, fragment number, data length) followed
                     ' by up to 120 data bytes.
                     Dim oBuffer(122) As Byte   '120 bytes send buffer
@@ -384,7 +385,7 @@ Partial Friend Module MqttAppModule
                         oBuffer(0) = 2  'start of image protocol
                         oBuffer(1) = iFragment
                         oBuffer(2) = iCountRead  'length of this message
-                        iTotalRead += iFragment
+                        iTotalRead += iCountRead
                         iFragment += 1
                         If iCountRead > 0 Then
                             oMQTTClient(iBroker).Publish(sResponse, System.Text.Encoding.UTF8.GetString(oBuffer), oSign.QOS, oSign.Retain)
@@ -395,7 +396,9 @@ Partial Friend Module MqttAppModule
                     oBuffer(0) = 1  'end of image
                     oBuffer(2) = iTotalRead Mod 256
                     oMQTTClient(iBroker).Publish(sResponse, System.Text.Encoding.UTF8.GetString(oBuffer), oSign.QOS, oSign.Retain)
-                    oStream.Close()
+                    Finally
+                        oStream.Close()
+                    End Try
                 End If
             Else 'not an image
                 Dim iMaxChars As Integer
@@ -491,7 +494,7 @@ Partial Friend Module MqttAppModule
                             StatPublish(sResponse, sString, oSign.History)
                             oMQTTClient(iBroker).Publish(sResponse, sString, oSign.QOS, oSign.Retain)
                         Else
-                            Dim iTake As Integer = Math.Min(125, sMsgstart.Length)
+                            Dim iTake As Integer = Math.Min(125 - iBegin, sMsgstart.Length)
                             oSB.Append(sMsgstart.Substring(0, iTake))
                             sMsgstart = sMsgstart.Substring(iTake)
                             oSB.Append("""")
@@ -637,6 +640,8 @@ Partial Friend Module MqttAppModule
                         g = System.Drawing.Graphics.FromImage(NewBitmap)
 
                         NewBitmap.Save(sFileout, myImageCodecInfo, myEncoderParameters)
+                        g.Dispose()
+                        g = Nothing
                         If System.IO.File.Exists(sFileout) Then 'if size fits exit outer loop
                             Dim oInfo As New System.IO.FileInfo(sFileout)
                             If oInfo.Length < iMaxDurationBytes Then
