@@ -155,12 +155,12 @@ Partial Module MqttAppModule
             If colours.Length >= 3 Then
                 eItem = New MqttReport
                 If MQTTReceiveDictionary.TryGetValue(segmentTopic & "/c:RRGGBB", eItem) Then
-                    ' The colour is built from the last three entries. For "255,170,0" it gives
+                    ' The colour is built from the first three entries. For "255,170,0" it gives
                     ' "#FFAA00"; Right pads single hex digits, so 0 becomes "00". CInt throws if
                     ' an entry is not numeric.
-                    Dim col As String = "#" & Microsoft.VisualBasic.Right("00" & Hex(CInt(colours(colours.Length - 3))), 2) &
-                Microsoft.VisualBasic.Right("00" & Hex(CInt(colours(colours.Length - 2))), 2) &
-                Microsoft.VisualBasic.Right("00" & Hex(CInt(colours(colours.Length - 1))), 2)
+                    Dim col As String = "#" & Microsoft.VisualBasic.Right("00" & Hex(CInt(colours(0))), 2) &
+                Microsoft.VisualBasic.Right("00" & Hex(CInt(colours(1))), 2) &
+                Microsoft.VisualBasic.Right("00" & Hex(CInt(colours(2))), 2)
                     x = eItem
                     x.Payload = col
                     x.IsDirty = True
