@@ -142,6 +142,9 @@ Partial Module MqttAppModule
                                         sInner = ":" & ex.InnerException.Message
                                     End If
                                     hsWritelog(PLUGIN_NAME, "StartMQTT Client attempt Failed to Broker" & gMQTTBroker(z) & " " & ex.Message & sInner)
+                                    oMQTTClient(z) = Nothing
+                                    gConnectedToMQTTBroker(z) = False
+                                    Continue For
                                 End Try
                                 TagLine = "8"
                                 bSubscribed(z) = False
@@ -386,7 +389,7 @@ Partial Module MqttAppModule
                             For iIndex As Integer = 0 To oMQTTClient.Length - 2
                                 Dim iRef As Integer = gStatusRef(arrStatisticsDeviceName.Length + (iIndex * 3))
                                 If iRef > 0 Then
-                                    hs.UpdateFeatureValueStringByRef(iRef, sMqttStatePart(iIndex))
+                                    hs.UpdateFeatureValueStringByRef(iRef, sMqttStatePart(iIndex + 1))
                                     hs.UpdateFeatureValueByRef(iRef, 0)
                                 End If
                             Next
