@@ -492,7 +492,7 @@ Partial Module MqttAppModule
 
             j = gAverageReceiveInterval.Length - 1
             If j > 0 Then
-                Dim dlast As Date = #1/1/1900#
+                Dim dlast As Date = gLastReceiveTime(0)
 
                 For i As Integer = 1 To j
                     ' Extra instances are numbered from 2, so i = 1 reads the topic names ending
@@ -539,11 +539,14 @@ Partial Module MqttAppModule
                     End If
                 Next
                 ' This overwrites the time published above under the same name. dlast starts at
-                ' 1900 and compares only instances 1 to j, so instance 0's time does not take
-                ' part.
+                ' instance 0's time and keeps the latest of all instances.
                 report = MQTTReceiveDictionary.Item(STATISTICSTOPIC + arrStatisticsDeviceName(13))
                 With report
-                    .Payload = dlast.ToString(DATETIMEFORMAT)
+                    If dlast = #1/1/2000# Then
+                        .Payload = NBSP
+                    Else
+                        .Payload = dlast.ToString(DATETIMEFORMAT)
+                    End If
                     .LastDate = Now
                     AddToReceiveRefreshQueue(report)
                 End With
