@@ -38,6 +38,7 @@ Public Class NuHeat
     Dim nMaxTemp As Double = 40.0
     Dim nMinTemp As Double = 5.0
     Dim bVacationSetup As Boolean = False
+    Private ReadOnly oStatusLock As New Object
 
 
     Public Sub New()
@@ -439,6 +440,7 @@ Public Class NuHeat
     End Sub
     Private Sub GetStatus()
         Dim sError As String
+        SyncLock oStatusLock
         Try
             ' The first pass after start only signs in, so status is first fetched one poll
             ' interval later. A blank session id forces a sign-in even when bGetToken is False.
@@ -512,6 +514,7 @@ Public Class NuHeat
         Catch ex As Exception
             hsWritelogEx("branelorMQTT Debug", "NuHeat GetStatus", ex)
         End Try
+        End SyncLock
     End Sub
     Private Sub AddNuHeatDevice(ByVal sSerialNumber As String, ByVal iDeviceIndex As Integer)
         Dim HSOn As Double
@@ -628,9 +631,9 @@ Public Class NuHeat
             hs.UpdateFeatureValueStringByRef(report.Ref, "")
         End With
         ' Only the two setpoints get the numeric range. Their initial value is the range minimum,
-        ' rounded to one decimal.
+        ' in hundredths of °C.
         If iDeviceIndex = SETPOINTTEMP OrElse iDeviceIndex = VACATIONSETPOINT Then
-            report.Payload = Math.Round(HSOff, 1).ToString
+            report.Payload = (nMinTemp * 100).ToString
             NumberType(report.Ref, True, report, HSOff, HSOn)
         Else
             UpdateDeviceProperties(report, False)
