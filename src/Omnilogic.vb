@@ -23,7 +23,7 @@ Class Omnilogic
     ''' </summary>
     Dim bAsychronouseTelemetryRequest As Boolean = False
     ''' <summary>
-    ''' Per-light values last sent or last reported, indexed like Bows(i).Lights.
+    ''' Per-light values last sent or last reported, indexed by LightSlot(bow, light).
     ''' </summary>
     Dim sRequestedLightShow() As String
     Dim sRequestedLightBrightness() As String
@@ -46,6 +46,8 @@ Class Omnilogic
             iOmnilogicProcessId = sPid
         Else
             ExitAllOmnilogicPython()
+            ' Sending Exit may itself have launched a script that was then told to exit.
+            iOmnilogicProcessId = 0
             StartOmnilogicPython()
         End If
 
@@ -312,7 +314,7 @@ Class Omnilogic
 
             Dim sPumpId As String = oOmnilogicTelemetry.Bows(iBow).Pumps(iPump).SystemId
             SendCommand("Write", {"set_pump_speed", sBackYardId, sBowId, sPumpId, sPumpSpeed})
-        ElseIf sEquipment = "Spillover-Speed" Then
+        ElseIf sEquipment = "SpilloverSpeed" Then
             Dim sSpillOverSpeed As String
 
             sSpillOverSpeed = nControlValue.ToString
@@ -379,9 +381,9 @@ Class Omnilogic
             ' changed come from the remembered arrays, which UpdateHouse refreshes from telemetry
             ' and each command overwrites with what it sent.
             If bV2 Then
-                sLightSpeed = sRequestedLightSpeed(iLight)
-                sLightBrightness = sRequestedLightBrightness(iLight)
-                sRequestedLightShow(iLight) = sLightShow
+                sLightSpeed = sRequestedLightSpeed(LightSlot(iBow, iLight))
+                sLightBrightness = sRequestedLightBrightness(LightSlot(iBow, iLight))
+                sRequestedLightShow(LightSlot(iBow, iLight)) = sLightShow
                 SendCommand("Write", {"set_lightshowv2", sBackYardId, sBowId, sEquipmentId, sLightShow, sLightSpeed, sLightBrightness})
             Else
                 SendCommand("Write", {"set_lightshow", sBackYardId, sBowId, sEquipmentId, sLightShow})
@@ -417,10 +419,10 @@ Class Omnilogic
             sEquipmentId = oOmnilogicTelemetry.Bows(iBow).Lights(iLight).SystemId
             ' Speed and brightness features are created only for V2 lights in UpdateHouse; the V2
             ' flag is not rechecked here.
-            sLightShow = sRequestedLightShow(iLight)
-            sLightBrightness = sRequestedLightBrightness(iLight)
+            sLightShow = sRequestedLightShow(LightSlot(iBow, iLight))
+            sLightBrightness = sRequestedLightBrightness(LightSlot(iBow, iLight))
             sLightSpeed = nControlValue.ToString
-            sRequestedLightSpeed(iLight) = sLightSpeed
+            sRequestedLightSpeed(LightSlot(iBow, iLight)) = sLightSpeed
             SendCommand("Write", {"set_lightshowv2", sBackYardId, sBowId, sEquipmentId, sLightShow, sLightSpeed, sLightBrightness})
 
         ElseIf sEquipment = "LightsBrightness" Then
@@ -436,10 +438,10 @@ Class Omnilogic
             Dim sLightSpeed As String
             Dim sLightBrightness As String
             sEquipmentId = oOmnilogicTelemetry.Bows(iBow).Lights(iLight).SystemId
-            sLightShow = sRequestedLightShow(iLight)
-            sLightSpeed = sRequestedLightSpeed(iLight)
+            sLightShow = sRequestedLightShow(LightSlot(iBow, iLight))
+            sLightSpeed = sRequestedLightSpeed(LightSlot(iBow, iLight))
             sLightBrightness = nControlValue.ToString
-            sRequestedLightBrightness(iLight) = sLightBrightness
+            sRequestedLightBrightness(LightSlot(iBow, iLight)) = sLightBrightness
             SendCommand("Write", {"set_lightshowv2", sBackYardId, sBowId, sEquipmentId, sLightShow, sLightSpeed, sLightBrightness})
 
         ElseIf sEquipment = "Theme" Then
@@ -476,6 +478,15 @@ Class Omnilogic
             If sName = oOmnilogicTelemetry.Bows(iBow).Lights(I).Name Then
                 FindLight = I
                 Exit For
+            End If
+        Next
+    End Function
+
+    Private Function LightSlot(iBow As Integer, iLight As Integer) As Integer
+        LightSlot = iLight
+        For i As Integer = 0 To iBow - 1
+            If IsArray(oOmnilogicTelemetry.Bows(i).Lights) Then
+                LightSlot += oOmnilogicTelemetry.Bows(i).Lights.Length
             End If
         Next
     End Function
@@ -530,8 +541,10 @@ Class Omnilogic
             ' Arguments come in this order: script path, user name, transformed password, broker
             ' host, broker port, then optionally broker user and transformed broker password.
             ' Values are wrapped in double quotes, so a value containing a double quote shifts the
-            ' arguments. The script path itself is not quoted.
+            ' arguments. The script path is quoted as well.
+            s.Append(Chr(34))
             s.Append(gOmnilogicScriptPath)
+            s.Append(Chr(34))
             s.Append(" ")
             s.Append(Chr(34))
             s.Append(gOmnilogicUsername)
@@ -739,14 +752,12 @@ Class Omnilogic
                 sUnit_of_Temperature = Chr(176) & "F"
             End If
 
-            ' Reset once per pass, not per BOW. With several BOWs, the alert text of a later BOW
-            ' also includes alerts gathered for earlier ones.
-            newAlertList = New List(Of String)()
-
             Dim iaStartBow As Integer = 0
             Dim iaEndBow As Integer = oOmnilogicTelemetry.Bows.Length - 1
 
             For iaBow As Integer = iaStartBow To iaEndBow
+                ' Reset per BOW, so each BOW's alert text holds only alerts gathered for it.
+                newAlertList = New List(Of String)()
 
 
                 Dim sBaseTopic As String = "Omnilogic/" & oHouse.BackyardName.Replace(" ", "_") & "/" & oHouse.Bows(iaBow).Name & ":"
@@ -972,7 +983,7 @@ Class Omnilogic
                         For iaPump As Integer = 0 To oHouse.Bows(iaBow).Pumps.Length - 1
 
                             sControl = "PumpState-" & oHouse.Bows(iaBow).Pumps(iaPump).Name
-                            sCommand = oOmnilogicTelemetry.Bows(iaBow).Pumps(iaPump).PumpSpeed
+                            sCommand = oOmnilogicTelemetry.Bows(iaBow).Pumps(iaPump).PumpState
                             sTopic = sBaseTopic & sControl
                             sStatus = sTopic.Replace(":", "/")
 
@@ -1126,12 +1137,13 @@ Class Omnilogic
 
                 ' A BOW may have no lights, and then no light features are created.
                 If IsArray(oHouse.Bows(iaBow).Lights) Then
-                    ' The request arrays are sized only once, from the first BOW seen with lights.
-                    ' They are indexed by light position within a BOW.
-                    If sRequestedLightShow Is Nothing Then
-                        ReDim sRequestedLightShow(oHouse.Bows(iaBow).Lights.Length - 1)
-                        ReDim sRequestedLightBrightness(oHouse.Bows(iaBow).Lights.Length - 1)
-                        ReDim sRequestedLightSpeed(oHouse.Bows(iaBow).Lights.Length - 1)
+                    ' The request arrays grow to hold every light up to this BOW. They are
+                    ' indexed by LightSlot, so each BOW has its own range.
+                    Dim iLightSlots As Integer = LightSlot(iaBow, oHouse.Bows(iaBow).Lights.Length)
+                    If sRequestedLightShow Is Nothing OrElse sRequestedLightShow.Length < iLightSlots Then
+                        ReDim Preserve sRequestedLightShow(iLightSlots - 1)
+                        ReDim Preserve sRequestedLightBrightness(iLightSlots - 1)
+                        ReDim Preserve sRequestedLightSpeed(iLightSlots - 1)
                     End If
                     For iaLights As Integer = 0 To oHouse.Bows(iaBow).Lights.Length - 1
 
@@ -1161,7 +1173,7 @@ Class Omnilogic
                         sCommand = oOmnilogicTelemetry.Bows(iaBow).Lights(iaLights).CurrentShow
                         ' Syncs the remembered show with telemetry so the next V2 command resends
                         ' the current show.
-                        sRequestedLightShow(iaLights) = sCommand
+                        sRequestedLightShow(LightSlot(iaBow, iaLights)) = sCommand
                         sTopic = sBaseTopic & sControl
                         sStatus = sTopic.Replace(":", "/")
 
@@ -1218,7 +1230,7 @@ Class Omnilogic
 
                             sControl = "LightsBrightness-" & oHouse.Bows(iaBow).Lights(iaLights).Name
                             sCommand = oOmnilogicTelemetry.Bows(iaBow).Lights(iaLights).Brightness
-                            sRequestedLightBrightness(iaLights) = sCommand
+                            sRequestedLightBrightness(LightSlot(iaBow, iaLights)) = sCommand
                             sTopic = sBaseTopic & sControl
                             sStatus = sTopic.Replace(":", "/")
 
@@ -1256,7 +1268,7 @@ Class Omnilogic
 
                             sControl = "LightsSpeed-" & oHouse.Bows(iaBow).Lights(iaLights).Name
                             sCommand = oOmnilogicTelemetry.Bows(iaBow).Lights(iaLights).Speed
-                            sRequestedLightSpeed(iaLights) = sCommand
+                            sRequestedLightSpeed(LightSlot(iaBow, iaLights)) = sCommand
                             sTopic = sBaseTopic & sControl
                             sStatus = sTopic.Replace(":", "/")
 
