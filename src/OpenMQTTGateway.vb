@@ -87,6 +87,7 @@ Public Class OpenMQTTGateway
                 Return
             End If
 
+            SyncLock Me.ResetList
             If Me.ResetList.Count > 0 Then
 
                 ''Copy the dictionary keys
@@ -129,6 +130,7 @@ Public Class OpenMQTTGateway
             Else
                 PeriodicStatusTimer.Stop()
             End If
+            End SyncLock
 
         Catch ex As Exception
             ' The log line includes the number of pending resets at the time of the failure.
@@ -233,17 +235,16 @@ Public Class OpenMQTTGateway
                         'Add the MAC addres to the list
                         If bUse Then
 
-                            ' sb starts with "[", so a length above 1 means an entry is
-                            ' already present and a separator is needed.
-                            If sb.Length > 1 Then
-                                sb.Append(",")
-                            End If
-
                             ' A 12-character MAC such as AABBCCDDEEFF expands to
                             ' AA:BB:CC:DD:EE:FF, which is 17 characters; anything else is left
                             ' out of the list.
                             Dim sMAC As String = HexExpand(sTopic)
                             If sMAC.Length = 17 Then
+                                ' sb starts with "[", so a length above 1 means an entry is
+                                ' already present and a separator is needed.
+                                If sb.Length > 1 Then
+                                    sb.Append(",")
+                                End If
                                 sb.Append("""")
                                 sb.Append(sMAC)
                                 sb.Append("""")
@@ -420,6 +421,7 @@ Public Class OpenMQTTGateway
                         If MQTTReceiveDictionary.TryGetValue(sButtonSource, r) Then
                             Dim iButtonRef As Integer = MQTTReceiveDictionary.Item(sButtonSource).Ref
                             If iButtonRef <> -1 Then
+                                SyncLock ResetList
                                 If ResetList.ContainsKey(iButtonRef) Then
                                     ' A press always restarts the countdown at one tick, so
                                     ' the button reads "press" for about one second after the
@@ -429,6 +431,7 @@ Public Class OpenMQTTGateway
                                     ResetList.Add(iButtonRef, 1)
                                 End If
                                 PeriodicStatusTimer.Start()
+                                End SyncLock
                             End If
                         End If
 
@@ -439,6 +442,7 @@ Public Class OpenMQTTGateway
                             Dim iButtonRef As Integer = MQTTReceiveDictionary.Item(sMotionSource).Ref
                             If iButtonRef <> -1 Then
 
+                                SyncLock ResetList
                                 If ResetList.ContainsKey(iButtonRef) Then
                                     ' A motion report restarts the countdown at ten ticks, so
                                     ' motion holds for about ten seconds after the last
@@ -449,6 +453,7 @@ Public Class OpenMQTTGateway
                                 End If
 
                                 PeriodicStatusTimer.Start()
+                                End SyncLock
 
                             End If
                         End If
