@@ -67,7 +67,7 @@ Public Class OwnTracks
         Dim stb As New StringBuilder
         stb.Append("var baseMapLayer = new ol.layer.Tile({source: new ol.source.OSM()});")
         stb.Append(vbCrLf)
-        ' This centre and zoom only show until the final fit call moves the view onto the markers.
+        ' This centre and zoom show until the final fit call, made when markers exist, moves the view onto them.
         stb.Append("var map = new ol.Map({target: 'map',layers: [baseMapLayer],view: new ol.View({center: ol.proj.fromLonLat([-74.0061, 40.712]),zoom: 1,maxZoom: 18}) });")
         stb.Append(vbCrLf)
 
@@ -134,7 +134,9 @@ Public Class OwnTracks
             mcount += 1
         Next
         'map.getView().fit(theExtent, map.getSize());
-        stb.Append("map.getView().fit(theExtent, map.getSize());")
+        If mcount > 0 Then
+            stb.Append("map.getView().fit(theExtent, map.getSize());")
+        End If
 
         ostr = stb.ToString()   'Contents of the Map JS File.
         stb = Nothing
