@@ -621,7 +621,7 @@ Public Class Pool
         Call SaveReceivePool(oMQTT)
         Call hsCommon.UpdateDeviceProperties(oMQTT, False)
 
-        If Microsoft.VisualBasic.InStr(arrTopic(i), "/ph") > 0 Then
+        If Microsoft.VisualBasic.InStr(arrTopic(i), "/ph", CompareMethod.Text) > 0 Then
           hs.ClearStatusGraphicsByRef(iChildRef)
           hs.ClearStatusControlsByRef(iChildRef)
           ' pH accepts 7 to 7.8 with one decimal; ORP below accepts 500 to 900.
@@ -921,7 +921,7 @@ Public Class Pool
         StatPublish(sSuperChlorTopic, sSuperChlorOn, myReport.History)
         oMQTTClient(myReport.Broker).Publish(sSuperChlorTopic, sSuperChlorOn, myReport.QOS, myReport.Retain)
       Else
-        sPayload = ExpandedPayload(nValue.ToString, oMQTT, "", 0, "")
+        sPayload = ExpandedPayload(sPayload, oMQTT, "", 0, "")
         StatPublish(sTopic, sPayload, myReport.History)
         oMQTTClient(myReport.Broker).Publish(sTopic, sPayload, myReport.QOS, myReport.Retain)
         StatPublish(sSuperChlorTopic, sSuperChlorOff, myReport.History)
