@@ -19,8 +19,7 @@ Class RestConnector
                 System.Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(
                     Function(ByVal se As Object, ByVal cert As X509Certificate, chain As X509Chain, sslerror As SslPolicyErrors) sslerror = SslPolicyErrors.None)
                 System.Net.ServicePointManager.Expect100Continue = False
-                System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Ssl3 Or
-                                                          System.Net.SecurityProtocolType.Tls Or
+                System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls Or
                                                           System.Net.SecurityProtocolType.Tls11 Or
                                                           System.Net.SecurityProtocolType.Tls12
             End If
@@ -39,6 +38,7 @@ Class RestConnector
 
             hsCommon.hsWritelog("branelorMQTT Debug", "SubmitGet Return " & rs)
         Catch ex As Exception
+            If TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Response IsNot Nothing Then DirectCast(ex, WebException).Response.Close()
             hsCommon.hsWritelogEx("branelorMQTT Debug", "SubmitGet Error " & sURL, ex)
         Finally
             If Not response Is Nothing Then
@@ -62,8 +62,7 @@ Class RestConnector
             System.Net.ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(
                 Function(ByVal se As Object, ByVal cert As X509Certificate, chain As X509Chain, sslerror As SslPolicyErrors) sslerror = SslPolicyErrors.None)
             System.Net.ServicePointManager.Expect100Continue = False
-            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Ssl3 Or
-                                                      System.Net.SecurityProtocolType.Tls Or
+            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls Or
                                                       System.Net.SecurityProtocolType.Tls11 Or
                                                       System.Net.SecurityProtocolType.Tls12
         End If
@@ -124,6 +123,7 @@ Class RestConnector
             hsCommon.hsWritelog("branelorMQTT Debug", "SubPost Return: " & rs)
 
         Catch ex As Exception
+            If TypeOf ex Is WebException AndAlso DirectCast(ex, WebException).Response IsNot Nothing Then DirectCast(ex, WebException).Response.Close()
             hsCommon.hsWritelogEx("branelorMQTT Debug", "SubmitPost " & sURL & " Data=" & data, ex)
         Finally
             If Not response Is Nothing Then
@@ -187,6 +187,7 @@ Class RestConnector
                 sslStream.Write(System.Text.Encoding.ASCII.GetBytes("Hello" & vbNewLine), 0, 7)
             End Using
         End Using
+        tcpListener.Stop()
     End Sub
 
     Private Shared Function ReadLine(stream As IO.Stream) As String
