@@ -15,7 +15,7 @@ Friend Class Sense
     Private trendData As SenseTrendModel
     Private senseHistory(30, 0) As Double
     Private senseXLabels() As String
-    Private senseNames() As String
+    Private senseNames() As String = New String() {}
     Private senseTrendSteps As Integer = 0
     Private senseTrendFirstDate As Date
     Private senseTrendLastDate As Date
@@ -450,7 +450,7 @@ Friend Class Sense
 
                 ' Days since the most recent Sunday; 0 on a Sunday.
                 Dim diffFirstWeekDay As Integer = (7 + (dDate.DayOfWeek - DayOfWeek.Sunday)) Mod 7
-                Dim firstDayofweekofYear As Integer = dDate.DayOfYear - diffFirstWeekDay
+                Dim firstDayofweekofYear As Integer = dDate.DayOfYear - 1 - diffFirstWeekDay
                 dDate = DateAdd(DateInterval.Day, firstDayofweekofYear, DateSerial(iYear, 1, 1))
 
             Case "MONTH"
