@@ -75,12 +75,11 @@ Partial Public Class Shelly
                                 Else
                                     iValueOfBrightness = iBulbStatus(6)
                                 End If
-                                ' Here sValue is passed on as received, while the Duo and RGBW2
-                                ' branches send "on" or "off".
+                                ' As in the Duo and RGBW2 branches, "on" or "off" is sent.
                                 If sValue.ToLower = "off" OrElse sValue.ToLower = "false" Then
-                                    CommandControllableDevice(oMQttMsg, sValue, 0)
+                                    CommandControllableDevice(oMQttMsg, "off", 0)
                                 Else
-                                    CommandControllableDevice(oMQttMsg, sValue, 0)
+                                    CommandControllableDevice(oMQttMsg, "on", 0)
                                 End If
                                 ' The on/off command has already gone out, so SendBulbCommand is
                                 ' skipped.
