@@ -183,11 +183,11 @@ Partial Public Class Shelly
                                 If iIdx3 > 0 Then
                                     id = sSubmit.Substring(iIdx3, iIdx2 - iIdx3 - 1)
                                     'Test whether the script is running
-                                    iIdx = InStrRev(sSubmit, "running")
+                                    iIdx = InStr(iIdx, sSubmit, "running")
                                     If iIdx > 0 AndAlso sSubmit.Substring(iIdx + 8, 1) = "f" Then BLUScript.Update = True
                                     If Not BLUScript.Update Then
                                         sSubmit = rc.SubmitGet(rpcPage & "/Script.SetConfig?id=" & id & "&config={""enable"":true}", "")
-                                        Return
+                                        Continue For
                                     Else
                                         sSubmit = rc.SubmitGet(rpcPage & "/Script.Stop?id=" & id, "")
                                     End If
