@@ -21,6 +21,7 @@ Partial Public Class Shelly
         PayloadList = PayloadListIn
         ' When the message carries a notJSON entry, its raw text replaces sPayload.
         If PayloadList.ContainsKey("notJSON") = True Then sPayload = PayloadList("notJSON")
+        sValue = sPayload
         ' "online" messages go to HandleLWT as availability and return before any type
         ' dispatch, so they never create or refresh features.
         If sEndNode = "online" Then
@@ -1688,7 +1689,7 @@ Partial Public Class Shelly
                                     .Topic = sTopicCommand
                                 ElseIf i = 2 Then
                                     .StatusType = 2
-                                    .Topic = sTopicSet.Replace("/set", "/na")
+                                    .Topic = sTopicLight & "/na"
                                 ElseIf i = 3 Then
                                     .StatusType = 1
                                     .AddVGPNew("color", "", "")
@@ -1787,13 +1788,13 @@ Partial Public Class Shelly
                                     End If
                                     'dress power uoms
                                     .PluginDevice = 1 'overload
-                                    ' The branches follow positions in Sensors. Indexes 0 to 3
-                                    ' and 10 are numeric, 9 and 11 are event letters, 8 is
+                                    ' The branches follow positions in Sensors. Indexes 0 to 3,
+                                    ' 10 and 12 are numeric, 9 and 11 are event letters, 8 is
                                     ' longpush, 7 is input, and 4 to 6 map 0 and 1 to false
                                     ' and true. Inserting a sensor shifts every range, and the
                                     ' Uoms, Decimals and iSensorTypes entries must move with
                                     ' it.
-                                    If i = 10 Or i < 4 Then
+                                    If i = 10 Or i = 12 Or i < 4 Then
                                         .StatusType = 2
                                         sPairs = {}
 
@@ -2062,9 +2063,9 @@ Partial Public Class Shelly
                     Dim sHSTypes() As String = {" Watt", " Watt-min", " V", " A", " ", " Wh", " Wh", " Wh"}
                     Dim decimals() As Integer = {2, 2, 2, 2, 2, 2, 2, 2}
 
-                    ' Same layout as shellyem, with two channels of eight nodes each under
+                    ' Same layout as shellyem, with three channels of eight nodes each under
                     ' parent/emeter/N.
-                    For j = 0 To 1
+                    For j = 0 To 2
                         For i = 0 To sEndNodes.Length - 1
                             sNode = sEndNodes(i)
                             Dim obj As New MqttReport
@@ -2157,11 +2158,11 @@ Partial Public Class Shelly
                                 ' topics.
                                 If i = sEndNodes.Length - 1 Then
                                     .Topic = sHeader
-                                    Dim sTopicTemp As String = sHeader & "/start_self_test"
+                                    Dim sTopicTemp As String = sHeader & "start_self_test"
                                     AddToMQTTSendTopicList(sTopicTemp)
-                                    sTopicTemp = sHeader & "/mute"
+                                    sTopicTemp = sHeader & "mute"
                                     AddToMQTTSendTopicList(sTopicTemp)
-                                    sTopicTemp = sHeader & "/unmute"
+                                    sTopicTemp = sHeader & "unmute"
                                     AddToMQTTSendTopicList(sTopicTemp)
                                 Else
                                     .Topic = ""
@@ -3135,7 +3136,7 @@ Partial Public Class Shelly
                     Dim sHeader As String = sParent
                     Dim sEndNodes() As String = {"input/0", "input/1", "temperature", "overtemperature", "longpush/0", "longpush/1", "input_event/0:event", "input_event/0:event_cnt", "input_event/1:event", "input_event/1:event_cnt", "relay/0", "relay/1", "relay/0/power", "relay/1/power", "relay/0/energy", "relay/1/energy", "roller/0", "roller/0/pos", "roller/0/power", "roller/0/energy"}
                     Dim sTypes() As Integer = {0, 0, 1, 2, 26, 26, 23, 24, 23, 24, 17, 17, 6, 6, 6, 6, 4, 4, 6, 6}
-                    Dim sHSTypes() As String = {"", "", " " & Chr(176), "", "", "", "", "", "", "", "", "", " Watt", " Watt", " Watt-min", " Watt-min", "", " %", " Watt-min", " Watt-min"}
+                    Dim sHSTypes() As String = {"", "", " " & Chr(176), "", "", "", "", "", "", "", "", "", " Watt", " Watt", " Watt-min", " Watt-min", "", " %", " Watt", " Watt-min"}
                     Dim iDecimals() As Integer = {-1, -1, 2, -1, -1, -1, -1, -1, -1, 0, -1, -1, 2, 2, 2, 2, -1, 0, 2, 2}
                     For i = 0 To sEndNodes.Length - 1
                         sNode = sEndNodes(i)
