@@ -25,11 +25,10 @@ Class SwitchbotVacuumCleanerBody
     Public Property WorkingStatus As String
 
     ''' <summary>
-    ''' An Integer, unlike the string status fields. A JSON string that is not a number makes
-    ''' deserialization throw.
+    ''' The online status as sent, "online" or "offline", which the feature's list maps to 1 or 0.
     ''' </summary>
     <JsonProperty("onlineStatus")>
-    Public Property OnlineStatus As Integer
+    Public Property OnlineStatus As String
 
     ''' <summary>
     ''' A missing key leaves 0, which reads as an empty battery.
