@@ -191,10 +191,11 @@ Public Class TankUtility
                     Next
                 End If
             End Using
-            ' ReDim without Preserve rebuilds the array with one slot per listed device. The loop
-            ' then sets every slot back to 2000, so every device is read on the next pass.
-            ' dTankUploadTime must stay the same length as tankUtilityDeviceList.
-            ReDim dTankUploadTime(tankUtilityDeviceList.Count - 1)
+            ' ReDim without Preserve rebuilds the array with one slot per listed device, and at
+            ' least one slot. The loop then sets every slot back to 2000, so every device is read
+            ' on the next pass.
+            ' dTankUploadTime must never be shorter than tankUtilityDeviceList.
+            ReDim dTankUploadTime(Math.Max(tankUtilityDeviceList.Count - 1, 0))
             For idx As Integer = 0 To dTankUploadTime.Length - 1
                 dTankUploadTime(idx) = #1/1/2000#
             Next
@@ -418,7 +419,7 @@ Public Class TankUtility
                     vgp1.HSValue = 1
                     vgp1.MQTTKey = "vertical"
                     oReport.AddVGP(vgp1)
-                    sStatusGraphics = {sImgDir & "slowforward.png", sImgDir & "eject"}
+                    sStatusGraphics = {sImgDir & "slowforward.png", sImgDir & "eject.png"}
                     sStatusLabels = {"Horizontal", "Vertical"}
                 Case 6
                     ' battery_level
@@ -505,8 +506,9 @@ Public Class TankUtility
             .Accept = True
             .Misc = DEFAULTMISC Or 256
             AddToMQTTRefDictionary(.Ref, oReport.Source)
-            ' This clears the displayed string when the feature is set up.
-            hs.UpdateFeatureValueStringByRef(oReport.Ref, "")
+            ' This clears the displayed string when the feature is set up, except for the fill
+            ' date, which keeps its "Unknown" string.
+            If iDeviceIndex <> 10 Then hs.UpdateFeatureValueStringByRef(oReport.Ref, "")
         End With
         Database.SaveReceive(oReport)
         hsCommon.UpdateDeviceProperties(oReport, False)
@@ -552,11 +554,11 @@ Public Class TankUtility
         Dim sDevicesPath As String = "/" & MyName & "/"
 
         ' This adds 21 icons, each covering half a step either side of idx so the ranges do not
-        ' overlap. The name takes the last two digits of "0" & idx: 5 gives gauge-05.png and 45
-        ' gives gauge-45.png.
+        ' overlap. The name is idx padded to at least two digits: 5 gives gauge-05.png, 45
+        ' gives gauge-45.png and 100 gives gauge-100.png.
         For idx As Integer = 0 To 100 Step 5
-            Dim s = "0" & idx.ToString
-            Dim icon As String = sDevicesPath & "gauge-" & s.Substring(s.Length - 2, 2) & ".png"
+            Dim s = idx.ToString("00")
+            Dim icon As String = sDevicesPath & "gauge-" & s & ".png"
             hs.AddStatusGraphicToFeature(reference, New StatusGraphic(icon, idx - 2.5, idx + 2.4999999))
         Next
     End Sub
