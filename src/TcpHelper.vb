@@ -11,8 +11,7 @@ Class PortDetail
 
     Public Overrides Function ToString() As String
 
-        Return String.Format(" Process Name: {0} ,Process ID: {1} ,
-                                    Port: {2} ,\nPath : {3}", ProcessName, ProcessID, Port, Path)
+        Return String.Format(" Process Name: {0} ,Process ID: {1} ,Port: {2} ," & Environment.NewLine & "Path : {3}", ProcessName, ProcessID, Port, Path)
 
     End Function
 
@@ -148,8 +147,8 @@ Class TcpHelperUtil
 
         Dim sqnewuery As String = String.Format("Select Name,ExecutablePath from Win32_Process WHERE ProcessId='{0}'", processID)
         Dim query As ObjectQuery
-        Dim searcher As ManagementObjectSearcher
-        Dim entries As ManagementObjectCollection
+        Dim searcher As ManagementObjectSearcher = Nothing
+        Dim entries As ManagementObjectCollection = Nothing
         Try
             query = New ObjectQuery(sqnewuery)
             searcher = New ManagementObjectSearcher(query)
@@ -160,6 +159,9 @@ Class TcpHelperUtil
             Next
         Catch e As Exception
             Throw
+        Finally
+            If entries IsNot Nothing Then entries.Dispose()
+            If searcher IsNot Nothing Then searcher.Dispose()
         End Try
 
 
@@ -175,7 +177,7 @@ Class TcpHelperUtil
     Private Function ExecuteCommandAndCaptureOutput(ByVal commandName As String, ByVal arguments As String) As String
 
         Dim result As String = String.Empty
-        Dim processInfo As New Process
+        Using processInfo As New Process
         processInfo.StartInfo.FileName = commandName
         processInfo.StartInfo.Arguments = arguments
         processInfo.StartInfo.UseShellExecute = False
@@ -192,6 +194,7 @@ Class TcpHelperUtil
         Catch ex As Exception
             hsWritelogEx("zalreVex Debug", "ExecuteCommandAndCaptureOutput " & commandName & " " & arguments, ex)
         End Try
+        End Using
 
         Return result
     End Function
