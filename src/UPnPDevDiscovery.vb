@@ -44,8 +44,8 @@ Public Class UPnPDevDiscovery
 
     Private Async Function ReceiveAsync(buffer As ArraySegment(Of Byte), responses As ICollection(Of String), timeoutMS As Integer) As Task
         bTimeout = False
+        Dim maxWaitTimer = New System.Timers.Timer
         With Me
-            Dim maxWaitTimer = New System.Timers.Timer
             maxWaitTimer.Interval = timeoutMS
             ' The timer fires once. At 5000 ms per interface, three interfaces take about 15
             ' s.
@@ -54,8 +54,8 @@ Public Class UPnPDevDiscovery
             AddHandler maxWaitTimer.Elapsed, Sub(s, e) .maxWaitTimerElapsed()
         End With
 
-        ' Only the timer ends this loop. When it closes the socket, the pending receive
-        ' throws, the empty Catch swallows it, and the loop sees bTimeout.
+        ' The timer ends this loop. When it closes the socket, the pending receive
+        ' throws, the Catch swallows it, and the loop sees bTimeout. Other errors stop the timer and propagate.
         Do Until bTimeout
             Try
 
@@ -66,6 +66,10 @@ Public Class UPnPDevDiscovery
                     hsCommon.hsWritelog("zalreVex Debug", "SSDP Received " & System.Text.Encoding.UTF8.GetString(buffer.Take(r).ToArray))
                 End If
             Catch ex As Exception
+                If Not bTimeout Then
+                    maxWaitTimer.Stop()
+                    Throw
+                End If
             End Try
         Loop
 
@@ -136,6 +140,10 @@ Public Class UPnPDevDiscovery
 
             Catch ex As TimeoutException
             Catch ex As ObjectDisposedException
+            Catch ex As Exception
+                hsCommon.hsWritelog("zalreVex Debug", "SSDP Error on " & ip.ToString & " " & ex.Message)
+            Finally
+                socket(iIP)?.Close()
             End Try
 
             For Each rp In responses
