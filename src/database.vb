@@ -268,14 +268,18 @@ Partial Module Database
         GetSchema(sConnectionStringSQLite, SchemaList)
         CreateMqttTable()
         ' The push and the lock reset bracket the rewrite. The pop and Set below run even if
-        ' saving fails, because the loop errors are swallowed.
+        ' saving fails, because each record's errors are caught and logged.
         gReceiveProtected.Push(-19)
         MQTTReceiveDictionaryLock.Reset()
         Try
             For Each oReport As MqttReport In MQTTReceiveDictionary.Values
-                ' ElevateKeys is cleared on every record before it is written back.
-                oReport.ElevateKeys = ""
-                SaveReceive(oReport)
+                Try
+                    ' ElevateKeys is cleared on every record before it is written back.
+                    oReport.ElevateKeys = ""
+                    SaveReceive(oReport)
+                Catch ex As Exception
+                    hsWritelogEx(PLUGIN_NAME, "RebuildMQTTTable " & oReport.Source, ex)
+                End Try
             Next
         Catch
         End Try
@@ -286,8 +290,12 @@ Partial Module Database
         MQTTSendDictionaryLock.Reset()
         Try
             For Each oReport As MqttReport In MQTTSendDictionary.Values
-                oReport.ElevateKeys = ""
-                SaveNonPlugin(oReport)
+                Try
+                    oReport.ElevateKeys = ""
+                    SaveNonPlugin(oReport)
+                Catch ex As Exception
+                    hsWritelogEx(PLUGIN_NAME, "RebuildMQTTTable " & oReport.Ref.ToString, ex)
+                End Try
             Next
         Catch
         End Try
