@@ -760,7 +760,7 @@ Module hsCommon
             WLEDIPDictionary.Clear()
             For Each kv In dict
                 asWLED = kv.Value.Split(CChar(";"))
-                If asWLED.Length >= 1 Then
+                If asWLED.Length >= 2 Then
                     WLEDIPDictionary.Add(kv.Key, asWLED(1))
                     If asWLED(1) <> "" Then
                         If ParentDictionary.ContainsKey(kv.Key) Then
@@ -899,7 +899,7 @@ Module hsCommon
                             End If
                             iStart = asOldValue.Length - 1
                             ReDim Preserve asOldInfo(iStart)
-                            asOldInfo(iStart) = sName & ";" & sModel & ";" & sType
+                            asOldInfo(Array.IndexOf(asOldValue, sIP)) = sName & ";" & sModel & ";" & sType
                         End If
                     End If
                 End If
@@ -1056,9 +1056,10 @@ Module hsCommon
         gReceiveProtected.Push(-48)
 
         MQTTReceiveDictionaryLock.Reset()
-        Try
-            Do While iTry < 10
+        Do While iTry < 10
+            Try
                 iReturn = 0
+                asReturn = Nothing
                 For Each sKey In MQTTReceiveDictionary.Keys
                     If sKey.Length > iHeightSignLength Then
                         If sKey.Substring(sKey.Length - iHeightSignLength) = sHeightTail Then
@@ -1069,11 +1070,11 @@ Module hsCommon
                     End If
                 Next
                 Exit Do
-            Loop
-        Catch ex As Exception
-            Thread.Sleep(1000)
-            iTry += 1
-        End Try
+            Catch ex As Exception
+                Thread.Sleep(1000)
+                iTry += 1
+            End Try
+        Loop
         gReceiveProtected2 = -48
         If gReceiveProtected.Count > 0 Then gReceiveProtected.Pop()
         MQTTReceiveDictionaryLock.Set()
