@@ -447,8 +447,9 @@ Partial Friend Class MQTTASP
                     ' A topic tied to a non-plugin device is shown with that device's send entry,
                     ' when one exists.
                     If MQTTReport.PluginDevice = 0 AndAlso iRef <> -1 Then
-                        If MQTTSendDictionary.TryGetValue(iRef, MQTTReport) Then
-                            MQTTReport = MQTTSendDictionary.Item(iRef)
+                        Dim SendReport As MqttReport = Nothing
+                        If MQTTSendDictionary.TryGetValue(iRef, SendReport) Then
+                            MQTTReport = SendReport
                         End If
                     End If
                 Else
