@@ -113,9 +113,10 @@ Public Class oAuth2ASP
         request.ContentLength = byteData.Length
 
         'Write post data into request stream.
-        Dim dataStream = request.GetRequestStream()
-        dataStream.Write(byteData, 0, byteData.Length)
-        dataStream.Close()
+        Using dataStream = request.GetRequestStream()
+            dataStream.Write(byteData, 0, byteData.Length)
+            dataStream.Close()
+        End Using
 
         Try
             Using response = request.GetResponse()
@@ -125,7 +126,7 @@ Public Class oAuth2ASP
             End Using
         Catch ex As Exception
             hsCommon.hsWritelogEx("branelorMQTT Debug", "oAuth2 ", ex)
-            result = ex.Message
+            result = ""
         End Try
         Return result
 
