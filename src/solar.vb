@@ -325,6 +325,7 @@ Public Class Solar
 			oMQTTClient.Subscribe(topic, qos)
 		Catch ex As Exception
 			hsWritelogEx("mcsMQTT Debug", "MQTT Subscribe", ex)
+			Return False
 		End Try
 
 		Return True
