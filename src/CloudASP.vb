@@ -73,9 +73,9 @@ Class CloudASP
                     sb.Append("""")
                     sb.Append(",")
                     sb.Append("""")
-                    ' Double and single quotes are backslash-escaped so the value stays inside its
-                    ' quoted string.
-                    sb.Append(Replace(Replace(AjaxUpdateList.Item(s), """", "\" & """"), "'", "\'"))
+                    ' Backslashes are doubled, then double and single quotes are backslash-escaped
+                    ' so the value stays inside its quoted string.
+                    sb.Append(Replace(Replace(Replace(AjaxUpdateList.Item(s), "\", "\\"), """", "\" & """"), "'", "\'"))
                     ' Removing after copying means each queued update is delivered once. A value
                     ' queued again later is sent again.
                     AjaxUpdateList.Remove(s)

@@ -128,7 +128,7 @@ Class InteractiveASP
                     sb.Append("""")
                     sb.Append(",")
                     sb.Append("""")
-                    sb.Append(Replace(Replace(AjaxUpdateList.Item(s), """", "\" & """"), "'", "\'"))
+                    sb.Append(Replace(Replace(Replace(AjaxUpdateList.Item(s), "\", "\\"), """", "\" & """"), "'", "\'"))
                     AjaxUpdateList.Remove(s)
                     sb.Append("""")
                 End If
