@@ -34,6 +34,8 @@ Class Carrier
             'process was not restarted so we exit all python or requests instance if any in case there is something
             ' orphan and start fresh
             ExitAllCarrierPython()
+            ' Sending Exit may itself have launched a script that was then told to exit.
+            iCarrierProcessId = 0
 
             StartCarrierPython()
         End If
@@ -341,7 +343,7 @@ Class Carrier
                 Else
                     oStartInfo.FileName = """" & gCarrierPythonPath & """"
                 End If
-                sCommand.Append(gCarrierScriptPath)
+                sCommand.Append(QuoteArgument(gCarrierScriptPath))
                 sCommand.Append(" ")
                 sCommand.Append(QuoteArgument(gCarrierUsername))
                 sCommand.Append(" ")
