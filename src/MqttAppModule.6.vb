@@ -373,6 +373,7 @@ Partial Module MqttAppModule
                     oMQTTClient(iBroker).Subscribe(arrTopic, iqos)
                 Catch ex As Exception
                     hsWritelogEx(PLUGIN_DEBUG, "MQTT Subscribe", ex)
+                    Return False
                 End Try
                 If Not gNoSubscribedReported(iBroker) Then
                     Dim sMsg As String = Join(arrTopic, "|")
