@@ -1287,7 +1287,7 @@ Public Class Venstar
             ' a 100-continue reply.
             ServicePointManager.Expect100Continue = False
 
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12 Or SecurityProtocolType.Ssl3
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
             oRequest = WebRequest.Create(oUrl)
             Dim myWebHeaderCollection As WebHeaderCollection = New WebHeaderCollection
             oRequest.Headers = myWebHeaderCollection
