@@ -1586,7 +1586,7 @@ Module hsCommon
         End Try
     End Function
     Public Function StdTime(ByVal theDate As DateTime) As String
-        Return theDate.ToString("yyyy-MM-dd HH:mm:ss")
+        Return theDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
     End Function
     Public Function InternationalDecimal(sNumber As String) As Double
         If IsNumeric(sNumber) Then
