@@ -143,6 +143,20 @@ Public Class CloudDeviceTests
     End Sub
 
     <Fact>
+    Public Sub AbodeLogsInWithAQuoteAndBackslashInThePassword()
+        Using oCloud As New AbodeCloud(FreePort(), FreePort(), "a@example.org", "p""w\1")
+            Setting("AbodeURL", oCloud.Url)
+            Setting("AbodeWSURL", oCloud.WsUrl & AbodeCloud.SOCKET_PATH & "?EIO=3&transport=websocket")
+            Post("Q0=a@example.org", "Q1=p""w\1", "Q2=0")
+            Try
+                Assert.True(PluginFixture.WaitFor(Function() oCloud.Logins = 1, 20000))
+            Finally
+                Post("Q2=1")
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SenseRealtimeWatts()
         Using oCloud As New SenseCloud(FreePort(), FreePort(), "s@example.org", "pw")
             Setting("SenseURL", oCloud.Url)

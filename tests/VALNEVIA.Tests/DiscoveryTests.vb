@@ -248,6 +248,13 @@ Public Class DiscoveryTests
     End Sub
 
     <Fact>
+    Public Sub ShellyRelayShowsTheStateOfItsFirstMessage()
+        ' The message that makes the relay's device also gives the relay its state.
+        Receive("shellies/shelly1-A4CF120000F8/relay/0", "on")
+        ExpectValue("shellies/shelly1-A4CF120000F8/relay/0", 1)
+    End Sub
+
+    <Fact>
     Public Sub DiscoveryConfigsKeepEachEntrysTopicsAndUnits()
         ' Tasmota: POWER and POWER1 of the first relay are two entries; power is in watts.
         Receive("tasmota/discovery/A4CF120000F2/config", "{""dn"":""Plug"",""hn"":""plug-f2"",""mac"":""A4CF120000F2"",""ofln"":""Offline"",""onln"":""Online"",""state"":[""OFF"",""ON"",""TOGGLE"",""HOLD""],""t"":""plug_f2"",""ft"":""%prefix%/%topic%/"",""rl"":[1,0],""ver"":1}")
@@ -310,6 +317,7 @@ Public Class DiscoveryTests
         Assert.Contains(F.Hs.GetStatusControlCollectionByRef(Ref(sChlor & "superChlorHours:superChlorHours")).Values, Function(c) c.Label = "Off" AndAlso c.TargetValue = 0)
         Control(sChlor & "superChlorHours:superChlorHours", 0)
         Expect(Function() Not oPool.SuperChlor, oPool)
+        Expect(Function() oPool.SuperChlorHours = 0, oPool)
         ExpectValue(sChlor & "superChlor:superChlor", 0)
     End Sub
 

@@ -249,6 +249,15 @@ Public Class EventTests
     End Sub
 
     <Fact>
+    Public Sub WildcardTriggerMatchesOnlyItsOwnDepth()
+        AddTrigger(1, 620, New HS4Plugin.TriggerData With {.Topic = "ev/+/temp"})
+        MqttAppModule.ActOnMessageForTrigger("ev/kitchen/temp/raw", "21")
+        Assert.Equal(0, Fired(620))
+        MqttAppModule.ActOnMessageForTrigger("ev/kitchen/temp", "21")
+        Assert.Equal(1, Fired(620))
+    End Sub
+
+    <Fact>
     Public Sub ActionEscapesExpressionsAndRoutes()
         Dim oReceived As New ConcurrentQueue(Of String)
         Dim oClient As ClientSetup = Listen(oReceived)

@@ -142,6 +142,13 @@ Public Class LocalSensorTests
     End Sub
 
     <Fact>
+    Public Sub BroadlinkProntoCodeWithALongPulseCountsItsThreeBytes()
+        Post("Local", "Broadlink_Appliance=TV", "Broadlink_Filename=Long", "Broadlink_Import=0000%20006D%200001%200000%200155%200016")
+        Assert.True(PluginFixture.WaitFor(Function() F.Hs.GetINISetting("IR", "TV|Long", "", "BROADLINK.ini") <> ""))
+        Assert.Equal("26000800000126130D050000", F.Hs.GetINISetting("IR", "TV|Long", "", "BROADLINK.ini"))
+    End Sub
+
+    <Fact>
     Public Sub OpenMqttGatewayShellyBluDevicesAndItsConfiguration()
         Post("Local", "L0=omgt")
         Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.oOMG IsNot Nothing AndAlso MqttAppModule.gArrOMGTopic(0) = "omgt", 30000))

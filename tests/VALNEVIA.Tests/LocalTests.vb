@@ -157,6 +157,20 @@ Public Class LocalTests
     End Sub
 
     <Fact>
+    Public Sub ResourcesWithoutCpuArePublishedAsJson()
+        Dim sName As String = Process.GetCurrentProcess.ProcessName
+        Post("j0=false", "j1=true", "k0=" & sName)
+        Dim iInterval As Double = CPU.CpuTimer.Interval
+        CPU.CpuTimer.Interval = 300
+        Try
+            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.MQTTReceiveDictionary.ContainsKey("HS:HandleCount:proc." & sName)))
+        Finally
+            CPU.CpuTimer.Interval = iInterval
+            Post("j1=false", "k0=")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ApcaccessStatusIsPublishedAsJson()
         Dim sBin As String = Path.Combine(F.AppPath, "bin", PluginFixture.PluginName)
         Directory.CreateDirectory(sBin)

@@ -150,6 +150,17 @@ Public Class MqttPageTests
     End Sub
 
     <Fact>
+    Public Sub BackslashInAPayloadIsEscapedInThePollReply()
+        Receive("mptb/path", "C:\data\")
+        Dim sId As String = Open()
+        Post(sId, "SearchFilter0", "mptb/")
+        Post(sId, "ShowAssociations", "")
+        Dim sReply As String = PollFor(sId, "Sub: mptb/path")
+        Assert.Contains("C:\\data\\", sReply)
+        Post(sId, "SearchFilter0", "")
+    End Sub
+
+    <Fact>
     Public Sub EditTabRefusesWhatIsNoDevice()
         Dim sId As String = Open()
         Post(sId, "ManRef", "abc")
