@@ -1512,15 +1512,15 @@ Public Class Orbit
         Dim sName As String = "Orbit/" & sId & "/Panel" & If(index > 0, sId, "")
 
         ' Any Orbit Device communication sets a Monitor device to OK
-        Dim arrGovi() As Integer
+        Dim arrRefs() As Integer
         ' The keys are copied to an array before the loop because assigning through the indexer
         ' while enumerating Keys invalidates the enumerator in .NET Framework. An empty dictionary
         ' gives ReDim arr(-1), which is an empty array, so the loop does not run.
-        ReDim arrGovi(gOrbitLastReceivedDictionary.Count - 1)
-        gOrbitLastReceivedDictionary.Keys.CopyTo(arrGovi, 0)
-        Dim iGovi As Integer
-        For Each iGovi In arrGovi
-            gOrbitLastReceivedDictionary.Item(iGovi) = Now
+        ReDim arrRefs(gOrbitLastReceivedDictionary.Count - 1)
+        gOrbitLastReceivedDictionary.Keys.CopyTo(arrRefs, 0)
+        Dim iRef As Integer
+        For Each iRef In arrRefs
+            gOrbitLastReceivedDictionary.Item(iRef) = Now
         Next
 
         Try
@@ -2257,12 +2257,12 @@ Public Class Orbit
 
                 ' Any successful REST reply refreshes every monitored timestamp, the same as a
                 ' websocket event does. The keys are copied first for the same enumeration reason.
-                Dim arrGovi() As Integer
-                ReDim arrGovi(gOrbitLastReceivedDictionary.Count - 1)
-                gOrbitLastReceivedDictionary.Keys.CopyTo(arrGovi, 0)
-                Dim iGovi As Integer
-                For Each iGovi In arrGovi
-                    gOrbitLastReceivedDictionary.Item(iGovi) = Now
+                Dim arrRefs() As Integer
+                ReDim arrRefs(gOrbitLastReceivedDictionary.Count - 1)
+                gOrbitLastReceivedDictionary.Keys.CopyTo(arrRefs, 0)
+                Dim iRef As Integer
+                For Each iRef In arrRefs
+                    gOrbitLastReceivedDictionary.Item(iRef) = Now
                 Next
                 response = sReadResponse
             Catch ex As Exception
