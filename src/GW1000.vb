@@ -217,12 +217,12 @@ Friend Class GW1000
                             Dim date1970 As Date = CDate("1.1.1970 00:00:00")
                             Dim adate = date1970.AddSeconds(CInt(sValue))
 
-                            Dim Ouraus = DateTime.Parse(CStr(adate), New CultureInfo("en")).ToLocalTime()
+                            Dim dLocalTime = DateTime.Parse(CStr(adate), New CultureInfo("en")).ToLocalTime()
 
                             If bUSA Then
-                                sValue = Ouraus.ToString("MM-dd-yyyy hh:mm:ss tt")
+                                sValue = dLocalTime.ToString("MM-dd-yyyy hh:mm:ss tt")
                             Else
-                                sValue = Ouraus.ToString("yyyy-MM-dd HH:mm:ss")
+                                sValue = dLocalTime.ToString("yyyy-MM-dd HH:mm:ss")
                             End If
                             .Append("""")
                             .Append(sValue)
