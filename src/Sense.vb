@@ -847,8 +847,8 @@ Friend Class Sense
         ' gSensePrecision decimals and a suffix filled from the first AdditionalStatusData
         ' entry, which is " W".
         hs.AddStatusGraphicToFeature(mr.Ref, New StatusGraphic(sImgURL & "electricity.gif", Integer.MinValue, Integer.MaxValue))
-        Dim ArylceSGs = CType(hs.GetPropertyByRef(mr.Ref, EProperty.StatusGraphics), List(Of StatusGraphic))
-        For Each sg In ArylceSGs
+        Dim lstStatusGraphics = CType(hs.GetPropertyByRef(mr.Ref, EProperty.StatusGraphics), List(Of StatusGraphic))
+        For Each sg In lstStatusGraphics
             With sg
                 .TargetRange.DecimalPlaces = gSensePrecision
                 .TargetRange.Suffix = HsFeature.GetAdditionalDataToken(0)
