@@ -145,12 +145,12 @@ Class TcpHelperUtil
     Private Function GetProcessNameAndCommandLineArgs(ByVal processID As Integer) As Tuple(Of String, String)
         Dim tupleResultData As Tuple(Of String, String) = Tuple.Create(String.Empty, String.Empty)
 
-        Dim sqnewuery As String = String.Format("Select Name,ExecutablePath from Win32_Process WHERE ProcessId='{0}'", processID)
+        Dim sQuery As String = String.Format("Select Name,ExecutablePath from Win32_Process WHERE ProcessId='{0}'", processID)
         Dim query As ObjectQuery
         Dim searcher As ManagementObjectSearcher = Nothing
         Dim entries As ManagementObjectCollection = Nothing
         Try
-            query = New ObjectQuery(sqnewuery)
+            query = New ObjectQuery(sQuery)
             searcher = New ManagementObjectSearcher(query)
             entries = searcher.[Get]()
             For Each item As ManagementObject In entries
