@@ -173,7 +173,7 @@ Partial Module MqttAppModule
 		'Handle the simper scenario first of a single file
 		Dim existingButtonStatusGraphics = GetExistingButtonGraphics(iRef)
 		Dim existingRangeStatusGraphics = GetExistingRangeGraphics(iRef)
-		Dim SGs As List(Of StatusControl) = hs.GetStatusControlsByRef(iRef)
+		Dim lstControls As List(Of StatusControl) = hs.GetStatusControlsByRef(iRef)
 		Dim bConfigure As Boolean = True
 
 		' These three arrays are parallel and are looked up by the same index, so they must keep
@@ -233,7 +233,7 @@ Partial Module MqttAppModule
 				Next
 			End If
 		End If
-		' Controls are cleared only after SGs was captured at the start, so matching controls keep
+		' Controls are cleared only after lstControls was captured at the start, so matching controls keep
 		' their labels when re-added.
 		hs.ClearStatusControlsByRef(iRef)
 
@@ -247,7 +247,7 @@ Partial Module MqttAppModule
 				Dim existingControl As Boolean = False
 				For Each oVGP As VGPItem In lstVGPPair.Values
 					Dim hsVal As Double = oVGP.HSValue
-					For Each statusControl In SGs
+					For Each statusControl In lstControls
 						If Not statusControl.IsRange AndAlso statusControl.TargetValue = hsVal Then
 							statCtl = statusControl
 							existingControl = True
@@ -302,7 +302,7 @@ Partial Module MqttAppModule
 		' An existing range control starting at 1 is kept; otherwise a 1-100% dim slider is
 		' created. Either way it is added after all the buttons.
 		Dim existing As StatusControl = Nothing
-		For Each statusCon In SGs
+		For Each statusCon In lstControls
 			If statusCon.IsRange = True Then
 				If statusCon.TargetRange.Min = 1 Then
 					existing = statusCon
