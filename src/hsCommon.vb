@@ -1313,12 +1313,12 @@ Module hsCommon
                 End If
             End If
 
-            Dim iSemi As Integer = InStr(sAddressIn, ":")
+            Dim iColon As Integer = InStr(sAddressIn, ":")
             Dim sExpress As String
             Dim sType2 As String
-            If iSemi > 0 Then
-                sAddress = sAddressIn.Substring(0, iSemi - 1)
-                sExpress = sAddressIn.Substring(iSemi - 1)
+            If iColon > 0 Then
+                sAddress = sAddressIn.Substring(0, iColon - 1)
+                sExpress = sAddressIn.Substring(iColon - 1)
             Else
                 sAddress = sAddressIn
                 sExpress = ""
