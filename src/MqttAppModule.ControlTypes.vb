@@ -109,7 +109,7 @@ Partial Module MqttAppModule
             Dim sRefList As String = oMQTT.RefList
             ' Only a single numeric ref gets the seconds entry box. A comma list is ignored here.
             If IsNumeric(sRefList) = True Then
-                Dim iEta As Integer = sRefList
+                Dim iRef As Integer = sRefList
                 Dim oStatuscontrol As StatusControl
                 oStatuscontrol = New StatusControl(EControlType.TextBoxNumber)
                 oStatuscontrol.IsRange = True
@@ -120,10 +120,10 @@ Partial Module MqttAppModule
                 oValueRange.DecimalPlaces = 0
                 oStatuscontrol.TargetRange = oValueRange
                 oStatuscontrol.ControlUse = EControlUse.NotSpecified
-                hs.AddStatusControlToFeature(iEta, oStatuscontrol)
+                hs.AddStatusControlToFeature(iRef, oStatuscontrol)
                 Dim oStatusgraphic As StatusGraphic = New StatusGraphic("/images/HomeSeer/status/eject.png", 0, 4294967295)
-                hs.AddStatusGraphicToFeature(iEta, oStatusgraphic)
-                Dim oFeature As HsFeature = hs.GetFeatureByRef(iEta)
+                hs.AddStatusGraphicToFeature(iRef, oStatusgraphic)
+                Dim oFeature As HsFeature = hs.GetFeatureByRef(iRef)
                 oFeature.AddMiscFlag(EVENTCHANGED)
             End If
         End If
