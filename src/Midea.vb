@@ -20,7 +20,7 @@ Public Class Midea
     Private bMideaActive As Boolean = False
     Private MideaTimer As System.Timers.Timer
     Private MideaPollBusy As Boolean = False
-    Private mediaIP() As String
+    Private mideaIPs() As String
     Private mediaF() As Boolean
     Const sGraphicPath As String = "/images/HomeSeer/status/"
 
@@ -67,8 +67,8 @@ Public Class Midea
         ' only if discovery yielded at least one address.
         If gMideaAccount <> "" AndAlso gMideaPassword <> "" AndAlso gMideaPollRate > 0 Then
             MideaDiscover()
-            If mediaIP IsNot Nothing Then
-                For Each sMidea As String In mediaIP
+            If mideaIPs IsNot Nothing Then
+                For Each sMidea As String In mideaIPs
                     ' Entries for devices skipped during discovery stay Nothing, which VB treats
                     ' as equal to "", so they are passed over.
                     If Not sMidea = "" Then
@@ -127,7 +127,7 @@ Public Class Midea
             Dim aaStatusList() As Dictionary(Of String, String) = ParseStatus(sReturn)
             ' Preserve keeps the values at existing indexes. Every per-unit array is sized to the
             ' number of blocks the tool returned.
-            ReDim Preserve mediaIP(aaStatusList.Length - 1)
+            ReDim Preserve mideaIPs(aaStatusList.Length - 1)
             ReDim Preserve mediaF(aaStatusList.Length - 1)
             ReDim Preserve mideaName(aaStatusList.Length - 1)
             ReDim Preserve mideaModel(aaStatusList.Length - 1)
@@ -139,7 +139,7 @@ Public Class Midea
                 If aaStatusList(iName).ContainsKey("model") Then mideaModel(iName) = aaStatusList(iName).Item("model")
                 If aaStatusList(iName).ContainsKey("name") Then mideaName(iName) = aaStatusList(iName).Item("name")
                 ' The loop stops at the first device that is not an air conditioner. That device
-                ' and every later one get no features, and their mediaIP entries stay empty.
+                ' and every later one get no features, and their mideaIPs entries stay empty.
                 If mideaModel(iName) <> "Air conditioner" Then
                     hsCommon.hsWritelog(PLUGIN_NAME, "Midea equipment is " & mideaModel(iName) & ". Please provide this line to add this equipment. " & sReturn)
                     Exit For
@@ -201,12 +201,12 @@ Public Class Midea
 
             Dim SearchString As String
             SearchString = ""
-            If StatusList.TryGetValue("addr", SearchString) Then mediaIP(iHouse) = SearchString
+            If StatusList.TryGetValue("addr", SearchString) Then mideaIPs(iHouse) = SearchString
             SearchString = ""
             ' Only the exact text True turns on °F handling. If the key is missing, the previous
             ' value is kept.
             If StatusList.TryGetValue("F", SearchString) Then mediaF(iHouse) = SearchString = "True"
-            Dim iDevice As String = mediaIP(iHouse)
+            Dim iDevice As String = mideaIPs(iHouse)
             Dim iFolder As String
             iFolder = iDevice
             sSource = "Midea/" & iDevice & "/"
@@ -536,7 +536,7 @@ Public Class Midea
                 hs.UpdatePropertyByRef(.Ref, EProperty.Name, mideaName(iHouse))
                 ' The parent device registered under Midea/<address>, if there is one, also takes
                 ' the unit's name.
-                Dim sMideaTopic As String = "Midea/" & mediaIP(iHouse)
+                Dim sMideaTopic As String = "Midea/" & mideaIPs(iHouse)
                 If MQTTReceiveDictionary.ContainsKey(sMideaTopic) Then
                     Dim iDevice As Integer = MQTTReceiveDictionary.Item(sMideaTopic).Ref
                     hs.UpdatePropertyByRef(iDevice, EProperty.Name, mideaName(iHouse))
@@ -694,8 +694,8 @@ Public Class Midea
     End Sub
     Private Sub GetStatus(iHouse As Integer)
         ' Guards against an index past the discovered units. Only the first parsed block is used.
-        If iHouse > mediaIP.Length - 1 Then Exit Sub
-        Dim sReturn As String = ReadConsole(MIDEAPATH, "status --ip " & QuoteArg(mediaIP(iHouse)) & " --token " & QuoteArg(mideaToken(iHouse)) & " --key " & QuoteArg(mideaKey(iHouse)))
+        If iHouse > mideaIPs.Length - 1 Then Exit Sub
+        Dim sReturn As String = ReadConsole(MIDEAPATH, "status --ip " & QuoteArg(mideaIPs(iHouse)) & " --token " & QuoteArg(mideaToken(iHouse)) & " --key " & QuoteArg(mideaKey(iHouse)))
         If sReturn <> "" Then
             Dim aaStatusList() As Dictionary(Of String, String) = ParseStatus(sReturn)
             CreateMideaFeatures(iHouse, aaStatusList(0))
@@ -731,7 +731,7 @@ Public Class Midea
                         ' status is read in turn.
                         If sSource = "" Then
                             MideaPollBusy = True
-                            For iDevice As Integer = 0 To mediaIP.Length - 1
+                            For iDevice As Integer = 0 To mideaIPs.Length - 1
                                 GetStatus(iDevice)
                             Next
                             MideaPollBusy = False
@@ -768,7 +768,7 @@ Public Class Midea
                                         sPayload = Math.Round(CDbl(sPayload) + 0.2, 0).ToString & ".0"
                                     End If
                                 End If
-                                Dim sCommand As String = "set --ip " & QuoteArg(mediaIP(iDevice)) & " --token " & QuoteArg(mideaToken(iDevice)) & " --key " & QuoteArg(mideaKey(iDevice)) & " --" & sAttribute & " " & QuoteArg(sPayload)
+                                Dim sCommand As String = "set --ip " & QuoteArg(mideaIPs(iDevice)) & " --token " & QuoteArg(mideaToken(iDevice)) & " --key " & QuoteArg(mideaKey(iDevice)) & " --" & sAttribute & " " & QuoteArg(sPayload)
                                 Dim sReturn As String = ReadConsole(MIDEAPATH, sCommand)
 
                                 ' The reply to set is parsed like status output, so features
@@ -798,13 +798,13 @@ Public Class Midea
     End Sub
     ''' <summary>
     ''' Takes the address from a topic of the form Midea/&lt;address&gt;:&lt;status&gt; and returns
-    ''' its index in mediaIP.
+    ''' its index in mideaIPs.
     ''' </summary>
     Private Function FindHouse(sSource As String) As Integer
         Dim asrr() As String = sSource.Split(":")
         Dim asrri() As String = asrr(0).Split("/")
-        For i As Integer = 0 To mediaIP.Length - 1
-            If asrri(1) = mediaIP(i) Then Return i
+        For i As Integer = 0 To mideaIPs.Length - 1
+            If asrri(1) = mideaIPs(i) Then Return i
         Next
         Return 0
     End Function
