@@ -21,7 +21,7 @@ Public Class Midea
     Private MideaTimer As System.Timers.Timer
     Private MideaPollBusy As Boolean = False
     Private mideaIPs() As String
-    Private mediaF() As Boolean
+    Private mideaFahrenheit() As Boolean
     Const sGraphicPath As String = "/images/HomeSeer/status/"
 
     Const MIDEAPATH As String = "midea-beautiful-air-cli.exe"
@@ -128,7 +128,7 @@ Public Class Midea
             ' Preserve keeps the values at existing indexes. Every per-unit array is sized to the
             ' number of blocks the tool returned.
             ReDim Preserve mideaIPs(aaStatusList.Length - 1)
-            ReDim Preserve mediaF(aaStatusList.Length - 1)
+            ReDim Preserve mideaFahrenheit(aaStatusList.Length - 1)
             ReDim Preserve mideaName(aaStatusList.Length - 1)
             ReDim Preserve mideaModel(aaStatusList.Length - 1)
             ReDim Preserve mideaKey(aaStatusList.Length - 1)
@@ -205,7 +205,7 @@ Public Class Midea
             SearchString = ""
             ' Only the exact text True turns on °F handling. If the key is missing, the previous
             ' value is kept.
-            If StatusList.TryGetValue("F", SearchString) Then mediaF(iHouse) = SearchString = "True"
+            If StatusList.TryGetValue("F", SearchString) Then mideaFahrenheit(iHouse) = SearchString = "True"
             Dim iDevice As String = mideaIPs(iHouse)
             Dim iFolder As String
             iFolder = iDevice
@@ -280,7 +280,7 @@ Public Class Midea
                             vspList.Clear()
                             Dim i As Integer = 10
                             Dim j As Integer = 32
-                            If mediaF(iHouse) Then
+                            If mideaFahrenheit(iHouse) Then
                                 ' In °F the 10–32 °C range becomes 50–90. 32 × 1.8 + 32 is 89.6,
                                 ' and CInt rounds that to 90.
                                 i = CInt(i * 1.8 + 32)
@@ -459,7 +459,7 @@ Public Class Midea
                             oMQTT = New MqttReport
                             oMQTT.Init()
                             vspList.Clear()
-                            If mediaF(iHouse) Then
+                            If mideaFahrenheit(iHouse) Then
                                 Dim oTransform As Transform = oMQTT.Transform
                                 oTransform.Expression = "ROUND($$PAYLOAD:*1.8+32,1)"
                                 oMQTT.Transform = oTransform
@@ -478,7 +478,7 @@ Public Class Midea
                             oMQTT = New MqttReport
                             oMQTT.Init()
                             vspList.Clear()
-                            If mediaF(iHouse) Then
+                            If mideaFahrenheit(iHouse) Then
                                 Dim oTransform As Transform = oMQTT.Transform
                                 oTransform.Expression = "ROUND($$PAYLOAD:*1.8+32,1)"
                                 oMQTT.Transform = oTransform
@@ -561,7 +561,7 @@ Public Class Midea
                     NumberType(oMQTT.Ref, .Topic <> "", oMQTT, minRange, maxRange)
                     Dim sS As String = ""
                     eUse = EControlUse.CoolSetPoint
-                    If mediaF(iHouse) Then
+                    If mideaFahrenheit(iHouse) Then
                         sS = Chr(176) & "F"
                     Else
                         sS = Chr(176) & "C"
