@@ -233,12 +233,12 @@ Partial Module MqttAppModule
 
     Public Sub LuminanceIcons(ByVal iRef As Integer, ByVal MaxValue As Integer, Optional ByVal bLimited As Boolean = False)
         'maximum of 359
-        Dim threedegrees As Double
+        Dim dStep As Double
         Dim imageName As String = "images/HomeSeer/status/luminance-"
 
         ' MaxValue is split into 360 steps and each image covers 32 of them. With MaxValue 100, a
         ' step is 0.2778, the first band runs 0.0000028 to 8.89 and the last ends at 99.72.
-        threedegrees = (MaxValue / 360)
+        dStep = (MaxValue / 360)
 
         ' bLimited omits the exact-zero and exact-maximum images, leaving only the eleven
         ' intermediate bands.
@@ -248,17 +248,17 @@ Partial Module MqttAppModule
 
         ' Each lower bound sits 0.00001 step above the previous upper bound, so no value falls in
         ' two bands.
-        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "6-25.png", New ValueRange((threedegrees * 0.00001), (threedegrees * 32)) With {.Prefix = "", .Suffix = " %"}))
-        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "18-75.png", New ValueRange((threedegrees * 32.00001), (threedegrees * 64)) With {.Prefix = "", .Suffix = " %"}))
-        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "25.png", New ValueRange((threedegrees * 64.00001), (threedegrees * 96)) With {.Prefix = "", .Suffix = " %"}))
-        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "31-25.png", New ValueRange((threedegrees * 96.00001), (threedegrees * 128)) With {.Prefix = "", .Suffix = " %"}))
-        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "43-75.png", New ValueRange((threedegrees * 128.00001), (threedegrees * 160)) With {.Prefix = "", .Suffix = " %"}))
-        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "50.png", New ValueRange((threedegrees * 160.00001), (threedegrees * 192)) With {.Prefix = "", .Suffix = " %"}))
-        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "56-25.png", New ValueRange((threedegrees * 192.00001), (threedegrees * 224)) With {.Prefix = "", .Suffix = " %"}))
-        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "68-75.png", New ValueRange((threedegrees * 224.00001), (threedegrees * 256)) With {.Prefix = "", .Suffix = " %"}))
-        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "75.png", New ValueRange((threedegrees * 256.00001), (threedegrees * 288)) With {.Prefix = "", .Suffix = " %"}))
-        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "81-25.png", New ValueRange((threedegrees * 288.00001), (threedegrees * 320)) With {.Prefix = "", .Suffix = " %"}))
-        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "93-75.png", New ValueRange((threedegrees * 320.00001), (threedegrees * 359)) With {.Prefix = "", .Suffix = " %"}))
+        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "6-25.png", New ValueRange((dStep * 0.00001), (dStep * 32)) With {.Prefix = "", .Suffix = " %"}))
+        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "18-75.png", New ValueRange((dStep * 32.00001), (dStep * 64)) With {.Prefix = "", .Suffix = " %"}))
+        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "25.png", New ValueRange((dStep * 64.00001), (dStep * 96)) With {.Prefix = "", .Suffix = " %"}))
+        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "31-25.png", New ValueRange((dStep * 96.00001), (dStep * 128)) With {.Prefix = "", .Suffix = " %"}))
+        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "43-75.png", New ValueRange((dStep * 128.00001), (dStep * 160)) With {.Prefix = "", .Suffix = " %"}))
+        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "50.png", New ValueRange((dStep * 160.00001), (dStep * 192)) With {.Prefix = "", .Suffix = " %"}))
+        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "56-25.png", New ValueRange((dStep * 192.00001), (dStep * 224)) With {.Prefix = "", .Suffix = " %"}))
+        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "68-75.png", New ValueRange((dStep * 224.00001), (dStep * 256)) With {.Prefix = "", .Suffix = " %"}))
+        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "75.png", New ValueRange((dStep * 256.00001), (dStep * 288)) With {.Prefix = "", .Suffix = " %"}))
+        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "81-25.png", New ValueRange((dStep * 288.00001), (dStep * 320)) With {.Prefix = "", .Suffix = " %"}))
+        hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "93-75.png", New ValueRange((dStep * 320.00001), (dStep * 359)) With {.Prefix = "", .Suffix = " %"}))
         If Not bLimited Then
             hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(imageName & "100.png", CDbl(MaxValue), CDbl(MaxValue)))
         End If
