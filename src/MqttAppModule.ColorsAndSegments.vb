@@ -288,7 +288,7 @@ Partial Module MqttAppModule
         End If
 
         Dim iMin As Double
-        Dim iMedi As Double
+        Dim dLargest As Double
         Dim iMax As Double
         Dim iDelt As Double
 
@@ -297,14 +297,14 @@ Partial Module MqttAppModule
         Dim nGreen As Double = iGreen * 0.0039215686
         Dim nBlue As Double = iBlue * 0.0039215686
 
-        ' iMedi ends up holding the largest channel, which becomes the brightness.
+        ' dLargest ends up holding the largest channel, which becomes the brightness.
         If (nRed < nGreen) Then
-            iMedi = nGreen
+            dLargest = nGreen
         Else
-            iMedi = nRed
+            dLargest = nRed
         End If
-        If (nBlue > iMedi) Then
-            iMedi = nBlue
+        If (nBlue > dLargest) Then
+            dLargest = nBlue
         End If
 
         If (nRed < nGreen) Then
@@ -315,11 +315,11 @@ Partial Module MqttAppModule
         If nBlue < iMin Then
             iMin = nBlue
         End If
-        iDelt = iMedi - iMin
+        iDelt = dLargest - iMin
 
         Dim dhsbuf As Double = 0
 
-        iMax = iMedi
+        iMax = dLargest
         Dim nSat As Double
         If iMax = 0 Then
             nSat = 0
@@ -331,14 +331,14 @@ Partial Module MqttAppModule
         ' is largest and delta is 1, so 0.502 / 6 * 360 = 30.1, returned as "30,100,100".
         If iDelt = 0 Then
         Else
-            If nRed = iMedi Then
+            If nRed = dLargest Then
                 dhsbuf = (nGreen - nBlue) / iDelt
                 ' Adding 6 keeps a red-sector hue positive, placing it near 360 instead of below
                 ' 0.
                 If nGreen < nBlue Then
                     dhsbuf = dhsbuf + 6
                 End If
-            ElseIf nGreen = iMedi Then
+            ElseIf nGreen = dLargest Then
                 dhsbuf = (nBlue - nRed) / iDelt + 2.0
             Else
                 dhsbuf = (nRed - nGreen) / iDelt + 4.0
