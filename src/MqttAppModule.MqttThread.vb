@@ -19,7 +19,7 @@ Partial Module MqttAppModule
         ' Indexed by the MQTT 3.1.1 CONNACK return code, 0 to 5.
         Dim sConnackResp() As String = {"Accepted", "Refused, unacceptable protocol version", "Refused, identifier rejected",
         "Refused, server unavailable", "Refused, bad username/password", "Refused not authorized"}
-        Dim i As Byte = CByte(0)
+        Dim i As Byte = 0
         Dim iBrokerConnectResponseCount As Integer = 0
         ' These per-broker arrays must match oMQTTClient in length; the check before publishing
         ' resizes them if the client array changes.
@@ -191,9 +191,9 @@ Partial Module MqttAppModule
                                     Else
                                         sPassword = gMQTTBrokerPassword(z)
                                     End If
-                                    i = CByte(0)
+                                    i = 0
                                     i = oMQTTClient(z).Connect(sMqttName, sUsername, sPassword, gDefaultRetain, gDefaultQOS,
-                                                             True, gLWTTopic(z), "Offline", True, CByte(60))   '60 is hard-coded keepalive time - not yet in use
+                                                             True, gLWTTopic(z), "Offline", True, 60)   '60 is hard-coded keepalive time - not yet in use
                                     TagLine = "10.0.1"
                                     hsWritelog(PLUGIN_DEBUG, "MQTT Thread Broker " & (z + 1).ToString & " " & gMQTTBroker(z) & " Connect Response=" & i.ToString)
                                     ' Reached only when Connect did not throw. Every TCP relay is
@@ -416,7 +416,7 @@ Partial Module MqttAppModule
                 TagLine = "21"
                 ' Called with an empty topic, and only when MessageQueue holds messages.
                 If MessageQueue.Count > 0 Then
-                    DefaultPublish("", "", CByte(0), False)
+                    DefaultPublish("", "", 0, False)
                 End If
                 For x As Integer = 0 To oMQTTClient.Length - 1
                     ' Subscription is retried on each pass until MQTTSubscribe returns True.
@@ -536,7 +536,7 @@ Partial Module MqttAppModule
                         End If
                         ' Checked only when iHeartbeat is 0, so a restart comes more than 3
                         ' minutes after the last heartbeat and can lag by up to six passes.
-                        If DateDiff(DateInterval.Minute, dLastHeartBeat, Now) > CInt(3) Then
+                        If DateDiff(DateInterval.Minute, dLastHeartBeat, Now) > 3 Then
                             If gRestartBroker = BrokerStates.Restart Then
                                 Try
                                     Console.WriteLine("Abort Broker Thread")
@@ -573,7 +573,7 @@ Partial Module MqttAppModule
                         If oMQTTClient(iInternalBrokerIndex) IsNot Nothing AndAlso oMQTTClient(iInternalBrokerIndex).isConnected Then
                             ' Sent straight to the internal broker's client, bypassing
                             ' MessageQueue, on every pass while the watchdog is enabled.
-                            oMQTTClient(iInternalBrokerIndex).Publish(HEARTBEATTOPIC, Now.ToString, CByte(0), False)  ' publish to internal broker only and not via message queue
+                            oMQTTClient(iInternalBrokerIndex).Publish(HEARTBEATTOPIC, Now.ToString, 0, False)  ' publish to internal broker only and not via message queue
                         End If
                     End If
                 End If
