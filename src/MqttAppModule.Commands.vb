@@ -14,7 +14,7 @@ Imports System.Text
 
 Partial Module MqttAppModule
 
-    Public Sub CommandControllableDevice(ByVal oMQTT As MqttReport, ByVal sCAPI As String, Optional ByVal nControlValue As Double = 0) '2572 Change to MQTTClass for Instance support '2079
+    Public Sub CommandControllableDevice(ByVal oMQTT As MqttReport, ByVal sCAPI As String, Optional ByVal nControlValue As Double = 0) 'Change to MQTTClass for Instance support
 
         Dim iRef As Integer = -1
 
@@ -36,7 +36,7 @@ Partial Module MqttAppModule
             nControl = CInt(nControlValue)
             With oMQTT
                 sMQTTTopic = .Topic
-                '2982 Lookup HS3-style #Value# or #Event# to MQTT VSP
+                'Lookup HS3-style #Value# or #Event# to MQTT VSP
                 If .Template <> "" Then
                     sExpParam = Replace(.Template, "$$LABEL:", sCAPI, 1, -1, CompareMethod.Text) 'NOT URIEncoded
                     bLookup = InStr(.Template, "$$VSP:", CompareMethod.Text) > 0 OrElse
@@ -49,14 +49,14 @@ Partial Module MqttAppModule
                         nIndex = nControl
                         For Each kvp As KeyValuePair(Of String, VGPItem) In .GetVGP
                             If kvp.Value.HSValue = nIndex Then
-                                sExpParam = Replace(sExpParam, "$$VSP:", kvp.Key, 1, -1, CompareMethod.Text) '2554
-                                sExpParam = Replace(sExpParam, "$$STATUS:", kvp.Value.HSStatus, 1, -1, CompareMethod.Text) '2554
-                                sExpParam = Replace(sExpParam, "$$CONTROL:", kvp.Value.HSControl, 1, -1, CompareMethod.Text) '2554
+                                sExpParam = Replace(sExpParam, "$$VSP:", kvp.Key, 1, -1, CompareMethod.Text)
+                                sExpParam = Replace(sExpParam, "$$STATUS:", kvp.Value.HSStatus, 1, -1, CompareMethod.Text)
+                                sExpParam = Replace(sExpParam, "$$CONTROL:", kvp.Value.HSControl, 1, -1, CompareMethod.Text)
                                 Exit For
                             End If
                         Next
                     End If
-                    sExpTopic = ExpandedPayload(sExpParam, oMQTT, TemplateExceptions(.Template), .URIEncode, sCAPI) '2775
+                    sExpTopic = ExpandedPayload(sExpParam, oMQTT, TemplateExceptions(.Template), .URIEncode, sCAPI)
                 Else
                     sExpTopic = sCAPI
                 End If
@@ -65,11 +65,11 @@ Partial Module MqttAppModule
                     ' the entry. With "a;b;c", 1 selects "b" and 5 falls back to "a".
                     sTopicList = Split(sMQTTTopic, ";", , CompareMethod.Binary)
                     If nControl < sTopicList.Length Then
-                        sMQTTTopic = sTopicList(nControl) '3080
+                        sMQTTTopic = sTopicList(nControl)
                     Else
-                        sMQTTTopic = sTopicList(0) '3080 Error, use first item
+                        sMQTTTopic = sTopicList(0) 'Error, use first item
                     End If
-                    hsWritelog(PLUGIN_DEBUG, "CommandControllableDevice CSV Topic " & sMQTTTopic & ", Index" & nControl.ToString & ", from topicList " & .Topic) '3080
+                    hsWritelog(PLUGIN_DEBUG, "CommandControllableDevice CSV Topic " & sMQTTTopic & ", Index" & nControl.ToString & ", from topicList " & .Topic)
                 ' For StatusType 10 the control value is appended one-based, so topic "light/"
                 ' with 2 becomes "light/3". A value of -1 leaves the topic unchanged.
                 ElseIf .StatusType = 10 Then
@@ -87,9 +87,9 @@ Partial Module MqttAppModule
                     nIndex = nControl
                     For Each kvp As KeyValuePair(Of String, VGPItem) In .GetVGP
                         If kvp.Value.HSValue = nIndex Then
-                            sMQTTTopic = Replace(sMQTTTopic, "$$VSP:", kvp.Key, 1, -1, CompareMethod.Text) '2554
-                            sMQTTTopic = Replace(sMQTTTopic, "$$STATUS:", kvp.Value.HSStatus, 1, -1, CompareMethod.Text) '2554
-                            sMQTTTopic = Replace(sMQTTTopic, "$$CONTROL:", kvp.Value.HSControl, 1, -1, CompareMethod.Text) '2554
+                            sMQTTTopic = Replace(sMQTTTopic, "$$VSP:", kvp.Key, 1, -1, CompareMethod.Text)
+                            sMQTTTopic = Replace(sMQTTTopic, "$$STATUS:", kvp.Value.HSStatus, 1, -1, CompareMethod.Text)
+                            sMQTTTopic = Replace(sMQTTTopic, "$$CONTROL:", kvp.Value.HSControl, 1, -1, CompareMethod.Text)
                             Exit For
                         End If
                     Next
@@ -103,14 +103,12 @@ Partial Module MqttAppModule
                     sMQTTTopic = .Source
                 End If
 
-                '2775
                 'Send here
                 If sMQTTTopic <> "" Then
                     Dim sTopics() As String = sMQTTTopic.Split("/"c)
 
                     If .StatusType = 8 Then
                         Dim sImageName As String
-                        '2803 
                         If .Template = "" Then
                             sImageName = hsDeviceString(iRef)
                             If sImageName = "" Then sImageName = oMQTT.Sign.Text
@@ -128,7 +126,7 @@ Partial Module MqttAppModule
                             sign1.Color = ""
                             sign1.Row = 0
                             sign1.Text = ""
-                            sign1.QOS = oMQTT.QOS '2570
+                            sign1.QOS = oMQTT.QOS
                             sign1.Retain = oMQTT.Retain
                             sign1.History = oMQTT.History
                         Else
@@ -140,37 +138,35 @@ Partial Module MqttAppModule
                             sign1.Retain = oMQTT.Retain
                             sign1.History = oMQTT.History
                         End If
-                        SendToSign(broker, sMQTTTopic, sign1) '2952
-                    ElseIf sMQTTTopic.Length > 11 AndAlso TCPRelayDictionary.ContainsKey(sMQTTTopic.Substring(0, sMQTTTopic.Length - 11)) Then '2502
+                        SendToSign(broker, sMQTTTopic, sign1)
+                    ElseIf sMQTTTopic.Length > 11 AndAlso TCPRelayDictionary.ContainsKey(sMQTTTopic.Substring(0, sMQTTTopic.Length - 11)) Then
                         Dim oRelay As TCPRelay
                         oRelay = TCPRelayDictionary(sMQTTTopic.Substring(0, sMQTTTopic.Length - 11))
                         Dim nRelayIndex As Integer
                         nRelayIndex = CInt(sMQTTTopic.Substring(sMQTTTopic.Length - 1, 1)) '1-64
                         oRelay.SetRelay(nRelayIndex - 1, sExpTopic)
 
-                        '2619
-                    ElseIf sTopics(0) & "/" = SERIALTOPIC AndAlso sTopics.Length = 3 AndAlso SerialDictionary.ContainsKey(sTopics(1).Replace("_", ":")) Then '2838
+                    ElseIf sTopics(0) & "/" = SERIALTOPIC AndAlso sTopics.Length = 3 AndAlso SerialDictionary.ContainsKey(sTopics(1).Replace("_", ":")) Then
                         'Serial/COMx/Text/1, sExpTopic should be the text
                         Dim oSerial As SerialDevice
-                        '2838 Replaced ":" with "_" to ensure MQTT topic handled properly
-                        oSerial = SerialDictionary(sTopics(1).Replace("_", ":")) '2838
+                        'Replaced ":" with "_" to ensure MQTT topic handled properly
+                        oSerial = SerialDictionary(sTopics(1).Replace("_", ":"))
 
                         oSerial.SendText(sExpTopic)
 
-                        '2772 Need to publish the command still 
+                        'Need to publish the command still 
                     Else
                         'Standard Bridge
-                        If oMQTTClient(broker) Is Nothing Then Exit Sub '2462
-                        oMQTTClient(broker).Publish(sMQTTTopic, sExpTopic, oMQTT.QOS, oMQTT.Retain) '2596
+                        If oMQTTClient(broker) Is Nothing Then Exit Sub
+                        oMQTTClient(broker).Publish(sMQTTTopic, sExpTopic, oMQTT.QOS, oMQTT.Retain)
                         StatPublish(sMQTTTopic, sExpTopic, oMQTT.History)
                     End If
                 End If
-                '2775
             End With
 
             hsWritelog(PLUGIN_DEBUG, "CommandControllableDevice " & sMQTTTopic & "=" & sExpTopic)
 
-            '2524 Reset Script Event Value
+            'Reset Script Event Value
             AddToSendRefreshQueue(New RefreshPair With {.Key = iRef.ToString, .LastDate = Now.ToString(DATETIMEFORMAT), .Payload = sExpTopic})
 
         Catch ex As Exception
@@ -181,10 +177,10 @@ Partial Module MqttAppModule
     End Sub
 
 
-    '2906 Additional parameter
-    Public Sub ManageNewMessage(ByVal sTopic As String, ByVal sValue As String, ByVal bAccept As Boolean, ByVal bSave As Boolean) '2991 
+    'Additional parameter
+    Public Sub ManageNewMessage(ByVal sTopic As String, ByVal sValue As String, ByVal bAccept As Boolean, ByVal bSave As Boolean)
         Try
-            ActOnMessageForTrigger(sTopic, sValue) '2994
+            ActOnMessageForTrigger(sTopic, sValue)
 
             If bAccept Then
                 gReceiveAcceptedCount = gReceiveAcceptedCount + 1
@@ -192,27 +188,25 @@ Partial Module MqttAppModule
 
                 gLastReceiveAcceptedTopic = sTopic
                 gLastReceiveAcceptedPayload = sValue
-                '2827 Test for status object exists
+                'Test for status object exists
                 If gStatusRef(CLng(Statistics.ReceiveAcceptedCount)) > 0 Then
                     hs.UpdateFeatureValueByRef(gStatusRef(CLng(Statistics.ReceiveAcceptedCount)), CDbl(gReceiveAcceptedCount))
                 End If
                 If gStatusRef(CLng(Statistics.ReceiveAcceptedCountToday)) Then
                     hs.UpdateFeatureValueByRef(gStatusRef(CLng(Statistics.ReceiveAcceptedCountToday)), CDbl(gReceiveAcceptedCountToday))
                 End If
-                '2852
                 If gStatusRef(CLng(Statistics.LastReceiveAcceptedTopic)) Then
                     hs.UpdateFeatureValueStringByRef(gStatusRef(CLng(Statistics.LastReceiveAcceptedTopic)), sTopic)
                 End If
-                '2852
                 If gStatusRef(CLng(Statistics.LastReceiveAcceptedPayload)) Then
                     hs.UpdateFeatureValueStringByRef(gStatusRef(CLng(Statistics.LastReceiveAcceptedPayload)), sValue)
                 End If
             End If
-            '2570 Moved in here AFTER check for Accept
+            'Moved in here AFTER check for Accept
 #Disable Warning BC42358 ' Because this call is not awaited, execution of the current method continues before the call is completed
             ' The save is not awaited, so its failures never reach this Catch and it may finish
             ' after the scripts run.
-            If bSave Then Database.SaveHistory("0", sTopic, sValue) '2628 "0" for Bridge Save to History DB
+            If bSave Then Database.SaveHistory("0", sTopic, sValue) '"0" for Bridge Save to History DB
 #Enable Warning BC42358 ' Because this call is not awaited, execution of the current method continues before the call is completed
 
             ' Matching scripts run one after another. An exception from one ends the loop, so
@@ -265,8 +259,8 @@ Partial Module MqttAppModule
 
     End Sub
 
-    '3096 Derived from branelorMQTT 
-    Public Function StartBLEMQTT() As Boolean '3082
+    'Derived from branelorMQTT 
+    Public Function StartBLEMQTT() As Boolean
 
         ' The start is logged even on non-Linux hosts. Those return True without launching
         ' anything.
@@ -313,7 +307,7 @@ Partial Module MqttAppModule
 
     End Function
 
-    '3096 11/14/2021 Derived from branelorMQTT 
+    '11/14/2021 Derived from branelorMQTT 
     Public Sub StopBLEMQTT()
         If Not gLinux Then
             'Leave it running but can't unsubscribe/subscribe. Callback.cs should ignore to avoid flood
@@ -357,7 +351,7 @@ Partial Module MqttAppModule
 
     Public Function JuiTextBox(ByVal name As String, ByVal value As String, ByVal size As String, ByVal hint As String, Optional ByVal callbackPage As String = "") As String
         Dim stb As New StringBuilder
-        '2770 Added """ after maxlength="  " & size & """
+        'Added """ after maxlength="  " & size & """
         stb.Append("<div Class=""md-form md-outline jui-view""><input type = ""text"" size=""" & size & """ Title = """ & hint & """ name = """ & name & """ onChange=""PostBackFunction(this,'" & If(callbackPage = "", PLUGIN_HTML, callbackPage) & "');"" Class=""form-control jui-input"" value=""" & WebUtility.HtmlEncode(value) & """>")
         stb.Append(ENDDIV)
 
@@ -367,7 +361,7 @@ Partial Module MqttAppModule
 
     Public Function JuiPassword(ByVal name As String, ByVal value As String, ByVal size As String, ByVal hint As String, Optional ByVal callbackPage As String = "") As String
         Dim stb As New StringBuilder
-        '2770 Added """ after maxlength="  " & size & """
+        'Added """ after maxlength="  " & size & """
         stb.Append("<div Class=""md-form md-outline jui-view""><input type = ""password"" size=""" & size & """ Title = """ & hint & """ name = """ & name & """ onChange=""PostBackFunction(this,'" & If(callbackPage = "", PLUGIN_HTML, callbackPage) & "');"" Class=""form-control jui-input"" value=""" & value & """>")
         stb.Append(ENDDIV)
 
@@ -395,11 +389,10 @@ Partial Module MqttAppModule
         JuiRadio = stb.ToString
         stb = Nothing
     End Function
-    '2770 md-form md-outline jui-view removed from 1st </div> <span title="DisplayText">  removed
+    'md-form md-outline jui-view removed from 1st </div> <span title="DisplayText">  removed
     Public Function JuiDropdown(ByVal name As String, ByVal value() As String, ByVal selected As Integer, ByVal hint As String, Optional ByVal callbackPage As String = "") As String
 
         Dim stb As New StringBuilder
-        '2802
         stb.Append("<div Class=""jui-view""><span title=""" & hint & """>")
         stb.Append("<Select Class=""mdb-select md-form jui-input"" onChange=""PostBackFunction(this,'" & If(callbackPage = "", PLUGIN_HTML, callbackPage) & "');"" name=""" & name & """ id=""" & name & """>")
         For i As Integer = 0 To value.Length - 1
@@ -413,8 +406,8 @@ Partial Module MqttAppModule
         JuiDropdown = stb.ToString
         stb = Nothing
     End Function
-    '2770 SRIP
-    '2770 name="" after onClick=...
+    'SRIP
+    'name="" after onClick=...
     Public Function JuiButton(ByVal name As String, ByVal label As String, ByVal hint As String, Optional ByVal callbackPage As String = "") As String
         Dim stb As New StringBuilder
         stb.Append("<span title = """ & hint & """>")
@@ -443,7 +436,6 @@ Partial Module MqttAppModule
             UpdateRcvdTopicsWithCount(sTopic)
             Dim message1 As MqttApplicationMessage = New MqttApplicationMessageBuilder().WithTopic(sTopic).WithPayload(sPayload).Build()
 
-            '2964
             Dim ra As New ReceiveQueueArgs
             ra.EventArg = message1
             ra.Broker = 0 'We use Broker[0] as the Internal (HOMESEER) broker.
