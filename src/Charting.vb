@@ -111,8 +111,7 @@ Class Charting
                                         If parts.ContainsKey("Days") Then
                                             ChartDays = parts("Days")
                                         End If
-                                        Dim Charts As String = oH.HydrawiseChart(ChartDays, New Charting(ControllerName & " Zone Flow", "", "", "", "", 0, gChartModulo))
-                                        Return Charts
+                                        Return oH.HydrawiseChart(ChartDays, New Charting(ControllerName & " Zone Flow", "", "", "", "", 0, gChartModulo))
                                     End If
                                 Next
                             Next
@@ -1167,9 +1166,8 @@ Class Charting
         End If
         sbSelect.Append(" ORDER BY ")
         sbSelect.Append(sDateField)
-        Dim sSQL As String = sbSelect.ToString
 
-        Return sSQL
+        Return sbSelect.ToString
     End Function
     Private Function GetInflux2SQL(YInfo As ChartInfo) As String
         'from(bucket: "example-bucket") |> range(start: 2024-10-09T19:00:00Z, stop: 2024-10-09T22:00:00Z)

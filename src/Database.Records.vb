@@ -411,8 +411,7 @@ Partial Module Database
                 cn.ConnectionString = sConnectionStringHistory
                 cn.Open()
                 Using cmd As New SqliteCommand(sCommand, cn)
-                    Dim numRowsUpdated = cmd.ExecuteNonQuery()
-                    Return numRowsUpdated
+                    Return cmd.ExecuteNonQuery()
                 End Using
             End Using
         Catch objException As Exception
@@ -429,8 +428,7 @@ Partial Module Database
                 cn.ConnectionString = sConnectionStringSQLite
                 cn.Open()
                 Using cmd As New SqliteCommand(sCommand, cn)
-                    Dim numRowsUpdated = cmd.ExecuteNonQuery()
-                    Return numRowsUpdated
+                    Return cmd.ExecuteNonQuery()
                 End Using
             End Using
         Catch objException As Exception
@@ -445,8 +443,7 @@ Partial Module Database
                 cn.ConnectionString = sConnectionStringMySQL
                 cn.Open()
                 Using cmd As New MySqlCommand(sCommand, cn)
-                    Dim numRowsUpdated = cmd.ExecuteNonQuery()
-                    Return numRowsUpdated
+                    Return cmd.ExecuteNonQuery()
                 End Using
             End Using
         Catch objException As Exception
@@ -462,8 +459,7 @@ Partial Module Database
                 cn.ConnectionString = sConnectionStringSQLServer
                 cn.Open()
                 Using cmd As New SqlCommand(sCommand, cn)
-                    Dim numRowsUpdated = cmd.ExecuteNonQuery()
-                    Return numRowsUpdated
+                    Return cmd.ExecuteNonQuery()
                 End Using
             End Using
         Catch objException As Exception
@@ -480,8 +476,7 @@ Partial Module Database
                 cn.ConnectionString = sConnectionStringHistory
                 cn.Open()
                 Using cmd As New SqliteCommand(sCommand, cn)
-                    Dim numRowsUpdated = cmd.ExecuteNonQuery()
-                    Return numRowsUpdated
+                    Return cmd.ExecuteNonQuery()
                 End Using
             End Using
         Catch objException As Exception
@@ -496,8 +491,7 @@ Partial Module Database
                 cn.ConnectionString = sConnectionStringMySQL
                 cn.Open()
                 Using cmd As New MySqlCommand(sCommand, cn)
-                    Dim numRowsUpdated = cmd.ExecuteNonQuery()
-                    Return numRowsUpdated
+                    Return cmd.ExecuteNonQuery()
                 End Using
             End Using
         Catch objException As Exception
@@ -512,8 +506,7 @@ Partial Module Database
                 cn.ConnectionString = sConnectionStringSQLServer
                 cn.Open()
                 Using cmd As New SqlCommand(sCommand, cn)
-                    Dim numRowsUpdated = cmd.ExecuteNonQuery()
-                    Return numRowsUpdated
+                    Return cmd.ExecuteNonQuery()
                 End Using
             End Using
         Catch objException As Exception

@@ -553,8 +553,7 @@ Friend Class GW1000
         Return HI
     End Function
     Private Function WindChill(Temp_F As Double, W As Double) As Double
-        Dim WC = 35.74 + 0.6215 * Temp_F - 35.75 * (W ^ 0.16) + 0.4275 * Temp_F * (W ^ 0.16)
-        Return WC
+        Return 35.74 + 0.6215 * Temp_F - 35.75 * (W ^ 0.16) + 0.4275 * Temp_F * (W ^ 0.16)
     End Function
 
 End Class

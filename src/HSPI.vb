@@ -1180,8 +1180,7 @@ Public Class HSPI
 
 
                 End If
-                Dim sResult As String = PagePreLoad(parms(0), dQuery)
-                Return sResult
+                Return PagePreLoad(parms(0), dQuery)
             ElseIf proc = "Name" Then
                 Return PLUGIN_NAME
             ElseIf proc = "Shutdown" Then
@@ -1236,8 +1235,7 @@ Public Class HSPI
         sDBCommand.Append(")")
         sDBCommand.Append(" ORDER BY ")
         sDBCommand.Append(sTimeField)
-        Dim sResult As String = sDBCommand.ToString
-        Return sResult
+        Return sDBCommand.ToString
     End Function
 
     ''' <summary>

@@ -515,9 +515,8 @@ Friend Class Hubspace
             End If
         Next i
         sReturnJSON.Append("}")
-        Dim sReturnJSON2 As String = sReturnJSON.ToString
 
-        Return sReturnJSON2
+        Return sReturnJSON.ToString
 
     End Function
 

@@ -334,8 +334,7 @@ Partial Friend Class MQTTASP
                 sSub.Append(HttpUtility.JavaScriptStringEncode(sPopup.Replace("?", "^3").Replace("&", "^4")).Replace("\""", "\u0022"))
                 sSub.Append("');")
 
-                Dim sReturn As String = JuiHyperButton("E" & sIndex, sRef, sSub.ToString, "Click to populate device properties and Edit in popup window")
-                Return sReturn
+                Return JuiHyperButton("E" & sIndex, sRef, sSub.ToString, "Click to populate device properties and Edit in popup window")
             Else
                 If oMQTT.PluginDevice = Enums.PluginDevice.Field Then
                     Return JuiTextBox(MyPageId & "N" & sIndex, "", "4", "Enter an existing HS Feature to associate this subscribed topic.  This can be the Ref of a non-plugin device or it can be the Ref of another branelorMQTT device to associate multiple MQTT topics to the same HS device. If new HS device is to be created then check the 'A' box", "")

@@ -646,8 +646,7 @@ Partial Module MqttAppModule
         End If
 
         sw.Stop()
-        Dim elapsed_time As Long = sw.ElapsedMilliseconds
-        Return elapsed_time
+        Return sw.ElapsedMilliseconds
     End Function
 
 End Module

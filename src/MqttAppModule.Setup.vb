@@ -531,8 +531,7 @@ Partial Module MqttAppModule
     Public Function WANIP() As String
         Try
             ' Asks a public echo service for the site's address and strips CR/LF from the reply.
-            Dim sTmp As String = New Net.WebClient().DownloadString("http://icanhazip.com").Replace(Chr(10), "").Replace(Chr(13), "").Trim
-            Return sTmp
+            Return New Net.WebClient().DownloadString("http://icanhazip.com").Replace(Chr(10), "").Replace(Chr(13), "").Trim
         Catch ex As Exception
             hsCommon.hsWritelogEx(PLUGIN_DEBUG, "WANIP", ex)
             ' Any failure returns the loopback address instead of throwing.

@@ -180,8 +180,7 @@ Public Class NuHeat
         ' From here days holds the end time string. Example: 2 days gives a hold ending 48 hours
         ' from now.
         days = HoldDateTime(days * 24)
-        Dim sJson As String = "{""SetPointTemp"":" & sSetpoint & ",""ScheduleMode"":""2"",""HoldSetPointDateTime"":""" & days & """}"
-        Return sJson
+        Return "{""SetPointTemp"":" & sSetpoint & ",""ScheduleMode"":""2"",""HoldSetPointDateTime"":""" & days & """}"
 
     End Function
     ''' <summary>

@@ -1938,9 +1938,8 @@ Public Class Orbit
     Public Function SendPanelLandscape(ByVal iPanelIndex As Integer, ByVal sLandscapeID As String, ByVal sLandscape As String) As String
         ' PUT /v1/landscape_descriptions/<id> with body {"landscape_description": ...}
 
-        Dim sReply As String = DoHttpRequest("PUT", LANDSCAPE_DESCRIPTIONS_PATH & sLandscapeID, "{""landscape_description"":" & sLandscape & "}")
 
-        Return sReply
+        Return DoHttpRequest("PUT", LANDSCAPE_DESCRIPTIONS_PATH & sLandscapeID, "{""landscape_description"":" & sLandscape & "}")
     End Function
 
     Public Function SendPanelManualZone(ByVal iPanelIndex As Integer, ByVal iZone As Integer, ByVal iMinutes As Integer) As String
@@ -1949,9 +1948,8 @@ Public Class Orbit
         ' /v1/watering/zone/1/
         ' Body - "{minutes:40:"
         ' Reply - {"station":1,"seconds":2400,"action":"ws_event","event":"manual"}
-        Dim sReply As String = DoHttpRequest("PUT", ZONE_MANUAL_PATH & "/" & iZone.ToString, "{""minutes"":" & iMinutes.ToString & "}")
 
-        Return sReply
+        Return DoHttpRequest("PUT", ZONE_MANUAL_PATH & "/" & iZone.ToString, "{""minutes"":" & iMinutes.ToString & "}")
     End Function
 
     ''' <summary>
@@ -2040,9 +2038,8 @@ Public Class Orbit
 
     Private Function SendPanelRainDelay(ByVal iPanelIndex As Integer, ByVal iHours As Integer) As String
 
-        Dim sReply As String = DoHttpRequest("PUT", RAIN_DELAY_PATH, "{""delay"":""" & iHours.ToString & """}")
 
-        Return sReply
+        Return DoHttpRequest("PUT", RAIN_DELAY_PATH, "{""delay"":""" & iHours.ToString & """}")
     End Function
 
     ''' <summary>

@@ -39,9 +39,8 @@ Public Class OwnTracks
         Return stb.ToString
     End Function
     Function postBackProc(page As String, data As String, user As String, userRights As Integer) As String
-        Dim ret As String = Threading.Interlocked.Exchange(sPageRefresh, "")
 
-        Return ret
+        Return Threading.Interlocked.Exchange(sPageRefresh, "")
     End Function
     Sub postBackProcThread(data As String)
         ' The postback time is recorded even when no rebuild follows.

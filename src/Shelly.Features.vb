@@ -316,8 +316,7 @@ Partial Public Class Shelly
         sBulbTemplate(7) = """transition"":" & iBulbStatus(8).ToString
 
         '{"turn":"on","mode":"color","red":254,"green":254,"blue":254,"white":50,"gain":100,"temp":50,"brightness":100,"effect":0,"transition":5}
-        Dim sTemplate As String = "{" & Join(sBulbTemplate, ",") & "}"
-        Return sTemplate
+        Return "{" & Join(sBulbTemplate, ",") & "}"
     End Function
 
     Private Function DuoTemplate() As String
@@ -336,8 +335,7 @@ Partial Public Class Shelly
         sTemplate(3) = """temp"":" & iBulbStatus(3).ToString
 
         '{"turn":"on","white":100,"temp":0,"brightness":100}
-        Dim sT As String = "{" & Join(sTemplate, ",") & "}"
-        Return sT
+        Return "{" & Join(sTemplate, ",") & "}"
     End Function
 
     Private Sub SendDuoCommand(iRef As Integer)
@@ -373,8 +371,7 @@ Partial Public Class Shelly
         sTemplate(1) = """brightness"":#1"
 
         '{"turn":"on","brightness":100}
-        Dim sT As String = "{" & Join(sTemplate, ",") & "}"
-        Return sT
+        Return "{" & Join(sTemplate, ",") & "}"
     End Function
 
     Private Sub SendRGBW2Command(iRef As Integer)
@@ -420,8 +417,7 @@ Partial Public Class Shelly
         sTemplate(4) = """effect"":" & iBulbStatus(4).ToString
 
         '{"turn":"on","red":254,"green":254,"blue":254,"white":50,"gain":100,"effect":0}
-        Dim sRGBW2 As String = "{" & Join(sTemplate, ",") & "}"
-        Return sRGBW2
+        Return "{" & Join(sTemplate, ",") & "}"
     End Function
 
 

@@ -66,8 +66,7 @@ Public Class oAuth2ASP
     Private Function oAuth2_ASP() As String
         Try
             Dim rc As New RestConnector
-            Dim rep As String = rc.SubmitGet("https://discord.com/api/oauth2/authorize?client_id=YOUR_CLIENT_ID&redirect_uri=http%3A%2F%2F192.168.0.7%3A1234%2FmcsMQTT%2FoAuth2.html&response_type=code&scope=identify")
-            Return rep
+            Return rc.SubmitGet("https://discord.com/api/oauth2/authorize?client_id=YOUR_CLIENT_ID&redirect_uri=http%3A%2F%2F192.168.0.7%3A1234%2FmcsMQTT%2FoAuth2.html&response_type=code&scope=identify")
         Catch ex As Exception
             hsCommon.hsWritelogEx(MqttAppModule.PLUGIN_NAME, "oAuth2_ASP", ex)
         End Try
