@@ -123,7 +123,7 @@ Partial Public Class Shelly
                             ' UpdateDeviceProperties. AddGraphic still gets the three labels
                             ' off, on and overpower.
                             .AddVGPNew("overpower", "", "")
-                            AddGraphic(nhref, 17, {"off", "on", "overpower"})
+                            AddGraphic(nhref, MONITOR, {"off", "on", "overpower"})
                             ' Only a message on the relay end node seeds the relay's value.
                             ' Otherwise the new feature takes no value from this message.
                             If sEndNode = "0" Then
@@ -362,7 +362,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 32, {"off", "on", "overpower"})
+                            AddGraphic(nhref, ISON, {"off", "on", "overpower"})
                             SetDeviceValueString(obj)
                         End If
                     End With
@@ -389,7 +389,7 @@ Partial Public Class Shelly
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
                             hs.ClearStatusGraphicsByRef(nhref)
-                            AddGraphic(nhref, 19, {})
+                            AddGraphic(nhref, COUNTER, {})
                             SetDeviceValueString(obj)
                         End If
 
@@ -415,7 +415,7 @@ Partial Public Class Shelly
 
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 19, {})
+                            AddGraphic(nhref, COUNTER, {})
                             SetDeviceValueString(obj)
                         End If
 
@@ -441,7 +441,7 @@ Partial Public Class Shelly
 
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 19, {})
+                            AddGraphic(nhref, COUNTER, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -475,7 +475,7 @@ Partial Public Class Shelly
 
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 19, {})
+                            AddGraphic(nhref, COUNTER, {})
 
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
@@ -512,7 +512,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 19, {})
+                            AddGraphic(nhref, COUNTER, {})
 
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
@@ -549,7 +549,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 10, {})
+                            AddGraphic(nhref, WHITE, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -586,7 +586,7 @@ Partial Public Class Shelly
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
 
-                            AddGraphic(nhref, 7, {})
+                            AddGraphic(nhref, BRIGHTNESS, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -621,7 +621,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 18, {})
+                            AddGraphic(nhref, RATE, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
 
                             hs.ClearStatusGraphicsByRef(nhref)
@@ -659,7 +659,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 6, {})
+                            AddGraphic(nhref, ENERGYICON, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
 
                             hs.ClearStatusGraphicsByRef(nhref)
@@ -697,7 +697,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 6, {})
+                            AddGraphic(nhref, ENERGYICON, {})
 
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
@@ -762,7 +762,7 @@ Partial Public Class Shelly
                             vgpEntry.HSValue = -4
                             vgpEntry.MQTTKey = "overpower"
                             .AddVGP(vgpEntry)
-                            AddGraphic(nhref, 32, {"off", "on", "overpower"})
+                            AddGraphic(nhref, ISON, {"off", "on", "overpower"})
                             SetDeviceValueString(obj)
                         End If
 
@@ -789,7 +789,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 9, {"Color", "White"})
+                            AddGraphic(nhref, COLOR, {"Color", "White"})
                             SetDeviceValueString(obj)
                         End If
 
@@ -818,7 +818,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 3, {})
+                            AddGraphic(nhref, RGB, {})
                             SetDeviceValueString(obj)
                         End If
 
@@ -846,7 +846,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 7, {})
+                            AddGraphic(nhref, BRIGHTNESS, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -880,7 +880,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 7, {})
+                            AddGraphic(nhref, BRIGHTNESS, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -915,7 +915,7 @@ Partial Public Class Shelly
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
                             SetDeviceValueString(obj)
-                            AddGraphic(nhref, 10, {})
+                            AddGraphic(nhref, WHITE, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -949,7 +949,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 7, {})
+                            AddGraphic(nhref, BRIGHTNESS, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -994,7 +994,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 11, {"Off", "Meteor Shower", "Gradual Change", "Breath", "Flash", "On/Off Gradual", "Red/Green Change"})
+                            AddGraphic(nhref, EFFECT, {"Off", "Meteor Shower", "Gradual Change", "Breath", "Flash", "On/Off Gradual", "Red/Green Change"})
 
                             SetDeviceValueString(obj)
                         End If
@@ -1020,7 +1020,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 18, {})
+                            AddGraphic(nhref, RATE, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -1057,7 +1057,7 @@ Partial Public Class Shelly
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
                             hs.ClearStatusGraphicsByRef(nhref)
-                            AddGraphic(nhref, 19, {})
+                            AddGraphic(nhref, COUNTER, {})
                             SetDeviceValueString(obj)
                         End If
 
@@ -1083,7 +1083,7 @@ Partial Public Class Shelly
 
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 19, {})
+                            AddGraphic(nhref, COUNTER, {})
                             SetDeviceValueString(obj)
                         End If
 
@@ -1109,7 +1109,7 @@ Partial Public Class Shelly
 
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 19, {})
+                            AddGraphic(nhref, COUNTER, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -1142,7 +1142,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 19, {})
+                            AddGraphic(nhref, COUNTER, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -1196,7 +1196,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 32, {"off", "on"})
+                            AddGraphic(nhref, ISON, {"off", "on"})
                             ' Color features are seeded from this message only while the
                             ' device reports color mode. sLightMode is switched to white
                             ' before the channel loop, so each mode seeds only its own
@@ -1227,7 +1227,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 3, {})
+                            AddGraphic(nhref, RGB, {})
                             If sMode = sLightMode Then
                                 SetDeviceValueString(obj)
                             End If
@@ -1256,7 +1256,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 7, {})
+                            AddGraphic(nhref, BRIGHTNESS, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -1292,7 +1292,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 7, {})
+                            AddGraphic(nhref, BRIGHTNESS, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -1336,7 +1336,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 11, {"Off", "Meteor Shower", "Gradual Change", "Breath", "Flash", "On/Off Gradual", "Red/Green Change"})
+                            AddGraphic(nhref, EFFECT, {"Off", "Meteor Shower", "Gradual Change", "Breath", "Flash", "On/Off Gradual", "Red/Green Change"})
                             If sMode = sLightMode Then
                                 SetDeviceValueString(obj)
                             End If
@@ -1362,7 +1362,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 6, {})
+                            AddGraphic(nhref, ENERGYICON, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
 
                             hs.ClearStatusGraphicsByRef(nhref)
@@ -1401,7 +1401,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 2, {"false", "true"})
+                            AddGraphic(nhref, HOT, {"false", "true"})
                             If sMode = sLightMode Then
                                 SetDeviceValueString(obj)
                             End If
@@ -1439,7 +1439,7 @@ Partial Public Class Shelly
                                 .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                                 Database.SaveReceive(obj)
                                 hsCommon.UpdateDeviceProperties(obj, False)
-                                AddGraphic(nhref, 32, {"off", "on"})
+                                AddGraphic(nhref, ISON, {"off", "on"})
                                 If sMode = sLightMode Then SetDeviceValueString(obj)
                             End If
 
@@ -1465,7 +1465,7 @@ Partial Public Class Shelly
                                 .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                                 Database.SaveReceive(obj)
                                 hsCommon.UpdateDeviceProperties(obj, False)
-                                AddGraphic(nhref, 7, {})
+                                AddGraphic(nhref, BRIGHTNESS, {})
                                 Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                                 hs.ClearStatusGraphicsByRef(nhref)
                                 For Each sg As StatusGraphic In sgL
@@ -1500,7 +1500,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 18, {})
+                            AddGraphic(nhref, RATE, {})
                             Dim sgL As List(Of StatusGraphic) = CType(hs.GetPropertyByRef(nhref, EProperty.StatusGraphics), List(Of StatusGraphic))
                             hs.ClearStatusGraphicsByRef(nhref)
                             For Each sg As StatusGraphic In sgL
@@ -1623,7 +1623,7 @@ Partial Public Class Shelly
                             .Misc = CInt(DEFAULTMISC Or 256)
                             Database.SaveReceive(obj)
                             hsCommon.UpdateDeviceProperties(obj, False)
-                            AddGraphic(nhref, 0, {"off", "on"})
+                            AddGraphic(nhref, SWITCH, {"off", "on"})
                             SetDeviceValueString(obj)
 
                             ' PollDictionary holds one timer per feature ref, so a repeated
