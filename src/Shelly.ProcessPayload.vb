@@ -108,7 +108,7 @@ Partial Public Class Shelly
                             .Topic = sTopicTemp
                             AddToMQTTSendTopicList(sTopicTemp)
                             .Template = "$$LABEL:"
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             .AddVGPNew("off", "", "")
                             .AddVGPNew("on", "", "")
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, .Source, sNode, nParent, False)
@@ -160,10 +160,10 @@ Partial Public Class Shelly
                                 ' Indexes 0 to 3 are numeric readings. Index 4,
                                 ' overtemperature, maps 0 and 1 to false and true.
                                 If i < 4 Then
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 Else
-                                    .StatusType = 4
+                                    .StatusType = StatusTypes.List
                                     .AddVGPNew("0", "false", "")
                                     .AddVGPNew("1", "true", "")
                                     sPairs = {"false", "true"}
@@ -240,7 +240,7 @@ Partial Public Class Shelly
                                     ' count.
                                     If i = 4 Then
                                         .Topic = .Source & "/command"
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         .AddVGPNew("off", "Off", "")
                                         .AddVGPNew("on", "On", "")
 
@@ -248,24 +248,24 @@ Partial Public Class Shelly
 
                                     ElseIf i = 3 Then
 
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         .AddVGPNew("0", "off", "")
                                         .AddVGPNew("1", "on", "")
                                         lPairs = {"Off", "On"}
 
                                     ElseIf i = 2 Then
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         .AddVGPNew("0", "Short", "")
                                         .AddVGPNew("1", "Long", "")
                                         lPairs = {"Short", "Long"}
                                     ElseIf i = 0 Then
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         .AddVGPNew("S", "Short", "")
                                         .AddVGPNew("L", "Long", "")
                                         lPairs = {"Short", "Long"}
                                     Else
 
-                                        .StatusType = 2
+                                        .StatusType = StatusTypes.Number
                                         lPairs = {}
 
                                         .Template = "$$LABEL:"
@@ -333,7 +333,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicCommand
                             .Template = "$$LABEL:"
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             OffOnVGP(obj)
                             .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
                             .Ref = -1
@@ -353,7 +353,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicCommand
                             .Template = "$$LABEL:"
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             OffOnVGP(obj)
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
@@ -378,7 +378,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = ""
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             .AddVGPNew("false", "", "")
                             .AddVGPNew("true", "", "")
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
@@ -406,7 +406,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = "$$VALUE:"
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -432,7 +432,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = "$$VALUE:"
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -466,7 +466,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = "$$VALUE:"
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -504,7 +504,7 @@ Partial Public Class Shelly
                             .Topic = sTopicSet
 
                             .Template = "$$VALUE:"
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -541,7 +541,7 @@ Partial Public Class Shelly
                             .Topic = sTopicSet
 
                             .Template = "$$VALUE:"
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -577,7 +577,7 @@ Partial Public Class Shelly
                             .Topic = sTopicSet
 
                             .Template = "$$VALUE:"
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -613,7 +613,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet.Replace("/set", "/na")
                             .Template = ""
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -651,7 +651,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = ""
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -689,7 +689,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = ""
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -744,7 +744,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicCommand
                             .Template = "$$LABEL:"
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             OffOnVGP(obj)
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
@@ -779,7 +779,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet
                             .Template = ""
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             .AddVGPNew("color", "", "")
                             .AddVGPNew("white", "", "")
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
@@ -810,7 +810,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet
                             .Template = ""
-                            .StatusType = 5
+                            .StatusType = StatusTypes.ColorPicker
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -838,7 +838,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet
                             .Template = "$$VALUE:"
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -872,7 +872,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet
                             .Template = "$$VALUE:"
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -906,7 +906,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet
                             .Template = "$$VALUE:"
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -941,7 +941,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet
                             .Template = "$$VALUE:"
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -986,7 +986,7 @@ Partial Public Class Shelly
                             .AddVGPNew("On/Off Gradual", "", "")
                             .AddVGPNew("Red/Green Change", "", "")
                             .Template = "$$VALUE:"
-                            .StatusType = 4
+                            .StatusType = StatusTypes.List
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1012,7 +1012,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet.Replace("/set", "/na")
                             .Template = ""
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1046,7 +1046,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = ""
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             .AddVGPNew("false", "", "")
                             .AddVGPNew("true", "", "")
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
@@ -1074,7 +1074,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = "$$VALUE:"
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1100,7 +1100,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = "$$VALUE:"
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1134,7 +1134,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = "$$VALUE:"
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1187,7 +1187,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicCommand
                             .Template = "$$LABEL:"
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             OffOnVGP(obj)
                             nhref = hsCommon.UseNextVirtualDevice(sParentColor & "-" & sNode, sTopicLight, sNode, nParent, False)
                             .Ref = nhref
@@ -1219,7 +1219,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet
                             .Template = ""
-                            .StatusType = 5
+                            .StatusType = StatusTypes.ColorPicker
                             nhref = hsCommon.UseNextVirtualDevice(sParentColor & "-" & sNode, sTopicLight, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1248,7 +1248,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet
                             .Template = "$$VALUE:"
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             nhref = hsCommon.UseNextVirtualDevice(sParentColor & "-" & sNode, sTopicLight, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1284,7 +1284,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet
                             .Template = "$$VALUE:"
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             nhref = hsCommon.UseNextVirtualDevice(sParentColor & "-" & sNode, sTopicLight, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1328,7 +1328,7 @@ Partial Public Class Shelly
                             .AddVGPNew("On/Off Gradual", "", "")
                             .AddVGPNew("Red/Green Change", "", "")
                             .Template = "$$VALUE:"
-                            .StatusType = 4
+                            .StatusType = StatusTypes.List
                             nhref = hsCommon.UseNextVirtualDevice(sParentColor & "-" & sNode, sTopicLight, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1354,7 +1354,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = ""
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParentColor & "-" & sNode, sTopicLight, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1390,7 +1390,7 @@ Partial Public Class Shelly
                             .Accept = True
                             .Payload = GetPayloadList(sNode).ToString
                             .PluginDevice = 1
-                            .StatusType = 4
+                            .StatusType = StatusTypes.List
                             .AddVGPNew("false", "", "")
                             .AddVGPNew("true", "", "")
 
@@ -1430,7 +1430,7 @@ Partial Public Class Shelly
                                 .Topic = sTopicLight1.Replace("status", "command")
                                 AddToMQTTSendTopicList(.Topic)
                                 .Template = "$$LABEL:"
-                                .StatusType = 1
+                                .StatusType = StatusTypes.Button
                                 OffOnVGP(obj)
                                 nhref = hsCommon.UseNextVirtualDevice(sParentWhite & "-" & i.ToString & "-" & sNode, sTopicColor, sNode, nParent, False)
                                 .Ref = nhref
@@ -1457,7 +1457,7 @@ Partial Public Class Shelly
                                 .PluginDevice = 1
                                 .Topic = sTopicLight1.Replace("status", "set")
                                 .Template = "$$VALUE:"
-                                .StatusType = 11
+                                .StatusType = StatusTypes.Slider
                                 nhref = hsCommon.UseNextVirtualDevice(sParentWhite & "-" & i.ToString & "-" & sNode, sTopicColor, sNode, nParent, False)
                                 .Ref = nhref
                                 MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1492,7 +1492,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicSet.Replace("/set", "/na")
                             .Template = ""
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1532,7 +1532,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = ""
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             For i = 0 To sPairs.Length - 1
                                 .AddVGPNew(sPairs(i), "", "")
                             Next
@@ -1560,7 +1560,7 @@ Partial Public Class Shelly
                             .Payload = "0"
                             .PluginDevice = 1
                             .Topic = ""
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-Event Count", .Source, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -1585,7 +1585,7 @@ Partial Public Class Shelly
                             .Payload = "0"
                             .PluginDevice = 1
                             .Topic = ""
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             .AddVGPNew("0", "Short", "")
                             .AddVGPNew("1", "Long", "")
                             Dim sPairs1() As String = {"Short", "Long"}
@@ -1613,7 +1613,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = ""
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             .AddVGPNew("0", "off", "")
                             .AddVGPNew("1", "on", "")
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, sTopic, sNode, nParent, False)
@@ -1677,7 +1677,7 @@ Partial Public Class Shelly
                                 Dim sPairs() As String = {}
                                 If i = 0 Then
                                     .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     OffOnVGP01(obj)
                                     .Template = "$$LABEL:"
                                     sPairs = {"off", "on"}
@@ -1685,13 +1685,13 @@ Partial Public Class Shelly
 
                                 ElseIf i = 1 Then
                                     .Misc = CInt(DEFAULTMISC Or 256 Or 8192)
-                                    .StatusType = 11
+                                    .StatusType = StatusTypes.Slider
                                     .Topic = sTopicCommand
                                 ElseIf i = 2 Then
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     .Topic = sTopicLight & "/na"
                                 ElseIf i = 3 Then
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("color", "", "")
                                     .AddVGPNew("white", "", "")
                                     sPairs = {"color", "white"}
@@ -1702,7 +1702,7 @@ Partial Public Class Shelly
                                     ' {"timer_duration":30}.
                                     .Template = "{""has_timer"":$$LABEL:}"
                                     .Topic = sTopicSet
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("false", "", "")
                                     .AddVGPNew("true", "", "")
                                     sPairs = {"false", "true"}
@@ -1710,9 +1710,9 @@ Partial Public Class Shelly
                                 ElseIf i = 6 Then
                                     .Template = "{""timer_duration"":$$VALUE:}"
                                     .Topic = sTopicSet
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                 Else
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     .Topic = ""
                                 End If
                                 If bSet Then
@@ -1795,23 +1795,23 @@ Partial Public Class Shelly
                                     ' Uoms, Decimals and iSensorTypes entries must move with
                                     ' it.
                                     If i = 10 Or i = 12 Or i < 4 Then
-                                        .StatusType = 2
+                                        .StatusType = StatusTypes.Number
                                         sPairs = {}
 
                                     ElseIf i = 9 OrElse i = 11 Then
                                         'input event
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         sPairs = {"none", "S", "L", "SS", "SSS", "SL", "LS"}
                                         For j = 0 To sPairs.Length - 1
                                             .AddVGPNew(sPairs(j), "", "")
                                         Next
                                     ElseIf i = 8 Then
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         .AddVGPNew("0", "Short", "")
                                         .AddVGPNew("1", "Long", "")
                                         sPairs = {"Short", "Long"}
                                     ElseIf i = 7 Then
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         .AddVGPNew("0", "off", "")
                                         .AddVGPNew("1", "on", "")
                                         sPairs = {"off", "on"}
@@ -1819,7 +1819,7 @@ Partial Public Class Shelly
                                         .AddVGPNew("0", "false", "")
                                         .AddVGPNew("1", "true", "")
                                         sPairs = {"false", "true"}
-                                        .StatusType = 4
+                                        .StatusType = StatusTypes.List
                                     End If
                                     'strip all the prefixes for power commands
 
@@ -1880,20 +1880,20 @@ Partial Public Class Shelly
                                 ' Alarm and mute map false and true to their own labels and
                                 ' cap VgpMax at 2. Battery and rssi are numeric.
                                 If i = 0 Then
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("false", "", "")
                                     .AddVGPNew("true", "Smoke", "Smoke")
                                     .VgpMax = 2
                                     sPairs = {"Clear", "Smoke"}
                                 ElseIf i = 1 Then
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("false", "Sound-Enabled", "Sound-Enabled")
                                     .AddVGPNew("true", "Mute", "Mute")
                                     .VgpMax = 2
                                     sPairs = {"Sound-Enabled", "Mute"}
                                 Else
 
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 End If
                                 nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, .Source, sNode, nParent, False)
@@ -1944,12 +1944,12 @@ Partial Public Class Shelly
                                 If bSet Then .Payload = sValue
                                 .PluginDevice = 1
                                 If i = 1 Then
-                                    .StatusType = 4
+                                    .StatusType = StatusTypes.List
                                     .AddVGPNew("false", "", "")
                                     .AddVGPNew("true", "", "")
                                     sPairs = {"false", "true"}
                                 Else
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 End If
                                 nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, .Source, sNode, nParent, False)
@@ -2000,7 +2000,7 @@ Partial Public Class Shelly
                                     bSet = sTopic = .Source 'flag to setdevicevaluestring
                                     If bSet Then .Payload = sValue
                                     .PluginDevice = 1
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & j.ToString & "-" & sNode, .Source, sNode, nParent, False)
                                     .Ref = nhref
                                     MQTTReceiveDictionaryAdd(.Source, obj)
@@ -2042,7 +2042,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicTemp
                             .Template = "$$LABEL:"
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             .AddVGPNew("off", "", "")
                             .AddVGPNew("on", "", "")
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, .Source, sNode, nParent, False)
@@ -2078,7 +2078,7 @@ Partial Public Class Shelly
                                     bSet = sTopic = .Source 'flag to setdevicevaluestring
                                     If bSet Then .Payload = sValue
                                     .PluginDevice = 1
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & j.ToString & "-" & sNode, .Source, sNode, nParent, False)
                                     .Ref = nhref
                                     MQTTReceiveDictionaryAdd(.Source, obj)
@@ -2118,7 +2118,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = sTopicTemp
                             .Template = "$$LABEL:"
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             .AddVGPNew("off", "", "")
                             .AddVGPNew("on", "", "")
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, .Source, sNode, nParent, False)
@@ -2169,30 +2169,30 @@ Partial Public Class Shelly
                                 End If
                                 Dim sPairs() As String
                                 If i = 0 Then
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     sPairs = {"unknown", "warmup", "normal", "fault"}
 
                                     For k = 0 To sPairs.Length - 1
                                         .AddVGPNew(sPairs(k), "", "")
                                     Next
                                 ElseIf i = 1 Then
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
 
                                     sPairs = {"unknown", "none", "mild", "heavy", "test"}
                                     For k = 0 To sPairs.Length - 1
                                         .AddVGPNew(sPairs(k), "", "")
                                     Next
                                 ElseIf i = 2 Then
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     sPairs = {"not_completed", "completed", "running", "pending"}
                                     For k = 0 To sPairs.Length - 1
                                         .AddVGPNew(sPairs(k), "", "")
                                     Next
                                 ElseIf i = 3 Then
                                     sPairs = {}
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                 Else
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     sPairs = {"selftest", "mute", "unmute"}
                                     For k = 0 To sPairs.Length - 1
                                         .AddVGPNew(sPairs(k), "", "")
@@ -2246,7 +2246,7 @@ Partial Public Class Shelly
                                 If bSet Then .Payload = sValue
                                 .PluginDevice = 1
                                 .Topic = ""
-                                .StatusType = 1
+                                .StatusType = StatusTypes.Button
                                 .AddVGPNew("0", "", "")
                                 .AddVGPNew("1", "", "")
                                 nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode & "-State", .Source, sNode, nParent, False)
@@ -2283,7 +2283,7 @@ Partial Public Class Shelly
                                 .PluginDevice = 1
                                 .Topic = ""
                                 .Template = ""
-                                .StatusType = 1
+                                .StatusType = StatusTypes.Button
 
                                 For j = 0 To sPairs.Length - 1
                                     .AddVGPNew(sPairs(j), "", "")
@@ -2318,7 +2318,7 @@ Partial Public Class Shelly
                                 bSet = sTopic = .Source 'flag to setdevicevaluestring
                                 .PluginDevice = 1
                                 .Topic = ""
-                                .StatusType = 2
+                                .StatusType = StatusTypes.Number
 
                                 nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode & "-" & "Event Count", .Source, sNode, nParent, False)
                                 .Ref = nhref
@@ -2364,7 +2364,7 @@ Partial Public Class Shelly
                             .PluginDevice = 1
                             .Topic = ""
                             .Template = ""
-                            .StatusType = 1
+                            .StatusType = StatusTypes.Button
                             For i = 0 To sPairs.Length - 1
                                 .AddVGPNew(sPairs(i), "", "")
                             Next
@@ -2393,7 +2393,7 @@ Partial Public Class Shelly
                             If bSet Then .Payload = sValue
                             .PluginDevice = 1
                             .Topic = ""
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-Event Count", .Source, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -2428,7 +2428,7 @@ Partial Public Class Shelly
                             If bSet Then .Payload = sValue
                             .PluginDevice = 1
                             .Topic = ""
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & "Battery", .Source, sNode, nParent, False)
                             .Ref = nhref
                             MQTTReceiveDictionaryAdd(.Source, obj)
@@ -2473,12 +2473,12 @@ Partial Public Class Shelly
                                 If bSet Then .Payload = sValue
                                 .PluginDevice = 1
                                 If sNode = "flood" Then
-                                    .StatusType = 4
+                                    .StatusType = StatusTypes.List
                                     .AddVGPNew("false", "", "")
                                     .AddVGPNew("true", "", "")
                                     sPairs = {"false", "true"}
                                 Else
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 End If
                                 nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, .Source, sNode, nParent, False)
@@ -2536,23 +2536,23 @@ Partial Public Class Shelly
                                 .Topic = ""
                                 Dim sPairs() As String
                                 If i = 0 Then
-                                    .StatusType = 4
+                                    .StatusType = StatusTypes.List
                                     .AddVGPNew("close", "closed", "")
                                     .AddVGPNew("open", "opened", "")
                                     sPairs = {"closed", "opened"}
                                 ElseIf i = 2 Then
-                                    .StatusType = 4
+                                    .StatusType = StatusTypes.List
                                     .AddVGPNew("0", "normal", "")
                                     .AddVGPNew("1", "vibration", "")
                                     sPairs = {"normal", "vibration"}
                                 ElseIf i = 6 Then
-                                    .StatusType = 4
+                                    .StatusType = StatusTypes.List
                                     .AddVGPNew("dark", "0", "")
                                     .AddVGPNew("twilight", "1", "")
                                     .AddVGPNew("bright", "2", "")
                                     sPairs = {"dark", "twilight", "bright"}
                                 Else
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 End If
                                 .Misc = CInt(DEFAULTMISC Or 256)
@@ -2609,23 +2609,23 @@ Partial Public Class Shelly
                                 .Topic = ""
                                 Dim sPairs() As String
                                 If i = 0 Then
-                                    .StatusType = 4
+                                    .StatusType = StatusTypes.List
                                     .AddVGPNew("false", "", "")
                                     .AddVGPNew("true", "", "")
                                     sPairs = {"false", "true"}
                                 ElseIf i = 2 Then
-                                    .StatusType = 4
+                                    .StatusType = StatusTypes.List
                                     .AddVGPNew("dark", "0", "")
                                     .AddVGPNew("twilight", "1", "")
                                     .AddVGPNew("bright", "2", "")
                                     sPairs = {"dark", "twilight", "bright"}
                                 ElseIf i = 4 Then
-                                    .StatusType = 4
+                                    .StatusType = StatusTypes.List
                                     .AddVGPNew("0", "normal", "")
                                     .AddVGPNew("1", "vibration", "")
                                     sPairs = {"normal", "vibration"}
                                 Else
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
 
                                 End If
@@ -2679,12 +2679,12 @@ Partial Public Class Shelly
                                 .PluginDevice = 1
                                 Dim sPairs() As String
                                 If sNode = "motion" OrElse sNode = "charger" Then
-                                    .StatusType = 4
+                                    .StatusType = StatusTypes.List
                                     .AddVGPNew("false", "", "")
                                     .AddVGPNew("true", "", "")
                                     sPairs = {"false", "true"}
                                 Else
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 End If
                                 nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, .Source, sNode, nParent, False)
@@ -2768,7 +2768,7 @@ Partial Public Class Shelly
                                     .PluginDevice = 1
                                     .Topic = ""
                                     .Template = ""
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
 
                                     Dim sPairs1() As String = {}
 
@@ -2903,7 +2903,7 @@ Partial Public Class Shelly
                                     .PluginDevice = 1
 
                                     If i = 0 Then 'input
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         If iUseCase = 2 Then
 
                                             ' These writes change the local arrays, so later
@@ -2935,7 +2935,7 @@ Partial Public Class Shelly
                                             sPairs = {"false", "true"}
                                         End If
                                     ElseIf i = 1 Then 'relay
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         Dim sTopic1 As String = sSubtopic & "/rpc"
                                         AddToMQTTSendTopicList(sTopic1)
 
@@ -2950,7 +2950,7 @@ Partial Public Class Shelly
                                             ' "method":"Cover.GoToPosition" with
                                             ' "params":{"id":1,"pos":40}.
                                             .Template = "{""id"":1,""src"":""" & PLUGIN_NAME & """,""method"":""Cover.GoToPosition"",""params"":{""id"":" & k.ToString & ",""pos"":$$VALUE:}}"
-                                            .StatusType = 11
+                                            .StatusType = StatusTypes.Slider
                                         Else
                                             .Template = "{""id"":1,""src"":""" & PLUGIN_NAME & """,""method"":""Switch.Set"",""params"":{""id"":" & k.ToString & ",""on"":$$VSP:}}"
                                             .AddVGPNew("false", "Off", "Off")
@@ -2961,7 +2961,7 @@ Partial Public Class Shelly
                                         ' Errors map an empty value and the overpower and
                                         ' overvoltage texts. It is the only metering-side node
                                         ' kept when bInput is false.
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         .AddVGPNew("", "", "")
                                         .AddVGPNew("overpower", "", "")
                                         .AddVGPNew("overvoltage", "", "")
@@ -2969,7 +2969,7 @@ Partial Public Class Shelly
                                         sPairs = {"", "overpower", "overvoltage"}
                                     Else
 
-                                        .StatusType = 2
+                                        .StatusType = StatusTypes.Number
                                         sPairs = {}
 
                                     End If
@@ -2983,7 +2983,7 @@ Partial Public Class Shelly
                                         .Ref = nhref
                                         MQTTReceiveDictionaryAdd(.Source, obj)
                                         AddToMQTTRefDictionary(nhref, .Source)
-                                        If .StatusType = 11 Then
+                                        If .StatusType = StatusTypes.Slider Then
                                             ' Slider features are set up through SliderType
                                             ' instead of UpdateDeviceProperties, so their Misc
                                             ' has to be pushed to the feature separately.
@@ -3058,37 +3058,37 @@ Partial Public Class Shelly
                                     AddToMQTTSendTopicList(sTopicTemp)
                                     .Topic = sTopicTemp
                                     .Template = "$$LABEL:"
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("off", "", "")
                                     .AddVGPNew("on", "", "")
                                     sPairs = {"off", "on", "overpower"}
                                 ElseIf i = 1 Then
                                     .Template = ""
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("0", "", "")
                                     .AddVGPNew("1", "", "")
                                     sPairs = {"off", "on"}
                                 ElseIf i = 2 Then
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("0", "Short", "")
                                     .AddVGPNew("1", "Long", "")
                                     sPairs = {"Short", "Long"}
                                 ElseIf i = 3 Then
 
                                     sPairs = {"none", "S", "L", "SS", "SSS", "SL", "LS"}
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     For j = 0 To sPairs.Length - 1
                                         .AddVGPNew(sPairs(j), "", "")
                                     Next
                                 ElseIf i = 9 Then
                                     .Template = ""
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("0", "false", "")
                                     .AddVGPNew("1", "true", "")
                                     sPairs = {"false", "true"}
                                 Else
 
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 End If
 
@@ -3163,37 +3163,37 @@ Partial Public Class Shelly
                                 ' and iDecimals must move with it.
                                 If i < 2 Then
                                     .Template = ""
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("0", "", "")
                                     .AddVGPNew("1", "", "")
                                     sPairs = {"off", "on"}
                                 ElseIf i = 2 Then
 
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 ElseIf i = 3 Then
                                     .Topic = ""
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("0", "false", "")
                                     .AddVGPNew("1", "true", "")
                                     sPairs = {"false", "true"}
                                 ElseIf i < 6 Then
                                     .Topic = ""
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("0", "Short", "")
                                     .AddVGPNew("1", "Long", "")
                                     sPairs = {"Short", "Long"}
                                 ElseIf i = 6 OrElse i = 8 Then 'input even type device
                                     sPairs = {"none", "S", "L", "SS", "SSS", "SL", "LS"}
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     For j = 0 To sPairs.Length - 1
                                         .AddVGPNew(sPairs(j), "", "")
                                     Next
                                 ElseIf i = 7 OrElse i = 9 Then
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 ElseIf i < 12 Then 'relay  or overpower
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
 
                                     AddToMQTTSendTopicList(sTopic1)
                                     .Topic = sTopic1
@@ -3202,12 +3202,12 @@ Partial Public Class Shelly
                                     .AddVGPNew("on", "", "")
                                     sPairs = {"off", "on", "overpower"}
                                 ElseIf i < 16 Then
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 ElseIf i = 16 Then 'preset and topic needs appendix to set the position
                                     .Topic = sTopic1
                                     .Template = "$$LABEL:"
-                                    .StatusType = 1
+                                    .StatusType = StatusTypes.Button
                                     .AddVGPNew("close", "closed", "")
                                     .AddVGPNew("open", "opened", "")
                                     .AddVGPNew("stop", "stopped", "")
@@ -3215,10 +3215,10 @@ Partial Public Class Shelly
                                     sPairs = {"closed", "opened", "stopped"}
                                 ElseIf i = 17 Then
                                     .Topic = sTopic1
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 Else
-                                    .StatusType = 2
+                                    .StatusType = StatusTypes.Number
                                     sPairs = {}
                                 End If
 
@@ -3281,12 +3281,12 @@ Partial Public Class Shelly
                                         AddToMQTTSendTopicList(sTopic1)
                                         .Topic = sTopic1
                                         .Template = "$$LABEL:"
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         .AddVGPNew("off", "", "")
                                         .AddVGPNew("on", "", "")
                                         sPairs = {"off", "on", "overpower"}
                                     Else
-                                        .StatusType = 2
+                                        .StatusType = StatusTypes.Number
                                         sPairs = {}
                                     End If
 
@@ -3350,7 +3350,7 @@ Partial Public Class Shelly
                                 bSet = sTopic = .Source 'flag to setdevicevaluestring
                                 If bSet Then .Payload = sValue
                                 .PluginDevice = 1
-                                .StatusType = 2
+                                .StatusType = StatusTypes.Number
                                 nhref = hsCommon.UseNextVirtualDevice(sParent & "-" & sNode, .Source, sNode, nParent, False)
                                 .Ref = nhref
                                 MQTTReceiveDictionaryAdd(.Source, obj)
@@ -3630,13 +3630,13 @@ Partial Public Class Shelly
                                     .Payload = sValue
                                     .PluginDevice = 1
                                     If iHSTypes(i) = 5 Then
-                                        .StatusType = 1
+                                        .StatusType = StatusTypes.Button
                                         .AddVGPNew("false", "off", "")
                                         .AddVGPNew("true", "on", "")
                                         sPairs(0) = "off"
                                         sPairs(1) = "on"
                                     Else
-                                        .StatusType = 2
+                                        .StatusType = StatusTypes.Number
                                         sPairs(0) = ""
                                         sPairs(1) = ""
                                     End If
