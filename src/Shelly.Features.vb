@@ -98,7 +98,7 @@ Partial Public Class Shelly
 
                 SaveReceive(oMQTT)
                 UpdateDeviceProperties(oMQTT, False)
-                ShellyModule.AddGraphic(iRef, 6, {})
+                ShellyModule.AddGraphic(iRef, ENERGYICON, {})
 
                 ' Graphics are read, cleared and re-added so each shows two decimals plus the
                 ' suffix from additional data slot 0, which is set to " V" below.
