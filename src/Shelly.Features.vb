@@ -87,7 +87,7 @@ Partial Public Class Shelly
                 .PluginDevice = 1
                 .Topic = ""
                 .Template = ""
-                .StatusType = 2
+                .StatusType = StatusTypes.Number
 
                 Dim iRef As Integer = UseNextVirtualDevice(sRoomName & "-" & sEndNode, sTopic, sEndNode, iParentRef, False)
                 .Ref = iRef
@@ -139,7 +139,7 @@ Partial Public Class Shelly
                 If (MQTTReceiveDictionary.ContainsKey(.Source) = False) Then
                     .Accept = True
                     .Topic = ""
-                    .StatusType = 2
+                    .StatusType = StatusTypes.Number
 
                     ' Only the sensor matching the incoming end node gets the payload and a device
                     ' update; the others are created empty.
@@ -574,7 +574,7 @@ Partial Public Class Shelly
                 .Source = sLWTTopic
                 .Topic = ""
                 .Template = ""
-                .StatusType = 1
+                .StatusType = StatusTypes.Button
                 .AddVGPNew("Offline", "", "")
                 .AddVGPNew("Online", "", "")
                 .Misc = DEFAULTMISC Or 256
