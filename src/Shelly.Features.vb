@@ -94,7 +94,7 @@ Partial Public Class Shelly
 
                 MQTTReceiveDictionaryAdd(.Source, oMQTT)
                 AddToMQTTRefDictionary(iRef, .Source)
-                .Misc = DEFAULTMISC Or 256
+                .Misc = DEFAULTMISC Or EnumMisc.ShowValues
 
                 SaveReceive(oMQTT)
                 UpdateDeviceProperties(oMQTT, False)
@@ -154,7 +154,7 @@ Partial Public Class Shelly
 
                     MQTTReceiveDictionaryAdd(.Source, oMQTT)
                     AddToMQTTRefDictionary(iRef, .Source)
-                    .Misc = DEFAULTMISC Or 256
+                    .Misc = DEFAULTMISC Or EnumMisc.ShowValues
 
                     SaveReceive(oMQTT)
                     UpdateDeviceProperties(oMQTT, False)
@@ -577,7 +577,7 @@ Partial Public Class Shelly
                 .StatusType = StatusTypes.Button
                 .AddVGPNew("Offline", "", "")
                 .AddVGPNew("Online", "", "")
-                .Misc = DEFAULTMISC Or 256
+                .Misc = DEFAULTMISC Or EnumMisc.ShowValues
 
                 ' The name comes from the topic, e.g. "shellies/abc/online" gives
                 ' "shellies/abc-Online".
