@@ -234,7 +234,7 @@ Public Class EcoNet
                     ' already exist. The other branches run only once, for devices not yet
                     ' accepted or rejected.
                     If sKey.EndsWith("SETPOINT:value") Then
-                        oMQTT.StatusType = 4
+                        oMQTT.StatusType = StatusTypes.List
                         Dim bUpdate As Boolean = Not oMQTT.Accept AndAlso Not oMQTT.Reject
                         Dim bConstraint As Boolean = False
                         ' Range used when the payload has no constraints. Values are
@@ -304,7 +304,7 @@ Public Class EcoNet
                                 .ClearVGP()
                                 .AddVGPNew("null", "null", "null")
                                 .AddVGPNew("resume", "Resume", "Resume")
-                                .StatusType = 1
+                                .StatusType = StatusTypes.Button
                                 .Topic = sTopic
                                 .Template = "{""@SCHEDULERESUME"":""resume"",""device_name"":""" & sDeviceName & """,""serial_number"":""" & sSerial & """}"
                             End With
@@ -336,19 +336,19 @@ Public Class EcoNet
                     ElseIf Not oMQTT.Accept AndAlso Not oMQTT.Reject Then
                         If sKey.EndsWith("AWAY") Then
                             oMQTT.ClearVGP()
-                            oMQTT.StatusType = 1
+                            oMQTT.StatusType = StatusTypes.Button
                             oMQTT.AddVGPNew("false", "Home", "Home")
                             oMQTT.AddVGPNew("true", "Away", "Away")
                             AssociateNewTopic(oMQTT, {"armed-away.png", "away.png"}, {"Home", "Away"})
                         ElseIf sKey.EndsWith("VACATION") Then
                             oMQTT.ClearVGP()
-                            oMQTT.StatusType = 1
+                            oMQTT.StatusType = StatusTypes.Button
                             oMQTT.AddVGPNew("false", "At Home", "At Home")
                             oMQTT.AddVGPNew("true", "Vacation", "Vacation")
                             AssociateNewTopic(oMQTT, {"white-warm.png", "vacation.png"}, {"Normal", "Vacation"})
                         ElseIf sKey.EndsWith("ACTIVE") Then
                             oMQTT.ClearVGP()
-                            oMQTT.StatusType = 1
+                            oMQTT.StatusType = StatusTypes.Button
                             oMQTT.AddVGPNew("false", "Inactive", "Inactive")
                             oMQTT.AddVGPNew("true", "Active", "Active")
                             ' Only the last ACTIVE key seen is kept. Replace swaps every
@@ -395,12 +395,12 @@ Public Class EcoNet
                                         Exit For
                                     End If
                                 Next
-                                .StatusType = 1
+                                .StatusType = StatusTypes.Button
                                 AssociateNewTopic(oMQTT, sImage, sStatus)
                             End With
                         ElseIf sKey.EndsWith("CONNECTED") Then
                             oMQTT.ClearVGP()
-                            oMQTT.StatusType = 1
+                            oMQTT.StatusType = StatusTypes.Button
                             oMQTT.AddVGPNew("false", "Disconnected", "Disconnected")
                             oMQTT.AddVGPNew("true", "Connected", "Connected")
                             AssociateNewTopic(oMQTT, {"valveclosed.png", "valveopen.png"}, {"Disconnected", "Connected"})
@@ -409,7 +409,7 @@ Public Class EcoNet
                                 .ClearVGP()
                                 .AddVGPNew("0", "Disabled", "Disabled")
                                 .AddVGPNew("1", "Enabled", "Enabled")
-                                .StatusType = 1
+                                .StatusType = StatusTypes.Button
                                 .Topic = sTopic
                                 .Template = "{""@ENABLED"":$$VALUE:,""device_name"":""" & sDeviceName & """,""serial_number"":""" & sSerial & """}"
                             End With
@@ -417,7 +417,7 @@ Public Class EcoNet
                             AssociateNewTopic(oMQTT, {"white-cool.png", "blue.png"}, {"Disabled", "Enabled"})
                         ElseIf sKey.EndsWith("RESUME") Then
                             With oMQTT
-                                .StatusType = 1
+                                .StatusType = StatusTypes.Button
                                 .AddVGPNew("false", "null", "null")
                                 .AddVGPNew("true", "Resume", "Resume")
                                 .Template = "{""@RESUME"":true,""device_name"":""" & sDeviceName & """,""serial_number"":""" & sSerial & """}"
@@ -435,7 +435,7 @@ Public Class EcoNet
                                 .ClearVGP()
                                 .AddVGPNew("null", "Idle", "Idle")
                                 .AddVGPNew("Running", "Running", "Running")
-                                .StatusType = 1
+                                .StatusType = StatusTypes.Button
                             End With
                             AssociateNewTopic(oMQTT, {"pause.png", "play.png"}, {"Idle", "Running"})
                         ElseIf sKey.EndsWith("MODE:value") Then
@@ -466,19 +466,19 @@ Public Class EcoNet
                                         Exit For
                                     End If
                                 Next
-                                .StatusType = 1
+                                .StatusType = StatusTypes.Button
                                 .Topic = sTopic
                                 .Template = "{""@MODE"":$$VALUE:,""device_name"":""" & sDeviceName & """,""serial_number"":""" & sSerial & """}"
                                 AssociateNewTopic(oMQTT, sImage, sStatus)
                             End With
                         ElseIf sKey.EndsWith("SCHEDULE") Then
                             oMQTT.ClearVGP()
-                            oMQTT.StatusType = 1
+                            oMQTT.StatusType = StatusTypes.Button
                             oMQTT.AddVGPNew("false", "No Schedule", "No Schedule")
                             oMQTT.AddVGPNew("true", "Schedule", "Schedule")
                             AssociateNewTopic(oMQTT, {"partitionnotready.png", "partitiondisarmed.png"}, {"Inactive", "Active"})
                         ElseIf sKey.EndsWith("SCHEDULESTATUS") Then
-                            oMQTT.StatusType = 3
+                            oMQTT.StatusType = StatusTypes.Text
                             ' A single icon makes AssociateNewTopic use one graphic that spans
                             ' every value.
                             AssociateNewTopic(oMQTT, {"timers.png"}, {""})
@@ -487,7 +487,7 @@ Public Class EcoNet
                                 .ClearVGP()
                                 .AddVGPNew("Disabled", "Disabled", "Disabled")
                                 .AddVGPNew("Enabled", "Enabled", "Enabled")
-                                .StatusType = 1
+                                .StatusType = StatusTypes.Button
                             End With
 
                             AssociateNewTopic(oMQTT, {"white-cool.png", "blue.png"}, {"Disabled", "Enabled"})
@@ -513,7 +513,7 @@ Public Class EcoNet
                 MQTTReceiveDictionaryAdd(sRef, oMQTT)
                 SaveReceive(oMQTT)
             End If
-            oMQTT.StatusType = 2
+            oMQTT.StatusType = StatusTypes.Number
             AssociateNewTopic(oMQTT, {"record.png"}, {""})
         End If
     End Sub
