@@ -210,12 +210,12 @@ Public Class HSPI
                         For Each sOneSource As String In sSource
                             Dim oOneMQTT As New MqttReport
                             If MQTTReceiveDictionary.TryGetValue(sOneSource, oOneMQTT) = True Then
-                                If oOneMQTT.StatusType = 1 OrElse oOneMQTT.StatusType = 14 Then
+                                If oOneMQTT.StatusType = StatusTypes.Button OrElse oOneMQTT.StatusType = StatusTypes.Toggle Then
 
                                     ReDim Preserve sOnSource(iOnSource)
                                     sOnSource(iOnSource) = oOneMQTT.Source
                                     iOnSource += 1
-                                ElseIf oOneMQTT.StatusType = 11 Then
+                                ElseIf oOneMQTT.StatusType = StatusTypes.Slider Then
                                     sOffSource = oOneMQTT.Source
                                 End If
                             End If
@@ -474,7 +474,7 @@ Public Class HSPI
                                         Dim sStatusValue As String
                                         ' StatusType 3 sends the control string; the other types
                                         ' send the numeric value as text.
-                                        If oMQTT2.StatusType = 3 Then
+                                        If oMQTT2.StatusType = StatusTypes.Text Then
                                             sStatusValue = sVal
                                         Else
                                             sStatusValue = dVal.ToString
@@ -527,7 +527,7 @@ Public Class HSPI
                         ' "$$LABEL:" sends the control label. Otherwise the VGP entry with this
                         ' value supplies its status text, control text or key, depending on which
                         ' token the template holds.
-                        If oMQTT2.StatusType = 1 OrElse oMQTT2.StatusType = 14 OrElse oMQTT2.StatusType = 4 Then 'command topic
+                        If oMQTT2.StatusType = StatusTypes.Button OrElse oMQTT2.StatusType = StatusTypes.Toggle OrElse oMQTT2.StatusType = StatusTypes.List Then 'command topic
                             Dim bReturn As Boolean = False
 
                             If oMQTT2.Source.StartsWith("wled/") AndAlso oMQTT2.Source.EndsWith("ScrollingText") Then
@@ -562,7 +562,7 @@ Public Class HSPI
 
 
                             End If
-                        ElseIf oMQTT2.StatusType = 13 Then
+                        ElseIf oMQTT2.StatusType = StatusTypes.Ramp Then
                             ' For ramped levels, the rate ref comes from RefList. When that is
                             ' empty it comes from the "pedkey" extra data, which is then cached in
                             ' RefList and marked dirty.
@@ -622,14 +622,14 @@ Public Class HSPI
                                 oRamp.Start(iCurrentLevel, iTargetLevel, iPedValue, -1)
                                 Exit Sub
                             End If
-                        ElseIf oMQTT2.StatusType = 2 OrElse oMQTT2.StatusType = 7 OrElse oMQTT2.StatusType = 11 Then 'status topic
+                        ElseIf oMQTT2.StatusType = StatusTypes.Number OrElse oMQTT2.StatusType = StatusTypes.NumberChange OrElse oMQTT2.StatusType = StatusTypes.Slider Then 'status topic
                             ' Status topics send the number; a template containing "brightness"
                             ' also schedules a resend.
                             sString = dVal.ToString
                             If InStr(oMQTT2.Template, """brightness""", CompareMethod.Text) > 0 Then
                                 bResend = True
                             End If
-                        ElseIf oMQTT2.StatusType = 3 Then
+                        ElseIf oMQTT2.StatusType = StatusTypes.Text Then
                             sString = sVal
                             If oMQTT2.Source.Length > "Serial/".Length AndAlso oMQTT2.Source.StartsWith("Serial/") = True Then
                                 ' On Serial sources, a specified ControlUse with the
@@ -646,20 +646,20 @@ Public Class HSPI
 
                             End If
 
-                        ElseIf oMQTT2.StatusType = 12 Then  'RGB
+                        ElseIf oMQTT2.StatusType = StatusTypes.RGBW Then  'RGB
                             ' Without a control string, the colour is derived from the numeric
                             ' value.
                             If sVal = "" Then sVal = DecimalToRGB(dVal)
 
                             sString = RgbToRgb(sVal)
-                        ElseIf oMQTT2.StatusType = 6 Then 'RGBDIM
+                        ElseIf oMQTT2.StatusType = StatusTypes.ColorXY Then 'RGBDIM
                             If sVal = "" Then sVal = DecimalToRGB(dVal)
                             ' Any pending resend for this payload is removed first, so only the
                             ' newest colour is queued below.
                             sString = RGB_Dec(sVal)
                             bResend = True
                             If ResendList.ContainsKey(sPayload) Then ResendList.Remove(sPayload)
-                        ElseIf oMQTT2.StatusType = 10 Then 'HSB
+                        ElseIf oMQTT2.StatusType = StatusTypes.ColorHSB Then 'HSB
                             If sVal = "" Then sVal = DecimalToRGB(dVal)
 
                             ' HSB on wled is sent as "#" plus hex, elsewhere as HSB text. Both
@@ -671,9 +671,9 @@ Public Class HSPI
                                 sString = RgbToHsb(sVal)
                                 dVal = -1
                             End If
-                        ElseIf oMQTT2.StatusType = 5 Then 'CIE
+                        ElseIf oMQTT2.StatusType = StatusTypes.ColorPicker Then 'CIE
                             sString = "#" & sVal
-                        ElseIf oMQTT2.StatusType = 8 Then
+                        ElseIf oMQTT2.StatusType = StatusTypes.Sign Then
 
                             sString = CInt(dVal).ToString
                         Else
@@ -745,7 +745,7 @@ Public Class HSPI
                                 Dim sPayload As String = MQTTReceiveRefDictionary(iAssociated)(0)
                                 If MQTTReceiveDictionary.ContainsKey(sPayload) Then
                                     Dim oPayload As MqttReport = MQTTReceiveDictionary(sPayload)
-                                    If oPayload.StatusType = 10 OrElse oPayload.StatusType = 9 Then
+                                    If oPayload.StatusType = StatusTypes.ColorHSB OrElse oPayload.StatusType = StatusTypes.CSV Then
                                         Dim oFeature2 As HsFeature = hs.GetFeatureByRef(iAssociated)
                                         Dim oEV2 As PlugExtraData = oFeature2.PlugExtraData
                                         If Not oEV2 Is Nothing AndAlso oEV2.NamedCount > 0 Then
@@ -757,7 +757,7 @@ Public Class HSPI
                                                     If iItem = bNumber Then
                                                         bFound = True
                                                         oRef = iAssociated
-                                                        bHSBOnly = (iHSB.Length = 3 AndAlso oPayload.StatusType = 10)
+                                                        bHSBOnly = (iHSB.Length = 3 AndAlso oPayload.StatusType = StatusTypes.ColorHSB)
                                                         Exit For
                                                     End If
                                                 Next
@@ -786,7 +786,7 @@ Public Class HSPI
                         End If
                         ' Whatever was found above, the group's own StatusType decides HSB
                         ' handling here.
-                        bHSBOnly = (oMQTT2.StatusType = 10)
+                        bHSBOnly = (oMQTT2.StatusType = StatusTypes.ColorHSB)
                         If oRef <> -1 Then
                             Dim sRefs() As String = sRefList.Split(",")
                             ' The HSB text lists every member in RefList order: this ref with the
