@@ -645,7 +645,7 @@ Friend Class Hubspace
                     sSource = sTopic & ":" & sItem
                     ' The feature's command topic is Hubspace/<value index>/<key>.
                     sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                    .StatusType = 1 'pair
+                    .StatusType = StatusTypes.Button 'pair
                     .Source = sSource
                     .Topic = sTargetTopic
                     .VgpMax = nList.Count
@@ -741,7 +741,7 @@ Friend Class Hubspace
                             Next
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             .Source = sSource
                             .Topic = sTargetTopic
                             .Accept = True
@@ -810,7 +810,7 @@ Friend Class Hubspace
 
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             .Source = sSource
                             .Topic = sTargetTopic
 
@@ -864,7 +864,7 @@ Friend Class Hubspace
                             Next
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 1 'pair
+                            .StatusType = StatusTypes.Button 'pair
                             .Source = sSource
                             .Topic = sTargetTopic
                             .VgpMax = nList.Count
@@ -932,7 +932,7 @@ Friend Class Hubspace
 
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             .Source = sSource
                             .Topic = sTargetTopic
                             .Accept = True
@@ -994,7 +994,7 @@ Friend Class Hubspace
 
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             .Source = sSource
                             .Topic = sTargetTopic
 
@@ -1057,7 +1057,7 @@ Friend Class Hubspace
 
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             .Source = sSource
                             .Topic = sTargetTopic
 
@@ -1120,7 +1120,7 @@ Friend Class Hubspace
 
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             .Source = sSource
                             .Topic = sTargetTopic
                             .Accept = True
@@ -1182,7 +1182,7 @@ Friend Class Hubspace
 
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             .Source = sSource
                             .Topic = sTargetTopic
                             .Accept = True
@@ -1258,7 +1258,7 @@ Friend Class Hubspace
                             Next
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 1 'pair
+                            .StatusType = StatusTypes.Button 'pair
                             .Source = sSource
                             .Topic = sTargetTopic
                             .VgpMax = nList.Count
@@ -1337,7 +1337,7 @@ Friend Class Hubspace
                             Next
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 1 'pair
+                            .StatusType = StatusTypes.Button 'pair
                             .Source = sSource
                             .Topic = sTargetTopic
                             .VgpMax = nList.Count
@@ -1405,7 +1405,7 @@ Friend Class Hubspace
 
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             .Source = sSource
                             .Topic = sTargetTopic
 
@@ -1467,7 +1467,7 @@ Friend Class Hubspace
                             Next
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             .Source = sSource
                             .Topic = sTargetTopic
                             .Accept = True
@@ -1537,7 +1537,7 @@ Friend Class Hubspace
                             Next
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 1 'pair
+                            .StatusType = StatusTypes.Button 'pair
                             .Source = sSource
                             .Topic = sTargetTopic
                             .VgpMax = nList.Count
@@ -1611,7 +1611,7 @@ Friend Class Hubspace
                             sSource = sTopic & ":" & sItem
                             ' The topic ends in /1 written out, which equals sKey in this case.
                             sTargetTopic = "Hubspace/" & sItem & "/1"
-                            .StatusType = 1 'pair
+                            .StatusType = StatusTypes.Button 'pair
                             .Source = sSource
                             .Topic = sTargetTopic
                             .VgpMax = nList.Count
@@ -1668,7 +1668,7 @@ Friend Class Hubspace
                             Next
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 1 'pair
+                            .StatusType = StatusTypes.Button 'pair
                             .Source = sSource
                             .Topic = sTargetTopic
                             .VgpMax = nList.Count
@@ -1715,7 +1715,7 @@ Friend Class Hubspace
                         Case "2" 'Power level-dimmer
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/2"
-                            .StatusType = 11
+                            .StatusType = StatusTypes.Slider
                             .Source = sSource
                             .Topic = sTargetTopic
 
@@ -1750,7 +1750,7 @@ Friend Class Hubspace
                         Case "4" 'OnOff
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 5 'OnOff
+                            .StatusType = StatusTypes.ColorPicker 'OnOff
                             .Source = sSource
                             .Topic = sTargetTopic
 
@@ -1816,7 +1816,7 @@ Friend Class Hubspace
                             Next
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 1 'pair
+                            .StatusType = StatusTypes.Button 'pair
                             .Source = sSource
                             .Topic = sTargetTopic
                             .VgpMax = nList.Count
@@ -1897,7 +1897,7 @@ Friend Class Hubspace
 
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 4 'number
+                            .StatusType = StatusTypes.List 'number
                             .Source = sSource
                             .Topic = sTargetTopic
                             .VgpMax = nList.Count
@@ -1969,7 +1969,7 @@ Friend Class Hubspace
                             Next
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 4 'number
+                            .StatusType = StatusTypes.List 'number
                             .Source = sSource
                             .Topic = sTargetTopic
                             .VgpMax = nList.Count
@@ -2042,7 +2042,7 @@ Friend Class Hubspace
                             Next
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 4 'number
+                            .StatusType = StatusTypes.List 'number
                             .Source = sSource
                             .Topic = sTargetTopic
                             .VgpMax = nList.Count
@@ -2134,7 +2134,7 @@ Friend Class Hubspace
                             Next
                             sSource = sTopic & ":" & sItem
                             sTargetTopic = "Hubspace/" & sItem & "/" & sKey
-                            .StatusType = 4 'number
+                            .StatusType = StatusTypes.List 'number
                             .Source = sSource
                             .Topic = sTargetTopic
                             .VgpMax = nList.Count
