@@ -166,7 +166,7 @@ Partial Module MqttAppModule
                             ' If another topic on the same ref is already of type 1 or 14, the
                             ' feature gets SliderButtonType controls instead and the slider below
                             ' is skipped.
-                            If _mqttReport.StatusType = 1 OrElse _mqttReport.StatusType = 14 Then
+                            If _mqttReport.StatusType = StatusTypes.Button OrElse _mqttReport.StatusType = StatusTypes.Toggle Then
                                 SliderButtonType(iRef)
                                 Exit Sub
                             End If
@@ -239,7 +239,7 @@ Partial Module MqttAppModule
             End Select
 
             ' Text values from types 0 and 3 are cleared before the type changes.
-            If (oReport.StatusType = 3 OrElse oReport.StatusType = 0) Then
+            If (oReport.StatusType = StatusTypes.Text OrElse oReport.StatusType = StatusTypes.StatusOnly) Then
                 If iRef <> -1 Then
                     hs.UpdateFeatureValueStringByRef(iRef, "")
                 End If
@@ -248,8 +248,8 @@ Partial Module MqttAppModule
 
             Dim iParentRef As Integer = hsCommon.GetDeviceRefWithFeature(iRef)
 
-            If iCommandType = 13 AndAlso oReport.StatusType <> 13 Then
-                If oReport.StatusType = 9 OrElse oReport.StatusType = 10 Then DeleteCSVDevices(oReport)
+            If iCommandType = 13 AndAlso oReport.StatusType <> StatusTypes.Ramp Then
+                If oReport.StatusType = StatusTypes.CSV OrElse oReport.StatusType = StatusTypes.ColorHSB Then DeleteCSVDevices(oReport)
                 oReport.StatusType = iCommandType
                 'Add virtual device for transrate 
                 Dim sNewSource As String
@@ -268,11 +268,11 @@ Partial Module MqttAppModule
                 hs.UpdateFeatureValueByRef(iNewRef, 0)
                 oReport.RefList = iNewRef.ToString
                 hsCommon.UpdateDeviceProperties(oReport, False)
-            ElseIf iCommandType <> 13 AndAlso oReport.StatusType = 13 Then
+            ElseIf iCommandType <> 13 AndAlso oReport.StatusType = StatusTypes.Ramp Then
                 DeleteCSVDevices(oReport)
             End If
 
-            If oReport.StatusType = 15 AndAlso iCommandType <> 15 Then
+            If oReport.StatusType = StatusTypes.jpgFile AndAlso iCommandType <> 15 Then
                 ' JpgList holds the sources of type 15 topics. The Contains checks keep each
                 ' source listed once.
                 If JpgList.Contains(oReport.Source) = True Then JpgList.Remove(oReport.Source)
@@ -281,7 +281,7 @@ Partial Module MqttAppModule
             End If
             ' Children are only built when entering 9 or 10 from another type. Switching between 9
             ' and 10 goes to the Else branch and keeps the existing children.
-            If (iCommandType = 9 OrElse iCommandType = 10) AndAlso (oReport.StatusType <> 9 AndAlso oReport.StatusType <> 10) Then
+            If (iCommandType = 9 OrElse iCommandType = 10) AndAlso (oReport.StatusType <> StatusTypes.CSV AndAlso oReport.StatusType <> StatusTypes.ColorHSB) Then
                 ' Brackets and quotes are stripped before splitting, so ["20","50","80"] becomes
                 ' {20, 50, 80}.
                 Dim estring As String() = Split(Replace(Replace(Replace(oReport.Payload, "]", ""), "[", ""), Chr(34), ""), ",")
@@ -345,7 +345,7 @@ Partial Module MqttAppModule
                         With sNewMQTTRef
                             .Init()
                             .Source = sNewIdentity
-                            .StatusType = 2
+                            .StatusType = StatusTypes.Number
                             .Ref = iNewRef
                             .Accept = True
                             .PluginDevice = 1
@@ -377,7 +377,7 @@ Partial Module MqttAppModule
                     Case 9, 10
                     Case Else
                         ' Leaving type 9 or 10 for any other type deletes the children.
-                        If oReport.StatusType = 9 OrElse oReport.StatusType = 10 Then
+                        If oReport.StatusType = StatusTypes.CSV OrElse oReport.StatusType = StatusTypes.ColorHSB Then
                             DeleteCSVDevices(oReport)
                         End If
                 End Select
