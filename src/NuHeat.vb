@@ -541,7 +541,7 @@ Public Class NuHeat
             .Misc = DEFAULTMISC Or 256
             Dim sqlitem As VGPItem
             If iDeviceIndex = SETPOINTTEMP Then
-                .StatusType = 2
+                .StatusType = StatusTypes.Number
                 ' Writable features get a "/set" topic. Temperature and Heating get none and are
                 ' status only.
                 .Topic = pre & "/" & arrNuHeatDevices(iDeviceIndex) & "/set"
@@ -549,13 +549,13 @@ Public Class NuHeat
                 bIsNumber = True
 
             ElseIf iDeviceIndex = VACATIONSETPOINT Then
-                .StatusType = 2
+                .StatusType = StatusTypes.Number
                 .Topic = pre & "/" & arrNuHeatDevices(iDeviceIndex) & "/set"
                 .Misc = 256
                 bIsNumber = True
 
             ElseIf iDeviceIndex = VACATIONDAYS Then
-                .StatusType = 2
+                .StatusType = StatusTypes.Number
                 .Topic = pre & "/" & arrNuHeatDevices(iDeviceIndex) & "/set"
                 .Misc = 256
                 bIsNumber = False
@@ -563,7 +563,7 @@ Public Class NuHeat
                 HSOn = 99999
                 HSOff = 0
             ElseIf iDeviceIndex = SCHEDULEMODE Then
-                .StatusType = 1
+                .StatusType = StatusTypes.Button
                 .Topic = pre & "/" & arrNuHeatDevices(iDeviceIndex) & "/set"
                 sqlitem = New VGPItem
                 sqlitem.HSControl = "Run"
@@ -585,11 +585,11 @@ Public Class NuHeat
                 sqlitem.MQTTKey = "3"
                 report.AddVGP(sqlitem)
             ElseIf iDeviceIndex = TEMPERATURE Then
-                .StatusType = 2
+                .StatusType = StatusTypes.Number
                 .Topic = ""
                 bIsNumber = True
             ElseIf iDeviceIndex = HEATING Then
-                .StatusType = 1
+                .StatusType = StatusTypes.Button
                 .Topic = ""
                 sqlitem = New VGPItem
                 sqlitem.HSControl = "Quiescient"
