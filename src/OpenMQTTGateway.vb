@@ -584,7 +584,7 @@ Public Class OpenMQTTGateway
                 If Not MQTTReceiveDictionary.ContainsKey(.Source) Then
                     .Accept = True
                     .PluginDevice = 1
-                    .StatusType = 2
+                    .StatusType = StatusTypes.Number
                     ' Bit value 256 is added on top of DEFAULTMISC for every feature made
                     ' here.
                     .Misc = DEFAULTMISC Or 256
@@ -594,7 +594,7 @@ Public Class OpenMQTTGateway
                     ' The last entry in the parallel arrays is the two-state feature, which
                     ' gets StatusType 1 and value pairs; the others keep StatusType 2.
                     If i = aVDPairs.Length - 1 Then
-                        .StatusType = 1
+                        .StatusType = StatusTypes.Button
                         .AddVGPNew("false", "close", "closed")
                         .AddVGPNew("true", "open", "opened")
                         aOpenFeatureStatus = New String() {"closed", "opened"}
@@ -660,12 +660,12 @@ Public Class OpenMQTTGateway
                 If Not MQTTReceiveDictionary.ContainsKey(.Source) Then
                     .Accept = True
                     .PluginDevice = 1
-                    .StatusType = 2
+                    .StatusType = StatusTypes.Number
                     .Misc = DEFAULTMISC Or 256
 
                     'Build up the status conditions
                     If i = aVDPairs.Length - 1 Then
-                        .StatusType = 1
+                        .StatusType = StatusTypes.Button
                         .AddVGPNew("0", "off", "off")
                         .AddVGPNew("1", "press", "press")
                     End If
@@ -723,7 +723,7 @@ Public Class OpenMQTTGateway
                 If Not MQTTReceiveDictionary.ContainsKey(.Source) Then
                     .Accept = True
                     .PluginDevice = 1
-                    .StatusType = 2
+                    .StatusType = StatusTypes.Number
                     .Misc = DEFAULTMISC Or 256
 
                     'Build up the status conditions
@@ -731,7 +731,7 @@ Public Class OpenMQTTGateway
                     ' The last feature, mot, gets StatusType 1 and the values "0" and "1", so
                     ' the timer's reset to 0 shows "nomotion".
                     If i = aVDPairs.Length - 1 Then
-                        .StatusType = 1
+                        .StatusType = StatusTypes.Button
                         .AddVGPNew("0", "nomotion", "nomotion")
                         .AddVGPNew("1", "motion", "motion")
                         aMotionModes = New String() {"nomotion", "motion"}
