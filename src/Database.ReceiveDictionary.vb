@@ -176,7 +176,7 @@ Partial Module Database
 									If bDeviceExists Then
 										.Transform = ReadTransform(sSource)
 										ReadBeacon(oMQTT)
-										If .StatusType = 8 Then
+										If .StatusType = StatusTypes.Sign Then
 											.Sign = ReadSign(.Ref)
 										End If
 										' If the device is gone, the topic is unaccepted and reset
@@ -216,7 +216,7 @@ Partial Module Database
 										End If
 									End If
 
-									If .StatusType = 15 AndAlso bDeviceExists Then
+									If .StatusType = StatusTypes.jpgFile AndAlso bDeviceExists Then
 										If Not JpgList.Contains(sSource) Then
 											JpgList.Add(sSource)
 										End If
@@ -376,7 +376,7 @@ Partial Module Database
 				End If
 			End If
 
-			If .StatusType <> 3 AndAlso .StatusType <> 15 Then
+			If .StatusType <> StatusTypes.Text AndAlso .StatusType <> StatusTypes.jpgFile Then
 				If .PluginDevice <> 0 Then
 					If hs.GetPropertyByRef(.Ref, EProperty.AdditionalStatusData).Count > 0 Then
 						hs.UpdatePropertyByRef(.Ref, EProperty.AdditionalStatusData, New List(Of String))
@@ -474,7 +474,7 @@ Partial Module Database
 									.Transform = ReadTransform(.Source)
 								End If
 								.StatusType = IntegerNotNull(rs, "StatusType", 0)
-								If .StatusType = 8 Then
+								If .StatusType = StatusTypes.Sign Then
 									If iRef <> -1 Then
 										.Sign = ReadSign(iRef)
 									End If
