@@ -45,7 +45,7 @@ Partial Module MqttAppModule
                     ' Types 9 and 10 use the control value to choose the topic, so the payload
                     ' skips the value-to-label lookup. The first VGP entry whose HSValue matches
                     ' wins. If none matches, the tokens stay in the text.
-                    If bLookup AndAlso .StatusType <> 9 AndAlso .StatusType <> 10 Then
+                    If bLookup AndAlso .StatusType <> StatusTypes.CSV AndAlso .StatusType <> StatusTypes.ColorHSB Then
                         nIndex = nControl
                         For Each kvp As KeyValuePair(Of String, VGPItem) In .GetVGP
                             If kvp.Value.HSValue = nIndex Then
@@ -60,7 +60,7 @@ Partial Module MqttAppModule
                 Else
                     sExpTopic = sCAPI
                 End If
-                If .StatusType = 9 Then
+                If .StatusType = StatusTypes.CSV Then
                     ' For StatusType 9 the topic is a semicolon list and the control value picks
                     ' the entry. With "a;b;c", 1 selects "b" and 5 falls back to "a".
                     sTopicList = Split(sMQTTTopic, ";", , CompareMethod.Binary)
@@ -72,7 +72,7 @@ Partial Module MqttAppModule
                     hsWritelog(PLUGIN_DEBUG, "CommandControllableDevice CSV Topic " & sMQTTTopic & ", Index" & nControl.ToString & ", from topicList " & .Topic)
                 ' For StatusType 10 the control value is appended one-based, so topic "light/"
                 ' with 2 becomes "light/3". A value of -1 leaves the topic unchanged.
-                ElseIf .StatusType = 10 Then
+                ElseIf .StatusType = StatusTypes.ColorHSB Then
                     If nControl <> -1 Then
                         sMQTTTopic &= (nControl + 1).ToString
                     End If
@@ -107,7 +107,7 @@ Partial Module MqttAppModule
                 If sMQTTTopic <> "" Then
                     Dim sTopics() As String = sMQTTTopic.Split("/"c)
 
-                    If .StatusType = 8 Then
+                    If .StatusType = StatusTypes.Sign Then
                         Dim sImageName As String
                         If .Template = "" Then
                             sImageName = hsDeviceString(iRef)
