@@ -799,7 +799,7 @@ Class CloudASP
                 If kvp.Key.StartsWith("sense/realtime") Then
                     ' Only entries bound to a feature (Ref > -1), with status type 2 and flagged
                     ' as plugin devices are touched.
-                    If kvp.Value.Ref > -1 AndAlso kvp.Value.StatusType = 2 AndAlso kvp.Value.PluginDevice = 1 Then
+                    If kvp.Value.Ref > -1 AndAlso kvp.Value.StatusType = StatusTypes.Number AndAlso kvp.Value.PluginDevice = 1 Then
                         ' The graphics are read before ClearStatusGraphicsByRef, because clearing
                         ' removes them from the feature. Each one is then re-added with the new
                         ' DecimalPlaces.

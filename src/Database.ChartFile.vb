@@ -58,7 +58,7 @@ Partial Module Database
                 VGP = .GetVGP
                 sExpression = .Transform.Expression
                 SQLiteSplit = .Regex
-                bIsJSONFormat = (.StatusType = 2 OrElse .StatusType = 7) OrElse .StatusType = 11
+                bIsJSONFormat = (.StatusType = StatusTypes.Number OrElse .StatusType = StatusTypes.NumberChange) OrElse .StatusType = StatusTypes.Slider
                 bNeedsRegEx = (SQLiteSplit(0) <> "")
             End With
         Else

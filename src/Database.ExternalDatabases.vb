@@ -87,7 +87,7 @@ Partial Module Database
                                 End If
                                 .StatusType = IntegerNotNull(rstSub, "StatusType")
                                 'below must be done after Source field populated from database
-                                If .StatusType = 8 AndAlso Not iRef = -1 Then
+                                If .StatusType = StatusTypes.Sign AndAlso Not iRef = -1 Then
                                     .Sign = ReadSign(iRef)
                                 End If
                                 .Topic = StringNotNull(rstSub, "Topic")
@@ -156,7 +156,7 @@ Partial Module Database
                                 If Not .Accept AndAlso bDefaultTopic Then
                                     If gWildcardWhen Then 'always add
                                         .Topic = gDefaultTopicTemplate
-                                        .StatusType = 0
+                                        .StatusType = StatusTypes.StatusOnly
                                         .QOS = gDefaultQOS
                                         .Retain = gDefaultRetain
                                         .Template = gDefaultPayloadTemplate

@@ -370,7 +370,7 @@ Partial Class LocalASP
                             .PluginDevice = 1
                             .Topic = .Source & "/set"
                             .Template = ""
-                            .StatusType = 4
+                            .StatusType = StatusTypes.List
                             .Misc = 512
                         End With
                         MqttAppModule.MQTTReceiveDictionaryAdd(sKey, oReport)
@@ -403,7 +403,7 @@ Partial Class LocalASP
                                     .PluginDevice = 1
                                     .Topic = .Source & "/set"
                                     .Template = ""
-                                    .StatusType = 14
+                                    .StatusType = StatusTypes.Toggle
                                     .Misc = 512
                                 End With
                                 MqttAppModule.MQTTReceiveDictionaryAdd(sKey, oReport)

@@ -530,7 +530,7 @@ Partial Module MqttAppModule
                             sPayload = ApplyRegEx(aRegEx, sPayload)
                         End If
 
-                        If oMqttReport.StatusType = 2 OrElse oMqttReport.StatusType = 7 OrElse oMqttReport.StatusType = 11 OrElse oMqttReport.StatusType = 13 Then
+                        If oMqttReport.StatusType = StatusTypes.Number OrElse oMqttReport.StatusType = StatusTypes.NumberChange OrElse oMqttReport.StatusType = StatusTypes.Slider OrElse oMqttReport.StatusType = StatusTypes.Ramp Then
                             If gExpressExpressions Then
                                 Dim oTransform As Transform = oMqttReport.Transform
                                 If oTransform.Expression <> "" Then
@@ -560,7 +560,7 @@ Partial Module MqttAppModule
                                     sNewStatus = iResponse.ToString
                                 ElseIf IsNumeric(sPayload) Then
                                     'If sLastStatus=Nothing set sLastStatus = sPayload so we can force the GUI value to populate at least on the client side
-                                    If oMqttReport.StatusType = 2 OrElse sLastStatus <> sPayload Then
+                                    If oMqttReport.StatusType = StatusTypes.Number OrElse sLastStatus <> sPayload Then
                                         hs.UpdateFeatureValueByRef(iDeviceRef, CDbl(sPayload))
                                         sNewStatus = sPayload
                                     End If
@@ -568,7 +568,7 @@ Partial Module MqttAppModule
                             Else
                                 'If sLastStatus=Nothing set sLastStatus = sPayload so we can force the GUI value to populate at least on the client side
                                 If IsNumeric(sPayload) Then
-                                    If oMqttReport.StatusType = 2 OrElse sLastStatus <> sPayload Then
+                                    If oMqttReport.StatusType = StatusTypes.Number OrElse sLastStatus <> sPayload Then
                                         hs.UpdateFeatureValueByRef(iDeviceRef, CDbl(sPayload))
                                         sNewStatus = sPayload
                                     End If

@@ -442,7 +442,7 @@ Partial Module MqttAppModule
             End If
             AddToMQTTRefDictionary(iRef, sSourceKey)
             hsCommon.UpdateDeviceProperties(oMQTT, False)
-            If .StatusType = 2 Then
+            If .StatusType = StatusTypes.Number Then
                 If IsNumeric(oDef.MaxTemp) AndAlso IsNumeric(oDef.MinTemp) Then
                     NumberType(iRef, .Topic <> "", oMQTT, CDbl(oDef.MinTemp), CDbl(oDef.MaxTemp))
                 End If
@@ -473,13 +473,13 @@ Partial Module MqttAppModule
                 End If
                 iIndex = 0
                 For Each sImage As String In oDef.VGPlist
-                    If .StatusType = 2 OrElse .StatusType = 12 OrElse .StatusType = 6 OrElse .StatusType = 13 OrElse .StatusType = 5 OrElse .StatusType = 9 Then
+                    If .StatusType = StatusTypes.Number OrElse .StatusType = StatusTypes.RGBW OrElse .StatusType = StatusTypes.ColorXY OrElse .StatusType = StatusTypes.Ramp OrElse .StatusType = StatusTypes.ColorPicker OrElse .StatusType = StatusTypes.CSV Then
                         ' SERIALCLOSE to SERIALOPEN is the full Integer range, so each graphic of
                         ' these types covers any value.
                         Dim oRange As New ValueRange(SERIALCLOSE, SERIALOPEN) With {.Prefix = "", .Suffix = sSuffix}
                         Dim oGraphic As New StatusGraphic("images/HomeSeer/status/" & sImage, oRange) With {.IsRange = True, .Label = aLabels(iIndex)}
                         hs.AddStatusGraphicToFeature(iRef, oGraphic)
-                    ElseIf .StatusType = 11 Then
+                    ElseIf .StatusType = StatusTypes.Slider Then
                         ' For type 11, 0 to 100 is split into equal bands. For example, four
                         ' images give 0-25, 25.001-50.001, 50.002-75.002 and 75.003-100.003. The
                         ' 0.001 step keeps neighbouring bands from sharing an end value.

@@ -493,7 +493,7 @@ Public Class Pool
         .PluginDevice = 1
         .Topic = "pool/state/circuits/setState"
         .Template = "{""id"":" & i.ToString & ",""isOn"":""$$LABEL:""}"
-        .StatusType = 1
+        .StatusType = StatusTypes.Button
         Dim subTopic2 As String
         If i = 1 Then subTopic2 = "spa" Else If i = 6 Then subTopic2 = POOL_TOPIC Else subTopic2 = "aux" & iTopic.ToString
         .Source = subTopic & i.ToString & "/" & subTopic2 & ":isOn"
@@ -538,7 +538,7 @@ Public Class Pool
         .Payload = "off"
         .PluginDevice = 1
         .Topic = "pool/state/features/setState"
-        .StatusType = 1
+        .StatusType = StatusTypes.Button
         Dim subTopic2 As String
         ' Id 19 is published as id 20 "auxextra", and its device name carries no id.
         If iIndex = 19 Then 'auxextra
@@ -793,7 +793,7 @@ Public Class Pool
       .PluginDevice = 1
       .Topic = "pool/state/circuit/setTheme"
       .Template = "{""id"":" & sIndex & ",""theme"":$$VALUE:}"
-      .StatusType = 4
+      .StatusType = StatusTypes.List
       .Source = subTopic & sIndex & "/intellibrite/lightingTheme:lightingTheme:name"
       Dim vgpMqtt As String() = {"off", "on", "colorsync", "colorswim", "colorset", "party", "romance", "carribean", "american", "sunset", "royal", "save", "recall", "blue", "green", "red", "white", "magenta", "none", "thumper", "hold", "reset", "mode", "unknown"}
       Dim vgpCommand As Int32() = {0, 1, 128, 144, 160, 177, 178, 179, 180, 181, 182, 190, 191, 193, 194, 195, 196, 197, 198, 208, 209, 210, 211, 254}

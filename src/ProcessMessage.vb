@@ -1395,7 +1395,7 @@ Public Class ProcessMessage
                             If MQTTReportReceive.AddVGPNew(sValue, "", "") Then
                                 'New VGP has been trapped and added
                                 If Not VSPUpdateList.Contains(sSourceKey) Then VSPUpdateList.Add(sSourceKey)
-                                If MQTTReportReceive.Accept AndAlso MQTTReportReceive.StatusType = 4 Then
+                                If MQTTReportReceive.Accept AndAlso MQTTReportReceive.StatusType = StatusTypes.List Then
                                     ListType(MQTTReportReceive.Ref, MQTTReportReceive.Topic <> "", MQTTReportReceive.GetVGP, oMqttReport)
                                 End If
                             End If
@@ -1548,7 +1548,7 @@ Public Class ProcessMessage
                                         .Ref = iTopicRef
                                         .PluginDevice = 0 'Switch off plugin sensor status. This will be controlled through the Options page legalValues
                                         .Topic = gDefaultTopicTemplate
-                                        .StatusType = 0
+                                        .StatusType = StatusTypes.StatusOnly
                                         .QOS = gDefaultQOS
                                         .Retain = gDefaultRetain
                                         .Template = gDefaultPayloadTemplate
@@ -1595,7 +1595,7 @@ Public Class ProcessMessage
                                             If bAccepted Then
                                                 '    Topic "" means Don't change
                                                 .Topic = gDefaultTopicTemplate
-                                                .StatusType = 0
+                                                .StatusType = StatusTypes.StatusOnly
                                                 .QOS = gDefaultQOS
                                                 .Retain = gDefaultRetain
                                                 .Template = gDefaultPayloadTemplate
@@ -1756,7 +1756,7 @@ Public Class ProcessMessage
                     Dim _MqttReport As New MqttReport
                     With _MqttReport
                         .Init()
-                        .StatusType = 1
+                        .StatusType = StatusTypes.Button
                         .Source = sTopic
                         If arrCommandable(i) Then
                             ' Commandable features publish on the same path with 'status' changed

@@ -436,7 +436,7 @@ Public Class Switchbot
                             ElseIf arrDeviceType(1) = "SetChannel" Then
                                 ' When the report's StatusType is 2, the raw number is sent as the
                                 ' channel instead of a list key.
-                                If oReport.StatusType = 2 Then
+                                If oReport.StatusType = StatusTypes.Number Then
                                     sTemplate = Replace(sTemplate, "$$CONTROL", "$$VALUE")
                                 End If
                             End If

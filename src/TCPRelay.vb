@@ -92,7 +92,7 @@ Public Class TCPRelay
                     .Ref = UseNextVirtualDevice(sTopic, .Source, "IPRelay", iParent, False)
 
                     .PluginDevice = 1
-                    .StatusType = 1
+                    .StatusType = StatusTypes.Button
                     .Misc = CInt(DEFAULTMISC Or 256L)
                     AddToMQTTRefDictionary(.Ref, sTopic)
                 End With
@@ -128,7 +128,7 @@ Public Class TCPRelay
                         .AddVGP(oV)
 
                         .PluginDevice = 1
-                        .StatusType = 1
+                        .StatusType = StatusTypes.Button
                         AddToMQTTRefDictionary(.Ref, sTopic)
                     End With
                     MQTTReceiveDictionaryAdd(sTopic, mRec)

@@ -536,7 +536,7 @@ Public Class TankUtility
         hs.UpdatePropertyByRef(oReport.Ref, EProperty.DeviceType, featureTypeInfo)
         ' Every graphic already on the feature is re-added with this feature's decimal places and
         ' suffix.
-        If oReport.StatusType = 2 Then
+        If oReport.StatusType = StatusTypes.Number Then
             Dim coll As List(Of StatusGraphic) = hs.GetPropertyByRef(oReport.Ref, EProperty.StatusGraphics)
             For Each sg As StatusGraphic In coll
                 sg.TargetRange.DecimalPlaces = iDecimals

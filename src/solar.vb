@@ -48,7 +48,7 @@ Public Class Solar
 				Dim mR As New MqttReport
 				With mR
 					.Init()
-					.StatusType = 2 'Normal MQTT source
+					.StatusType = StatusTypes.Number 'Normal MQTT source
 					.Source = sSolarname
 					.Accept = True
 					MQTTReceiveDictionaryAdd(sSolarname, mR)
