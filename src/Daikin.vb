@@ -1886,7 +1886,7 @@ Class Daikin
                     .AddVGPNew("Auto", "", "")
                     .RemoveVGP("X0")
                     .RemoveVGP("X5")
-                    .Misc = DEFAULTMISC Or 256
+                    .Misc = DEFAULTMISC Or EnumMisc.ShowValues
                     nParent = FindDaikinParent(sKey)
                     iRef = UseNextVirtualDevice(sKeyFind & "-" & item, sKey, "DAIKIN", nParent, False)
                     .Ref = iRef
@@ -1971,7 +1971,7 @@ Class Daikin
                     .Source = sKey & ":" & item
                     .AddVGPNew("Off", "", "")
                     .AddVGPNew("On", "", "")
-                    .Misc = DEFAULTMISC Or 256
+                    .Misc = DEFAULTMISC Or EnumMisc.ShowValues
                     nParent = FindDaikinParent(sKey)
                     iRef = UseNextVirtualDevice(sKeyFind & "-" & item, sKey, "DAIKIN", nParent, False)
                     .Ref = iRef
@@ -2023,7 +2023,7 @@ Class Daikin
                         .Topic = sKey & "/set"
                         .StatusType = StatusTypes.Config
                         .Source = sKey & ":" & sKeyNew
-                        .Misc = DEFAULTMISC Or 256
+                        .Misc = DEFAULTMISC Or EnumMisc.ShowValues
                         nParent = FindDaikinParent(sKey)
                         iRef = UseNextVirtualDevice(sKeyFind & "-" & sKeyNew, sKey, "DAIKIN", nParent, False)
                         .Ref = iRef
@@ -2113,7 +2113,7 @@ Class Daikin
                         .Topic = sKey & "/set"
                         .StatusType = StatusTypes.Config
                         .Source = sKey & ":" & item
-                        .Misc = DEFAULTMISC Or 256
+                        .Misc = DEFAULTMISC Or EnumMisc.ShowValues
                         nParent = FindDaikinParent(sKey)
                         iRef = UseNextVirtualDevice(sKeyFind & "-" & item, sKey, "DAIKIN", nParent, False)
                         .Ref = iRef
@@ -2182,7 +2182,7 @@ Class Daikin
                     .AddVGPNew("F4", "", "")
                     .AddVGPNew("F5", "", "")
                     .RemoveVGP("X2")
-                    .Misc = DEFAULTMISC Or 256
+                    .Misc = DEFAULTMISC Or EnumMisc.ShowValues
                     nParent = FindDaikinParent(sKey)
                     iRef = UseNextVirtualDevice(sKeyFind & "-" & item, sKey, "DAIKIN", nParent, False)
                     .Ref = iRef
@@ -2252,7 +2252,7 @@ Class Daikin
                     .AddVGPNew("Vertical", "", "")
                     .AddVGPNew("Horizontal", "", "")
                     .AddVGPNew("HorAndVert", "", "")
-                    .Misc = DEFAULTMISC Or 256
+                    .Misc = DEFAULTMISC Or EnumMisc.ShowValues
                     nParent = FindDaikinParent(sKey)
                     iRef = UseNextVirtualDevice(sKeyFind & "-" & item, sKey, "DAIKIN", nParent, False)
                     .Ref = iRef
@@ -2293,7 +2293,7 @@ Class Daikin
                         .Source = sKey & ":" & item
                         .AddVGPNew("Off", "", "")
                         .AddVGPNew("On", "", "")
-                        .Misc = DEFAULTMISC Or 256
+                        .Misc = DEFAULTMISC Or EnumMisc.ShowValues
                         nParent = FindDaikinParent(sKey)
                         iRef = UseNextVirtualDevice(sKeyFind & "-" & item, sKey, "DAIKIN", nParent, False)
                         .Ref = iRef
@@ -2333,7 +2333,7 @@ Class Daikin
                         .AddVGPNew("None", "", "")
                         .AddVGPNew("Powerful", "", "")
                         .AddVGPNew("Economy", "", "")
-                        .Misc = DEFAULTMISC Or 256
+                        .Misc = DEFAULTMISC Or EnumMisc.ShowValues
                         nParent = FindDaikinParent(sKey)
                         iRef = UseNextVirtualDevice(sKeyFind & "-" & item, sKey, "DAIKIN", nParent, False)
                         .Ref = iRef
@@ -2379,7 +2379,7 @@ Class Daikin
                         .Topic = ""
                         .StatusType = StatusTypes.Config
                         .Source = sKey & ":" & item
-                        .Misc = DEFAULTMISC Or 256
+                        .Misc = DEFAULTMISC Or EnumMisc.ShowValues
                         nParent = FindDaikinParent(sKey)
                         iRef = UseNextVirtualDevice(sKeyFind & "-" & item, sKey, "DAIKIN", nParent, False)
                         .Ref = iRef
@@ -2443,7 +2443,7 @@ Class Daikin
                     .Topic = ""
                     .StatusType = StatusTypes.Config
                     .Source = sKey & ":" & item
-                    .Misc = DEFAULTMISC Or 256
+                    .Misc = DEFAULTMISC Or EnumMisc.ShowValues
                     nParent = FindDaikinParent(sKey)
                     iRef = UseNextVirtualDevice(sKeyFind & "-" & item, sKey, "DAIKIN", nParent, False)
                     .Ref = iRef
