@@ -717,7 +717,7 @@ Class Epson
                     vgpItem.HSControl = "Connect"
                     vgpItem.HSStatus = "Connected"
                     report.AddVGP(vgpItem)
-                    .Misc = (DEFAULTMISC Or 256)
+                    .Misc = (DEFAULTMISC Or EnumMisc.ShowValues)
                     iParent = FindEpsonParent(sDevice)
                     ' The device id is the device name with "/" replaced by "@", plus "-" and the
                     ' endpoint, as required by the interface note below.
@@ -809,7 +809,7 @@ Class Epson
                     vgpItem.HSStatus = "Standby-Abnormal"
                     report.AddVGP(vgpItem)
 
-                    .Misc = (DEFAULTMISC Or 256)
+                    .Misc = (DEFAULTMISC Or EnumMisc.ShowValues)
                     iParent = FindEpsonParent(sDevice)
                     Ref = UseNextVirtualDevice(sdevice_noslash + "-" + sEndPoint, sDevice, "EPSON", iParent, False)
                     .Ref = Ref
@@ -866,7 +866,7 @@ Class Epson
                     .VgpMax = 2
                     .AddVGPNew("Off", "", "")
                     .AddVGPNew("On", "", "")
-                    .Misc = (DEFAULTMISC Or 256)
+                    .Misc = (DEFAULTMISC Or EnumMisc.ShowValues)
                     iParent = FindEpsonParent(sDevice)
                     Ref = UseNextVirtualDevice(sdevice_noslash + "-" + sEndPoint, sDevice, "EPSON", iParent, False)
                     .Ref = Ref
@@ -963,7 +963,7 @@ Class Epson
                     vgpItem.HSControl = "Extended-HDMI"
                     vgpItem.HSStatus = "Extended-HDMI"
                     report.AddVGP(vgpItem)
-                    .Misc = (DEFAULTMISC Or 256)
+                    .Misc = (DEFAULTMISC Or EnumMisc.ShowValues)
                     iParent = FindEpsonParent(sDevice)
                     Ref = UseNextVirtualDevice(sdevice_noslash + "-" + sEndPoint, sDevice, "EPSON", iParent, False)
                     .Ref = Ref
@@ -1071,7 +1071,7 @@ Class Epson
                     vgpItem.HSStatus = "Horizontal Squeeze"
                     report.AddVGP(vgpItem)
 
-                    .Misc = (DEFAULTMISC Or 256)
+                    .Misc = (DEFAULTMISC Or EnumMisc.ShowValues)
                     iParent = FindEpsonParent(sDevice)
                     Ref = UseNextVirtualDevice(sdevice_noslash + "-" + sEndPoint, sDevice, "EPSON", iParent, False)
                     .Ref = Ref
@@ -1204,7 +1204,7 @@ Class Epson
                     vgpItem.HSStatus = "Vivid"
                     report.AddVGP(vgpItem)
 
-                    .Misc = (DEFAULTMISC Or 256)
+                    .Misc = (DEFAULTMISC Or EnumMisc.ShowValues)
                     iParent = FindEpsonParent(sDevice)
                     Ref = UseNextVirtualDevice(sdevice_noslash + "-" + sEndPoint, sDevice, "EPSON", iParent, False)
                     .Ref = Ref
@@ -1233,7 +1233,7 @@ Class Epson
                     .VgpMax = 2
                     .AddVGPNew("OFF", "Unmuted", "Unmute")
                     .AddVGPNew("ON", "Muted", "Mute")
-                    .Misc = (DEFAULTMISC Or 256)
+                    .Misc = (DEFAULTMISC Or EnumMisc.ShowValues)
                     iParent = FindEpsonParent(sDevice)
                     Ref = UseNextVirtualDevice(sdevice_noslash + "-" + sEndPoint, sDevice, "EPSON", iParent, False)
                     .Ref = Ref
@@ -1267,7 +1267,7 @@ Class Epson
                     .Topic = sDevice + "/set"
                     .StatusType = StatusTypes.List
                     .Source = sDevice + ":" + sEndPoint
-                    .Misc = (DEFAULTMISC Or 256)
+                    .Misc = (DEFAULTMISC Or EnumMisc.ShowValues)
                     .VgpMax = 32
                     ' One item for each volume step, 0 to 31, matching the range CommandEpson
                     ' accepts.
@@ -1304,7 +1304,7 @@ Class Epson
                     .Topic = ""
                     .StatusType = StatusTypes.Text
                     .Source = sDevice + ":" + sEndPoint
-                    .Misc = (DEFAULTMISC Or 256)
+                    .Misc = (DEFAULTMISC Or EnumMisc.ShowValues)
                     iParent = FindEpsonParent(sDevice)
                     Ref = UseNextVirtualDevice(sdevice_noslash + "-" + sEndPoint, sDevice, "EPSON", iParent, False)
                     .Ref = Ref
