@@ -413,7 +413,7 @@ Public Class Pool
         'get first topic portion split by : (there may be a second portion that specifies the property)
         Dim sArr = .Source.Split(":"c)
 
-        .Misc = MqttAppModule.DEFAULTMISC Or 256   'Set as virtual device - with VGP enabled
+        .Misc = MqttAppModule.DEFAULTMISC Or EnumMisc.ShowValues   'Set as virtual device - with VGP enabled
 
         ' The device name is the source without the property, with slashes replaced, e.g.
         ' "Temps-bodies_1_pool_heatMode".
@@ -503,7 +503,7 @@ Public Class Pool
         'get first topic portion split by : (there may be a second portion that specifies the property)
         Dim sArr = .Source.Split(":"c)
 
-        .Misc = MqttAppModule.DEFAULTMISC Or 256   'Set as virtual device - with VGP enabled
+        .Misc = MqttAppModule.DEFAULTMISC Or EnumMisc.ShowValues   'Set as virtual device - with VGP enabled
 
         iChildRef = hsCommon.UseNextVirtualDevice("Circuits-" & i.ToString & "-" & subTopic2, sArr(0), .Source, iParentRef, False)
 
@@ -561,7 +561,7 @@ Public Class Pool
         'get first topic portion split by : (there may be a second portion that specifies the property)
         Dim sArr = .Source.Split(":"c)
 
-        .Misc = MqttAppModule.DEFAULTMISC Or 256   'Set as virtual device - with VGP enabled
+        .Misc = MqttAppModule.DEFAULTMISC Or EnumMisc.ShowValues   'Set as virtual device - with VGP enabled
 
         iChildRef = hsCommon.UseNextVirtualDevice(subTopic2, sArr(0), .Source, iParentRef, False)
 
@@ -609,7 +609,7 @@ Public Class Pool
         'get first topic portion split by : (there may be a second portion that specifies the property)
         Dim sArr = .Source.Split(":"c)
 
-        .Misc = MqttAppModule.DEFAULTMISC Or 256      'Set as virtual device - with VGP enabled
+        .Misc = MqttAppModule.DEFAULTMISC Or EnumMisc.ShowValues      'Set as virtual device - with VGP enabled
 
         iChildRef = hsCommon.UseNextVirtualDevice("ChemController-" & Replace(arrTopic(i).Split(":"c)(0), "/", "_"), sArr(0), .Source, iParentRef, False)
 
@@ -688,7 +688,7 @@ Public Class Pool
         'get first topic portion split by : (there may be a second portion that specifies the property)
         Dim sArr = .Source.Split(":"c)
 
-        .Misc = MqttAppModule.DEFAULTMISC Or 256 'Set as virtual device - with VGP enabled
+        .Misc = MqttAppModule.DEFAULTMISC Or EnumMisc.ShowValues 'Set as virtual device - with VGP enabled
 
         iChildRef = hsCommon.UseNextVirtualDevice("Pumps-" & Replace(src(i).Split(":"c)(0), "/", "_"), sArr(0), .Source, iParentRef, False)
 
@@ -731,7 +731,7 @@ Public Class Pool
         'get first topic portion split by : (there may be a second portion that specifies the property)
         Dim sArr = .Source.Split(":"c)
 
-        .Misc = MqttAppModule.DEFAULTMISC Or 256
+        .Misc = MqttAppModule.DEFAULTMISC Or EnumMisc.ShowValues
 
         ' superChlor is an on/off button: 0 is "off", 1 is "on", and the default payload is "off".
         If type(i) = StatusTypes.Button Then
