@@ -444,7 +444,7 @@ Friend Class GW1000
                     AddToMQTTRefDictionary(.Ref, myReport.Source)
 
                     .Accept = True
-                    .Misc = CInt(DEFAULTMISC Or 256)
+                    .Misc = DEFAULTMISC Or EnumMisc.ShowValues
                     If sScale <> "" Then
                         Dim xScale As New Transform With {
                             .RateDevice = -1,

@@ -538,26 +538,26 @@ Public Class NuHeat
                 .Ref = AddAssociatedDevice(report, source)
             End If
             Dim bIsNumber As Boolean = False
-            .Misc = DEFAULTMISC Or 256
+            .Misc = DEFAULTMISC Or EnumMisc.ShowValues
             Dim sqlitem As VGPItem
             If iDeviceIndex = SETPOINTTEMP Then
                 .StatusType = StatusTypes.Number
                 ' Writable features get a "/set" topic. Temperature and Heating get none and are
                 ' status only.
                 .Topic = pre & "/" & arrNuHeatDevices(iDeviceIndex) & "/set"
-                .Misc = 256
+                .Misc = EnumMisc.ShowValues
                 bIsNumber = True
 
             ElseIf iDeviceIndex = VACATIONSETPOINT Then
                 .StatusType = StatusTypes.Number
                 .Topic = pre & "/" & arrNuHeatDevices(iDeviceIndex) & "/set"
-                .Misc = 256
+                .Misc = EnumMisc.ShowValues
                 bIsNumber = True
 
             ElseIf iDeviceIndex = VACATIONDAYS Then
                 .StatusType = StatusTypes.Number
                 .Topic = pre & "/" & arrNuHeatDevices(iDeviceIndex) & "/set"
-                .Misc = 256
+                .Misc = EnumMisc.ShowValues
                 bIsNumber = False
                 ' Vacation days range over 0..99999 with no transform, so the raw count is shown.
                 HSOn = 99999

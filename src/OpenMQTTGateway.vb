@@ -587,7 +587,7 @@ Public Class OpenMQTTGateway
                     .StatusType = StatusTypes.Number
                     ' Bit value 256 is added on top of DEFAULTMISC for every feature made
                     ' here.
-                    .Misc = DEFAULTMISC Or 256
+                    .Misc = DEFAULTMISC Or EnumMisc.ShowValues
 
                     'Build up status conditions
                     Dim aOpenFeatureStatus As String()
@@ -661,7 +661,7 @@ Public Class OpenMQTTGateway
                     .Accept = True
                     .PluginDevice = 1
                     .StatusType = StatusTypes.Number
-                    .Misc = DEFAULTMISC Or 256
+                    .Misc = DEFAULTMISC Or EnumMisc.ShowValues
 
                     'Build up the status conditions
                     If i = aVDPairs.Length - 1 Then
@@ -724,7 +724,7 @@ Public Class OpenMQTTGateway
                     .Accept = True
                     .PluginDevice = 1
                     .StatusType = StatusTypes.Number
-                    .Misc = DEFAULTMISC Or 256
+                    .Misc = DEFAULTMISC Or EnumMisc.ShowValues
 
                     'Build up the status conditions
                     Dim aMotionModes As String() = New String() {"nomotion", "motion"}

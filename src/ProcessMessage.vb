@@ -1468,7 +1468,7 @@ Public Class ProcessMessage
                                     oMqttReport.Accept = True
                                     Dim sHSName As String = MQTTReceiveDictionary(sDeviceGiTopic).Payload & "-" & MQTTReceiveDictionary(sNameTopic).Payload
                                     Dim iGoodReftmp As Integer = hsCommon.AddAssociatedDevice(oMqttReport, sSourceKey)
-                                    oMqttReport.Misc = DEFAULTMISC Or 256
+                                    oMqttReport.Misc = DEFAULTMISC Or EnumMisc.ShowValues
                                     Dim sScale As String = "1"
                                     For Each HttpEnvironment As HttpURL In HttpURLDictionary.Values
                                         If InStr(HttpEnvironment.HttpLastURL, "emporiaenergy.com/AppAPI", CompareMethod.Text) > 0 Then
@@ -1762,7 +1762,7 @@ Public Class ProcessMessage
                             ' Commandable features publish on the same path with 'status' changed
                             ' to 'command'.
                             .Topic = .Source.Replace("status", "command")
-                            .Misc = 256
+                            .Misc = EnumMisc.ShowValues
                         Else
                             .Topic = ""
                             .Misc = 16

@@ -504,7 +504,7 @@ Public Class TankUtility
             End Select
             .PluginDevice = 1
             .Accept = True
-            .Misc = DEFAULTMISC Or 256
+            .Misc = DEFAULTMISC Or EnumMisc.ShowValues
             AddToMQTTRefDictionary(.Ref, oReport.Source)
             ' This clears the displayed string when the feature is set up, except for the fill
             ' date, which keeps its "Unknown" string.

@@ -354,7 +354,7 @@ Public Class WLED
                 Next
             End If
             .Ref = UseNextVirtualDevice(sWLED.Replace("/", "-") & "-" & sName, sSource, sName, iParent, False)
-            .Misc = CInt(DEFAULTMISC Or 256)
+            .Misc = DEFAULTMISC Or EnumMisc.ShowValues
             MQTTReceiveDictionaryAdd(sSource, oMQTT)
             AddToMQTTRefDictionary(.Ref, sSource)
             If sCommandTopic <> "" Then AddToMQTTSendTopicList(sCommandTopic)
