@@ -124,10 +124,10 @@ Partial Module Database
                                     ' For example, 259 (256 + 3) turns on the value and set
                                     ' callbacks. These globals are only ever OR'd here, so one
                                     ' device enabling a callback keeps it on for all.
-                                    gSetCallback = gSetCallback Or (.ChangeType And 2) <> 0
-                                    gValueCallback = gValueCallback Or (.ChangeType And 1) <> 0
-                                    gStringCallback = gStringCallback Or (.ChangeType And 4) <> 0
-                                    gLogCallback = gLogCallback Or (.ChangeType And 8) <> 0
+                                    gSetCallback = gSetCallback Or (.ChangeType And VALUESET) <> 0
+                                    gValueCallback = gValueCallback Or (.ChangeType And VALUECHANGE) <> 0
+                                    gStringCallback = gStringCallback Or (.ChangeType And STRINGCHANGE) <> 0
+                                    gLogCallback = gLogCallback Or (.ChangeType And LOGCHANGE) <> 0
                                     ' gLogCallback is global, so once any device has turned it on,
                                     ' every later accepted device is added here too. The key joins
                                     ' Location2, Location and Name with no separator, and the

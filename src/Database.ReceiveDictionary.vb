@@ -507,7 +507,7 @@ Partial Module Database
 									' callback bits: 1 value, 2 set, 4 string, 8 log. For example
 									' 1 gives 259 (256+1+2) and 3 gives 271 (256+15). The row is
 									' marked dirty so the new value gets saved.
-									If (.ChangeType And 256) = 0 Then
+									If (.ChangeType And EVENTCHANGED) = 0 Then
 										If .ChangeType = 0 Then
 											.ChangeType = 256
 										ElseIf .ChangeType = 1 Then
@@ -527,10 +527,10 @@ Partial Module Database
 										End If
 										.IsDirty = True
 									End If
-									gSetCallback = gSetCallback Or (.ChangeType And 2) <> 0
-									gValueCallback = gValueCallback Or (.ChangeType And 1) <> 0
-									gStringCallback = gStringCallback Or (.ChangeType And 4) <> 0
-									gLogCallback = gLogCallback Or (.ChangeType And 8) <> 0
+									gSetCallback = gSetCallback Or (.ChangeType And VALUESET) <> 0
+									gValueCallback = gValueCallback Or (.ChangeType And VALUECHANGE) <> 0
+									gStringCallback = gStringCallback Or (.ChangeType And STRINGCHANGE) <> 0
+									gLogCallback = gLogCallback Or (.ChangeType And LOGCHANGE) <> 0
 									' gLogCallback only ever turns on, so once any accepted row
 									' sets it, every later accepted row also registers its device
 									' for log lookup.

@@ -1310,7 +1310,7 @@ Public Class ProcessMessage
                         (oReport.Topic = sTopic OrElse oReport.Source = sTopic) AndAlso
                         hs.DoesRefExist(oReport.Ref) Then
                     Dim sPayload As String
-                    If oReport.ChangeType And 4 Then
+                    If oReport.ChangeType And STRINGCHANGE Then
                         sPayload = hs.GetPropertyByRef(oReport.Ref, CType(45, EProperty)).ToString
                     Else
                         sPayload = hs.GetPropertyByRef(oReport.Ref, EProperty.Value).ToString
