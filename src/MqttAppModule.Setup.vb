@@ -390,7 +390,7 @@ Partial Module MqttAppModule
     End Sub
     Public Sub MakeInfluxURI()
         ' The URI is left untouched when gExternalDatabase is 2 or more.
-        If gExternalDatabase < 2 Then
+        If gExternalDatabase < ExternalDatabaseOption.MySQL Then
             If gInfluxIP = "" Then
                 gInfluxURI = Nothing
                 InfluxFieldNameDictionary.Clear()

@@ -519,7 +519,7 @@ Partial Module MqttAppModule
         Dim nRecords As String = Nothing
         Dim sResponse As String = ""
         ' A setting of 0 also takes the InfluxDB path.
-        If gExternalDatabase = 0 OrElse gExternalDatabase = ExternalDatabaseOption.InfluxDB2 Then
+        If gExternalDatabase = ExternalDatabaseOption.InfluxDB OrElse gExternalDatabase = ExternalDatabaseOption.InfluxDB2 Then
             Dim data As Byte()
             Dim request As HttpWebRequest
             Dim response As HttpWebResponse = Nothing
