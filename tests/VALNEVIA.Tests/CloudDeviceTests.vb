@@ -117,7 +117,9 @@ Public Class CloudDeviceTests
             Setting("AbodeWSURL", oCloud.WsUrl & AbodeCloud.SOCKET_PATH & "?EIO=3&transport=websocket")
             Post("Q0=a@example.org", "Q1=pw", "Q2=0")
             Try
-                Ref("Abode/Panel:Area1 Mode")
+                ' The mode's buttons are set just after its feature gets its ref.
+                Dim iMode As Integer = Ref("Abode/Panel:Area1 Mode")
+                Assert.True(PluginFixture.WaitFor(Function() If(F.Hs.GetStatusControlForValue(iMode, 1)?.Label, "") = "away"))
                 Assert.True(PluginFixture.WaitFor(Function() oCloud.Clients(AbodeCloud.SOCKET_PATH) > 0))
                 Control("Abode/Panel:Area1 Mode", 1)
                 Assert.True(PluginFixture.WaitFor(Function() Payload("Abode/Panel:Area1 Mode") = "Armed - Away"))
