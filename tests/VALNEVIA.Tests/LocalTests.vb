@@ -133,7 +133,8 @@ Public Class LocalTests
                 Post("E1=127.0.0.1:" & iSsh, "G1=10", "g1=2", "h1=valnevia:Ssh-test1")
                 Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.SerialDictionary.TryGetValue("127.0.0.1:" & iSsh, oSsh) AndAlso oSsh.Credentials <> "" AndAlso Value(sSsh) = MqttAppModule.SERIALOPEN))
                 Control(sSsh, 0, "echo ssh-$((6*7))")
-                Assert.True(PluginFixture.WaitFor(Function() F.Hs.GetFeatureByRef(Report(sSsh).Ref).StatusString = "ssh-42"))
+                ' A line sent before the shell prints its prompt comes back after the prompt, "$ ssh-42".
+                Assert.True(PluginFixture.WaitFor(Function() F.Hs.GetFeatureByRef(Report(sSsh).Ref).StatusString.EndsWith("ssh-42")))
                 Post("E1=")
                 oSshd.Kill()
             End Using
