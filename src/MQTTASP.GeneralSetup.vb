@@ -331,7 +331,7 @@ Partial Friend Class MQTTASP
                 sSub.Append("Popup.html?")
                 sSub.Append("Edit")
                 sSub.Append("=")
-                sSub.Append(HttpUtility.JavaScriptStringEncode(sPopup.Replace("?", "^3").Replace("&", "^4")).Replace("\""", "\u0022"))
+                sSub.Append(JsStringEncode(sPopup.Replace("?", "^3").Replace("&", "^4")))
                 sSub.Append("');")
 
                 Return JuiHyperButton("E" & sIndex, sRef, sSub.ToString, "Click to populate device properties and Edit in popup window")
