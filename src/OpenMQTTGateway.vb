@@ -199,8 +199,10 @@ Public Class OpenMQTTGateway
         sb.Append("[")
 
         'Create blacklist or whitlist for each base connected via MQTT
+        gReceiveProtected.Push(-79)
         Dim keys(MQTTReceiveDictionary.Count - 1) As String
         MQTTReceiveDictionary.Keys.CopyTo(keys, 0)
+        If gReceiveProtected.Count > 0 Then gReceiveProtected.Pop()
         For Each key As String In keys
 
             Dim r As MqttReport = MQTTReceiveDictionary.Item(key)
