@@ -88,6 +88,7 @@ Public Class LocalTests
             Control("wled/desk/v:fp", 7)
             Assert.True(PluginFixture.WaitFor(Function() oLight.Segments(0).Pal = 7))
             ' The playlist and topic dropdowns post their index (blank first).
+            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.GetPlaylists().Contains("evening")))
             Post("O=" & (MqttAppModule.GetPlaylists().ToList.IndexOf("evening")), "Q=" & (MqttAppModule.WLEDIPDictionary.Keys.ToList.IndexOf("wled/desk") + 1))
             Assert.True(PluginFixture.WaitFor(Function() oLight.Playlist.Contains("""ps"":[2,3]") AndAlso Value("wled/desk/v:ps") = 2))
         End Using
