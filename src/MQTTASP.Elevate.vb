@@ -307,8 +307,7 @@ Partial Friend Class MQTTASP
             End If
             ' The keys are copied first because entries are removed inside the loop, and removing
             ' from a Dictionary while enumerating its Keys throws.
-            Dim arrKeys(MQTTReceiveDictionary.Count - 1) As String
-            MQTTReceiveDictionary.Keys.CopyTo(arrKeys, 0) 'make a copy of the keys for iteration
+            Dim arrKeys() As String = MQTTReceiveDictionaryKeys() 'make a copy of the keys for iteration
             For Each key As String In arrKeys
                 ' Implicit embedded topics are recognised by the "*" that Elevate copies into them
                 ' from the key text.

@@ -21,8 +21,7 @@ Partial Module MqttAppModule
             Dim substrs() As String = gSubsampleTemplate.Split(";"c)
             ' Works on a copy of the keys, so the loop walks a fixed list even if
             ' MQTTReceiveDictionary changes while it runs.
-            Dim arr(MQTTReceiveDictionary.Count - 1) As String
-            MQTTReceiveDictionary.Keys.CopyTo(arr, 0)
+            Dim arr() As String = MQTTReceiveDictionaryKeys()
             For Each sTopic As String In arr
                 For Each sMatch As String In substrs
                     If IsMatch(sTopic, sMatch) Then

@@ -431,6 +431,18 @@ Partial Module MqttAppModule
         End While
         MQTTReceiveDictionary.Add(sSource, oMQTT)
     End Sub
+    ' A copy of the keys, taken under a marker so that a topic added on another thread waits
+    ' instead of outgrowing the array between Count and CopyTo.
+    Public Function MQTTReceiveDictionaryKeys() As String()
+        gReceiveProtected.Push(-79)
+        MQTTReceiveDictionaryLock.Reset()
+        Dim arrKeys(MQTTReceiveDictionary.Count - 1) As String
+        MQTTReceiveDictionary.Keys.CopyTo(arrKeys, 0)
+        gReceiveProtected2 = -79
+        If gReceiveProtected.Count > 0 Then gReceiveProtected.Pop()
+        MQTTReceiveDictionaryLock.Set()
+        Return arrKeys
+    End Function
     Public Sub MQTTSendDictionaryRemove(ByVal sSource As String)
         Dim dlo As Date = DateAndTime.DateAdd(DateInterval.Second, 20, Now)
         While gSendProtected.Count > 0

@@ -199,10 +199,7 @@ Public Class OpenMQTTGateway
         sb.Append("[")
 
         'Create blacklist or whitlist for each base connected via MQTT
-        gReceiveProtected.Push(-79)
-        Dim keys(MQTTReceiveDictionary.Count - 1) As String
-        MQTTReceiveDictionary.Keys.CopyTo(keys, 0)
-        If gReceiveProtected.Count > 0 Then gReceiveProtected.Pop()
+        Dim keys() As String = MQTTReceiveDictionaryKeys()
         For Each key As String In keys
 
             Dim r As MqttReport = MQTTReceiveDictionary.Item(key)
@@ -371,8 +368,7 @@ Public Class OpenMQTTGateway
                                     ' The keys are copied first because
                                     ' MQTTReceiveDictionaryAdd below adds to the same
                                     ' dictionary inside the loop.
-                                    Dim sChildKeys(MQTTReceiveDictionary.Count - 1) As String
-                                    MQTTReceiveDictionary.Keys.CopyTo(sChildKeys, 0)
+                                    Dim sChildKeys() As String = MQTTReceiveDictionaryKeys()
                                     For Each sChildKey As String In sChildKeys
 
                                         'Add VDs to existing parent
@@ -537,8 +533,7 @@ Public Class OpenMQTTGateway
     Private Function DevicePreviouslyDiscovered(sBluetoothId As String) As Integer
 
         ''If the topic has already been seen then update associated virtual devices
-        Dim keys(MQTTReceiveDictionary.Count - 1) As String
-        MQTTReceiveDictionary.Keys.CopyTo(keys, 0)
+        Dim keys() As String = MQTTReceiveDictionaryKeys()
 
         'Check if an Ref matching the bluetooth address is known
         For Each key As String In keys
