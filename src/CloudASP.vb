@@ -51,41 +51,45 @@ Class CloudASP
         Try
             ' Enumerate the list and create updates
 
-            Dim arr() As String = AjaxUpdateList.AllKeys
-            ' Builds a flat array alternating element name and value. A queued HTTPIPDiv0 = a"b
-            ' gives ["HTTPIPDiv0","a\"b"]. An empty queue returns "".
-            Dim sb As New Text.StringBuilder()
-            Dim bIsFirstNameAdded As Boolean = True
+            ' AjaxUpdate runs on the postback thread, so the lock keeps an update from landing
+            ' between the read of a key's value and its removal, where it would be lost.
+            SyncLock AjaxUpdateList
+                Dim arr() As String = AjaxUpdateList.AllKeys
+                ' Builds a flat array alternating element name and value. A queued HTTPIPDiv0 = a"b
+                ' gives ["HTTPIPDiv0","a\"b"]. An empty queue returns "".
+                Dim sb As New Text.StringBuilder()
+                Dim bIsFirstNameAdded As Boolean = True
 
-            ' AllKeys is a separate array, so removing each key inside the loop does not disturb
-            ' this enumeration.
-            For Each s As String In arr
-                If s IsNot Nothing Then
-                    If bIsFirstNameAdded Then
-                        sb.Append("[")
-                        bIsFirstNameAdded = False
-                    Else
+                ' AllKeys is a separate array, so removing each key inside the loop does not disturb
+                ' this enumeration.
+                For Each s As String In arr
+                    If s IsNot Nothing Then
+                        If bIsFirstNameAdded Then
+                            sb.Append("[")
+                            bIsFirstNameAdded = False
+                        Else
+                            sb.Append(",")
+                        End If
+
+                        sb.Append("""")
+                        sb.Append(s)
+                        sb.Append("""")
                         sb.Append(",")
+                        sb.Append("""")
+                        ' Backslashes are doubled, then double and single quotes are backslash-escaped
+                        ' so the value stays inside its quoted string.
+                        sb.Append(Replace(Replace(Replace(AjaxUpdateList.Item(s), "\", "\\"), """", "\" & """"), "'", "\'"))
+                        ' Removing after copying means each queued update is delivered once. A value
+                        ' queued again later is sent again.
+                        AjaxUpdateList.Remove(s)
+                        sb.Append("""")
                     End If
+                Next
 
-                    sb.Append("""")
-                    sb.Append(s)
-                    sb.Append("""")
-                    sb.Append(",")
-                    sb.Append("""")
-                    ' Backslashes are doubled, then double and single quotes are backslash-escaped
-                    ' so the value stays inside its quoted string.
-                    sb.Append(Replace(Replace(Replace(AjaxUpdateList.Item(s), "\", "\\"), """", "\" & """"), "'", "\'"))
-                    ' Removing after copying means each queued update is delivered once. A value
-                    ' queued again later is sent again.
-                    AjaxUpdateList.Remove(s)
-                    sb.Append("""")
-                End If
-            Next
-
-            If Not bIsFirstNameAdded Then sb.Append("]")
-            sUpdate = sb.ToString
-            sb = Nothing
+                If Not bIsFirstNameAdded Then sb.Append("]")
+                sUpdate = sb.ToString
+                sb = Nothing
+            End SyncLock
         Catch ex As Exception
             hsCommon.hsWritelogEx("branelorMQTT Debug", "MQTT Postback Ajax", ex)
             ' On failure the whole queue is dropped, not resent, so those element updates are lost

@@ -110,33 +110,37 @@ Class InteractiveASP
         dPostbackDate = Now
 
         Try
-            Dim arr() As String = AjaxUpdateList.AllKeys
-            Dim sb As New StringBuilder()
-            Dim bIsFirstNameAdded As Boolean = True
+            ' AjaxUpdate runs on the postback thread, so the lock keeps an update from landing
+            ' between the read of a key's value and its removal, where it would be lost.
+            SyncLock AjaxUpdateList
+                Dim arr() As String = AjaxUpdateList.AllKeys
+                Dim sb As New StringBuilder()
+                Dim bIsFirstNameAdded As Boolean = True
 
-            For Each s As String In arr
-                If s IsNot Nothing Then
-                    If bIsFirstNameAdded Then
-                        sb.Append("[")
-                        bIsFirstNameAdded = False
-                    Else
+                For Each s As String In arr
+                    If s IsNot Nothing Then
+                        If bIsFirstNameAdded Then
+                            sb.Append("[")
+                            bIsFirstNameAdded = False
+                        Else
+                            sb.Append(",")
+                        End If
+
+                        sb.Append("""")
+                        sb.Append(s)
+                        sb.Append("""")
                         sb.Append(",")
+                        sb.Append("""")
+                        sb.Append(Replace(Replace(Replace(AjaxUpdateList.Item(s), "\", "\\"), """", "\" & """"), "'", "\'"))
+                        AjaxUpdateList.Remove(s)
+                        sb.Append("""")
                     End If
+                Next
 
-                    sb.Append("""")
-                    sb.Append(s)
-                    sb.Append("""")
-                    sb.Append(",")
-                    sb.Append("""")
-                    sb.Append(Replace(Replace(Replace(AjaxUpdateList.Item(s), "\", "\\"), """", "\" & """"), "'", "\'"))
-                    AjaxUpdateList.Remove(s)
-                    sb.Append("""")
-                End If
-            Next
-
-            If Not bIsFirstNameAdded Then sb.Append("]")
-            sUpdate = sb.ToString
-            sb = Nothing
+                If Not bIsFirstNameAdded Then sb.Append("]")
+                sUpdate = sb.ToString
+                sb = Nothing
+            End SyncLock
         Catch ex As Exception
             hsCommon.hsWritelogEx("branelorMQTT Debug", "Interactive Postback Ajax", ex)
             AjaxUpdateList = New Specialized.NameValueCollection()

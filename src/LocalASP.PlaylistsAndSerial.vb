@@ -58,9 +58,11 @@ Partial Friend Class LocalASP
     Friend Sub AjaxUpdate(sElementName As String, sValue As String)
         ' NameValueCollection.Add joins a value onto an existing key, so the old value is removed
         ' first and only the latest update is sent.
-        Dim sExistingValue As String = TryCast(AjaxUpdateList.Item(sElementName), String)
-        If sExistingValue IsNot Nothing Then AjaxUpdateList.Remove(sElementName)
-        AjaxUpdateList.Add(sElementName, sValue)
+        SyncLock AjaxUpdateList
+            Dim sExistingValue As String = TryCast(AjaxUpdateList.Item(sElementName), String)
+            If sExistingValue IsNot Nothing Then AjaxUpdateList.Remove(sElementName)
+            AjaxUpdateList.Add(sElementName, sValue)
+        End SyncLock
     End Sub
     Private Sub PublishPlaylist(sTopic As String)
         If WLEDIPDictionary.ContainsKey(sTopic) Then

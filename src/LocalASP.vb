@@ -32,41 +32,45 @@ Partial Class LocalASP
 
         dPostbackDate = Now
         Try
-            Dim AllKeys() As String = AjaxUpdateList.AllKeys
-            Dim sb As New Text.StringBuilder
-            Dim first As Boolean = True
+            ' AjaxUpdate runs on the postback thread, so the lock keeps an update from landing
+            ' between the read of a key's value and its removal, where it would be lost.
+            SyncLock AjaxUpdateList
+                Dim AllKeys() As String = AjaxUpdateList.AllKeys
+                Dim sb As New Text.StringBuilder
+                Dim first As Boolean = True
 
-            ' Builds a flat array of alternating keys and values. For example, a=1 and b=2 give
-            ' ["a","1","b","2"].
-            For Each sKey As String In AllKeys
-                If sKey Is Nothing Then Continue For
-                If first Then
-                    sb.Append("[")
-                    first = False
-                Else
+                ' Builds a flat array of alternating keys and values. For example, a=1 and b=2 give
+                ' ["a","1","b","2"].
+                For Each sKey As String In AllKeys
+                    If sKey Is Nothing Then Continue For
+                    If first Then
+                        sb.Append("[")
+                        first = False
+                    Else
+                        sb.Append(",")
+                    End If
+                    sb.Append("""")
+                    sb.Append(sKey)
+                    sb.Append("""")
                     sb.Append(",")
+                    sb.Append("""")
+
+                    ' Escapes double and single quotes with a backslash so a value cannot end the JSON
+                    ' string early. Backslashes already in the value are doubled first.
+                    sb.Append(Replace(Replace(Replace(AjaxUpdateList(sKey), "\", "\\"), """", "\"""), "'", "\'"))
+                    ' Each key is dropped once it is written, so the next poll gets only newer
+                    ' updates.
+                    AjaxUpdateList.Remove(sKey)
+                    sb.Append("""")
+                Next
+
+                ' An empty queue returns an empty string, not "[]".
+                If first = False Then
+                    sb.Append("]")
                 End If
-                sb.Append("""")
-                sb.Append(sKey)
-                sb.Append("""")
-                sb.Append(",")
-                sb.Append("""")
-
-                ' Escapes double and single quotes with a backslash so a value cannot end the JSON
-                ' string early. Backslashes already in the value are doubled first.
-                sb.Append(Replace(Replace(Replace(AjaxUpdateList(sKey), "\", "\\"), """", "\"""), "'", "\'"))
-                ' Each key is dropped once it is written, so the next poll gets only newer
-                ' updates.
-                AjaxUpdateList.Remove(sKey)
-                sb.Append("""")
-            Next
-
-            ' An empty queue returns an empty string, not "[]".
-            If first = False Then
-                sb.Append("]")
-            End If
-            postbackresponse = sb.ToString
-            sb = Nothing
+                postbackresponse = sb.ToString
+                sb = Nothing
+            End SyncLock
 
         Catch ex As Exception
             hsCommon.hsWritelogEx("branelorMQTT Debug", "MQTT Postback Ajax", ex)

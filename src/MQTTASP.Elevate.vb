@@ -5,8 +5,10 @@ Partial Friend Class MQTTASP
     Private Sub AjaxUpdate(ByVal sElementName As String, ByVal sValue As String)
         ' NameValueCollection.Add appends to an existing key rather than replacing it. Removing
         ' first keeps one value per element.
-        If AjaxUpdateList(sElementName) IsNot Nothing Then AjaxUpdateList.Remove(sElementName)
-        AjaxUpdateList.Add(sElementName, sValue)
+        SyncLock AjaxUpdateList
+            If AjaxUpdateList(sElementName) IsNot Nothing Then AjaxUpdateList.Remove(sElementName)
+            AjaxUpdateList.Add(sElementName, sValue)
+        End SyncLock
     End Sub
     '--------------------------------------------------------------------------------------------------------------------------------
     'When page changes cause a change in the Display Type property of a device/feature, the combobox calls this method to update

@@ -123,42 +123,46 @@ Partial Friend Class MQTTASP
 
         Try
 
-            Keys = AjaxUpdateList.AllKeys
+            ' AjaxUpdate runs on the postback thread, so the lock keeps an update from landing
+            ' between the read of a key's value and its removal, where it would be lost.
+            SyncLock AjaxUpdateList
+                Keys = AjaxUpdateList.AllKeys
 
-            strb = New Text.StringBuilder
-            first = True
-            ' The reply is a flat list of key, value pairs. Two pending updates a=1 and b=2 give
-            ' ["a","1","b","2"].
-            For Each sCollectionKey In Keys
-                If sCollectionKey IsNot Nothing Then
-                    If first Then
-                        strb.Append("[")
-                        first = False
-                    Else
+                strb = New Text.StringBuilder
+                first = True
+                ' The reply is a flat list of key, value pairs. Two pending updates a=1 and b=2 give
+                ' ["a","1","b","2"].
+                For Each sCollectionKey In Keys
+                    If sCollectionKey IsNot Nothing Then
+                        If first Then
+                            strb.Append("[")
+                            first = False
+                        Else
+                            strb.Append(",")
+                        End If
+                        strb.Append(Chr(34))
+                        strb.Append(Replace(Replace(Replace(sCollectionKey, "\", "\\"), Chr(34), "\" & Chr(34)), "'", "\'"))
+                        strb.Append(Chr(34))
                         strb.Append(",")
+                        strb.Append(Chr(34))
+                        ' Double and single quotes in the value get a backslash so the value stays
+                        ' inside its quotes. A value of say "hi" goes out as \"hi\".
+                        strb.Append(Replace(Replace(Replace(AjaxUpdateList(sCollectionKey), "\", "\\"), Chr(34), "\" & Chr(34)), "'", "\'"))        ' Quoted replace to avoid colorizing error
+                        ' Each key is removed once it is written, so each pending update goes to the
+                        ' browser only once. Keys was read before the loop, so the removal does not
+                        ' change what is iterated.
+                        AjaxUpdateList.Remove(sCollectionKey)
+                        strb.Append(Chr(34))
                     End If
-                    strb.Append(Chr(34))
-                    strb.Append(Replace(Replace(Replace(sCollectionKey, "\", "\\"), Chr(34), "\" & Chr(34)), "'", "\'"))
-                    strb.Append(Chr(34))
-                    strb.Append(",")
-                    strb.Append(Chr(34))
-                    ' Double and single quotes in the value get a backslash so the value stays
-                    ' inside its quotes. A value of say "hi" goes out as \"hi\".
-                    strb.Append(Replace(Replace(Replace(AjaxUpdateList(sCollectionKey), "\", "\\"), Chr(34), "\" & Chr(34)), "'", "\'"))        ' Quoted replace to avoid colorizing error
-                    ' Each key is removed once it is written, so each pending update goes to the
-                    ' browser only once. Keys was read before the loop, so the removal does not
-                    ' change what is iterated.
-                    AjaxUpdateList.Remove(sCollectionKey)
-                    strb.Append(Chr(34))
+                Next
+                ' With nothing pending no bracket is written and the reply is an empty string, not
+                ' "[]".
+                If first = False Then
+                    strb.Append("]")
                 End If
-            Next
-            ' With nothing pending no bracket is written and the reply is an empty string, not
-            ' "[]".
-            If first = False Then
-                strb.Append("]")
-            End If
-            ajaxReturn = strb.ToString
-            strb = Nothing
+                ajaxReturn = strb.ToString
+                strb = Nothing
+            End SyncLock
 
         Catch ex As Exception
             hsCommon.hsWritelogEx("branelorMQTT Debug", "MQTT Postback Ajax", ex)
