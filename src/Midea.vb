@@ -119,7 +119,9 @@ Public Class Midea
         End If
 
         sReturn = ReadConsole(MIDEAPATH, "discover --account " & QuoteArg(gMideaAccount) & " --password " & QuoteArg(gMideaPassword) & iOption & " --credentials")
-        hsCommon.hsWritelog("branelorMQTT Debug", "Midea Discover " & sReturn)
+        ' The log gets the output with each unit's token and key masked.
+        Dim sLogged As String = System.Text.RegularExpressions.Regex.Replace(sReturn, "(\b(token|key)\s*=\s*)\S+", "$1***")
+        hsCommon.hsWritelog("branelorMQTT Debug", "Midea Discover " & sLogged)
         If sReturn = "" Then
             hsCommon.hsWritelog(PLUGIN_NAME, "Unable to get list of Midea thermostats from midea-beautiful-air-cli.exe")
         Else
@@ -141,7 +143,7 @@ Public Class Midea
                 ' The loop stops at the first device that is not an air conditioner. That device
                 ' and every later one get no features, and their mideaIPs entries stay empty.
                 If mideaModel(iName) <> "Air conditioner" Then
-                    hsCommon.hsWritelog(PLUGIN_NAME, "Midea equipment is " & mideaModel(iName) & ". Please provide this line to add this equipment. " & sReturn)
+                    hsCommon.hsWritelog(PLUGIN_NAME, "Midea equipment is " & mideaModel(iName) & ". Please provide this line to add this equipment. " & sLogged)
                     Exit For
                 End If
                 CreateMideaFeatures(iName, aaStatusList(iName))
@@ -724,7 +726,9 @@ Public Class Midea
                     Dim strCommand As strMideaCommand
                     Try
 
-                        strCommand = CType(oMideaCollection.Dequeue(), strMideaCommand)
+                        SyncLock oMideaCollection.SyncRoot
+                            strCommand = CType(oMideaCollection.Dequeue(), strMideaCommand)
+                        End SyncLock
                         Dim sSource As String = strCommand.Source
                         Dim iValue As Double = strCommand.Value
                         ' An empty Source is the poll marker from MideaPoll, and every unit's

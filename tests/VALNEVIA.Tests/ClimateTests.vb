@@ -171,6 +171,11 @@ Public Class ClimateTests
             Control("Midea/127.0.0.28:running", 1)
             Assert.True(Until(Function() File.ReadAllText(Path.Combine(sFolder, "midea-units.txt")).Contains(";running=True;mode=4;")))
             Assert.True(Until(Function() Value("Midea/127.0.0.28:mode") = 4 AndAlso Value("Midea/127.0.0.28:running") = 1))
+            ' Another kind of unit is logged for the user to report, with its token and key masked.
+            File.AppendAllText(Path.Combine(sFolder, "midea-units.txt"), "id=7;addr=127.0.0.29;model=Dehumidifier;name=Cellar;token=5EC12E7;key=5EC12E8" & vbLf)
+            Post("oI=127.0.0.29")
+            Assert.True(Until(Function() F.Hs.GetLog().Any(Function(l) l.Contains("Midea equipment is Dehumidifier"))))
+            Assert.DoesNotContain(F.Hs.GetLog(), Function(l) l.Contains("5EC12E"))
         Finally
             Post("oP=0")
         End Try
