@@ -358,7 +358,10 @@ Public Class Switchbot
             End SyncLock
             While (i > 0) AndAlso (Not gShutdown) AndAlso SwitchbotTimer.Enabled
                 Try
-                    Dim oCommand As strSwitchbotCommand = CType(oSwitchbotCollection.Dequeue, strSwitchbotCommand)
+                    Dim oCommand As strSwitchbotCommand
+                    SyncLock SyncObj
+                        oCommand = CType(oSwitchbotCollection.Dequeue, strSwitchbotCommand)
+                    End SyncLock
                     Dim sSource As String = oCommand.Source
                     Dim nValue As Double = oCommand.Value
                     Dim sControlString As String = oCommand.ControlString
@@ -609,7 +612,9 @@ Public Class Switchbot
                 Catch ex As Exception
                     ' Any failure on one item discards everything still queued, including pending
                     ' poll markers, and clears the busy flag.
-                    oSwitchbotCollection.Clear()
+                    SyncLock SyncObj
+                        oSwitchbotCollection.Clear()
+                    End SyncLock
                     i = 0
                     SwitchbotPollBusy = False
                 End Try
