@@ -1098,7 +1098,9 @@ Public Class Venstar
 
                 While vCount > 0 AndAlso Not gShutdown AndAlso venstarTimer.Enabled
                     Try
-                        objCommand = CType(oVenstarCollection.Dequeue, strVenstarCommand)
+                        SyncLock oVenstarCollection.SyncRoot
+                            objCommand = CType(oVenstarCollection.Dequeue, strVenstarCommand)
+                        End SyncLock
                         Dim source As String = objCommand.Source
                         Dim value As Double = objCommand.Value
 
@@ -1246,7 +1248,9 @@ Public Class Venstar
                     Catch ex As Exception
                         ' Any failure while handling one item discards every pending command
                         ' and poll request and clears the busy flag. The queue restarts empty.
-                        oVenstarCollection.Clear()
+                        SyncLock oVenstarCollection.SyncRoot
+                            oVenstarCollection.Clear()
+                        End SyncLock
                         vCount = 0
                         venstarPollBusy = False
                     End Try
