@@ -227,7 +227,10 @@ Partial Module MqttAppModule
                         ' during the drain are handled in the same pass.
                         While iCount > 0 AndAlso Not gShutdown
                             Try
-                                Dim pair As KeyValuePair(Of Integer, String) = oHSEventCollection.Dequeue
+                                Dim pair As KeyValuePair(Of Integer, String)
+                                SyncLock oHSEventCollection.SyncRoot
+                                    pair = oHSEventCollection.Dequeue
+                                End SyncLock
                                 ' pair.Key is RefID
                                 ' pair.Value is VSP, Value, Status, Control, or for Sign text string
 
@@ -400,7 +403,9 @@ Partial Module MqttAppModule
                             Catch ex As Exception
                                 ' Any failure while handling one entry discards every pending
                                 ' entry, not only the failing one.
-                                oHSEventCollection.Clear()
+                                SyncLock oHSEventCollection.SyncRoot
+                                    oHSEventCollection.Clear()
+                                End SyncLock
                                 iCount = 0
                             End Try
                         End While
