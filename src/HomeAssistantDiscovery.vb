@@ -1014,8 +1014,8 @@ Public Class HomeAssistantDiscovery
 
         Dim ref As Integer = oMQTT.Ref
         Dim df As HomeSeer.PluginSdk.Devices.HsFeature = hs.GetFeatureByRef(ref)
-        Dim eType As HomeSeer.PluginSdk.Devices.Identification.EDeviceType = CType(CInt(hs.GetPropertyByRef(ref, HomeSeer.PluginSdk.Devices.EProperty.DeviceType)), HomeSeer.PluginSdk.Devices.Identification.EDeviceType)
-        Dim typeCode As Integer = CInt(eType.GetTypeCode())
+        Dim eType As HomeSeer.PluginSdk.Devices.Identification.EDeviceType = CType(CType(hs.GetPropertyByRef(ref, HomeSeer.PluginSdk.Devices.EProperty.DeviceType), HomeSeer.PluginSdk.Devices.Identification.TypeInfo).Type, HomeSeer.PluginSdk.Devices.Identification.EDeviceType)
+        Dim typeCode As Integer = CInt(eType)
         Dim sType As String
 
         ' A device with no command source is announced as read-only: it gets no command topic, and

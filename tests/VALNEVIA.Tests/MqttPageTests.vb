@@ -176,6 +176,19 @@ Public Class MqttPageTests
     End Sub
 
     <Fact>
+    Public Sub GeneralTabAnnouncesAPublishedDeviceAsItsKind()
+        ' A thermostat of another interface whose state is published is announced as a climate.
+        Dim iRef As Integer = F.Hs.CreateDevice(DeviceFactory.CreateDevice("Other").WithName("mpt stat").AsType(Identification.EDeviceType.Thermostat, 0).PrepareForHs())
+        Dim o As MqttReport = Database.AddToMQTTSend(iRef)
+        o.Topic = "mptout/stat"
+        o.Accept = True
+        oClient.Subscribe({"homeassistant/+/HomeSeer/HSDevice_" & iRef & "/config"}, {0})
+        Post(Open(), "HomeAssistantDiscovery", "")
+        Assert.True(PluginFixture.WaitFor(Function() qSeen.Any(Function(s) s.StartsWith("homeassistant/climate/HomeSeer/HSDevice_" & iRef & "/config=")), 5000), String.Join(" | ", qSeen))
+        o.Accept = False
+    End Sub
+
+    <Fact>
     Public Sub PublishTabMakesSavesAndSendsAPublicationList()
         Dim sId As String = Open()
         Dim sName As String = "mptlist" & Guid.NewGuid.ToString("N").Substring(0, 6)
