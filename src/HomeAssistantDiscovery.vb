@@ -1070,7 +1070,7 @@ Public Class HomeAssistantDiscovery
         End If
 
         sb.Append(",""avty_t"":""")
-        sb.Append(gLWTTopic)
+        sb.Append(gLWTTopic(oMQTT.Broker))
 
         ' The availability payloads are fixed as Online and Offline.
         sb.Append(""",""pl_avail"":""Online"",""pl_not_avail"":""Offline""}")

@@ -177,14 +177,15 @@ Public Class MqttPageTests
 
     <Fact>
     Public Sub GeneralTabAnnouncesAPublishedDeviceAsItsKind()
-        ' A thermostat of another interface whose state is published is announced as a climate.
+        ' A thermostat of another interface whose state is published is announced as a climate,
+        ' available as its broker's LWT topic says.
         Dim iRef As Integer = F.Hs.CreateDevice(DeviceFactory.CreateDevice("Other").WithName("mpt stat").AsType(Identification.EDeviceType.Thermostat, 0).PrepareForHs())
         Dim o As MqttReport = Database.AddToMQTTSend(iRef)
         o.Topic = "mptout/stat"
         o.Accept = True
         oClient.Subscribe({"homeassistant/+/HomeSeer/HSDevice_" & iRef & "/config"}, {0})
         Post(Open(), "HomeAssistantDiscovery", "")
-        Assert.True(PluginFixture.WaitFor(Function() qSeen.Any(Function(s) s.StartsWith("homeassistant/climate/HomeSeer/HSDevice_" & iRef & "/config=")), 5000), String.Join(" | ", qSeen))
+        Assert.True(PluginFixture.WaitFor(Function() qSeen.Any(Function(s) s.StartsWith("homeassistant/climate/HomeSeer/HSDevice_" & iRef & "/config=") AndAlso s.Contains("""avty_t"":""" & MqttAppModule.gLWTTopic(o.Broker) & """")), 5000), String.Join(" | ", qSeen))
         o.Accept = False
     End Sub
 
