@@ -432,7 +432,7 @@ Class CloudASP
 
             gArrHydrawisePassword(iRow) = sValue
             Dim arr(gArrHydrawisePassword.Length - 1) As Object
-            For i As Integer = 0 To iRow
+            For i As Integer = 0 To arr.Length - 1
                 arr(i) = CryptVBS(gArrHydrawisePassword(i), "MQTT")
             Next
 

@@ -186,6 +186,19 @@ Public Class CloudAccountTests
         End Using
     End Sub
 
+    ''' <summary>The Hydrawise passwords the INI keeps, decrypted and ";"-joined.</summary>
+    Private Function HydrawisePasswords() As String
+        Return String.Join(";", F.Hs.GetINISetting("General", MqttAppModule.HYDRAWISEPASSWORD, "", MqttAppModule.MQTT_INI_FILE).Split(";"c).Select(Function(s) hsCommon.DeCryptVBS(s, "MQTT")))
+    End Function
+
+    <Fact>
+    Public Sub HydrawisePasswordEditKeepsTheLaterPasswords()
+        lStop.AddRange({"f01=", "f00="})
+        Post("f3=1", "f00=one@example.org", "f10=pw-1", "f01=two@example.org", "f11=pw-2", "f10=pw-1b")
+        Assert.True(PluginFixture.WaitFor(Function() HydrawisePasswords().StartsWith("pw-1b")))
+        Assert.Equal("pw-1b;pw-2", HydrawisePasswords())
+    End Sub
+
     <Fact>
     Public Sub NexiaAccountPollsAndSetsThermostat()
         Dim iPort As Integer = FreePort()
