@@ -397,10 +397,13 @@ Class CloudASP
             Dim sb As New List(Of String)
             ' Rebuild without blanks
             For i As Integer = 0 To gArrHydrawiseUsername.Length - 1
-                ' Blank usernames are squeezed out. {"u1","","u3"} becomes {"u1","u3"} once the
-                ' ReDim below trims the array to sb.Count slots. If every name is blank, one blank
-                ' slot remains.
-                If gArrHydrawiseUsername(i) <> "" Then sb.Add(gArrHydrawiseUsername(i))
+                ' Blank usernames are squeezed out, each password moving with its name.
+                ' {"u1","","u3"} becomes {"u1","u3"} once the ReDim below trims the arrays to
+                ' sb.Count slots. If every name is blank, one blank slot remains.
+                If gArrHydrawiseUsername(i) <> "" Then
+                    gArrHydrawisePassword(sb.Count) = gArrHydrawisePassword(i)
+                    sb.Add(gArrHydrawiseUsername(i))
+                End If
             Next
 
             ' determine last value
@@ -417,8 +420,9 @@ Class CloudASP
             ReDim Preserve gArrHydrawiseUsername(iRow)
             ReDim Preserve gArrHydrawisePassword(iRow)
             ReDim Preserve oArrHydrawise(iRow)
-            ' Saved as one ";"-joined list, e.g. "u1;u3".
+            ' Saved as one ";"-joined list, e.g. "u1;u3", and the passwords again in the same order.
             sSource = Join(gArrHydrawiseUsername, ";")
+            hs.SaveINISetting("General", "HydrawisePassword", Join(Array.ConvertAll(gArrHydrawisePassword, Function(sPassword) CryptVBS(sPassword, "MQTT")), ";"), MQTT_INI_FILE)
 
         ElseIf iColumn = 1 Then
             Integer.TryParse(sColumnController.Substring(1, 1), iRow)

@@ -191,12 +191,25 @@ Public Class CloudAccountTests
         Return String.Join(";", F.Hs.GetINISetting("General", MqttAppModule.HYDRAWISEPASSWORD, "", MqttAppModule.MQTT_INI_FILE).Split(";"c).Select(Function(s) hsCommon.DeCryptVBS(s, "MQTT")))
     End Function
 
+    Private Function HydrawiseNames() As String
+        Return F.Hs.GetINISetting("General", MqttAppModule.HYDRAWISEUSERNAME, "", MqttAppModule.MQTT_INI_FILE)
+    End Function
+
     <Fact>
     Public Sub HydrawisePasswordEditKeepsTheLaterPasswords()
         lStop.AddRange({"f01=", "f00="})
         Post("f3=1", "f00=one@example.org", "f10=pw-1", "f01=two@example.org", "f11=pw-2", "f10=pw-1b")
         Assert.True(PluginFixture.WaitFor(Function() HydrawisePasswords().StartsWith("pw-1b")))
         Assert.Equal("pw-1b;pw-2", HydrawisePasswords())
+    End Sub
+
+    <Fact>
+    Public Sub HydrawiseClearedAccountLeavesTheLaterPasswordsWithTheirNames()
+        lStop.AddRange({"f01=", "f00="})
+        Post("f3=1", "f00=one@example.org", "f10=pw-1", "f01=two@example.org", "f11=pw-2", "f02=three@example.org", "f12=pw-3", "f01=")
+        Assert.True(PluginFixture.WaitFor(Function() HydrawiseNames() = "one@example.org;three@example.org"))
+        Assert.Equal({"pw-1", "pw-3"}, MqttAppModule.gArrHydrawisePassword)
+        Assert.Equal("pw-1;pw-3", HydrawisePasswords())
     End Sub
 
     <Fact>
