@@ -399,7 +399,9 @@ Class CloudASP
             For i As Integer = 0 To gArrHydrawiseUsername.Length - 1
                 ' Blank usernames are squeezed out, each password moving with its name.
                 ' {"u1","","u3"} becomes {"u1","u3"} once the ReDim below trims the arrays to
-                ' sb.Count slots. If every name is blank, one blank slot remains.
+                ' sb.Count slots. If every name is blank, one blank slot remains. Every client is
+                ' shut down first, as the trim would lose those past the new end while they run.
+                If oArrHydrawise(i) IsNot Nothing Then oArrHydrawise(i).Shutdown()
                 If gArrHydrawiseUsername(i) <> "" Then
                     gArrHydrawisePassword(sb.Count) = gArrHydrawisePassword(i)
                     sb.Add(gArrHydrawiseUsername(i))

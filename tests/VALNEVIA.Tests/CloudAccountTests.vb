@@ -213,6 +213,27 @@ Public Class CloudAccountTests
     End Sub
 
     <Fact>
+    Public Sub HydrawiseClearedAccountStopsPolling()
+        Dim iPort As Integer = FreePort()
+        Using oCloud As New HydrawiseCloud(iPort, "gardener@example.org", "pw-h")
+            oCloud.AddZone(oCloud.AddController("Side"), "Hedge")
+            Setting("HydrawiseURL", "http://127.0.0.1:" & iPort)
+            Setting("HydrawisePollRate", "10000")
+            lStop.AddRange({"f3=1", "f00="})
+            Post("f3=1", "f00=other@example.org", "f10=pw-o", "f01=gardener@example.org", "f11=pw-h", "f3=0")
+            Assert.True(PluginFixture.WaitFor(Function() Payload("Hydrawise/Side/Hedge:Run") = "0"))
+            Post("f01=")
+            ' The second account's client asked the cloud every 10 s; once cleared it asks no more.
+            Assert.True(PluginFixture.WaitFor(Function() HydrawiseNames() = "other@example.org"))
+            Threading.Thread.Sleep(1000)
+            Dim Queries = Function() oCloud.Received.Where(Function(o) o.Path = "/graph").Count
+            Dim iQueries As Integer = Queries()
+            Threading.Thread.Sleep(12000)
+            Assert.Equal(iQueries, Queries())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NexiaAccountPollsAndSetsThermostat()
         Dim iPort As Integer = FreePort()
         Using oCloud As New NexiaCloud(iPort, "home@example.org", "pw-n")
