@@ -1136,6 +1136,7 @@ Class Carrier
 
                     ''''''''''''''''''''''''
 
+                    iZone = iZone + 1
                 Next
 
                 ' Readings come from Status.Zones. Their topics use the same underscored names as

@@ -88,7 +88,8 @@ Public Class HelperProgramTests
 
     ''' <summary>
     ''' The Carrier bridge installed in the plugin's bin folder, from where the plugin copies it to a
-    ''' new scripts folder; the account holds two thermostats, Hall first and Attic last.
+    ''' new scripts folder; the account holds two thermostats, Hall first and Attic last, whose second
+    ''' zone, the Loft, knows only two activities.
     ''' </summary>
     Private Function StartCarrier() As String
         Dim sScripts As String = Path.Combine(F.AppPath, "scripts-" & Guid.NewGuid.ToString("N"))
@@ -102,6 +103,15 @@ Public Class HelperProgramTests
         oAttic("config")("mode") = "cool"
         oAttic("config")("zones")(0)("name") = "Bedroom"
         oAttic("status")("zones")(0)("name") = "Bedroom"
+        Dim oLoft As JObject = oAttic("config")("zones")(0).DeepClone
+        oLoft("api_id") = "2"
+        oLoft("name") = "Loft"
+        oLoft("activities") = New JArray(oLoft("activities").Where(Function(o) {"home", "manual"}.Contains(CStr(o("api_id")))))
+        CType(oAttic("config")("zones"), JArray).Add(oLoft)
+        Dim oLoftStatus As JObject = oAttic("status")("zones")(0).DeepClone
+        oLoftStatus("id") = "2"
+        oLoftStatus("name") = "Loft"
+        CType(oAttic("status")("zones"), JArray).Add(oLoftStatus)
         ' Each start reports its own temperature, so its first report can be told from an earlier one.
         iCarrierStarts += 1
         oAttic("status")("zones")(0)("temperature") = 60 + iCarrierStarts
@@ -127,6 +137,12 @@ Public Class HelperProgramTests
                                           End Function), "the set point did not reach the Hall")
         Assert.Equal(90.0, CDbl(oZone("current_activity")("cool_set_point")))
         Assert.True(PluginFixture.WaitFor(Function() Payload("Carrier/Hall:Living_Room:heat_set_point") = "66", 20000))
+    End Sub
+
+    <Fact>
+    Public Sub CarrierZoneListsItsOwnActivities()
+        StartCarrier()
+        Assert.Equal({"home", "manual"}, MqttAppModule.MQTTReceiveDictionary("Carrier/Attic:Loft:current_activity").GetVGP.Values.Select(Function(o) o.HSControl))
     End Sub
 
     <Fact>
