@@ -278,7 +278,7 @@ Class Carrier
                         Case "hold_until"
                             ' Value 0 of the hold_until list is the blank entry, and it is sent as
                             ' an indefinite hold instead of a blank.
-                            If sValue = " " Then sValue = "Indefinate"
+                            If sValue = " " Then sValue = "Indefinite"
                             SendCommand("Write", {"set_config_hold", sThermostatId, sZoneApiId, "manual", sValue})
                             bHandled = True
 
