@@ -1105,7 +1105,7 @@ Public Class Orbit
                 Case "Monitor"
                     '  if Orbit has not heard from Panel then Restart plugin
                     ' did not send or receive anything then restart plugin
-                    TerminateEventSocket()
+                    Shutdown()
                     ' Replaces the global instance. The new constructor logs in and reloads
                     ' everything.
                     oOrbit = New Orbit

@@ -111,6 +111,26 @@ Public Class CloudDeviceTests
     End Sub
 
     <Fact>
+    Public Sub OrbitMonitorRestartLeavesOneEventSocket()
+        Using oCloud As New OrbitCloud(FreePort(), FreePort(), "o@example.org", "pw")
+            Setting("OrbitURL", oCloud.Url)
+            Setting("OrbitWSURL", oCloud.WsUrl & OrbitCloud.EVENTS_PATH)
+            Post("d0=o@example.org", "d1=pw", "d3=0")
+            Try
+                Dim Opened = Function() oCloud.Received.Where(Function(s) s = "WS open " & OrbitCloud.EVENTS_PATH).Count
+                Ref("Orbit/0/Panel:Monitor")
+                Assert.True(PluginFixture.WaitFor(Function() Opened() = 1))
+                Control("Orbit/0/Panel:Monitor", 0)
+                ' The new instance opens its socket; the old one's 25 s ping must not open another.
+                Threading.Thread.Sleep(30000)
+                Assert.Equal(2, Opened())
+            Finally
+                Post("d3=1")
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AbodePanelModeLockAndSessionRenewal()
         Using oCloud As New AbodeCloud(FreePort(), FreePort(), "a@example.org", "pw")
             Setting("AbodeURL", oCloud.Url)
