@@ -2194,7 +2194,7 @@ Public Class Orbit
         If state.token IsNot Nothing AndAlso Not state.token = "" Then
             PreflightHeadersX.Add("Orbit-Session-Token:" & state.token)
             PreflightHeadersX.Add("Origin:https://my.api.orbitbhyve.com")
-            PreflightHeadersX.Add("Accept-Encoding:gzip,deflalte,br")
+            PreflightHeadersX.Add("Accept-Encoding:gzip,deflate")
             PreflightHeadersX.Add("Sec-Fetch-Mode:cors")
             PreflightHeadersX.Add("Sec-Fetch-Site:same-site")
         End If
@@ -2213,6 +2213,8 @@ Public Class Orbit
         request.Referer = MY_API_HOST
         request.Accept = "application/json, text/plain, */*"
         request.UserAgent = "Mozilla/5.0 (X11; Linux x86_64) AppleWebKit/537.36 (KHTML, Like Gecko) Chrome/72.0.3626.81 Safari/537.36"
+        ' The session headers accept gzip and deflate, so a reply in either is unpacked before it is read.
+        request.AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
 
         For Each header As String In PreflightHeadersX
             request.Headers.Add(header)

@@ -208,6 +208,13 @@ Public MustInherit Class CloudAccount
 
     Protected MustOverride Function Answer(oRequest As CloudRequest) As CloudReply
 
+    ''' <summary>Whether answers go out gzip-compressed to a client that accepts gzip.</summary>
+    Protected Overridable ReadOnly Property Compresses As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
     Protected Overridable Sub SocketOpened(oChannel As Channel)
     End Sub
 
@@ -279,6 +286,15 @@ Public MustInherit Class CloudAccount
                 End Try
                 If oReply Is Nothing Then oReply = New CloudReply(404, "{""message"":""Not Found""}")
                 Dim abBody As Byte() = Encoding.UTF8.GetBytes(oReply.Body)
+                If Compresses AndAlso (o.Headers("Accept-Encoding") & "").Contains("gzip") Then
+                    Using oZipped As New MemoryStream
+                        Using oZip As New Compression.GZipStream(oZipped, Compression.CompressionMode.Compress)
+                            oZip.Write(abBody, 0, abBody.Length)
+                        End Using
+                        abBody = oZipped.ToArray
+                    End Using
+                    oReply.Headers.Add("Content-Encoding: gzip")
+                End If
                 Dim sb As New StringBuilder
                 sb.Append("HTTP/1.1 " & oReply.Status & " " & If(oReply.Status < 300, "OK", "Error") & vbCrLf)
                 sb.Append("Content-Type: " & oReply.ContentType & vbCrLf)

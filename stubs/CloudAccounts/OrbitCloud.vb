@@ -94,6 +94,13 @@ Public Class OrbitCloud
         Broadcast(EVENTS_PATH, oEvent.ToString(Newtonsoft.Json.Formatting.None))
     End Sub
 
+    ''' <summary>The cloud answers gzip-compressed to a client that accepts it.</summary>
+    Protected Overrides ReadOnly Property Compresses As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+
     Protected Overrides Function Answer(o As CloudRequest) As CloudReply
         If o.Method = "POST" AndAlso o.Path = "/v1/session" Then
             Dim oSession As JToken = If(o.Json(), New JObject)("session")
