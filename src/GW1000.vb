@@ -48,6 +48,9 @@ Friend Class GW1000
                 ThreadPool.QueueUserWorkItem(Sub() GW1000_listener())
             End If
         Catch ex As Exception
+            ' A listener that failed to start has no loop, so none is kept and the next restart or
+            ' start builds it anew.
+            oGW1000_Listener = Nothing
             hsCommon.hsWritelogEx(PLUGIN_NAME, "Init GW1000 IP " & gGW1000_IP(iUnit) & ":" & gGW1000_Port(iUnit), ex)
             hsCommon.hsWritelogEx("zalreVex Debug", "Init GW1000 IP " & gGW1000_IP(iUnit) & ":" & gGW1000_Port(iUnit), ex)
         End Try
@@ -82,7 +85,10 @@ Friend Class GW1000
             bGW1000Reset = True
             tcpClientConnected.Set()
 
-            While bGW1000Reset : Thread.Sleep(1000) : End While
+            ' The listener loop clears the flag and the listener as it ends; with no loop running,
+            ' as after a failed bind, there is no listener, and the flag is cleared here.
+            While bGW1000Reset AndAlso oGW1000_Listener IsNot Nothing : Thread.Sleep(1000) : End While
+            bGW1000Reset = False
 
             hsCommon.hsWritelog("zalreVex Debug", "GW1000 Restart Reset " & (oGW1000_Listener Is Nothing).ToString)
             InitGW1000()

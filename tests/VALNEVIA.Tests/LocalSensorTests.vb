@@ -112,6 +112,23 @@ Public Class LocalSensorTests
     End Sub
 
     <Fact>
+    Public Sub EcowittReceiverMovedFromABusyPortListensOnTheNewOne()
+        ' Another program holds the first port, so the receiver can't bind there.
+        Dim oBusy As New TcpListener(IPAddress.Any, 0)
+        oBusy.Start()
+        Dim iPort As Integer = FreePort()
+        Try
+            Post("Local", "S0=127.0.0.1", "T0=" & CType(oBusy.LocalEndpoint, IPEndPoint).Port, "U0=0")
+            Post("Local", "T0=" & iPort)
+            Assert.True(PluginFixture.WaitFor(Function() New EcowittGateway("127.0.0.1", iPort, "EA:51:00:00:00:02").Upload(), 30000), "not listening on the new port")
+        Finally
+            Post("Local", "U0=1")
+            oBusy.Stop()
+        End Try
+        Assert.True(PluginFixture.WaitFor(Function() Not New EcowittGateway("127.0.0.1", iPort, "x").Upload()), "still listening")
+    End Sub
+
+    <Fact>
     Public Sub BroadlinkIsFoundLearnsAnIrCodeReplaysItAndReportsItsSensors()
         Dim oRemote As New RMDevice(2) With {.EndPoint = New IPEndPoint(IPAddress.Parse("127.0.0.7"), 80), .DeviceType = &H2737,
             .MacAddress = {&H34, &HEA, &H34, 1, 2, 3}, .DeviceId = {1, 0, 0, 0}, .Temperature = 21.5, .Humidity = 48}
