@@ -278,9 +278,8 @@ Partial Public Class Shelly
     End Sub
 
     Private Function BulbTemplate() As String
-        ' Parts 0 to 7 are filled, so iBulbStatus needs at least nine entries; slot 8 is also
-        ' read.
-        Dim sBulbTemplate(iBulbStatus.Length - 2) As String
+        ' Parts 0 to 8 are filled, one for each of the nine entries of iBulbStatus.
+        Dim sBulbTemplate(iBulbStatus.Length - 1) As String
         If (iBulbStatus(0) = 0) Then
             sBulbTemplate(7) = "off"
         Else
@@ -313,9 +312,9 @@ Partial Public Class Shelly
 
         sBulbTemplate(6) = """effect"":" & iBulbStatus(7).ToString
 
-        sBulbTemplate(7) = """transition"":" & iBulbStatus(8).ToString
+        sBulbTemplate(8) = """transition"":" & iBulbStatus(8).ToString
 
-        '{"turn":"on","mode":"color","red":254,"green":254,"blue":254,"white":50,"gain":100,"temp":50,"brightness":100,"effect":0,"transition":5}
+        '{"mode":"color","red":254,"green":254,"blue":254,"white":50,"gain":#1,"temp":50,"brightness":#2,"effect":0,"turn":"on","transition":5}
         Return "{" & Join(sBulbTemplate, ",") & "}"
     End Function
 

@@ -248,6 +248,28 @@ Public Class DiscoveryTests
     End Sub
 
     <Fact>
+    Public Sub ShellyBulbCommandCarriesItsOnOffStateAndTransition()
+        Dim sBulb As String = "shellies/shellybulb-A4CF120000E1/color/0/"
+        Dim qSeen As New Collections.Concurrent.ConcurrentQueue(Of String)
+        Dim oProbe As New MQTTnet.Client.ClientSetup("127.0.0.1", 1883, False, Nothing, Nothing, System.Security.Authentication.SslProtocols.None, MQTTnet.Formatter.MqttProtocolVersion.V311, Nothing)
+        AddHandler oProbe.MqttMsgPublishReceived, Sub(s, e) qSeen.Enqueue(System.Text.Encoding.UTF8.GetString(e.Payload))
+        oProbe.Connect("DiscoveryTestsE1", "", "", False, 0, False, "", "", True, 60)
+        Try
+            oProbe.Subscribe({sBulb & "set"}, {CByte(0)})
+            Receive(sBulb & "status", "{""ison"":true,""mode"":""color"",""red"":255,""green"":120,""blue"":0,""white"":0,""gain"":60,""temp"":4750,""brightness"":50,""effect"":0}")
+            ExpectValue(sBulb & "status:gain", 60)
+            Control(sBulb & "status:gain", 80)
+            Assert.True(PluginFixture.WaitFor(Function() qSeen.Count > 0), "no command sent")
+            Dim o = Newtonsoft.Json.Linq.JObject.Parse(qSeen.First)
+            Assert.Equal("on", CStr(o("turn")))
+            Assert.Equal(80, CInt(o("gain")))
+            Assert.NotNull(o("transition"))
+        Finally
+            oProbe.Disconnect()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ShellyRelayShowsTheStateOfItsFirstMessage()
         ' The message that makes the relay's device also gives the relay its state.
         Receive("shellies/shelly1-A4CF120000F8/relay/0", "on")
