@@ -184,8 +184,8 @@ Public Class HSPI
                 Next
                 Exit Sub
             End If
-            ' Every Exit Sub inside this loop ends the whole call. Once one entry is dispatched
-            ' that way, later entries in colSend are not handled.
+            ' Once an entry is dispatched, the loop goes on to the next entry in colSend: Continue
+            ' For, or GoTo NextControl from inside an inner loop.
             For Each oCAPI As ControlEvent In colSend
                 bNumber = oCAPI.TargetRef
                 Dim dVal As Double = oCAPI.ControlValue
@@ -268,7 +268,7 @@ Public Class HSPI
                     If sVal.EndsWith(".pub") = True Then
                         PublistPub(gDataPath & sVal)
 
-                        Exit Sub
+                        Continue For
                     End If
                     Dim oMQTT2 As New MqttReport
                     If MQTTReceiveDictionary.TryGetValue(sPayload, oMQTT2) = True Then
@@ -278,22 +278,22 @@ Public Class HSPI
                             Dim sDaikin() As String = sPayload.Substring(7).Split(":")
                             hsWritelog("branelorMQTT Debug", "SetIOMulti DaikinDictionary.Count " & DaikinDictionary.Count.ToString & ", Source=" & sPayload & " to IP " & sDaikin(0) & ", Command " & sDaikin(1) & ", inDictionary=" & DaikinDictionary.ContainsKey(sDaikin(0)))
                             ' The device is looked up by dictionary key first, then by Id. If
-                            ' neither matches there is no Exit Sub, so the request falls through
-                            ' to the StatusType handling below.
+                            ' neither matches, the request falls through to the StatusType
+                            ' handling below.
                             If DaikinDictionary.ContainsKey(sDaikin(0)) = True Then
                                 DaikinDictionary(sDaikin(0)).CommandDaikin(sDaikin(1), dVal, bNumber)
-                                Exit Sub
+                                Continue For
                             Else
                                 For Each oOneDaikin As Daikin In DaikinDictionary.Values
                                     If oOneDaikin.Id = sDaikin(0) Then
                                         oOneDaikin.CommandDaikin(sDaikin(1), dVal, bNumber)
-                                        Exit Sub
+                                        GoTo NextControl
                                     End If
                                 Next
                             End If
                         ElseIf sPayload.StartsWith("Epson") = True Then
                             ' Substring(6) drops the five-letter prefix and its separator. Unlike
-                            ' the branch above, this one exits even when no device matches.
+                            ' the branch above, this one ends the entry even when no device matches.
                             Dim sEpson() As String = sPayload.Substring(6).Split(":")
                             hsWritelog("branelorMQTT Debug", "SetIOMulti EpsonDictionary.Count " & EpsonDictionary.Count.ToString & ", Source=" & sPayload & " to IP " & sEpson(0) & ", Command " & sEpson(1) & ", inDictionary=" & EpsonDictionary.ContainsKey(sEpson(0)))
                             If EpsonDictionary.ContainsKey(sEpson(0)) = True Then
@@ -304,21 +304,21 @@ Public Class HSPI
                                     If oOneEpson.Id = sEpson(0) Then oOneEpson.CommandEpson(sEpson(1), dVal, bNumber)
                                 Next
                             End If
-                            Exit Sub
+                            Continue For
                         ElseIf sPayload.StartsWith("PowerView") = True Then
-                            ' Each of these prefixes exits whether or not its handler object
-                            ' exists, so a service without a handler ignores the command.
+                            ' Each of these prefixes ends the entry whether or not its handler
+                            ' object exists, so a service without a handler ignores the command.
                             If oPowerView IsNot Nothing Then oPowerView.SendCommand(sPayload, dVal)
-                            Exit Sub
+                            Continue For
                         ElseIf sPayload.StartsWith("NuHeat") = True Then
                             If oNuHeat IsNot Nothing Then oNuHeat.CommandNuHeat(sPayload, dVal)
-                            Exit Sub
+                            Continue For
                         ElseIf sPayload.StartsWith("Nexia") Then
                             If oNexia IsNot Nothing Then oNexia.SendNexiaCommand(sPayload, dVal)
-                            Exit Sub
+                            Continue For
                         ElseIf sPayload.StartsWith("Venstar") = True Then
                             If oVenstar IsNot Nothing Then oVenstar.SendVenstarCommand(sPayload, dVal)
-                            Exit Sub
+                            Continue For
                         ElseIf sPayload.StartsWith("AirTouch") = True Then
                             If oAirTouch IsNot Nothing Then
                                 For Each oOneAirTouch As AirTouch In oAirTouch
@@ -327,30 +327,30 @@ Public Class HSPI
 
                             End If
 
-                            Exit Sub
+                            Continue For
 
                         ElseIf sPayload.StartsWith("Midea") = True Then
                             If oMidea IsNot Nothing Then oMidea.SendMideaCommand(sPayload, dVal)
-                            Exit Sub
+                            Continue For
                         ElseIf sPayload.StartsWith("Hubspace") = True Then
                             If oHubspace IsNot Nothing Then oHubspace.SendHubspaceCommand(sPayload, dVal, sVal)
-                            Exit Sub
+                            Continue For
 
                         ElseIf sPayload.StartsWith("Carrier") = True Then
                             If oCarrier IsNot Nothing Then oCarrier.SendCarrierCommand(sPayload, dVal, sVal)
-                            Exit Sub
+                            Continue For
 
 
                         ElseIf sPayload.StartsWith("Omnilogic") = True Then
                             If oOmnilogic IsNot Nothing Then oOmnilogic.SendOmnilogicCommand(sPayload, dVal, sVal)
-                            Exit Sub
+                            Continue For
                         ElseIf sPayload.StartsWith("Abode") = True Then
                             If oAbode IsNot Nothing Then oAbode.SendAbodeCommand(sPayload, dVal, oCAPI.Label)
-                            Exit Sub
+                            Continue For
 
                         ElseIf sPayload.StartsWith("Orbit") = True Then
                             If oOrbit IsNot Nothing Then oOrbit.SendOrbitCommand(sPayload, dVal, oCAPI.Label)
-                            Exit Sub
+                            Continue For
                         ElseIf sPayload.StartsWith("Hydrawise") Then
                             Dim sHydrawiseSource() As String = {""}
                             ' The ref's full source list is searched. The first controller whose
@@ -364,7 +364,7 @@ Public Class HSPI
                                         For Each sOneName As String In sControllerName
                                             If sOneSource.StartsWith("Hydrawise/" & sOneName) Then
                                                 oArrHydrawise(iHydrawise).SendHydrawiseCommand(sPayload, dVal)
-                                                Exit Sub
+                                                GoTo NextControl
 
 
                                             End If
@@ -377,11 +377,11 @@ Public Class HSPI
                             End If
 
                             hsWritelog("branelorMQTT Debug", "SetIOMulti Unable to find Hydrawise controller for Ref " & bNumber.ToString)
-                            Exit Sub
+                            Continue For
 
                         ElseIf sPayload.StartsWith("Switchbot") = True Then
                             If oSwitchbot IsNot Nothing Then oSwitchbot.SendSwitchbotCommand(sPayload, dVal, sVal)
-                            Exit Sub
+                            Continue For
 
                         ElseIf sPayload.StartsWith("pool/") Then
                             ' Pool sources fall through to the generic StatusType handling when
@@ -391,14 +391,14 @@ Public Class HSPI
                             oPool.ChemControllerPayloadTemplate(oMQTT2) 'In case amount needs to be converted to mL
 
                             If oPool.ChlorinatorCommand(oMQTT2, dVal) = True Then
-                                Exit Sub
+                                Continue For
                             ElseIf oPool.Command(oMQTT2, dVal, oCAPI.Label) Then
-                                Exit Sub
+                                Continue For
                             End If
 
                         ElseIf sPayload.StartsWith("Broadlink/") Then
                             ' A value of 0 is ignored for these sources.
-                            If oSetting2 = 0 Then Exit Sub
+                            If oSetting2 = 0 Then Continue For
                             ' The source layout is "Broadlink/<ip>/<name>". The played code is
                             ' "<name>|<key>" for the first VGP entry whose HSValue equals the
                             ' value. If no configured IP matches, the request falls through to the
@@ -426,7 +426,7 @@ Public Class HSPI
                                             Exit For
                                         End If
                                     Next
-                                    Exit Sub
+                                    GoTo NextControl
                                 End If
                             Next
                         ElseIf sPayload.StartsWith("YoLink/") AndAlso oYoLink IsNot Nothing Then
@@ -438,11 +438,11 @@ Public Class HSPI
                                 oYoLink.Command(oMQTT2.Source, dVal, "")
 
                             End If
-                            Exit Sub
+                            Continue For
 
                         ElseIf sPayload.StartsWith("EcoNet/") AndAlso oEcoNet IsNot Nothing Then
                             oEcoNet.Command(oMQTT2, dVal)
-                            Exit Sub
+                            Continue For
                         ElseIf IsHTTP(oMQTT2.Source) Then
                             Dim sHTTPIP As String = oMQTT2.Source.Replace(":Control", "").Substring(4)
                             Dim oHTTP As HttpURL = Nothing
@@ -492,7 +492,7 @@ Public Class HSPI
                                             kvpHTTP.Value.SendText(ExpandedPayload(oMQTT2.Template, oMQTT2, , , sStatusValue), ExpandedPayload(oMQTT2.Topic, oMQTT2, , , sStatusValue))
                                         End If
                                     End If
-                                    Exit Sub
+                                    GoTo NextControl
 
                                 End If
                             Next
@@ -507,17 +507,17 @@ Public Class HSPI
                                 Dim oAct As New PluginAction(CPU.gPluginActionId)
                                 PluginActionList.Add(gPluginActionId - 1, oAct)
                                 oAct.PluginDisable(sDevice)
-                                Exit Sub
+                                Continue For
                             ElseIf dVal = -3 Then
                                 Dim oAct As New PluginAction(CPU.gPluginActionId)
                                 PluginActionList.Add(gPluginActionId - 1, oAct)
                                 oAct.PluginEnable(sDevice)
-                                Exit Sub
+                                Continue For
                             ElseIf dVal = -4 Then
                                 Dim oAct As New PluginAction(CPU.gPluginActionId)
                                 PluginActionList.Add(gPluginActionId - 1, oAct)
                                 oAct.PluginRestart(sDevice)
-                                Exit Sub
+                                Continue For
                             End If
                         End If
 
@@ -620,7 +620,7 @@ Public Class HSPI
                                 Dim oRamp As New RampTimer(bNumber, sTemplate)
                                 RampDictionary.Add(bNumber, oRamp)
                                 oRamp.Start(iCurrentLevel, iTargetLevel, iPedValue, -1)
-                                Exit Sub
+                                Continue For
                             End If
                         ElseIf oMQTT2.StatusType = StatusTypes.Number OrElse oMQTT2.StatusType = StatusTypes.NumberChange OrElse oMQTT2.StatusType = StatusTypes.Slider Then 'status topic
                             ' Status topics send the number; a template containing "brightness"
@@ -640,7 +640,7 @@ Public Class HSPI
                                     Dim sCode() As String = oMQTT2.Source.Replace("_", ":").Split("/")
                                     If sCode.Length > 1 AndAlso SerialDictionary.ContainsKey(sCode(1)) Then
                                         SerialDictionary(sCode(1)).ManagePort(dVal)
-                                        Exit Sub
+                                        Continue For
                                     End If
                                 End If
 
@@ -679,7 +679,7 @@ Public Class HSPI
                         Else
 
                             hsWritelog(PLUGIN_NAME, "SetIOMulti Control type " & oCAPI.ControlType.ToString & " Not recognized For device " & bNumber.ToString)
-                            Exit Sub
+                            Continue For
                         End If
 
                         Dim sMQTT1 As String = sPayload
@@ -849,6 +849,7 @@ Public Class HSPI
                 End If
 
 
+NextControl:
             Next
 
 

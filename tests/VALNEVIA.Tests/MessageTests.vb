@@ -328,4 +328,20 @@ Public Class MessageTests
         Expect("mtcmd/sign={""row"":2,""color"":""FFFFFF"",""duration"":65535,""text"":""Hi""}")
     End Sub
 
+    <Fact>
+    Public Sub EveryControlOfOneCallIsCarriedOut()
+        ' A ramp that starts ends its own entry, not the call: the switch after it is still sent.
+        Receive("mt/multi", "{""brightness"":0}")
+        Dim oRamp As MqttReport = Report("mt/multi:brightness")
+        Dim iRate As Integer = F.Hs.CreateDevice(DeviceFactory.CreateDevice("Other").WithName("rate").PrepareForHs())
+        F.Hs.UpdateFeatureValueByRef(iRate, 1)
+        oRamp.StatusType = StatusTypes.Ramp
+        oRamp.Topic = "mtcmd/multi"
+        oRamp.Template = "$$VALUE:"
+        oRamp.RefList = iRate.ToString
+        Dim oSwitch As MqttReport = Associate("mt/multiswitch", "ON", StatusTypes.Button, "mtcmd/multiswitch")
+        F.Plugin.SetIOMulti(New List(Of ControlEvent) From {New ControlEvent(oRamp.Ref) With {.ControlValue = 1}, New ControlEvent(oSwitch.Ref) With {.ControlValue = 0}})
+        Expect("mtcmd/multiswitch=OFF")
+    End Sub
+
 End Class
