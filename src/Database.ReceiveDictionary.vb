@@ -53,9 +53,7 @@ Partial Module Database
 										Next
 										If bChange Then
 											Dim sSourceNew As String = Join(sa, ":")
-											' A second row with the same original source throws
-											' here, and the outer handler ends the whole load.
-											dictTopicN.Add(sSource, sSourceNew)
+											dictTopicN(sSource) = sSourceNew
 											hsWritelog("branelorMQTT Debug", "Changed Topic from " & sSource & " to " & sSourceNew)
 											sSource = sSourceNew
 										End If

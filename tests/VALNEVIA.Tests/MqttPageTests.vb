@@ -266,4 +266,24 @@ Public Class MqttPageTests
         Assert.Empty(qLater)
     End Sub
 
+    <Fact>
+    Public Sub SourceSavedTwiceWithASingleDigitIndexDoesNotEndTheLoad()
+        ' Two devices of another plugin on one source numbered as older versions did: the load
+        ' renames it once, and the topics after it are still loaded.
+        Dim o As New MqttReport
+        o.Init()
+        o.Source = "mptd/list:1"
+        For i As Integer = 1 To 2
+            o.Ref = F.Hs.CreateDevice(DeviceFactory.CreateDevice("Other").WithName("mptd" & i).PrepareForHs())
+            Database.SaveNonPlugin(o)
+        Next
+        o.Ref = -1
+        o.Source = "mptd/after"
+        Database.SaveReceive(o)
+        F.Hs.SaveINISetting("General", "FixSingleDigitJSONarray", "false", MqttAppModule.MQTT_INI_FILE)
+        Database.PopulateMqttReceiveDictionary(False)
+        Assert.True(MqttAppModule.MQTTReceiveDictionary.ContainsKey("mptd/list:00"))
+        Assert.True(MqttAppModule.MQTTReceiveDictionary.ContainsKey("mptd/after"))
+    End Sub
+
 End Class
