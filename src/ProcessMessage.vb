@@ -1322,6 +1322,8 @@ Public Class ProcessMessage
                             oHSEventCollection.Enqueue(oHSEvent)
                             oEventQueueWaiting.Set()
                         End SyncLock
+                        If gSendProtected.Count > 0 Then gSendProtected.Pop()
+                        MQTTSendDictionaryLock.Set()
                         Return True
                     End If
                     Exit For

@@ -166,6 +166,7 @@ Public Class MessageTests
         o.Topic = "mtpub/lamp"
         Receive("mtpub/lamp", "")
         Expect("mtpub/lamp=3")
+        Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.gSendProtected.Count = 0, 5000), "send dictionary left held")
         ' String changes, and controls that HomeSeer logs, are published when their bit is set.
         o.ChangeType = MyChange.evString
         o.Template = "$$STRING:"
