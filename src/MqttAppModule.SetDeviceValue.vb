@@ -522,6 +522,7 @@ Partial Module MqttAppModule
                                     If sExtraRefList <> "" Then
                                         Dim sRefs() As String = sExtraRefList.Split(","c)
                                         For ix As Integer = 0 To sSplit.Length - 1
+                                            If sRefs.Length <= ix Then Exit For
                                             Dim sRef As String = ""
                                             Dim bFound As Boolean = False
                                             If IsNumeric(sRefs(ix)) Then

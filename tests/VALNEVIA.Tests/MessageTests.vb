@@ -330,6 +330,25 @@ Public Class MessageTests
     End Sub
 
     <Fact>
+    Public Sub CsvPayloadLongerThanItsRefListIsStillRecorded()
+        ' Elements past the extra refs are left over; the refs and the change are still recorded.
+        Dim o As MqttReport = Associate("mt/csv", "0", StatusTypes.CSV)
+        Dim iPart As Integer = F.Hs.CreateDevice(DeviceFactory.CreateDevice("Other").WithName("csv part").PrepareForHs())
+        o.RefList = iPart.ToString
+        o.History = True
+        Dim bHistory As Boolean = MqttAppModule.gLogCheckedHistory
+        MqttAppModule.gLogCheckedHistory = True
+        Try
+            o.Payload = "3,4"
+            MqttAppModule.SetDeviceValueString(o)
+            Assert.Equal(3.0, Value(iPart))
+            Assert.Contains(F.Hs.GetLog(), Function(l) l.Contains("Device " & o.Ref & "(") AndAlso l.Contains("Changed from"))
+        Finally
+            MqttAppModule.gLogCheckedHistory = bHistory
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EveryControlOfOneCallIsCarriedOut()
         ' A ramp that starts ends its own entry, not the call: the switch after it is still sent.
         Receive("mt/multi", "{""brightness"":0}")
