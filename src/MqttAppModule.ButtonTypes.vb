@@ -46,6 +46,7 @@ Partial Module MqttAppModule
 					ReDim Preserve oMQTTRE(iMQTTRECount)
 					oMQTTRE(iMQTTRECount) = oMQTT
 					oMQTTRE(iMQTTRECount).StorePayload = 0
+					iMQTTRECount += 1
 				Case StatusTypes.Slider
 					oMQTTRE2 = oMQTT
 					oMQTTRE2.StorePayload = 0

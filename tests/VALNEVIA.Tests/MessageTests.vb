@@ -330,6 +330,23 @@ Public Class MessageTests
     End Sub
 
     <Fact>
+    Public Sub ButtonTopicsJoinedToALevelTopicEachGetTheirPairs()
+        ' Two button topics and a level topic on one device: each button gets its own off/on pair,
+        ' its on value from 101 up.
+        Dim oOne As MqttReport = Associate("mt/joined/one", "ON", StatusTypes.Button, "mtcmd/joined/one")
+        Dim oTwo As MqttReport = Associate("mt/joined/two", "ON", StatusTypes.Button, "mtcmd/joined/two")
+        Dim oLevel As MqttReport = Associate("mt/joined/level", "50", StatusTypes.Slider, "mtcmd/joined/level")
+        For Each o As MqttReport In {oTwo, oLevel}
+            MqttAppModule.RemoveFromMQTTRefDictionary(o.Ref, o.Source)
+            o.Ref = oOne.Ref
+            MqttAppModule.AddToMQTTRefDictionary(o.Ref, o.Source)
+        Next
+        MqttAppModule.SliderType(oOne.Ref, True, oLevel, 100)
+        Assert.Contains(oOne.GetVGP.Values, Function(v) v.HSValue = 101)
+        Assert.Contains(oTwo.GetVGP.Values, Function(v) v.HSValue = 101)
+    End Sub
+
+    <Fact>
     Public Sub CsvPayloadLongerThanItsRefListIsStillRecorded()
         ' Elements past the extra refs are left over; the refs and the change are still recorded.
         Dim o As MqttReport = Associate("mt/csv", "0", StatusTypes.CSV)
