@@ -248,6 +248,7 @@ Partial Module MqttAppModule
 				Dim existingControl As Boolean = False
 				For Each oVGP As VGPItem In lstVGPPair.Values
 					Dim hsVal As Double = oVGP.HSValue
+					existingControl = False
 					For Each statusControl In lstControls
 						If Not statusControl.IsRange AndAlso statusControl.TargetValue = hsVal Then
 							statCtl = statusControl

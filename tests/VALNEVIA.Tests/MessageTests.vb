@@ -344,6 +344,8 @@ Public Class MessageTests
         MqttAppModule.SliderType(oOne.Ref, True, oLevel, 100)
         Assert.Contains(oOne.GetVGP.Values, Function(v) v.HSValue = 101)
         Assert.Contains(oTwo.GetVGP.Values, Function(v) v.HSValue = 101)
+        ' The off control the device already had is kept, and the on value gets a control of its own.
+        Assert.Contains(F.Hs.GetStatusControlsByRef(oOne.Ref), Function(c) c.TargetValue = 101)
     End Sub
 
     <Fact>
