@@ -192,6 +192,10 @@ Public Class HSPI
                 Dim sVal As String = oCAPI.ControlString
                 gCapiValue = dVal.ToString
                 gCapiString = sVal
+                ' Each entry starts from the state that a call with it alone has.
+                sString = ""
+                oRef = -1
+                bResend = False
 
                 Dim oSetting2 As Double = dVal
                 hsWritelog("branelorMQTT Debug", "SetIOMulti " & bNumber.ToString & ", oCAPI.ControlType=" & oCAPI.ControlType.ToString & ", ControlValue=" & dVal.ToString & ", ControlString=" & sVal)

@@ -383,4 +383,15 @@ Public Class MessageTests
         Expect("mtcmd/multiswitch=OFF")
     End Sub
 
+    <Fact>
+    Public Sub ResendOfOneControlIsNotCarriedToTheNext()
+        ' A level whose template names brightness is sent again 2 seconds later; the switch
+        ' controlled after it in the same call is sent once.
+        Dim oLevel As MqttReport = Associate("mt/resend/level", "10", StatusTypes.Slider, "mtcmd/resend/level", "{""brightness"":$$VALUE:}")
+        Dim oSwitch As MqttReport = Associate("mt/resend/switch", "ON", StatusTypes.Button, "mtcmd/resend/switch")
+        F.Plugin.SetIOMulti(New List(Of ControlEvent) From {New ControlEvent(oLevel.Ref) With {.ControlValue = 55}, New ControlEvent(oSwitch.Ref) With {.ControlValue = 0}})
+        Expect("mtcmd/resend/switch=OFF")
+        Assert.False(PluginFixture.WaitFor(Function() qSeen.Contains("mtcmd/resend/switch=OFF"), 4000))
+    End Sub
+
 End Class
