@@ -278,16 +278,22 @@ Public Class MessageTests
         Assert.Equal(CDbl(&HFF), MqttAppModule.HSBtoRGB("240,100,100"))
     End Sub
 
-    <Fact>
-    Public Sub RampStepsToTheTargetAtTheRateDevicesPace()
-        Receive("mt/ramp", "{""brightness"":0}")
-        Dim o As MqttReport = Report("mt/ramp:brightness")
+    ''' <summary>A brightness ramp from mt/NAME, sent to mtcmd/NAME one step a second (its rate device holds 1).</summary>
+    Private Function Ramp(sName As String) As MqttReport
+        Receive("mt/" & sName, "{""brightness"":0}")
+        Dim o As MqttReport = Report("mt/" & sName & ":brightness")
         Dim iRate As Integer = F.Hs.CreateDevice(DeviceFactory.CreateDevice("Other").WithName("rate").PrepareForHs())
         F.Hs.UpdateFeatureValueByRef(iRate, 1)
         o.StatusType = StatusTypes.Ramp
-        o.Topic = "mtcmd/ramp"
+        o.Topic = "mtcmd/" & sName
         o.Template = "$$VALUE:"
         o.RefList = iRate.ToString
+        Return o
+    End Function
+
+    <Fact>
+    Public Sub RampStepsToTheTargetAtTheRateDevicesPace()
+        Dim o As MqttReport = Ramp("ramp")
         Control(o.Ref, 3)
         Expect("mtcmd/ramp=0")
         Expect("mtcmd/ramp=1")
@@ -370,14 +376,7 @@ Public Class MessageTests
     <Fact>
     Public Sub EveryControlOfOneCallIsCarriedOut()
         ' A ramp that starts ends its own entry, not the call: the switch after it is still sent.
-        Receive("mt/multi", "{""brightness"":0}")
-        Dim oRamp As MqttReport = Report("mt/multi:brightness")
-        Dim iRate As Integer = F.Hs.CreateDevice(DeviceFactory.CreateDevice("Other").WithName("rate").PrepareForHs())
-        F.Hs.UpdateFeatureValueByRef(iRate, 1)
-        oRamp.StatusType = StatusTypes.Ramp
-        oRamp.Topic = "mtcmd/multi"
-        oRamp.Template = "$$VALUE:"
-        oRamp.RefList = iRate.ToString
+        Dim oRamp As MqttReport = Ramp("multi")
         Dim oSwitch As MqttReport = Associate("mt/multiswitch", "ON", StatusTypes.Button, "mtcmd/multiswitch")
         F.Plugin.SetIOMulti(New List(Of ControlEvent) From {New ControlEvent(oRamp.Ref) With {.ControlValue = 1}, New ControlEvent(oSwitch.Ref) With {.ControlValue = 0}})
         Expect("mtcmd/multiswitch=OFF")
