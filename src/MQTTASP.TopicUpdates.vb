@@ -49,6 +49,7 @@ Partial Friend Class MQTTASP
                 ' This one-element set becomes the AssociatedDevices of every feature taken over.
                 Dim oParent As New HashSet(Of Integer)
                 oParent.Add(iRef)
+                Dim oOldChildren As HashSet(Of Integer) = hs.GetPropertyByRef(iRef, EProperty.AssociatedDevices)
                 'update the new children
                 hs.UpdatePropertyByRef(iRef, EProperty.AssociatedDevices, oChildren)
                 hs.UpdatePropertyByRef(iRef, EProperty.Relationship, ERelationship.Device)
@@ -57,6 +58,16 @@ Partial Friend Class MQTTASP
                 hs.UpdatePropertyByRef(iRef, EProperty.DeviceType, tt)
 
                 'update any children that are not part of set of new childred
+                ' A feature left out of the new list no longer names this root as its parent.
+                For Each iOld In oOldChildren
+                    If Not oChildren.Contains(iOld) Then
+                        Dim oOldSet As HashSet(Of Integer) = hs.GetPropertyByRef(iOld, EProperty.AssociatedDevices)
+                        oOldSet.Remove(iRef)
+                        hs.UpdatePropertyByRef(iOld, EProperty.AssociatedDevices, oOldSet)
+                    End If
+                Next
+
+                ' Then the features in the new list are linked to this root.
                 For Each iPos In oChildren
                     Dim currentSet As HashSet(Of Integer) = hs.GetPropertyByRef(iPos, EProperty.AssociatedDevices)
                     Dim existRoot As Integer = -1

@@ -267,6 +267,19 @@ Public Class MqttPageTests
     End Sub
 
     <Fact>
+    Public Sub ParentListLeftShortUnlinksTheFeatureLeftOut()
+        ' A root of another interface with two features, given only the first as its features.
+        Dim iRoot As Integer = F.Hs.CreateDevice(DeviceFactory.CreateDevice("Other").WithName("mpt root").PrepareForHs())
+        Dim iKept As Integer = F.Hs.CreateFeatureForDevice(FeatureFactory.CreateFeature("Other").WithName("mpt kept").PrepareForHsDevice(iRoot))
+        Dim iDropped As Integer = F.Hs.CreateFeatureForDevice(FeatureFactory.CreateFeature("Other").WithName("mpt dropped").PrepareForHsDevice(iRoot))
+        Database.AddToMQTTSend(iRoot)
+        Post(Open("Popup", "Popup?Edit=" & iRoot), "PubParent", iKept.ToString)
+        Assert.True(PluginFixture.WaitFor(Function() Not CType(F.Hs.GetPropertyByRef(iRoot, EProperty.AssociatedDevices), HashSet(Of Integer)).Contains(iDropped)), "root keeps the feature")
+        Assert.DoesNotContain(iRoot, CType(F.Hs.GetPropertyByRef(iDropped, EProperty.AssociatedDevices), HashSet(Of Integer)))
+        Assert.Contains(iRoot, CType(F.Hs.GetPropertyByRef(iKept, EProperty.AssociatedDevices), HashSet(Of Integer)))
+    End Sub
+
+    <Fact>
     Public Sub SourceSavedTwiceWithASingleDigitIndexDoesNotEndTheLoad()
         ' Two devices of another plugin on one source numbered as older versions did: the load
         ' renames it once, and the topics after it are still loaded.
