@@ -175,6 +175,7 @@ Partial Module MqttAppModule
 		Dim existingButtonStatusGraphics = GetExistingButtonGraphics(iRef)
 		Dim existingRangeStatusGraphics = GetExistingRangeGraphics(iRef)
 		Dim lstControls As List(Of StatusControl) = hs.GetStatusControlsByRef(iRef)
+		Dim lstGraphics As List(Of StatusGraphic) = hs.GetStatusGraphicsByRef(iRef)
 		Dim bConfigure As Boolean = True
 
 		' These three arrays are parallel and are looked up by the same index, so they must keep
@@ -198,9 +199,12 @@ Partial Module MqttAppModule
 				hs.ClearStatusGraphicsByRef(iRef)
 				' This range covers the values between closed (0) and open (100).
 				hs.AddStatusGraphicToFeature(iRef, New StatusGraphic("images/HomeSeer/status/Garage-Partial.png", 0.01, 99.99))
-				For Each pair As KeyValuePair(Of Integer, String) In existingButtonStatusGraphics
+				' Each value gets one graphic, however many existing button graphics there are.
+				If existingButtonStatusGraphics.Count > 0 Then
 					For Each intval As Integer In BRANELORVals
-						Dim oExisting As StatusGraphic = hs.GetStatusGraphicForValue(iRef, intval)
+						' The graphics were just cleared, so the existing one is looked up in the
+						' list read before the clear.
+						Dim oExisting As StatusGraphic = lstGraphics.Find(Function(g) Not g.IsRange AndAlso g.Value = intval)
 						Dim sGraphic As String
 						Dim sLabel As String
 						' An existing image keeps its current label; otherwise the default icon
@@ -214,7 +218,7 @@ Partial Module MqttAppModule
 						End If
 						hs.AddStatusGraphicToFeature(iRef, New StatusGraphic(sGraphic, intval, sLabel))
 					Next
-				Next
+				End If
 
 			End If
 

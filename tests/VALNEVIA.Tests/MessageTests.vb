@@ -355,6 +355,30 @@ Public Class MessageTests
     End Sub
 
     <Fact>
+    Public Sub ContactTopicsJoinedToALevelTopicKeepTheirGraphicsOnce()
+        ' Two contact topics and a level topic on one device, which has button graphics but no
+        ' range: the closed graphic keeps its image and label, and each garage value gets one graphic.
+        Dim oOpen As MqttReport = Associate("mt/garage/open", "ON", StatusTypes.Toggle, "mtcmd/garage/open")
+        Dim oClose As MqttReport = Associate("mt/garage/close", "ON", StatusTypes.Toggle, "mtcmd/garage/close")
+        Dim oLevel As MqttReport = Associate("mt/garage/level", "50", StatusTypes.Slider, "mtcmd/garage/level")
+        For Each o As MqttReport In {oClose, oLevel}
+            MqttAppModule.RemoveFromMQTTRefDictionary(o.Ref, o.Source)
+            o.Ref = oOpen.Ref
+            MqttAppModule.AddToMQTTRefDictionary(o.Ref, o.Source)
+        Next
+        F.Hs.ClearStatusGraphicsByRef(oOpen.Ref)
+        F.Hs.AddStatusGraphicToFeature(oOpen.Ref, New StatusGraphic("images/shut.png", 0, "Shut"))
+        F.Hs.AddStatusGraphicToFeature(oOpen.Ref, New StatusGraphic("images/up.png", 101, "Up"))
+        MqttAppModule.SliderType(oOpen.Ref, True, oLevel, 100)
+        Dim lGraphics As List(Of StatusGraphic) = F.Hs.GetStatusGraphicsByRef(oOpen.Ref)
+        For Each dValue As Double In {0, 100, 103}
+            Assert.Single(lGraphics, Function(g) Not g.IsRange AndAlso g.Value = dValue)
+        Next
+        Dim oShut As StatusGraphic = lGraphics.First(Function(g) Not g.IsRange AndAlso g.Value = 0)
+        Assert.Equal("images/shut.png|Shut", oShut.Graphic & "|" & oShut.Label)
+    End Sub
+
+    <Fact>
     Public Sub CsvPayloadLongerThanItsRefListIsStillRecorded()
         ' Elements past the extra refs are left over; the refs and the change are still recorded.
         Dim o As MqttReport = Associate("mt/csv", "0", StatusTypes.CSV)
