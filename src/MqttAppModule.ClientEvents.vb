@@ -550,6 +550,7 @@ Partial Module MqttAppModule
             If MQTTReceiveRefDictionary.ContainsKey(iRef) Then
                 Dim sList As String() = MQTTReceiveRefDictionary(iRef)
                 For Each s In sList
+                    If s = "" Then Continue For
                     Dim o As Object = MQTTReceiveDictionary(s).Tag
                     If o <> "" Then Return CStr(o)
                 Next

@@ -379,6 +379,16 @@ Public Class MessageTests
     End Sub
 
     <Fact>
+    Public Sub TagOfARefPassesAnEmptyTopicEntry()
+        Dim o As MqttReport = Associate("mt/tagged", "1", StatusTypes.Number)
+        o.Tag = "unit=W"
+        MqttAppModule.RemoveFromMQTTRefDictionary(o.Ref, o.Source)
+        MqttAppModule.AddToMQTTRefDictionary(o.Ref, "")
+        MqttAppModule.AddToMQTTRefDictionary(o.Ref, o.Source)
+        Assert.Equal("unit=W", MqttAppModule.TagForRef(o.Ref))
+    End Sub
+
+    <Fact>
     Public Sub CsvPayloadLongerThanItsRefListIsStillRecorded()
         ' Elements past the extra refs are left over; the refs and the change are still recorded.
         Dim o As MqttReport = Associate("mt/csv", "0", StatusTypes.CSV)
