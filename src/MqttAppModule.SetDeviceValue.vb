@@ -436,12 +436,14 @@ Partial Module MqttAppModule
 
                                 Case StatusTypes.ColorHSB
                                     Dim dRGB As Double = HSBtoRGB(sValue)
+                                    ' A payload that does not convert gives a negative value, and
+                                    ' then the device keeps its value and no change is recorded.
                                     If dRGB >= 0 Then
                                         sValue2 = dRGB.ToString
+                                        sCurrentString = dHSValue.ToString
                                     End If
                                     hsCommon.hsWriteLog(PLUGIN_DEBUG, "RGB " & sValue & " saved as " & sValue2)
-                                    sCurrentString = dHSValue.ToString
-                                    If (bUpdateLastChange AndAlso gPublishAll = PublishAllOption.None) OrElse dRGB <> dHSValue Then
+                                    If dRGB >= 0 AndAlso ((bUpdateLastChange AndAlso gPublishAll = PublishAllOption.None) OrElse dRGB <> dHSValue) Then
                                         hs.UpdateFeatureValueByRef(nRef, dRGB)
                                     End If
                                     bValueChanged = sCurrentString <> sValue2

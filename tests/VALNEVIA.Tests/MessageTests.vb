@@ -276,6 +276,10 @@ Public Class MessageTests
         Receive("mt/hsb", "120,100,100")
         Assert.True(PluginFixture.WaitFor(Function() Value(oRGB.Ref) = &HFF8000 AndAlso Value(oHSB.Ref) = &HFF00))
         Assert.Equal(CDbl(&HFF), MqttAppModule.HSBtoRGB("240,100,100"))
+        ' A payload that is no colour leaves the value as it was.
+        oHSB.Payload = "dark"
+        MqttAppModule.SetDeviceValueString(oHSB)
+        Assert.Equal(CDbl(&HFF00), Value(oHSB.Ref))
     End Sub
 
     ''' <summary>A brightness ramp from mt/NAME, sent to mtcmd/NAME one step a second (its rate device holds 1).</summary>
