@@ -1010,8 +1010,8 @@ Public Class ProcessMessage
     End Sub
     ''' <summary>
     ''' Flattens a top-level array. Object elements are flattened at the current level without an
-    ''' index, so elements sharing key names collapse to the first element's values. Integer
-    ''' elements are keyed by their two-digit position.
+    ''' index, so elements sharing key names collapse to the first element's values. Integer,
+    ''' float, string and boolean elements are keyed by their two-digit position.
     ''' </summary>
     Private Sub GetJSONArrayKeyList(sValue As String)
         Dim _SChildArray As Newtonsoft.Json.Linq.JArray = Newtonsoft.Json.Linq.JArray.Parse(sValue)
@@ -1033,10 +1033,11 @@ Public Class ProcessMessage
             ElseIf _SChildObject.Type = 6 Then
                 arrJSONKey(iJSONLevel) = iItem.ToString("00")
                 PayloadList.Add(Join(arrJSONKey, ":"), _SChildObject.value.ToString.Replace("""", "").Trim)
-            ElseIf _SChildObject.value.Type = 9 Then
-                ' Booleans get the same case rule as in GetJSONKeyList.
-                Dim sElement As String = _SChildArray.Item(_SChildObject.key).Root.ToString
-                Dim sResult As String = hsCommon.GetJSONItem(_SChildObject.key, sElement).Trim
+            ElseIf _SChildObject.Type = 9 Then
+                ' Booleans get the same case rule as in GetJSONKeyList. An element has no key, so
+                ' the case is read from the element as written in JSON.
+                arrJSONKey(iJSONLevel) = iItem.ToString("00")
+                Dim sResult As String = Newtonsoft.Json.JsonConvert.SerializeObject(_SChildObject).Trim
                 Dim sPayload As String = _SChildObject.value.ToString.Replace("""", "").Trim
                 If sResult.StartsWith("true") OrElse sResult.StartsWith("false") Then
                     sPayload = sPayload.ToLower
@@ -1051,7 +1052,7 @@ Public Class ProcessMessage
                     PayloadList.Add(_checkExisting, sPayload)
                 End If
             ElseIf _SChildObject.Type <> 10 Then
-
+                arrJSONKey(iJSONLevel) = iItem.ToString("00")
                 PayloadList.Add(Join(arrJSONKey, ":"), _SChildObject.value.ToString.Replace("""", "").Trim)
             End If
         Next

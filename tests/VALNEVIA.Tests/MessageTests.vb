@@ -190,6 +190,13 @@ Public Class MessageTests
         Assert.Equal("x", Report("mt/flat:d:00:e").Payload)
         Assert.Equal("", Report("mt/flat:n").Payload)
         Assert.Equal("false", Report("mt/flat:t").Payload)
+        ' An array nested in an array keys floats, strings and booleans by position too, and the keys
+        ' after it are kept.
+        Receive("mt/nest", "{""m"":[[1.5,""a"",true]],""z"":2}")
+        Assert.Equal("1.5", Report("mt/nest:m:00:00").Payload)
+        Assert.Equal("a", Report("mt/nest:m:00:01").Payload)
+        Assert.Equal("true", Report("mt/nest:m:00:02").Payload)
+        Assert.Equal("2", Report("mt/nest:z").Payload)
         ' Colour keys also give an rgb source.
         Receive("mt/colour", "{""color"":{""r"":255,""g"":128,""b"":0}}")
         Assert.Equal("FF8000", Report("mt/colour:rgb").Payload)
