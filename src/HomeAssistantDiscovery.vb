@@ -356,7 +356,7 @@ Public Class HomeAssistantDiscovery
                 End If
 
                 Dim hsdWhiteValue = New HomeAssistantDefinition(sTopic)
-                jsonKey = "color_temp"
+                jsonKey = "white"
                 sV = GetJSON(jsonKey, jsonKey).ToLower
                 bSkip = sV <> "true"
                 If bSkip Then
@@ -366,7 +366,7 @@ Public Class HomeAssistantDiscovery
                 End If
                 If bSkip = False Then
                     ' Built from the bare key before ":" is put in front of it below, which gives
-                    ' {"color_temp":$$VALUE:}.
+                    ' {"white":$$VALUE:}.
                     hsdWhiteValue.PayloadTemplate = "{""" & jsonKey & """:$$VALUE:}"
                     jsonKey = ":" & jsonKey
                     hsdWhiteValue.SubTopic = Tasmota.SubTopic
@@ -743,7 +743,7 @@ Public Class HomeAssistantDiscovery
                 If sCmd <> "" Then
                     vs.Add(sCmd)
                 Else
-                    vs.Add("unlocked.gif")
+                    vs.Add("unlock")
                 End If
                 vg.Add("open.png")
 

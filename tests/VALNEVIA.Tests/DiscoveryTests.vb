@@ -291,6 +291,14 @@ Public Class DiscoveryTests
         Receive("homeassistant/binary_sensor/doorf3/contact/config", "{""name"":""Door"",""state_topic"":""doorf3/contact"",""payload_on"":""open"",""payload_off"":""closed"",""device_class"":""door""}")
         Assert.True(PluginFixture.WaitFor(Function() d.ContainsKey("doorf3/contact")))
         Assert.Equal({"closed", "open"}, d("doorf3/contact").VSPlist.ToArray)
+
+        ' A JSON light on one state topic keeps its colour temperature slider; a lock's unlock
+        ' payload defaults to "unlock".
+        Receive("homeassistant/light/lampf4/light/config", "{""name"":""Lamp"",""schema"":""json"",""state_topic"":""lampf4/state"",""brightness"":true,""color_temp"":true,""command_topic"":""lampf4/set""}")
+        Receive("homeassistant/lock/lockf5/lock/config", "{""name"":""Lock"",""state_topic"":""lockf5/state"",""command_topic"":""lockf5/set"",""payload_lock"":""lock""}")
+        Assert.True(PluginFixture.WaitFor(Function() d.ContainsKey("lampf4/state:state") AndAlso d.ContainsKey("lockf5/state")))
+        Assert.Equal(MqttAppModule.StatusTypes.Slider, d("lampf4/state:color_temp").DeviceType)
+        Assert.Equal({"lock", "unlock"}, d("lockf5/state").VSPlist.ToArray)
     End Sub
 
     <Fact>
