@@ -310,9 +310,10 @@ Partial Module MqttAppModule
 
                     If iCommandType = 10 Then
                         ' For type 10 the main feature holds the numeric color from HSBtoRGB. For
-                        ' type 9 it holds the raw payload text.
+                        ' type 9 it holds the raw payload text. A payload that does not convert
+                        ' gives a negative value and leaves the feature's value as it was.
                         Dim dColor As Double = HSBtoRGB(oReport.Payload)
-                        hs.UpdateFeatureValueByRef(iSubNewRef, dColor)
+                        If dColor >= 0 Then hs.UpdateFeatureValueByRef(iSubNewRef, dColor)
                     Else
                         hs.UpdateFeatureValueStringByRef(iSubNewRef, oReport.Payload)
                     End If

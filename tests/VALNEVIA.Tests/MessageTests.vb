@@ -287,6 +287,10 @@ Public Class MessageTests
         oHSB.Payload = "dark"
         MqttAppModule.SetDeviceValueString(oHSB)
         Assert.Equal(CDbl(&HFF00), Value(oHSB.Ref))
+        ' So does such a payload when its topic is set to HSB.
+        Receive("mt/hsbtext", "dark")
+        MqttAppModule.UpdateCommandType("mt/hsbtext", "10")
+        Assert.Equal(0.0, Value(Report("mt/hsbtext").Ref))
     End Sub
 
     ''' <summary>A brightness ramp from mt/NAME, sent to mtcmd/NAME one step a second (its rate device holds 1).</summary>
