@@ -501,6 +501,7 @@ Partial Class LocalASP
                         ReDim Preserve gGW1000_Disconnect(row)
                         ReDim Preserve gGW1000_Timeout(row)
                         ReDim Preserve gGW1000Topic(row)
+                        ReDim Preserve oGW1000(row)
                     End If
 
                     If gGW1000_Port(row) <> value Then
@@ -537,6 +538,7 @@ Partial Class LocalASP
                         ReDim Preserve gGW1000_Disconnect(row)
                         ReDim Preserve gGW1000_Timeout(row)
                         ReDim Preserve gGW1000Topic(row)
+                        ReDim Preserve oGW1000(row)
                     End If
 
                     gGW1000_Disconnect(row) = CInt(value)
@@ -562,6 +564,7 @@ Partial Class LocalASP
                         ReDim Preserve gGW1000_Disconnect(row)
                         ReDim Preserve gGW1000_Timeout(row)
                         ReDim Preserve gGW1000Topic(row)
+                        ReDim Preserve oGW1000(row)
                     End If
 
                     gGW1000_Timeout(row) = CInt(value)

@@ -129,6 +129,19 @@ Public Class LocalSensorTests
     End Sub
 
     <Fact>
+    Public Sub EcowittReceiverOfANewRowWithPortAndEnableBeforeItsAddressListens()
+        Dim iPort As Integer = FreePort()
+        Dim n As Integer = MqttAppModule.gGW1000_IP.Length
+        Try
+            Post("Local", "T" & n & "=" & iPort, "U" & n & "=0", "S" & n & "=127.0.0.1")
+            Assert.True(PluginFixture.WaitFor(Function() New EcowittGateway("127.0.0.1", iPort, "EA:51:00:00:00:03").Upload(), 30000), "not listening")
+        Finally
+            Post("Local", "U" & n & "=1", "S" & n & "=")
+        End Try
+        Assert.True(PluginFixture.WaitFor(Function() Not New EcowittGateway("127.0.0.1", iPort, "x").Upload()), "still listening")
+    End Sub
+
+    <Fact>
     Public Sub BroadlinkIsFoundLearnsAnIrCodeReplaysItAndReportsItsSensors()
         Dim oRemote As New RMDevice(2) With {.EndPoint = New IPEndPoint(IPAddress.Parse("127.0.0.7"), 80), .DeviceType = &H2737,
             .MacAddress = {&H34, &HEA, &H34, 1, 2, 3}, .DeviceId = {1, 0, 0, 0}, .Temperature = 21.5, .Humidity = 48}
