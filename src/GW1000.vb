@@ -220,10 +220,10 @@ Friend Class GW1000
                     .Append(":")
                     If IsNumeric(sValue) Then
                         If sKey = "lightning_time" Then
-                            Dim date1970 As Date = CDate("1.1.1970 00:00:00")
+                            Dim date1970 As Date = New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
                             Dim adate = date1970.AddSeconds(CInt(sValue))
 
-                            Dim dLocalTime = DateTime.Parse(CStr(adate), New CultureInfo("en")).ToLocalTime()
+                            Dim dLocalTime = adate.ToLocalTime()
 
                             If bUSA Then
                                 sValue = dLocalTime.ToString("MM-dd-yyyy hh:mm:ss tt")
@@ -236,11 +236,11 @@ Friend Class GW1000
                         Else
                             .Append(sValue.Replace(gDecimal, "."))
                             If sKey = "tempf" OrElse (myTempF = -999 AndAlso (sKey = "tempinf" OrElse sKey = "temp1f")) Then
-                                myTempF = CDbl(sValue)
+                                myTempF = Double.Parse(sValue.Replace(gDecimal, "."), NumberStyles.Float, CultureInfo.InvariantCulture)
                             ElseIf sKey = "humidity" OrElse (myRH = -999.0 AndAlso (sKey = "humidityin" OrElse sKey = "humidity1")) Then
-                                myRH = CDbl(sValue)
+                                myRH = Double.Parse(sValue.Replace(gDecimal, "."), NumberStyles.Float, CultureInfo.InvariantCulture)
                             ElseIf sKey = "windspeedmph" Then
-                                myWindMPH = CDbl(sValue)
+                                myWindMPH = Double.Parse(sValue.Replace(gDecimal, "."), NumberStyles.Float, CultureInfo.InvariantCulture)
                             End If
                         End If
                     Else

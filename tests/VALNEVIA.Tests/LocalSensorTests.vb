@@ -112,6 +112,38 @@ Public Class LocalSensorTests
     End Sub
 
     <Fact>
+    Public Sub EcowittUploadsOnADecimalCommaSystemKeepTheirDecimalsAndLightningTime()
+        Dim iPort As Integer = FreePort()
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Dim sDecimal As String = MqttAppModule.gDecimal
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("de-DE")
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.DefaultThreadCurrentCulture
+        MqttAppModule.gDecimal = ","
+        ' Row 0 is made anew, so its receiver starts under this culture.
+        Post("Local", "S0=", "S0=127.0.0.1", "T0=" & iPort, "U0=0")
+        Using oGateway As New EcowittGateway("127.0.0.1", iPort, "EA:51:00:00:00:04")
+            oGateway.SetReading("tempf", "86.0")
+            oGateway.SetReading("humidity", "70")
+            oGateway.SetReading("windspeedmph", "2.0")
+            ' 3 November 2023 08:26:40 UTC, a day that is also a month.
+            oGateway.SetReading("lightning_time", "1699000000")
+            Try
+                Assert.True(PluginFixture.WaitFor(Function() oGateway.Upload(), 30000), "the receiver did not take the upload")
+                oGateway.Upload()
+                Assert.True(PluginFixture.WaitFor(Function() Value("EA5100000004:tempf") = 86))
+                Assert.Equal(75.1, Value("EA5100000004:dewpoint"))
+                Assert.Equal(95.1, Value("EA5100000004:feelslike"))
+                Assert.Equal(DateTimeOffset.FromUnixTimeSeconds(1699000000).LocalDateTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture), Report("EA5100000004:lightning_time").Payload)
+            Finally
+                Post("Local", "U0=1")
+                Globalization.CultureInfo.DefaultThreadCurrentCulture = Nothing
+                Threading.Thread.CurrentThread.CurrentCulture = oCulture
+                MqttAppModule.gDecimal = sDecimal
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EcowittReceiverMovedFromABusyPortListensOnTheNewOne()
         ' Another program holds the first port, so the receiver can't bind there.
         Dim oBusy As New TcpListener(IPAddress.Any, 0)
