@@ -84,7 +84,7 @@ Public Class TCPRelay
 
                     oV = New VGPItem With {
                         .MQTTKey = "On",
-                        .HSStatus = oV.MQTTKey,
+                        .HSStatus = "On",
                         .HSValue = 1
                     }
                     .AddVGP(oV)
@@ -122,7 +122,7 @@ Public Class TCPRelay
 
                         oV = New VGPItem With {
                             .MQTTKey = "On",
-                            .HSStatus = oV.MQTTKey,
+                            .HSStatus = "On",
                             .HSValue = 1
                         }
                         .AddVGP(oV)

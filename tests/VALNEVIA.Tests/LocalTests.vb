@@ -67,6 +67,9 @@ Public Class LocalTests
             Assert.True(PluginFixture.WaitFor(Function() Value("127.0.0.1/RELAY3") = 1 AndAlso Value("127.0.0.2/RELAY2") = 1))
             oTcpBoard.Inputs(4) = True
             Assert.True(PluginFixture.WaitFor(Function() Value("127.0.0.2/INPUT5") = 1))
+            ' The on state of relays and inputs reads On.
+            Assert.Equal("On", F.Hs.GetFeatureByRef(Report("127.0.0.1/RELAY3").Ref).DisplayedStatus)
+            Assert.Equal("On", F.Hs.GetFeatureByRef(Report("127.0.0.2/INPUT5").Ref).DisplayedStatus)
             Post("A0=", "A1=")
         End Using
     End Sub
