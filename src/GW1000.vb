@@ -16,7 +16,7 @@ Friend Class GW1000
     Private bGW1000Reset As Boolean = False
     Private sStarted As String = ""
 
-    Private iUnit As Integer
+    Friend iUnit As Integer
     Private oGW1000_Listener As TcpListener
 
     Public Sub New(iUnitIn As Integer)

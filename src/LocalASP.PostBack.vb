@@ -467,6 +467,7 @@ Partial Class LocalASP
                                 gGW1000_Timeout(i) = gGW1000_Timeout(i + 1)
                                 gGW1000Topic(i) = gGW1000Topic(i + 1)
                                 oGW1000(i) = oGW1000(i + 1)
+                                If oGW1000(i) IsNot Nothing Then oGW1000(i).iUnit = i
                             Next
                         End If
 

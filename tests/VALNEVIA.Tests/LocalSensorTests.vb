@@ -174,6 +174,27 @@ Public Class LocalSensorTests
     End Sub
 
     <Fact>
+    Public Sub EcowittReceiverMovedUpByARowDeleteKeepsTakingUploads()
+        Dim iPort As Integer = FreePort()
+        Dim n As Integer = MqttAppModule.gGW1000_IP.Length
+        Post("Local", "S" & n & "=127.0.0.1", "T" & n & "=" & FreePort(), "S" & (n + 1) & "=127.0.0.1", "T" & (n + 1) & "=" & iPort, "U" & (n + 1) & "=0")
+        Using oGateway As New EcowittGateway("127.0.0.1", iPort, "EA:51:00:00:00:05")
+            oGateway.SetReading("tempf", "86.0")
+            Try
+                Assert.True(PluginFixture.WaitFor(Function() oGateway.Upload(), 30000), "not listening")
+                ' The row above is deleted, so the receiver is row n now.
+                Post("Local", "S" & n & "=")
+                For i As Integer = 1 To 3
+                    Threading.Thread.Sleep(500)
+                    Assert.True(oGateway.Upload(), "upload " & i & " not taken")
+                Next
+            Finally
+                Post("Local", "U" & n & "=1", "S" & n & "=")
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub BroadlinkIsFoundLearnsAnIrCodeReplaysItAndReportsItsSensors()
         Dim oRemote As New RMDevice(2) With {.EndPoint = New IPEndPoint(IPAddress.Parse("127.0.0.7"), 80), .DeviceType = &H2737,
             .MacAddress = {&H34, &HEA, &H34, 1, 2, 3}, .DeviceId = {1, 0, 0, 0}, .Temperature = 21.5, .Humidity = 48}
