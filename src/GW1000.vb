@@ -110,6 +110,7 @@ Friend Class GW1000
     End Sub
 
     Public Sub Shutdown()
+        GW1000StatusTimer.Enabled = False
         Try
             oGW1000_Listener.Stop()
         Catch
