@@ -383,7 +383,7 @@ Partial Module Database
                             oVGP.MQTTKey = sKey
                             oVGP.HSControl = aStatus(0)
                             oVGP.HSStatus = aStatus(1)
-                            oVGP.HSValue = IntegerNotNull(dr, "Value", 0)
+                            oVGP.HSValue = DoubleNotNull(dr, "Value", 0)
 
                             iIndex += 1
                             ReDim Preserve l_VGPItem(iIndex)

@@ -308,11 +308,11 @@ Public Class Midea
                                 Next
                             Else
                                 ' Celsius setpoints run in half steps: 10, 10.5 … 32, which is 45
-                                ' entries.
+                                ' entries, each valued at its own temperature.
                                 For u As Double = i To j Step 0.5
                                     Dim vItem As New VGPItem
                                     vItem.MQTTKey = Math.Round(u, 1).ToString
-                                    vItem.HSValue = CInt(u)
+                                    vItem.HSValue = u
                                     vItem.HSControl = Math.Round(u, 1).ToString & Chr(176) & "C"
                                     vItem.HSStatus = Math.Round(u, 1).ToString & Chr(176) & "C"
                                     vspList.Add(vItem)

@@ -174,7 +174,7 @@ Partial Module MqttAppModule
 
     Public Structure VGPItem
         Dim MQTTKey As String 'Supplied by our user
-        Dim HSValue As Integer 'CRef constant reference to HS device
+        Dim HSValue As Double 'CRef constant reference to HS device
         Dim HSControl As String 'Value to send back to HS control
         Dim HSStatus As String 'Value to sent to HS scratch to show state
     End Structure

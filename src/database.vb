@@ -332,8 +332,8 @@ Partial Module Database
                 sVGPSQL.Append(sSourceNew)
                 sVGPSQL.Append(Quote & "," & Quote)
                 If oItem.Key <> "" Then sVGPSQL.Append(Replace(Replace(oItem.Key, Quote, "^1"), """", "^2"))
-                ' HSValue is written unquoted, as a number.
-                sVGPSQL.Append(Quote & "," & oItem.Value.HSValue & "," & Quote)
+                ' HSValue is written unquoted, as a number with a point for its decimals.
+                sVGPSQL.Append(Quote & "," & oItem.Value.HSValue.ToString(Globalization.CultureInfo.InvariantCulture) & "," & Quote)
                 ' Status holds control and status joined by ";".
                 Dim sTemp As String = oItem.Value.HSControl + ";" + oItem.Value.HSStatus
                 sVGPSQL.Append(Replace(Replace(sTemp, Quote, "^1"), """", "^2"))

@@ -171,6 +171,11 @@ Public Class ClimateTests
             Control("Midea/127.0.0.28:running", 1)
             Assert.True(Until(Function() File.ReadAllText(Path.Combine(sFolder, "midea-units.txt")).Contains(";running=True;mode=4;")))
             Assert.True(Until(Function() Value("Midea/127.0.0.28:mode") = 4 AndAlso Value("Midea/127.0.0.28:running") = 1))
+            ' The setpoint list's half-degree button sends its half degree.
+            Dim oHalf As StatusControl = F.Hs.GetStatusControlsByRef(Report("Midea/127.0.0.28:target").Ref).Single(Function(c) c.Label = "22.5" & Chr(176) & "C")
+            Control("Midea/127.0.0.28:target", oHalf.TargetValue)
+            Assert.True(Until(Function() File.ReadAllText(Path.Combine(sFolder, "midea-units.txt")).Contains(";target=22.5;")))
+            Assert.True(Until(Function() Value("Midea/127.0.0.28:target") = 22.5))
             ' Another kind of unit is logged for the user to report, with its token and key masked.
             File.AppendAllText(Path.Combine(sFolder, "midea-units.txt"), "id=7;addr=127.0.0.29;model=Dehumidifier;name=Cellar;token=5EC12E7;key=5EC12E8" & vbLf)
             Post("oI=127.0.0.29")
