@@ -1379,10 +1379,15 @@ Public Class Venstar
             If Not V.Contains(Q) Then V.Add(Q)
             i = m2 + 1
         End While
-        ' gVenstarIP must already exist with room for every address, or CopyTo throws. Writing
-        ' the array directly bypasses the IP setter, so nothing is saved to the INI file and
-        ' the per-thermostat arrays keep their size.
-        V.CopyTo(gVenstarIP)
+        ' The found addresses replace the first entries, and the list grows when more are found
+        ' than are configured. It is stored through the IP setter, which sizes the per-thermostat
+        ' arrays to match and saves the list to the INI file; the model list is padded to match as
+        ' at start-up.
+        Dim aIP() As String = If(gVenstarIP, New String() {})
+        If aIP.Length < V.Count Then ReDim Preserve aIP(V.Count - 1)
+        V.CopyTo(aIP)
+        IP = aIP
+        ReDim Preserve gVenstarInformation(0 To gVenstarIP.Length - 1)
     End Sub
 End Class
 

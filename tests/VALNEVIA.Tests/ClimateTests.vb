@@ -158,6 +158,18 @@ Public Class ClimateTests
     End Sub
 
     <Fact>
+    Public Sub VenstarDiscoveryKeepsEveryAddressItFinds()
+        Post("l" & If(MqttAppModule.oVenstar?.IP?.Length, 0) & "=127.0.0.30")
+        Assert.True(Until(Function() MqttAppModule.oVenstar?.IP IsNot Nothing AndAlso MqttAppModule.oVenstar.IP.SequenceEqual({"127.0.0.30"})))
+        ' Two thermostats are found where one is configured: both are kept and saved.
+        MqttAppModule.oVenstar.Discovery()
+        Assert.Equal({"192.168.1.104", "192.168.1.102"}, MqttAppModule.oVenstar.IP)
+        Assert.Equal("192.168.1.104,192.168.1.102", F.Hs.GetINISetting("General", "VenstarIP", "", MqttAppModule.MQTT_INI_FILE))
+        Post("l1=", "l0=")
+        Assert.True(Until(Function() MqttAppModule.oVenstar Is Nothing))
+    End Sub
+
+    <Fact>
     Public Sub MideaUnitIsDiscoveredPolledAndSetThroughTheTool()
         ' The tool's launcher as it is installed in the folder named on the page.
         Dim sFolder As String = Path.Combine(F.AppPath, "midea")
