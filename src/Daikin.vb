@@ -2542,6 +2542,8 @@ Class Daikin
 
     Private Sub tcpClientWMP_ConnectionClosed(ByVal sender As System.Object, e As ConnectionEventArgs) Handles tcpClientWMP.ConnectionClosed
         If gShutdown Then Exit Sub
+        ' As after a failed connection, the send thread holds its queue until ConnectionAccepted.
+        bConnectedWMP = False
         iCloseCount += 1
         ' Only the first few closes are logged, but every close reconnects.
         If iCloseCount < 5 Then hsCommon.hsWritelog(PLUGIN_NAME, "Connection to Intesis " & sID & " was closed, reopening")
