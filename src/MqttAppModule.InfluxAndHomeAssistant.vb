@@ -208,6 +208,9 @@ Partial Module MqttAppModule
                     End If
                 Catch ex As Exception
                     sError = ex.Message
+                    ' An error status throws with the response held by the exception; it is taken
+                    ' here so that the Finally closes it and frees the connection.
+                    If TypeOf ex Is WebException Then oResponse = CType(CType(ex, WebException).Response, HttpWebResponse)
                     ' Only the first two response failures are logged with their exception
                     ' details. This function only increments the counter.
                     If gInfluxErrorCount < 2 Then
