@@ -1628,7 +1628,7 @@ Public Class ProcessMessage
                     End If
                     ' Keys under a configured GW1000 topic also set up a device for the text after
                     ' '<topic>:'.
-                    If oGW1000(0) IsNot Nothing Then
+                    If oGW1000 IsNot Nothing Then
                         For GW1000idx As Integer = 0 To oGW1000.Length - 1
                             If oGW1000(GW1000idx) IsNot Nothing AndAlso sSourceKey.StartsWith(gGW1000Topic(GW1000idx) & ":") Then oGW1000(GW1000idx).SetupGW1000Device(sSourceKey.Substring(gGW1000Topic(GW1000idx).Length + 1))
                         Next

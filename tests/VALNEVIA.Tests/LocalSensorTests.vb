@@ -164,10 +164,20 @@ Public Class LocalSensorTests
     Public Sub EcowittReceiverOfANewRowWithPortAndEnableBeforeItsAddressListens()
         Dim iPort As Integer = FreePort()
         Dim n As Integer = MqttAppModule.gGW1000_IP.Length
+        ' Row 0 has no receiver, as after a start with it disabled; the new row's uploads still
+        ' become devices.
+        Dim oRow0 As GW1000 = MqttAppModule.oGW1000(0)
+        MqttAppModule.oGW1000(0) = Nothing
         Try
             Post("Local", "T" & n & "=" & iPort, "U" & n & "=0", "S" & n & "=127.0.0.1")
-            Assert.True(PluginFixture.WaitFor(Function() New EcowittGateway("127.0.0.1", iPort, "EA:51:00:00:00:03").Upload(), 30000), "not listening")
+            Using oGateway As New EcowittGateway("127.0.0.1", iPort, "EA:51:00:00:00:03")
+                oGateway.SetReading("tempf", "86.0")
+                Assert.True(PluginFixture.WaitFor(Function() oGateway.Upload(), 30000), "not listening")
+                oGateway.Upload()
+                Assert.True(PluginFixture.WaitFor(Function() Value("EA5100000003:tempf") = 86))
+            End Using
         Finally
+            MqttAppModule.oGW1000(0) = oRow0
             Post("Local", "U" & n & "=1", "S" & n & "=")
         End Try
         Assert.True(PluginFixture.WaitFor(Function() Not New EcowittGateway("127.0.0.1", iPort, "x").Upload()), "still listening")
