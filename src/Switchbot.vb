@@ -1903,7 +1903,7 @@ Public Class Switchbot
                             ' sDivisor is 6500 - 2700 = 3800. nDeviceMinimumColorTemp holds 6500
                             ' and nDeviceMaximumColorTemp holds 2700.
                             Dim sDivisor As String = (nDeviceMinimumColorTemp - nDeviceMaximumColorTemp).ToString
-                            oTransform.Expression = "ROUND((" & "$$PAYLOAD:" & "-" & nDeviceMaximumColorTemp.ToString & ")" & "*" & "100" & "*" & "$$PAYLOAD:" & "/" & sDivisor & ",0)"
+                            oTransform.Expression = "ROUND((" & "$$PAYLOAD:" & "-" & nDeviceMaximumColorTemp.ToString & ")" & "*" & "100" & "/" & sDivisor & ",0)"
 
                             oReport.Transform = oTransform
                             Database.SaveTransform(oReport.Source, oTransform)
@@ -1937,7 +1937,7 @@ Public Class Switchbot
                             Dim nDeviceMaximumColorTemp As Integer = 2700
                             Dim oTransform As New Transform
                             Dim sDivisor As String = (nDeviceMinimumColorTemp - nDeviceMaximumColorTemp).ToString
-                            oTransform.Expression = "ROUND((" & "$$PAYLOAD:" & "-" & nDeviceMaximumColorTemp.ToString & ")" & "*" & "100" & "*" & "$$PAYLOAD:" & "/" & sDivisor & ",0)"
+                            oTransform.Expression = "ROUND((" & "$$PAYLOAD:" & "-" & nDeviceMaximumColorTemp.ToString & ")" & "*" & "100" & "/" & sDivisor & ",0)"
 
                             oReport.Transform = oTransform
                             Database.SaveTransform(oReport.Source, oTransform)

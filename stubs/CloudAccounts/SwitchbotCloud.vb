@@ -1,4 +1,4 @@
-' Stand-in for the SwitchBot cloud API v1.1 (api.switch-bot.com), which can't be had here: one account with a hub, a Bot, a Meter, a Plug Mini and an IR TV remote.
+' Stand-in for the SwitchBot cloud API v1.1 (api.switch-bot.com), which can't be had here: one account with a hub, a Bot, a Meter, a Plug Mini, a Curtain, a Ceiling Light, a Strip Light, a Color Bulb and an IR TV remote.
 Imports System.Security.Cryptography
 Imports System.Text
 Imports Newtonsoft.Json.Linq
@@ -8,7 +8,8 @@ Imports Newtonsoft.Json.Linq
 ''' token + t + nonce keyed by the secret (Base64, upper case) as "sign", with "t" within five
 ''' minutes; otherwise the answer is 401 "Unauthorized". Requests past DailyLimit a day get "Requests
 ''' reached the daily limit". Commands need a JSON body (Content-Type application/json) and change
-''' the device's state, which the status requests then report.
+''' the device's state, which the status requests then report. Command names are taken in any
+''' case. Lights report their color temperature in kelvin (2700 to 6500).
 ''' </summary>
 Public Class SwitchbotCloud
     Inherits CloudAccount
@@ -30,6 +31,10 @@ Public Class SwitchbotCloud
     Public Const BOT As String = "D1E2F3A4B5C6"
     Public Const METER As String = "E1F2A3B4C5D6"
     Public Const PLUG As String = "F1A2B3C4D5E6"
+    Public Const CURTAIN As String = "A1C2E3B4D5F6"
+    Public Const CEILING As String = "B1D2F3A4C5E6"
+    Public Const STRIP As String = "C1E2A3B4D5F7"
+    Public Const BULB As String = "D1F2B3C4E5A7"
     Public Const REMOTE As String = "02-202301011200-11112222"
 
     Public Sub New(iPort As Integer, sToken As String, sSecret As String)
@@ -40,6 +45,10 @@ Public Class SwitchbotCloud
         AddDevice(BOT, "Kettle", "Bot", HUB, New JObject From {{"power", "off"}, {"battery", 90}, {"version", "V6.3"}, {"deviceMode", "pressMode"}})
         AddDevice(METER, "Bedroom Meter", "Meter", HUB, New JObject From {{"temperature", 21.4}, {"humidity", 48}, {"battery", 77}, {"version", "V2.1"}})
         AddDevice(PLUG, "Desk Lamp", "Plug Mini (US)", HUB, New JObject From {{"power", "off"}, {"voltage", 120.1}, {"weight", 0}, {"electricityOfDay", 0}, {"electricCurrent", 0}, {"version", "V1.4"}})
+        AddDevice(CURTAIN, "Bay Window", "Curtain", HUB, New JObject From {{"calibrate", True}, {"group", False}, {"moving", False}, {"battery", 85}, {"slidePosition", 0}, {"version", "V4.2"}})
+        AddDevice(CEILING, "Lounge Light", "Ceiling Light", HUB, New JObject From {{"power", "on"}, {"brightness", 40}, {"colorTemperature", 4600}, {"version", "V1.1"}})
+        AddDevice(STRIP, "Shelf Strip", "Strip Light", HUB, New JObject From {{"power", "off"}, {"brightness", 50}, {"color", "255:255:255"}, {"version", "V1.0"}})
+        AddDevice(BULB, "Reading Bulb", "Color Bulb", HUB, New JObject From {{"power", "on"}, {"brightness", 80}, {"color", "255:0:0"}, {"colorTemperature", 3650}, {"version", "V1.2"}})
         lRemotes.Add(New JObject From {{"deviceId", REMOTE}, {"deviceName", "Living TV"}, {"remoteType", "TV"}, {"hubDeviceId", HUB}})
     End Sub
 
@@ -126,15 +135,25 @@ Public Class SwitchbotCloud
         If Not dStatus.ContainsKey(sId) Then Return Reply(152, Nothing, "device not found")
         SyncLock dStatus
             Dim oStatus As JObject = dStatus(sId)
-            Select Case CStr(oStatus("deviceType")) & "/" & sCommand
-                Case "Bot/turnOn", "Plug Mini (US)/turnOn"
+            Select Case (CStr(oStatus("deviceType")) & "/" & sCommand).ToLowerInvariant
+                Case "bot/turnon", "plug mini (us)/turnon", "strip light/turnon"
                     oStatus("power") = "on"
-                Case "Bot/turnOff", "Plug Mini (US)/turnOff"
+                Case "bot/turnoff", "plug mini (us)/turnoff", "strip light/turnoff"
                     oStatus("power") = "off"
-                Case "Bot/press"
+                Case "bot/press"
                     oStatus("presses") = CInt(If(oStatus("presses"), 0)) + 1
-                Case "Plug Mini (US)/toggle"
+                Case "plug mini (us)/toggle"
                     oStatus("power") = If(CStr(oStatus("power")) = "on", "off", "on")
+                Case "curtain/setposition"
+                    ' "index,mode,position", e.g. "0,ff,50".
+                    Dim asParameter As String() = (sParameter & "").Split(","c)
+                    Dim iPosition As Integer
+                    If asParameter.Length <> 3 OrElse Not Integer.TryParse(asParameter(2), iPosition) OrElse iPosition < 0 OrElse iPosition > 100 Then Return Reply(190, Nothing, "invalid parameter")
+                    oStatus("slidePosition") = iPosition
+                Case "ceiling light/setcolortemperature"
+                    Dim iKelvin As Integer
+                    If Not Integer.TryParse(sParameter, iKelvin) OrElse iKelvin < 2700 OrElse iKelvin > 6500 Then Return Reply(190, Nothing, "invalid parameter")
+                    oStatus("colorTemperature") = iKelvin
                 Case Else
                     Return Reply(160, Nothing, "unknown command")
             End Select

@@ -52,6 +52,10 @@ Public Class CloudDeviceTests
         Return MqttAppModule.MQTTReceiveDictionary(sSource).Ref
     End Function
 
+    Private Function Value(sSource As String) As Double
+        Return CDbl(F.Hs.GetPropertyByRef(Ref(sSource), EProperty.Value))
+    End Function
+
     ''' <summary>A click on a feature's control, as HS sends it (label of the control at that value).</summary>
     Private Sub Control(sSource As String, dValue As Double)
         Dim iRef As Integer = Ref(sSource)
@@ -70,6 +74,10 @@ Public Class CloudDeviceTests
                 Assert.True(PluginFixture.WaitFor(Function() Payload("Switchbot/" & SwitchbotCloud.METER & "/Meter:temperature") = "21.4", 20000))
                 Control("Switchbot/" & SwitchbotCloud.PLUG & "/Plug Mini (US):power", 1)
                 Assert.True(PluginFixture.WaitFor(Function() CStr(oCloud.Status(SwitchbotCloud.PLUG)("power")) = "on"))
+                ' The lights report kelvin, shown as a percentage of 2700..6500 K.
+                Dim sCeiling As String = "Switchbot/" & SwitchbotCloud.CEILING & "/Ceiling Light:colorTemperature"
+                Dim sBulb As String = "Switchbot/" & SwitchbotCloud.BULB & "/Color Bulb:colorTemperature"
+                Assert.True(PluginFixture.WaitFor(Function() Value(sCeiling) = 50 AndAlso Value(sBulb) = 25, 20000), "color temperature " & Value(sCeiling) & "/" & Value(sBulb))
             Finally
                 Post("O5=1")
             End Try
