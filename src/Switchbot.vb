@@ -1909,7 +1909,7 @@ Public Class Switchbot
                             Database.SaveTransform(oReport.Source, oTransform)
                             ' The template scales 0..100 onto 2700..6500. For example, 50 gives
                             ' ROUND(50*3800/100+2700,0) = 4600.
-                            .Template = "{""commandType"":""command"",""command"":""setColorTemperature"",""parameter"":ROUND($$VALUE:*" & sDivisor & "/100+" & nDeviceMaximumColorTemp.ToString & ",0)}"
+                            .Template = "{""commandType"":""command"",""command"":""setColorTemperature"",""parameter"":<<ROUND($$VALUE:*" & sDivisor & "/100+" & nDeviceMaximumColorTemp.ToString & ",0)>>}"
                         End If
                     Case "Plug Mini (US)", "Plug Mini (JP)"
                         .Template = "{""commandType"":""command"",""command"":""turn$$CONTROL:"",""parameter"":""default""}"
@@ -1943,7 +1943,7 @@ Public Class Switchbot
                             Database.SaveTransform(oReport.Source, oTransform)
                             ' Same 0..100 to 2700..6500 scaling as the ceiling light; 0 sends 2700
                             ' and 100 sends 6500.
-                            .Template = "{""commandType"":""command"",""command"":""setColorTemperature"",""parameter"":ROUND($$VALUE:*" & sDivisor & "/100+" & nDeviceMaximumColorTemp.ToString & ",0)}"
+                            .Template = "{""commandType"":""command"",""command"":""setColorTemperature"",""parameter"":<<ROUND($$VALUE:*" & sDivisor & "/100+" & nDeviceMaximumColorTemp.ToString & ",0)>>}"
                         End If
                     Case "Robot Vacuum Cleaner S1", "Robot Vacuum Cleaner S1 Plus"
 

@@ -74,10 +74,12 @@ Public Class CloudDeviceTests
                 Assert.True(PluginFixture.WaitFor(Function() Payload("Switchbot/" & SwitchbotCloud.METER & "/Meter:temperature") = "21.4", 20000))
                 Control("Switchbot/" & SwitchbotCloud.PLUG & "/Plug Mini (US):power", 1)
                 Assert.True(PluginFixture.WaitFor(Function() CStr(oCloud.Status(SwitchbotCloud.PLUG)("power")) = "on"))
-                ' The lights report kelvin, shown as a percentage of 2700..6500 K.
+                ' The lights report kelvin, shown as a percentage of 2700..6500 K, and a percentage set goes out in kelvin.
                 Dim sCeiling As String = "Switchbot/" & SwitchbotCloud.CEILING & "/Ceiling Light:colorTemperature"
                 Dim sBulb As String = "Switchbot/" & SwitchbotCloud.BULB & "/Color Bulb:colorTemperature"
                 Assert.True(PluginFixture.WaitFor(Function() Value(sCeiling) = 50 AndAlso Value(sBulb) = 25, 20000), "color temperature " & Value(sCeiling) & "/" & Value(sBulb))
+                Control(sCeiling, 75)
+                Assert.True(PluginFixture.WaitFor(Function() CInt(oCloud.Status(SwitchbotCloud.CEILING)("colorTemperature")) = 5550), "ceiling light at " & CStr(oCloud.Status(SwitchbotCloud.CEILING)("colorTemperature")))
             Finally
                 Post("O5=1")
             End Try
