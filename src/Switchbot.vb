@@ -1877,7 +1877,7 @@ Public Class Switchbot
                     Case "Curtain"
                         If sAttribute = "power" Then
                             .Template = "{""commandType"":""command"",""command"":""$$CONTROL:"",""parameter"":""default""}"
-                        ElseIf sAttribute = "setPosition" Then
+                        ElseIf sAttribute = "slidePosition" Then
                             .Template = "{""commandType"":""command"",""command"":""setPosition"",""parameter"":""0,ff,$$VALUE:""}"
 
                         End If
