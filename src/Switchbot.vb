@@ -1922,7 +1922,7 @@ Public Class Switchbot
                             .Template = "{""commandType"":""command"",""command"":""setBrightness"",""parameter"":""$$VALUE:""}"
 
                         ElseIf sAttribute = "power" Then
-                            .Template = "{""commandType"":""command"",""command"":""$$CONTROL:"",""parameter"":""default""}"
+                            .Template = "{""commandType"":""command"",""command"":""turn$$CONTROL:"",""parameter"":""default""}"
                         End If
                     Case "Color Bulb"
                         If sAttribute = "color" Then
@@ -1931,7 +1931,7 @@ Public Class Switchbot
                             .Template = "{""commandType"":""command"",""command"":""setBrightness"",""parameter"":""$$VALUE:""}"
 
                         ElseIf sAttribute = "power" Then
-                            .Template = "{""commandType"":""command"",""command"":""$$CONTROL:"",""parameter"":""default""}"
+                            .Template = "{""commandType"":""command"",""command"":""turn$$CONTROL:"",""parameter"":""default""}"
                         ElseIf sAttribute = "colorTemperature" Then
                             Dim nDeviceMinimumColorTemp As Integer = 6500
                             Dim nDeviceMaximumColorTemp As Integer = 2700
@@ -1954,7 +1954,7 @@ Public Class Switchbot
                         End If
                     Case "Humidifier"
                         If sAttribute = "power" Then
-                            .Template = "{""commandType"":""command"",""command"":""$$CONTROL:"",""parameter"":""default""}"
+                            .Template = "{""commandType"":""command"",""command"":""turn$$CONTROL:"",""parameter"":""default""}"
                         ElseIf sAttribute = "auto" Then
                             .Template = "{""commandType"":""command"",""command"":""setMode"",""parameter"":""$$LABEL""}"
                         End If

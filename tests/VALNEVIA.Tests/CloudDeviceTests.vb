@@ -80,9 +80,11 @@ Public Class CloudDeviceTests
                 Assert.True(PluginFixture.WaitFor(Function() Value(sCeiling) = 50 AndAlso Value(sBulb) = 25, 20000), "color temperature " & Value(sCeiling) & "/" & Value(sBulb))
                 Control(sCeiling, 75)
                 Assert.True(PluginFixture.WaitFor(Function() CInt(oCloud.Status(SwitchbotCloud.CEILING)("colorTemperature")) = 5550), "ceiling light at " & CStr(oCloud.Status(SwitchbotCloud.CEILING)("colorTemperature")))
-                ' The curtain moves to the slider's position.
+                ' The curtain moves to the slider's position, and the strip light turns on.
                 Control("Switchbot/" & SwitchbotCloud.CURTAIN & "/Curtain:slidePosition", 40)
                 Assert.True(PluginFixture.WaitFor(Function() CInt(oCloud.Status(SwitchbotCloud.CURTAIN)("slidePosition")) = 40), "curtain did not move")
+                Control("Switchbot/" & SwitchbotCloud.STRIP & "/Strip Light:power", 1)
+                Assert.True(PluginFixture.WaitFor(Function() CStr(oCloud.Status(SwitchbotCloud.STRIP)("power")) = "on"), "strip light did not turn on")
             Finally
                 Post("O5=1")
             End Try
