@@ -1362,15 +1362,16 @@ Class CloudASP
     Private Sub AcceptGeofenceEntry(ByVal sRow As String, ByVal sValue As String, ByVal iColumn As Integer)
         If GeoFenceList.ContainsKey(sRow) Then
             Dim gf As GeoFence = GeoFenceList(sRow)
-            ' The edited record is written back under the same key after the change.
+            ' The edited record is written back under the same key after the change. A latitude,
+            ' longitude or distance that is not a number leaves that field as it was.
             GeoFenceList.Remove(sRow)
             If iColumn = 0 Then
                 gf.Name = sValue
             ElseIf iColumn = 1 Then
-                gf.Lat = Convert.ToDouble(sValue)
+                If IsNumeric(sValue) Then gf.Lat = Convert.ToDouble(sValue)
             ElseIf iColumn = 2 Then
-                gf.Lon = Convert.ToDouble(sValue)
-            Else
+                If IsNumeric(sValue) Then gf.Lon = Convert.ToDouble(sValue)
+            ElseIf IsNumeric(sValue) Then
                 gf.Distance = Convert.ToDouble(sValue)
             End If
             GeoFenceList.Add(sRow, gf)

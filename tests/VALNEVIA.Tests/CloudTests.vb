@@ -218,6 +218,9 @@ Public Class CloudTests
     Public Sub GeofenceFromThePageMarksHereAwayAndTheMap()
         Post("G7=Office", "H7=51.5", "I7=-0.12", "J7=200")
         Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.GeoFenceList.ContainsKey("7") AndAlso MqttAppModule.GeoFenceList("7").Distance = 200))
+        ' A latitude that is not a number leaves the fence as it was.
+        Post("H7=north")
+        Assert.True(MqttAppModule.GeoFenceList.ContainsKey("7") AndAlso MqttAppModule.GeoFenceList("7").Lat = 51.5, "the fence was lost")
         ' Latitude n radii north of the fence (radius 200 in the page's unit, ft or m).
         Dim Lat = Function(n As Double) (51.5 + n * 200 * If(MqttAppModule.gGlobalTempScaleF, 0.3048, 1) / 111194.9).ToString("0.000000", Globalization.CultureInfo.InvariantCulture)
         Dim sKey As String = "owntracks/ann/phone:Office:HereAway"
