@@ -350,18 +350,25 @@ Public Class MessageTests
         Expect("mtcmd/sign={""row"":2,""color"":""FFFFFF"",""duration"":65535,""text"":""Hi""}")
     End Sub
 
+    ''' <summary>Topics mt/NAME/FIRST and mt/NAME/SECOND of one type and a level topic mt/NAME/level, all on the first one's device.</summary>
+    Private Function JoinedToALevel(sName As String, sFirst As String, sSecond As String, eType As StatusTypes) As MqttReport()
+        Dim aReports As MqttReport() = {Associate("mt/" & sName & "/" & sFirst, "ON", eType, "mtcmd/" & sName & "/" & sFirst),
+            Associate("mt/" & sName & "/" & sSecond, "ON", eType, "mtcmd/" & sName & "/" & sSecond),
+            Associate("mt/" & sName & "/level", "50", StatusTypes.Slider, "mtcmd/" & sName & "/level")}
+        For Each o As MqttReport In {aReports(1), aReports(2)}
+            MqttAppModule.RemoveFromMQTTRefDictionary(o.Ref, o.Source)
+            o.Ref = aReports(0).Ref
+            MqttAppModule.AddToMQTTRefDictionary(o.Ref, o.Source)
+        Next
+        Return aReports
+    End Function
+
     <Fact>
     Public Sub ButtonTopicsJoinedToALevelTopicEachGetTheirPairs()
         ' Two button topics and a level topic on one device: each button gets its own off/on pair,
         ' its on value from 101 up.
-        Dim oOne As MqttReport = Associate("mt/joined/one", "ON", StatusTypes.Button, "mtcmd/joined/one")
-        Dim oTwo As MqttReport = Associate("mt/joined/two", "ON", StatusTypes.Button, "mtcmd/joined/two")
-        Dim oLevel As MqttReport = Associate("mt/joined/level", "50", StatusTypes.Slider, "mtcmd/joined/level")
-        For Each o As MqttReport In {oTwo, oLevel}
-            MqttAppModule.RemoveFromMQTTRefDictionary(o.Ref, o.Source)
-            o.Ref = oOne.Ref
-            MqttAppModule.AddToMQTTRefDictionary(o.Ref, o.Source)
-        Next
+        Dim aReports As MqttReport() = JoinedToALevel("joined", "one", "two", StatusTypes.Button)
+        Dim oOne As MqttReport = aReports(0), oTwo As MqttReport = aReports(1), oLevel As MqttReport = aReports(2)
         MqttAppModule.SliderType(oOne.Ref, True, oLevel, 100)
         Assert.Contains(oOne.GetVGP.Values, Function(v) v.HSValue = 101)
         Assert.Contains(oTwo.GetVGP.Values, Function(v) v.HSValue = 101)
@@ -373,14 +380,8 @@ Public Class MessageTests
     Public Sub ContactTopicsJoinedToALevelTopicKeepTheirGraphicsOnce()
         ' Two contact topics and a level topic on one device, which has button graphics but no
         ' range: the closed graphic keeps its image and label, and each garage value gets one graphic.
-        Dim oOpen As MqttReport = Associate("mt/garage/open", "ON", StatusTypes.Toggle, "mtcmd/garage/open")
-        Dim oClose As MqttReport = Associate("mt/garage/close", "ON", StatusTypes.Toggle, "mtcmd/garage/close")
-        Dim oLevel As MqttReport = Associate("mt/garage/level", "50", StatusTypes.Slider, "mtcmd/garage/level")
-        For Each o As MqttReport In {oClose, oLevel}
-            MqttAppModule.RemoveFromMQTTRefDictionary(o.Ref, o.Source)
-            o.Ref = oOpen.Ref
-            MqttAppModule.AddToMQTTRefDictionary(o.Ref, o.Source)
-        Next
+        Dim aReports As MqttReport() = JoinedToALevel("garage", "open", "close", StatusTypes.Toggle)
+        Dim oOpen As MqttReport = aReports(0), oLevel As MqttReport = aReports(2)
         F.Hs.ClearStatusGraphicsByRef(oOpen.Ref)
         F.Hs.AddStatusGraphicToFeature(oOpen.Ref, New StatusGraphic("images/shut.png", 0, "Shut"))
         F.Hs.AddStatusGraphicToFeature(oOpen.Ref, New StatusGraphic("images/up.png", 101, "Up"))
