@@ -1,4 +1,4 @@
-Imports System.IO
+﻿Imports System.IO
 Imports System.Text.RegularExpressions
 Imports HomeSeer.PluginSdk.Devices.Controls
 Imports HomeSeer.PluginSdk.Devices.Identification
@@ -140,11 +140,11 @@ Public Class Midea
                 If aaStatusList(iName).ContainsKey("key") Then mideaKey(iName) = aaStatusList(iName).Item("key")
                 If aaStatusList(iName).ContainsKey("model") Then mideaModel(iName) = aaStatusList(iName).Item("model")
                 If aaStatusList(iName).ContainsKey("name") Then mideaName(iName) = aaStatusList(iName).Item("name")
-                ' The loop stops at the first device that is not an air conditioner. That device
-                ' and every later one get no features, and their mideaIPs entries stay empty.
+                ' A device that is not an air conditioner gets no features, and its mideaIPs entry
+                ' stays empty. The devices after it are still set up.
                 If mideaModel(iName) <> "Air conditioner" Then
                     hsCommon.hsWritelog(PLUGIN_NAME, "Midea equipment is " & mideaModel(iName) & ". Please provide this line to add this equipment. " & sLogged)
-                    Exit For
+                    Continue For
                 End If
                 CreateMideaFeatures(iName, aaStatusList(iName))
             Next

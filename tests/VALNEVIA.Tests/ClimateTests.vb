@@ -188,11 +188,15 @@ Public Class ClimateTests
             Control("Midea/127.0.0.28:target", oHalf.TargetValue)
             Assert.True(Until(Function() File.ReadAllText(Path.Combine(sFolder, "midea-units.txt")).Contains(";target=22.5;")))
             Assert.True(Until(Function() Value("Midea/127.0.0.28:target") = 22.5))
-            ' Another kind of unit is logged for the user to report, with its token and key masked.
-            File.AppendAllText(Path.Combine(sFolder, "midea-units.txt"), "id=7;addr=127.0.0.29;model=Dehumidifier;name=Cellar;token=5EC12E7;key=5EC12E8" & vbLf)
-            Post("oI=127.0.0.29")
+            ' Another kind of unit is logged for the user to report, with its token and key masked,
+            ' and the air conditioner listed after it is still set up.
+            Dim sUnits As String = Path.Combine(sFolder, "midea-units.txt")
+            File.WriteAllText(sUnits, "id=7;addr=127.0.0.29;model=Dehumidifier;name=Cellar;token=5EC12E7;key=5EC12E8" & vbLf & File.ReadAllText(sUnits))
+            Post("oI=")
             Assert.True(Until(Function() F.Hs.GetLog().Any(Function(l) l.Contains("Midea equipment is Dehumidifier"))))
             Assert.DoesNotContain(F.Hs.GetLog(), Function(l) l.Contains("5EC12E"))
+            Control("Midea/127.0.0.28:mode", 3)
+            Assert.True(Until(Function() File.ReadAllText(sUnits).Contains(";mode=3;")))
         Finally
             Post("oP=0")
         End Try
