@@ -93,7 +93,7 @@ Public Class HomeAssistantDiscovery
                     ElseIf sPLOn = "On" Then
                         vsp.Add("Off")
                     ElseIf sPLOn = "true" Then
-                        vsp.Add("off")
+                        vsp.Add("false")
                     ElseIf sPLOn = "TRUE" Then
                         vsp.Add("FALSE")
                     ElseIf sPLOn = "True" Then

@@ -287,10 +287,13 @@ Public Class DiscoveryTests
         Assert.Equal("cmnd/plug_f2/POWER1", d("tele/plug_f2/STATE:POWER1").PubTopic)
         Assert.Equal("W", d("tele/plug_f2/SENSOR:SolaxX1:Power").Suffix)
 
-        ' Home Assistant: a binary sensor's off state is its payload_off.
+        ' Home Assistant: a binary sensor's off state is its payload_off, or the opposite of a
+        ' payload_on of true.
         Receive("homeassistant/binary_sensor/doorf3/contact/config", "{""name"":""Door"",""state_topic"":""doorf3/contact"",""payload_on"":""open"",""payload_off"":""closed"",""device_class"":""door""}")
-        Assert.True(PluginFixture.WaitFor(Function() d.ContainsKey("doorf3/contact")))
+        Receive("homeassistant/binary_sensor/leakf6/leak/config", "{""name"":""Leak"",""state_topic"":""leakf6/wet"",""payload_on"":""true""}")
+        Assert.True(PluginFixture.WaitFor(Function() d.ContainsKey("doorf3/contact") AndAlso d.ContainsKey("leakf6/wet")))
         Assert.Equal({"closed", "open"}, d("doorf3/contact").VSPlist.ToArray)
+        Assert.Equal("false", d("leakf6/wet").VSPlist(0))
 
         ' A JSON light on one state topic keeps its colour temperature slider; a lock's unlock
         ' payload defaults to "unlock".
