@@ -501,7 +501,7 @@ Public Class HomeAssistantDiscovery
                 jsonKey = JSONTemplate("fanspd_tpl", "fan_speed_template")
                 hsdFanSpdState.SubTopic = GetJSON("spd_stat_t", "speed_state_topic")
                 hsdFanSpdState.PubTopic = GetJSON("spd_cmd_t", "speed_command_topic")
-                sModes = GetJSON("spd_val_tpl", "speed_value_template")
+                sModes = GetJSON("spds", "speeds")
                 If sModes = "" Then
                     sModes = "low,medium,high"
                 End If

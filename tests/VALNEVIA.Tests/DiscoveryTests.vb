@@ -288,12 +288,14 @@ Public Class DiscoveryTests
         Assert.Equal("W", d("tele/plug_f2/SENSOR:SolaxX1:Power").Suffix)
 
         ' Home Assistant: a binary sensor's off state is its payload_off, or the opposite of a
-        ' payload_on of true.
+        ' payload_on of true; a fan's speeds are its speed list, not its value template.
         Receive("homeassistant/binary_sensor/doorf3/contact/config", "{""name"":""Door"",""state_topic"":""doorf3/contact"",""payload_on"":""open"",""payload_off"":""closed"",""device_class"":""door""}")
         Receive("homeassistant/binary_sensor/leakf6/leak/config", "{""name"":""Leak"",""state_topic"":""leakf6/wet"",""payload_on"":""true""}")
-        Assert.True(PluginFixture.WaitFor(Function() d.ContainsKey("doorf3/contact") AndAlso d.ContainsKey("leakf6/wet")))
+        Receive("homeassistant/fan/fanf7/fan/config", "{""name"":""Fan"",""spd_stat_t"":""fanf7/speed"",""spd_cmd_t"":""fanf7/speed/set"",""spd_val_tpl"":""{{ value_json.speed }}"",""speeds"":[""low"",""high""]}")
+        Assert.True(PluginFixture.WaitFor(Function() d.ContainsKey("doorf3/contact") AndAlso d.ContainsKey("leakf6/wet") AndAlso d.ContainsKey("fanf7/speed")))
         Assert.Equal({"closed", "open"}, d("doorf3/contact").VSPlist.ToArray)
         Assert.Equal("false", d("leakf6/wet").VSPlist(0))
+        Assert.Equal({"low", "high"}, d("fanf7/speed").VSPlist.ToArray)
 
         ' A JSON light on one state topic keeps its colour temperature slider; a lock's unlock
         ' payload defaults to "unlock".
