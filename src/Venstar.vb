@@ -1162,18 +1162,23 @@ Public Class Venstar
                                     End If
                                 End If
                             ElseIf source.EndsWith("HeatTemp") Then
-                                ' A setpoint request is dropped when it lies closer to the
-                                ' current reported value than the device's setpointdelta. With
-                                ' a delta of 2, a current value of 70 and a request of 71, the
-                                ' difference is 1, which is less than 2, so nothing is sent. A
-                                ' request of 72 passes.
-                                If Math.Abs(CDbl(oMQTT.Payload) - value) < gSetpointDelta(iHouse) Then
-                                    hsWritelog(PLUGIN_NAME, "Venstar Heat Setpoint delta must be at least " & gSetpointDelta(iHouse).ToString & ", Now at " & oMQTT.Payload & ", trying To Set To " & value.ToString)
+                                ' A setpoint request is dropped when it leaves the cool setpoint
+                                ' less than the device's setpointdelta above the heat setpoint.
+                                ' With a delta of 2 and cool at 75, a heat request of 74 is not
+                                ' sent and 73 is. Payloads are in the unit's own scale, so a
+                                ' Celsius unit shown in Fahrenheit compares the request as its
+                                ' template sends it, in Celsius.
+                                Dim nSetpoint As Double = If(oMQTT.Transform.Expression <> "", Math.Round((value - 32) / 1.8), value)
+                                Dim oOther As New MqttReport
+                                If MQTTReceiveDictionary.TryGetValue(Replace(source, "HeatTemp", "CoolTemp"), oOther) AndAlso CDbl(oOther.Payload) - nSetpoint < gSetpointDelta(iHouse) Then
+                                    hsWritelog(PLUGIN_NAME, "Venstar Heat Setpoint delta must be at least " & gSetpointDelta(iHouse).ToString & ", Cool at " & oOther.Payload & ", trying To Set To " & value.ToString)
                                     xx = True
                                 End If
                             ElseIf source.EndsWith("CoolTemp") Then
-                                If Math.Abs(CDbl(oMQTT.Payload) - value) < gSetpointDelta(iHouse) Then
-                                    hsWritelog(PLUGIN_NAME, "Venstar Cool Setpoint delta must be at least " & gSetpointDelta(iHouse).ToString & ", Now at " & oMQTT.Payload & ", trying to set to " & value.ToString)
+                                Dim nSetpoint As Double = If(oMQTT.Transform.Expression <> "", Math.Round((value - 32) / 1.8), value)
+                                Dim oOther As New MqttReport
+                                If MQTTReceiveDictionary.TryGetValue(Replace(source, "CoolTemp", "HeatTemp"), oOther) AndAlso nSetpoint - CDbl(oOther.Payload) < gSetpointDelta(iHouse) Then
+                                    hsWritelog(PLUGIN_NAME, "Venstar Cool Setpoint delta must be at least " & gSetpointDelta(iHouse).ToString & ", Heat at " & oOther.Payload & ", trying to set to " & value.ToString)
                                     xx = True
                                 End If
                             End If

@@ -135,6 +135,12 @@ Public Class ClimateTests
             Assert.True(Until(Function() Value("Venstar/127.0.0.26:HeatTemp") = 68 AndAlso Value("Venstar/127.0.0.26:SpaceTemp") = 72))
             Control("Venstar/127.0.0.26:HeatTemp", 65)
             Assert.True(Until(Function() oThermostat.Value("heattemp") = 65 AndAlso Value("Venstar/127.0.0.26:HeatTemp") = 65))
+            ' The setpoint delta of 2 is the least gap from the cool setpoint of 75, so 74 is
+            ' refused and a one-degree raise to 66 is sent.
+            Control("Venstar/127.0.0.26:HeatTemp", 74)
+            Control("Venstar/127.0.0.26:HeatTemp", 66)
+            Assert.True(Until(Function() oThermostat.Value("heattemp") = 66))
+            Assert.Contains(F.Hs.GetLog(), Function(l) l.Contains("Heat Setpoint delta must be at least 2"))
             Control("Venstar/127.0.0.26:Mode", 1)
             Assert.True(Until(Function() oThermostat.Value("mode") = 1 AndAlso Value("Venstar/127.0.0.26:Mode") = 1))
             Post("l" & Array.IndexOf(MqttAppModule.oVenstar.IP, "127.0.0.26") & "=")
