@@ -1760,7 +1760,7 @@ Class Daikin
     ''' Returns -99.9 for non-numeric text such as "--", and callers screen that out with "&gt;
     ''' -99". The integral and fractional digits are converted separately, so only "." acts as
     ''' the decimal point. "26.5" gives 26 + 5 * 0.1 = 26.5, and "18.25" gives 18 + 25 * 0.01 =
-    ''' 18.25.
+    ''' 18.25. After a leading "-" the fraction is subtracted, so "-5.5" gives -5 - 0.5 = -5.5.
     ''' </summary>
     Private Function ParseDecimal(value As String) As Double
         Dim i As Integer = InStr(value, ".")
@@ -1781,7 +1781,7 @@ Class Daikin
                 dFraction *= 0.1
             Next
         End If
-        If IsNumeric(sIntegral) Then dIntegral = sIntegral + dFraction
+        If IsNumeric(sIntegral) Then dIntegral = sIntegral + If(value.StartsWith("-"), -dFraction, dFraction)
         hsCommon.hsWritelog("zalreVex Debug", "ParseDecimal input=" & value & ", output=" & dIntegral.ToString)
         Return dIntegral
     End Function

@@ -56,8 +56,10 @@ Public Class ClimateTests
             Control("Daikin/127.0.0.21:Power", 1)
             Control("Daikin/127.0.0.21:TempSetpoint", 77)
             Assert.True(Until(Function() oUnit.Setting("pow") = "1" AndAlso oUnit.Setting("stemp") = "25.0"))
+            oUnit.OutsideTemperature = -5.5
             oUnit.InsideTemperature = 21.5
             Assert.True(Until(Function() Value("Daikin/127.0.0.21:Power") = 1 AndAlso Value("Daikin/127.0.0.21:InsideTemp") = 21.5))
+            Assert.Equal(-5.5, Value("Daikin/127.0.0.21:OutsideTemp"))
         End Using
     End Sub
 
