@@ -300,7 +300,8 @@ Class Daikin
     ''' <summary>
     ''' Seeds the fields from features already present in HomeSeer, so the first command or
     ''' UpdateHS does not reset the unit to defaults. A missing entry or a failed read falls
-    ''' back to that field's default: off, Auto, fan Auto, 25 degrees, humidity 50.
+    ''' back to that field's default: off, Auto, fan Auto, 25 degrees, humidity 50. An HTTP unit
+    ''' keeps its setpoint in °C, so a setpoint saved in °F is converted back.
     ''' </summary>
     Private Sub GetDaikenLastState()
 
@@ -368,6 +369,7 @@ Class Daikin
         If MQTTReceiveDictionary.TryGetValue(sKeyFind & ":TempSetpoint", oMQTTReport) Then
             Try
                 iSetPoint = hs.GetPropertyByRef(oMQTTReport.Ref, EProperty.Value)
+                If gGlobalTempScaleF AndAlso iProtocol <> Protocols.WMP Then iSetPoint = (iSetPoint - 32) / 1.8
             Catch ex As Exception
                 iSetPoint = 25
             End Try
@@ -1831,7 +1833,8 @@ Class Daikin
     ''' entry gets the current value only when Accept is set. A missing one is created,
     ''' registered in both dictionaries, saved, and given graphics, controls and a type. bWMP
     ''' skips the features a WMP unit does not have: humidity, streamer, power mode and outside
-    ''' temperature.
+    ''' temperature. An HTTP unit's Celsius setpoint and temperatures are shown in °F when the
+    ''' global scale is Fahrenheit; a WMP unit's are converted when DecodeWMP parses them.
     ''' </summary>
     Private Sub UpdateHS(bWMP As Boolean)
         ' Overlapping calls from the constructor, the polling thread and the WMP path return
@@ -1988,7 +1991,7 @@ Class Daikin
                 End With
             End If
             item = "TempSetpoint"
-            sValue = SetPoint.ToString
+            sValue = If(gGlobalTempScaleF AndAlso Not bWMP, Math.Round(SetPoint * 1.8 + 32, 1), SetPoint).ToString
             sOutput = sValue
             Dim iDeviceType() As Integer = {1, 2, 8, 10}
 
@@ -2359,7 +2362,7 @@ Class Daikin
                 End If
 
                 item = "OutsideTemp"
-                sValue = OutsideTemperature.ToString
+                sValue = If(gGlobalTempScaleF, Math.Round(OutsideTemperature * 1.8 + 32, 1), OutsideTemperature).ToString
                 sOutput = sValue
                 If MQTTReceiveDictionary.TryGetValue(sKey & ":" & item, oMqttReport) Then
                     iRef = oMqttReport.Ref
@@ -2423,7 +2426,7 @@ Class Daikin
             End If
 
             item = "InsideTemp"
-            sValue = InsideTemperature.ToString
+            sValue = If(gGlobalTempScaleF AndAlso Not bWMP, Math.Round(InsideTemperature * 1.8 + 32, 1), InsideTemperature).ToString
             sOutput = sValue
             If MQTTReceiveDictionary.TryGetValue(sKey & ":" & item, oMqttReport) Then
                 iRef = oMqttReport.Ref

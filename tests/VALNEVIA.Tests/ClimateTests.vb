@@ -52,14 +52,15 @@ Public Class ClimateTests
     Public Sub DaikinUnitOverHttpIsPolledAndSet()
         Using oUnit As New DaikinUnit("127.0.0.21")
             Post("D" & MqttAppModule.DaikinDictionary.Count & "=127.0.0.21")
-            Assert.True(Until(Function() Value("Daikin/127.0.0.21:Mode") = 3 AndAlso Value("Daikin/127.0.0.21:InsideTemp") = 24.5))
+            Assert.True(Until(Function() Value("Daikin/127.0.0.21:Mode") = 3 AndAlso Value("Daikin/127.0.0.21:InsideTemp") = 76.1 AndAlso Value("Daikin/127.0.0.21:TempSetpoint") = 71.6))
             Control("Daikin/127.0.0.21:Power", 1)
             Control("Daikin/127.0.0.21:TempSetpoint", 77)
             Assert.True(Until(Function() oUnit.Setting("pow") = "1" AndAlso oUnit.Setting("stemp") = "25.0"))
             oUnit.OutsideTemperature = -5.5
             oUnit.InsideTemperature = 21.5
-            Assert.True(Until(Function() Value("Daikin/127.0.0.21:Power") = 1 AndAlso Value("Daikin/127.0.0.21:InsideTemp") = 21.5))
-            Assert.Equal(-5.5, Value("Daikin/127.0.0.21:OutsideTemp"))
+            Assert.True(Until(Function() Value("Daikin/127.0.0.21:Power") = 1 AndAlso Value("Daikin/127.0.0.21:InsideTemp") = 70.7))
+            Assert.Equal(22.1, Value("Daikin/127.0.0.21:OutsideTemp"))
+            Assert.Equal(77.0, Value("Daikin/127.0.0.21:TempSetpoint"))
         End Using
     End Sub
 
@@ -69,11 +70,11 @@ Public Class ClimateTests
             Post("D" & MqttAppModule.DaikinDictionary.Count & "=http://127.0.0.22")
             Assert.True(Until(Function() MqttAppModule.DaikinDictionary.ContainsKey("http://127.0.0.22")))
             Dim iRow As Integer = MqttAppModule.DaikinDictionary.Keys.ToList.IndexOf("http://127.0.0.22")
-            Assert.Equal(0.0, Value("Daikin/127.0.0.22:InsideTemp"))
+            Assert.Equal(32.0, Value("Daikin/127.0.0.22:InsideTemp"))
             Post("b" & iRow & "=0123456789abc")
             Assert.True(Until(Function() oUnit.Terminals = 1))
             Assert.StartsWith("0;0123456789abc;X-Daikin-uuid: ", F.Hs.GetINISetting("DAIKIN", "http://127.0.0.22", "", MqttAppModule.MQTT_INI_FILE))
-            Assert.True(Until(Function() Value("Daikin/127.0.0.22:InsideTemp") = 24.5))
+            Assert.True(Until(Function() Value("Daikin/127.0.0.22:InsideTemp") = 76.1))
         End Using
     End Sub
 
