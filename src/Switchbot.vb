@@ -128,7 +128,7 @@ Public Class Switchbot
         End If
         Dim sDevices = SwitchbotGet("devices")
         ' Case-insensitive search for "unauthorized" in the body. An empty body, from a reached
-        ' limit or a failed request, passes this check.
+        ' limit or a failed request, passes this check and leaves an empty device list below.
         Dim x = InStr(sDevices, "unauthorized", CompareMethod.Text)
         If x > 0 Then
             hsCommon.hsWritelog(PLUGIN_NAME, "Unabled to login to Switchbot Server")
@@ -138,7 +138,7 @@ Public Class Switchbot
             SetupWebhook()
         End If
         ' This device list is the one every later poll and ParseDeviceList pass uses.
-        oSwitchbotData = hsCommon.ToClass(Of SwitchbotResponse)(sDevices, Nothing)
+        oSwitchbotData = If(hsCommon.ToClass(Of SwitchbotResponse)(sDevices, Nothing), New SwitchbotResponse)
 
         ParseDeviceList(False)
 

@@ -69,7 +69,14 @@ Public Class CloudDeviceTests
             Setting("SwitchbotURL", oCloud.Url & "/v1.1/")
             ' The page's floor is 100 s a poll; a short rate lets the first poll come at once.
             MqttAppModule.gSwitchbotPollrate = 1000
+            ' A start on a day whose request limit was reached reads no device list, and still connects.
+            Setting("SwitchbotRequestLimit", "True")
+            Setting("SwitchBotDay", CStr(Now.Day))
             Post("O0=tok-1", "O1=sec-1", "O5=0")
+            Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.oSwitchbot IsNot Nothing, 10000), "not connected at the limit")
+            Post("O5=1")
+            Setting("SwitchbotRequestLimit", "False")
+            Post("O5=0")
             Try
                 Assert.True(PluginFixture.WaitFor(Function() Payload("Switchbot/" & SwitchbotCloud.METER & "/Meter:temperature") = "21.4", 20000))
                 Control("Switchbot/" & SwitchbotCloud.PLUG & "/Plug Mini (US):power", 1)
