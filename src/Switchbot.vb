@@ -1883,7 +1883,7 @@ Public Class Switchbot
                         End If
                     Case "Meter", "Meter Plus"
                     Case "Lock"
-                        .Template = "{""commandType"":""command"",""command"":""$$CONTROL:"",""parameter"":""default""}"
+                        .Template = "{""commandType"":""command"",""command"":""<<CASE($$VALUE:,""0;1"",""lock;unlock"")>>"",""parameter"":""default""}"
                     Case "Keypad", "Keypad Touch"
                     Case "Indoor Cam", "Pan/Tilt Cam", "Pan/Tilt Cam 2K"
                     Case "Motion Sensor"

@@ -1,4 +1,4 @@
-' Stand-in for the SwitchBot cloud API v1.1 (api.switch-bot.com), which can't be had here: one account with a hub, a Bot, a Meter, a Plug Mini, a Curtain, a Ceiling Light, a Strip Light, a Color Bulb and an IR TV remote.
+' Stand-in for the SwitchBot cloud API v1.1 (api.switch-bot.com), which can't be had here: one account with a hub, a Bot, a Meter, a Plug Mini, a Curtain, a Ceiling Light, a Strip Light, a Color Bulb, a Lock and an IR TV remote.
 Imports System.Security.Cryptography
 Imports System.Text
 Imports Newtonsoft.Json.Linq
@@ -35,6 +35,7 @@ Public Class SwitchbotCloud
     Public Const CEILING As String = "B1D2F3A4C5E6"
     Public Const STRIP As String = "C1E2A3B4D5F7"
     Public Const BULB As String = "D1F2B3C4E5A7"
+    Public Const LOCK As String = "F1B2D3A4C5E7"
     Public Const REMOTE As String = "02-202301011200-11112222"
 
     Public Sub New(iPort As Integer, sToken As String, sSecret As String)
@@ -49,6 +50,7 @@ Public Class SwitchbotCloud
         AddDevice(CEILING, "Lounge Light", "Ceiling Light", HUB, New JObject From {{"power", "on"}, {"brightness", 40}, {"colorTemperature", 4600}, {"version", "V1.1"}})
         AddDevice(STRIP, "Shelf Strip", "Strip Light", HUB, New JObject From {{"power", "off"}, {"brightness", 50}, {"color", "255:255:255"}, {"version", "V1.0"}})
         AddDevice(BULB, "Reading Bulb", "Color Bulb", HUB, New JObject From {{"power", "on"}, {"brightness", 80}, {"color", "255:0:0"}, {"colorTemperature", 3650}, {"version", "V1.2"}})
+        AddDevice(LOCK, "Front Door", "Lock", HUB, New JObject From {{"lockState", "locked"}, {"calibrate", True}, {"battery", 95}, {"version", "V3.1"}})
         lRemotes.Add(New JObject From {{"deviceId", REMOTE}, {"deviceName", "Living TV"}, {"remoteType", "TV"}, {"hubDeviceId", HUB}})
     End Sub
 
@@ -150,6 +152,8 @@ Public Class SwitchbotCloud
                     Dim iPosition As Integer
                     If asParameter.Length <> 3 OrElse Not Integer.TryParse(asParameter(2), iPosition) OrElse iPosition < 0 OrElse iPosition > 100 Then Return Reply(190, Nothing, "invalid parameter")
                     oStatus("slidePosition") = iPosition
+                Case "lock/lock", "lock/unlock"
+                    oStatus("lockState") = sCommand.ToLowerInvariant & "ed"
                 Case "ceiling light/setcolortemperature"
                     Dim iKelvin As Integer
                     If Not Integer.TryParse(sParameter, iKelvin) OrElse iKelvin < 2700 OrElse iKelvin > 6500 Then Return Reply(190, Nothing, "invalid parameter")

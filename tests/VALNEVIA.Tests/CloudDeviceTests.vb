@@ -92,6 +92,9 @@ Public Class CloudDeviceTests
                 Assert.True(PluginFixture.WaitFor(Function() CInt(oCloud.Status(SwitchbotCloud.CURTAIN)("slidePosition")) = 40), "curtain did not move")
                 Control("Switchbot/" & SwitchbotCloud.STRIP & "/Strip Light:power", 1)
                 Assert.True(PluginFixture.WaitFor(Function() CStr(oCloud.Status(SwitchbotCloud.STRIP)("power")) = "on"), "strip light did not turn on")
+                ' The lock's unlocked button sends the cloud's unlock command.
+                Control("Switchbot/" & SwitchbotCloud.LOCK & "/Lock:lockState", 1)
+                Assert.True(PluginFixture.WaitFor(Function() CStr(oCloud.Status(SwitchbotCloud.LOCK)("lockState")) = "unlocked"), "lock did not unlock")
             Finally
                 Post("O5=1")
             End Try
