@@ -866,9 +866,9 @@ Public Class Switchbot
 
     End Function
     ''' <summary>
-    ''' The dictionary is rebuilt on each activation. Every model that UpdateSwitchbotFeature or
-    ''' HideShow looks up must be listed here, or the lookup throws KeyNotFoundException. Models
-    ''' with no attributes get an empty list.
+    ''' The dictionary is rebuilt on each activation. Every model that UpdateSwitchbotFeature looks
+    ''' up must be listed here, or the lookup throws KeyNotFoundException; HideShow skips models
+    ''' that are not. Models with no attributes get an empty list.
     ''' </summary>
     Private Sub BuildSwitchbotTypeDictionary()
         ' DeviceType is the key. The list holds the attributes of the type and whether each is hidden.
@@ -2143,9 +2143,10 @@ Public Class Switchbot
             Dim sType As String = oDevice.DeviceType
             Dim sDeviceId As String = oDevice.DeviceId
             Dim sTopicType As String = "Switchbot/" & sDeviceId & "/" & sType & ":"
-            ' Every device type in the device list, hubs included, must be a key of
-            ' SwitchbotTypeDictionary, or this lookup throws.
-            Dim arrAttributes As List(Of SwitchbotKey) = SwitchbotTypeDictionary(sType)
+            ' Device types that are not keys of SwitchbotTypeDictionary, such as newer hubs, have
+            ' no features to hide and are skipped.
+            Dim arrAttributes As List(Of SwitchbotKey) = Nothing
+            If Not SwitchbotTypeDictionary.TryGetValue(sType, arrAttributes) Then Continue For
             For Each key2 In arrAttributes
                 If key2.Hide Then
                     Dim sTopic As String = sTopicType & key2.Key

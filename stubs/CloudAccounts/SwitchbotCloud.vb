@@ -1,4 +1,4 @@
-' Stand-in for the SwitchBot cloud API v1.1 (api.switch-bot.com), which can't be had here: one account with a hub, a Bot, a Meter, a Plug Mini, a Curtain, a Ceiling Light, a Strip Light, a Color Bulb, a Lock and an IR TV remote.
+' Stand-in for the SwitchBot cloud API v1.1 (api.switch-bot.com), which can't be had here: one account with a hub, a Bot, a Meter, a Plug Mini, a Curtain, a Ceiling Light, a Strip Light, a Color Bulb, a Lock on a Hub 2 and an IR TV remote.
 Imports System.Security.Cryptography
 Imports System.Text
 Imports Newtonsoft.Json.Linq
@@ -35,6 +35,7 @@ Public Class SwitchbotCloud
     Public Const CEILING As String = "B1D2F3A4C5E6"
     Public Const STRIP As String = "C1E2A3B4D5F7"
     Public Const BULB As String = "D1F2B3C4E5A7"
+    Public Const HUB2 As String = "E1A2C3B4F5D7"
     Public Const LOCK As String = "F1B2D3A4C5E7"
     Public Const REMOTE As String = "02-202301011200-11112222"
 
@@ -50,7 +51,8 @@ Public Class SwitchbotCloud
         AddDevice(CEILING, "Lounge Light", "Ceiling Light", HUB, New JObject From {{"power", "on"}, {"brightness", 40}, {"colorTemperature", 4600}, {"version", "V1.1"}})
         AddDevice(STRIP, "Shelf Strip", "Strip Light", HUB, New JObject From {{"power", "off"}, {"brightness", 50}, {"color", "255:255:255"}, {"version", "V1.0"}})
         AddDevice(BULB, "Reading Bulb", "Color Bulb", HUB, New JObject From {{"power", "on"}, {"brightness", 80}, {"color", "255:0:0"}, {"colorTemperature", 3650}, {"version", "V1.2"}})
-        AddDevice(LOCK, "Front Door", "Lock", HUB, New JObject From {{"lockState", "locked"}, {"calibrate", True}, {"battery", 95}, {"version", "V3.1"}})
+        AddDevice(HUB2, "Hub 2 1", "Hub 2", "000000000000", Nothing)
+        AddDevice(LOCK, "Front Door", "Lock", HUB2, New JObject From {{"lockState", "locked"}, {"calibrate", True}, {"battery", 95}, {"version", "V3.1"}})
         lRemotes.Add(New JObject From {{"deviceId", REMOTE}, {"deviceName", "Living TV"}, {"remoteType", "TV"}, {"hubDeviceId", HUB}})
     End Sub
 

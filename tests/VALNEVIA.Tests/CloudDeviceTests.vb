@@ -95,8 +95,13 @@ Public Class CloudDeviceTests
                 ' The lock's unlocked button sends the cloud's unlock command.
                 Control("Switchbot/" & SwitchbotCloud.LOCK & "/Lock:lockState", 1)
                 Assert.True(PluginFixture.WaitFor(Function() CStr(oCloud.Status(SwitchbotCloud.LOCK)("lockState")) = "unlocked"), "lock did not unlock")
+                ' The minimum set hides the lock's calibrate though the Hub 2 before it has no attribute list.
+                Dim sCalibrate As String = "Switchbot/" & SwitchbotCloud.LOCK & "/Lock:calibrate"
+                Ref(sCalibrate)
+                Post("O4=0")
+                Assert.True(PluginFixture.WaitFor(Function() MqttAppModule.MQTTReceiveDictionary(sCalibrate).Ref = -1, 10000), "lock calibrate not hidden")
             Finally
-                Post("O5=1")
+                Post("O4=1", "O5=1")
             End Try
         End Using
     End Sub
