@@ -52,7 +52,7 @@ Public Class SwitchbotCloud
         AddDevice(STRIP, "Shelf Strip", "Strip Light", HUB, New JObject From {{"power", "off"}, {"brightness", 50}, {"color", "255:255:255"}, {"version", "V1.0"}})
         AddDevice(BULB, "Reading Bulb", "Color Bulb", HUB, New JObject From {{"power", "on"}, {"brightness", 80}, {"color", "255:0:0"}, {"colorTemperature", 3650}, {"version", "V1.2"}})
         AddDevice(HUB2, "Hub 2 1", "Hub 2", "000000000000", Nothing)
-        AddDevice(LOCK, "Front Door", "Lock", HUB2, New JObject From {{"lockState", "locked"}, {"calibrate", True}, {"battery", 95}, {"version", "V3.1"}})
+        AddDevice(LOCK, "Front Door", "Lock", HUB2, New JObject From {{"lockState", "locked"}, {"doorState", "close"}, {"calibrate", True}, {"battery", 95}, {"version", "V3.1"}})
         lRemotes.Add(New JObject From {{"deviceId", REMOTE}, {"deviceName", "Living TV"}, {"remoteType", "TV"}, {"hubDeviceId", HUB}})
     End Sub
 
