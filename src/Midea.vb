@@ -1,4 +1,4 @@
-﻿Imports System.IO
+Imports System.IO
 Imports System.Text.RegularExpressions
 Imports HomeSeer.PluginSdk.Devices.Controls
 Imports HomeSeer.PluginSdk.Devices.Identification
