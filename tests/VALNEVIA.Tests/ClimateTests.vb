@@ -115,8 +115,10 @@ Public Class ClimateTests
         oFree.Stop()
         Using oProjector As New EpsonProjector("127.0.0.25", iPort)
             Dim iRow As Integer = MqttAppModule.EpsonDictionary.Count
-            Post("d" & iRow & "=127.0.0.25:" & iPort, "e" & iRow & "=10")
-            Assert.True(Until(Function() Value("Epson/127.0.0.25:Power") = 4 AndAlso Value("Epson/127.0.0.25:Source") = &H30))
+            ' A poll queues seven queries of about a second each, and a queue of more than 15 is
+            ' dropped whole, so a 30 s poll keeps the controls below clear of the next one.
+            Post("d" & iRow & "=127.0.0.25:" & iPort, "e" & iRow & "=30")
+            Assert.True(Until(Function() Value("Epson/127.0.0.25:Power") = 4 AndAlso Value("Epson/127.0.0.25:Source") = &H30, 60))
             Control("Epson/127.0.0.25:Power", Integer.MaxValue)
             Control("Epson/127.0.0.25:Source", &HA0)
             Assert.True(Until(Function() oProjector.Setting("PWR") = "01" AndAlso oProjector.Setting("SOURCE") = "A0"))

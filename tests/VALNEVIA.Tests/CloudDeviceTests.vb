@@ -149,7 +149,8 @@ Public Class CloudDeviceTests
             Try
                 Dim Opened = Function() oCloud.Received.Where(Function(s) s = "WS open " & OrbitCloud.EVENTS_PATH).Count
                 Ref("Orbit/0/Panel:Monitor")
-                Assert.True(PluginFixture.WaitFor(Function() Opened() = 1))
+                ' The client opens its socket before its constructor returns and it becomes oOrbit.
+                Assert.True(PluginFixture.WaitFor(Function() Opened() = 1 AndAlso MqttAppModule.oOrbit IsNot Nothing))
                 Control("Orbit/0/Panel:Monitor", 0)
                 ' The new instance opens its socket; the old one's 25 s ping must not open another.
                 Threading.Thread.Sleep(30000)

@@ -78,9 +78,13 @@ Public Class DiscoveryTests
         Assert.Equal(dValue, CDbl(F.Hs.GetPropertyByRef(iRef, EProperty.Value)))
     End Sub
 
-    ''' <summary>A click in HS: the control at that value, as the example host sends it.</summary>
+    ''' <summary>
+    ''' A click in HS: the control at that value, as the example host sends it, once shown (a
+    ''' feature's controls are set just after it gets its ref).
+    ''' </summary>
     Private Sub Control(sSource As String, dValue As Double)
         Dim iRef As Integer = Ref(sSource)
+        PluginFixture.WaitFor(Function() F.Hs.GetStatusControlForValue(iRef, dValue) IsNot Nothing, 5000)
         Dim oControl As New ControlEvent(iRef) With {.ControlValue = dValue}
         Dim oStatus As StatusControl = F.Hs.GetStatusControlForValue(iRef, dValue)
         If oStatus IsNot Nothing Then
@@ -214,8 +218,12 @@ Public Class DiscoveryTests
                                                       If o IsNot Nothing Then iRef = CInt(o("ref"))
                                                       Return o IsNot Nothing
                                                   End Function, 20000), "no relay in Shelly mode")
-                oWeb.UploadString(sUrl & "control", "{""ref"":" & iRef & ",""value"":1}")
-                Expect(Function() oRelay.On, oRelay)
+                ' The relay's buttons are set just after its device appears, and a click before
+                ' them has no label to send, so the click is repeated until the relay is on.
+                Expect(Function()
+                           oWeb.UploadString(sUrl & "control", "{""ref"":" & iRef & ",""value"":1}")
+                           Return PluginFixture.WaitFor(Function() oRelay.On, 2000)
+                       End Function, oRelay)
                 oWeb.UploadString(sUrl & "shutdown", "")
                 Assert.True(oHost.WaitForExit(30000))
             Finally
